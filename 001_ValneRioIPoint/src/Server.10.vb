@@ -1,0 +1,517 @@
+Imports System.IO
+Imports System.Threading
+Imports System.Data.OleDb
+Imports ValneRio.Library
+
+Partial Public Class Server
+    Inherits MarshalByRefObject
+    Implements IServer
+
+
+    Private Sub _tmrConnections_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrConnections.Elapsed
+        Try
+            Dim ht As Hashtable
+            Dim path As String
+            Dim s As String
+
+            Try
+
+                SyncLock _alivetimestamps
+                    ' The loop walks a copy, so entries can be removed from _alivetimestamps
+                    ' without breaking the enumeration.
+                    ht = CType(_alivetimestamps.Clone, Hashtable)
+
+                    'Check last alive timestamps
+                    If ht.Count > 0 Then
+                        ' The alive timestamps are compared in UTC. They are converted to local
+                        ' time only for the log.
+                        Dim time As Date = Date.UtcNow
+
+                        Dim se As IEnumerator = ht.GetEnumerator
+                        While se.MoveNext
+                            ' An error on one entry is swallowed, and the remaining entries are
+                            ' still checked.
+                            Try
+                                Dim tmp As Date = CType(se.Current.value, Date)
+                                Dim deadtime As Double = CDbl(GetSetting("*", "Player Dead"))
+
+                                ' A client counts as dead once its last alive signal is older than
+                                ' the "Player Dead" seconds plus one timer period plus 5 seconds.
+                                ' For example, with Player Dead 60 and an Interval of 30000 ms,
+                                ' the limit is 60 + 30 + 5 = 95 seconds.
+                                If tmp.AddSeconds(deadtime + _tmrConnections.Interval / 1000 + 5) < time Then
+
+                                    ' The same key is looked up in all three lists, and the client
+                                    ' is dropped from each list that holds it.
+                                    _alivetimestamps.Remove(se.Current.key)
+
+                                    SyncLock _schedulerapplications
+                                        If _schedulerapplications.Contains(se.Current.key) Then
+                                            Dim pi As ConnectionInfo = CType(_schedulerapplications(se.Current.key), ConnectionInfo)
+                                            Dim a As IScheduler = pi.SchedulerApplication
+                                            _schedulerapplications.Remove(se.Current.key)
+                                            LogEvent("Scheduler " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
+                                        End If
+                                    End SyncLock
+                                    SyncLock _playerapplications
+                                        If _playerapplications.Contains(se.Current.key) Then
+                                            Dim pi As ConnectionInfo = CType(_playerapplications(se.Current.key), ConnectionInfo)
+                                            Dim a As IPlayer = pi.PlayerApplication
+                                            _playerapplications.Remove(se.Current.key)
+                                            LogEvent("Player " + pi.Name + " removed from list due to inactivity. " +
+                                                    "Last alive signal: " + tmp.ToLocalTime.ToString + ". ", EventLogEntryType.Information, True, Me)
+                                        End If
+                                    End SyncLock
+                                    SyncLock _sdkapplications
+                                        If _sdkapplications.Contains(se.Current.key) Then
+                                            Dim pi As ConnectionInfo = CType(_sdkapplications(se.Current.key), ConnectionInfo)
+                                            Dim a As ISDK = pi.SDKApplication
+                                            _sdkapplications.Remove(se.Current.key)
+                                            LogEvent("SDK " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
+                                        End If
+                                    End SyncLock
+                                End If
+                            Catch
+                            End Try
+                        End While
+                    End If
+
+                    ' Thumbnails in this folder are checked even when no client was dropped.
+                    path = My.Computer.FileSystem.SpecialDirectories.Temp + "\" + ccProgramCompany + "\" + ccProgramName + "\Thumbnails"
+                    If Directory.Exists(path) Then CheckForThumbnailDeletes(_SystemGuid, path, 60)
+                End SyncLock
+
+            Catch ex As Exception
+                s = "Connections timer error: " + ex.Message
+                LogDebug(s)
+            End Try
+        Finally
+            ' The timer is restarted in Finally, so it keeps running even after an error in the
+            ' pass.
+            _tmrConnections.Start()
+        End Try
+    End Sub
+
+    Private Sub _tmrCurrentTime_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrCurrentTime.Elapsed
+        Try
+
+            Try
+                Dim s As String
+                Dim pi As ConnectionInfo
+
+                ' The loop works on a copy, so changes to the player list during sending don't
+                ' break the enumeration.
+                Dim ht As Hashtable = CType(_playerapplications.Clone, Hashtable)
+
+                If ht.Count > 0 Then
+
+                    s = "Broadcasting current time to players"
+                    LogDebug(s)
+
+                    Dim se As IEnumerator = ht.GetEnumerator
+                    While se.MoveNext
+
+                        pi = CType(se.Current.value, ConnectionInfo)
+                        Dim a As IPlayer = pi.PlayerApplication
+
+                        Try
+                            ' A player whose lowercased name equals this computer's name gets no
+                            ' time broadcast.
+                            If pi.Name.ToLower <> My.Computer.Name Then
+                                s = "Broadcasting current time to player " + pi.Name
+                                LogDebug(s)
+                                SendCurrentTime(pi.Name)
+                            End If
+                        Catch ex As Exception
+                            LogEvent("Broadcasting current time to player " + pi.Name + " failed. " + ex.Message, EventLogEntryType.Error, False, Me)
+                        End Try
+                    End While
+                    s = "Broadcast done"
+                    LogDebug(s)
+                End If
+
+            Catch ex As Exception
+                Throw New Exception(ex.Message)
+            End Try
+        Catch ex As Exception
+            LogEvent("Timer broadcast error: " + ex.Message, EventLogEntryType.Error, False, Me)
+        Finally
+            'Sleep for 5 minutes after broadcast
+            Thread.Sleep(1000 * 5 * 60)
+            Dim dt As Date = Now
+            'Set the new interval to the next hour
+            _tmrCurrentTime.Interval = 1000 * (60 - dt.Minute) * 60 - 1000 * dt.Second + 1000 'Extra second to avoid precision issues
+            _tmrCurrentTime.Start()
+        End Try
+    End Sub
+
+    Private Sub _tmrArchive_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrArchive.Elapsed
+        Try
+            If NextArchive < Now Then
+                ' The next due time is taken from the old one, not from Now. If the pass fell
+                ' several days behind, each tick moves it forward by only one day, so the pass
+                ' repeats on later ticks until it catches up.
+                Dim tmptime As Date = NextArchive.AddDays(1)
+                Try
+                    Dim ArchiveAction As String = GetSetting(_SystemGuid, "Archive Action")
+                    Dim ArchiveValue As String = GetSetting(_SystemGuid, "Archive Value")
+                    Dim ArchiveDeleteDate As String = GetSetting(_SystemGuid, "Archive Permanent Delete")
+                    Dim UsageDeleteDate As String = GetSetting(_SystemGuid, "Usage Permanent Delete")
+                    ' Action "1" deletes old assignments and "2" moves them to the archive table.
+                    ' Any other value, or a non-numeric day count, skips this step, but the purges
+                    ' below still run.
+                    If ArchiveAction IsNot Nothing AndAlso (ArchiveAction = "1" Or ArchiveAction = "2") AndAlso ArchiveValue IsNot Nothing AndAlso IsNumeric(ArchiveValue) Then
+                        LogEvent("Archiving old information", EventLogEntryType.Information, False, Me)
+                        Select Case ArchiveAction
+                            Case "1"
+                                ArchiveDeleteData(CDbl(ArchiveValue))
+                            Case "2"
+                                ArchiveMoveData(CDbl(ArchiveValue))
+                        End Select
+                        LogEvent("Archive done", EventLogEntryType.Information, False, Me)
+                    End If
+                    ' Archived rows are purged in batches of up to 100. The loop repeats until a
+                    ' call deletes nothing.
+                    Do
+                    Loop Until DeleteArchivedDate(CDbl(ArchiveDeleteDate)) = 0
+                    ' Usage data is purged only for a positive day count. The archived purge above
+                    ' has no such check.
+                    If CDbl(UsageDeleteDate) > 0 Then DeleteUsageDate(CDbl(UsageDeleteDate))
+                Catch ex As Exception
+                    Throw New Exception(ex.Message)
+                End Try
+                ' This is reached only when the whole pass succeeds. A failed pass leaves
+                ' NextArchive unchanged, so the pass is retried on the next tick.
+                NextArchive = tmptime
+            End If
+
+        Catch ex As Exception
+            LogEvent("Timer archive error: " + ex.Message, EventLogEntryType.Error, False, Me)
+        Finally
+            _tmrArchive.Start()
+        End Try
+    End Sub
+
+    Public Function GetSetting(ConnectionID As System.Guid, Name As String) As String Implements IServer.GetSetting
+        Try
+            ' Remote callers must be logged on. Their requests always use the "*" site.
+            If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
+
+            Return GetSetting("*", Name)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Private Sub SaveSetting(ConnectionID As System.Guid, Name As String, Value As String) Implements IServer.SaveSetting
+        Try
+            If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
+
+            SaveSetting("*", Name, Value)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        Finally
+        End Try
+    End Sub
+
+    Private Function GetSetting(Site As String, Name As String) As String
+        Dim dt As DataTable
+        Try
+            ' Without a connection string no database access happens, and every lookup returns
+            ' Nothing.
+            If _DatabaseConnstr = "" Then Return Nothing
+            If Name Is Nothing OrElse Name.Length = 0 Then Return Nothing
+            ' All settings are loaded once into the cache. Nothing means not loaded yet.
+            If _htSettings Is Nothing Then
+                _htSettings = New SortedList
+                SyncLock _htSettings
+                    dt = Database.GetDataText(_DatabaseConnstr, "tblsettings", "select * from tblsettings order by name")
+                    'Add all available settings to container
+                    For Each dr As DataRow In dt.Rows
+                        ' When a name appears more than once, the first row wins. DBNull values
+                        ' are stored as "".
+                        If Not _htSettings.Contains(dr("Name")) Then _htSettings.Add(dr("Name"), dr("Value") & "")
+                    Next
+                    dt.Dispose()
+                End SyncLock
+            End If
+            If _htSettings Is Nothing Then Return Nothing
+            If _htSettings.Contains(Name) Then
+                Return _htSettings(Name)
+            Else
+                Return Nothing
+            End If
+        Catch ex As Exception
+            LogEvent("GetSetting: " + ex.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(ex.Message)
+        Finally
+        End Try
+    End Function
+
+    Private Sub SaveSetting(Site As String, Name As String, Value As String)
+        Dim dt As DataTable
+        Dim dr As DataRow
+        Dim cmd As OleDbCommand
+        Dim da As OleDbDataAdapter
+        Dim cb As OleDbCommandBuilder
+        Dim DataChanged As Boolean
+        Try
+            cmd = New OleDbCommand
+            cmd.CommandType = CommandType.Text
+
+            If Name Is Nothing OrElse Name.Length = 0 Then Exit Sub
+
+            cmd = New OleDbCommand
+            cmd.CommandType = CommandType.Text
+            cmd.CommandText = "SELECT * FROM TblSettings WHERE Name=?"
+            cmd.Parameters.AddWithValue("Name", Name)
+            cmd.Connection = New OleDbConnection(_DatabaseConnstr)
+            da = New OleDbDataAdapter(cmd)
+            cb = New OleDbCommandBuilder(da)
+            With cb
+                .QuotePrefix = "["
+                .QuoteSuffix = "]"
+            End With
+            dt = New DataTable
+            da.Fill(dt)
+            If dt.Rows.Count = 0 Then
+                'Add new
+                dr = dt.NewRow
+                dr("Name") = If(Name, "")
+                dr("Value") = If(Value, "")
+                dt.Rows.Add(dr)
+                DataChanged = True
+            Else
+                dr = dt.Rows(0)
+                ' Nothing is treated as "", so only a real change triggers a write and a
+                ' notification.
+                If dr("Value") & "" <> If(Value, "") Then
+                    dr("Value") = If(Value, "")
+                    DataChanged = True
+                End If
+            End If
+            If DataChanged Then
+                If _htSettings IsNot Nothing Then
+                    If Not _htSettings.Contains(dr("Name")) Then
+                        _htSettings.Add(dr("Name"), dr("Value") & "")
+                    Else
+                        _htSettings(Name) = Value
+                    End If
+                End If
+                ' The database is written before listeners are notified, so they see the new
+                ' value.
+                da.Update(dt)
+                _notify.ServerSettingEvent(Me, Name, Value)
+                If _htSettings IsNot Nothing Then
+                    SyncLock _htSettings
+                        ' The cache is dropped after every change, so the next GetSetting reloads
+                        ' all settings from the database.
+                        _htSettings = Nothing
+                    End SyncLock
+                End If
+            End If
+            cmd.Connection.Close()
+            cmd.Connection.Dispose()
+
+            ' Drive mappings are reloaded on every save of this setting, even when the value did
+            ' not change.
+            If Name = "Mapped Network Drive Z" Then
+                LoadMappedDrives()
+            End If
+        Catch ex As Exception
+            LogEvent("SaveSetting: " + ex.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(ex.Message)
+        Finally
+            Try
+                If dt IsNot Nothing Then dt.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If cmd IsNot Nothing Then cmd.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If da IsNot Nothing Then da.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If cb IsNot Nothing Then cb.Dispose()
+            Catch ex As Exception
+            End Try
+        End Try
+    End Sub
+
+    Private Sub ArchiveDeleteData(value As Double)
+        Dim aa As Collection
+        Try
+            aa = Assignments(_SystemGuid)
+            For Each ass As Assignment In aa
+                ' The cutoff is counted back from today's date. For example, with value 30, only
+                ' assignments whose DateTo is more than 30 days before today are deleted.
+                If ass.DateTo < Today.AddDays(-value) Then
+                    DeleteAssignment(_SystemGuid, ass)
+                End If
+            Next
+        Catch ex As Exception
+            LogEvent("ArchiveDeleteData: " + ex.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(ex.Message)
+        End Try
+    End Sub
+
+    Private Sub ArchiveMoveData(value As Double)
+        Dim aa As Collection = Assignments(_SystemGuid)
+        Dim dt As DataTable
+        Dim dr As DataRow
+        Dim cmd As OleDbCommand
+        Dim da As OleDbDataAdapter
+        Dim cb As OleDbCommandBuilder
+        Dim tmpdate As Date
+
+        Try
+            For Each ass As Assignment In aa
+                If ass.DateTo < Today.AddDays(-value) Then
+                    Dim tmpGroupID, tmpPlayerID, tmpPlaylistID As Double
+                    tmpGroupID = GetGroupID(ass.Group)
+                    tmpPlayerID = GetPlayerID(ass.Player)
+                    ' -1 means no ID. Such columns are written as DBNull.
+                    tmpPlaylistID = -1
+                    If If(ass.Playlist, "") <> "" Then tmpPlaylistID = GetPlaylistID(ass.Playlist)
+                    cmd = New OleDbCommand
+                    cmd.CommandType = CommandType.TableDirect
+                    cmd.CommandText = "tblArchivedAssignments"
+                    cmd.Connection = New OleDbConnection(_DatabaseConnstr)
+                    da = New OleDbDataAdapter(cmd)
+                    cb = New OleDbCommandBuilder(da)
+                    With cb
+                        .QuotePrefix = "["
+                        .QuoteSuffix = "]"
+                    End With
+                    dt = New DataTable
+                    da.Fill(dt)
+                    dr = dt.NewRow
+                    ' The archive row keeps the assignment's own database ID.
+                    dr("ID") = ass.DBID
+                    If tmpGroupID = -1 Then dr("GroupID") = DBNull.Value Else dr("GroupID") = tmpGroupID
+                    If tmpPlayerID = -1 Then dr("PlayerID") = DBNull.Value Else dr("PlayerID") = tmpPlayerID
+                    If tmpPlaylistID = -1 Then dr("PlaylistID") = DBNull.Value Else dr("PlaylistID") = tmpPlaylistID
+                    dr("Type") = ass.Type
+                    dr("Priority") = ass.Priority
+                    dr("DateFrom") = ass.DateFrom
+                    dr("DateTo") = ass.DateTo
+                    ' Only the time of day is kept, on Date.MinValue, and milliseconds are
+                    ' dropped. For example, 08:30:15 becomes 0001-01-01 08:30:15.
+                    tmpdate = Date.MinValue : tmpdate = tmpdate.AddHours(ass.TimeFrom.Hours) : tmpdate = tmpdate.AddMinutes(ass.TimeFrom.Minutes) : tmpdate = tmpdate.AddSeconds(ass.TimeFrom.Seconds)
+                    dr("TimeFrom") = tmpdate
+                    tmpdate = Date.MinValue : tmpdate = tmpdate.AddHours(ass.TimeTo.Hours) : tmpdate = tmpdate.AddMinutes(ass.TimeTo.Minutes) : tmpdate = tmpdate.AddSeconds(ass.TimeTo.Seconds)
+                    dr("TimeTo") = tmpdate
+                    dr("Mondays") = ass.Mondays
+                    dr("Tuesdays") = ass.Tuesdays
+                    dr("Wednesdays") = ass.Wednesdays
+                    dr("Thursdays") = ass.Thursdays
+                    dr("Fridays") = ass.Fridays
+                    dr("Saturdays") = ass.Saturdays
+                    dr("Sundays") = ass.Sundays
+                    dr("TVMode") = ass.TVMode
+                    dr("TVLeft") = ass.TVLeft
+                    dr("TVTop") = ass.TVTop
+                    dr("TVWidth") = ass.TVWidth
+                    dr("TVHeight") = ass.TVHeight
+                    dr("TVChannel") = ass.TVChannel
+                    dr("MMSMode") = ass.MMSMode
+                    dr("MMSLeft") = ass.MMSLeft
+                    dr("MMSTop") = ass.MMSTop
+                    dr("MMSWidth") = ass.MMSWidth
+                    dr("MMSHeight") = ass.MMSHeight
+                    dr("MMSChannel") = ass.MMSChannel
+                    dr("MMSChannel") = ass.MMSChannel
+                    dt.Rows.Add(dr)
+                    ' The archive row is written before the assignment is deleted. If this Update
+                    ' throws, DeleteAssignment is not reached and the assignment stays in place.
+                    da.Update(dt)
+                    LogEvent("Assignment " & ass.DBID & " archived", EventLogEntryType.Information, False, Me)
+
+                    'Delete assignment from the database
+                    DeleteAssignment(_SystemGuid, ass)
+                End If
+            Next
+
+        Catch ex As Exception
+            LogEvent("ArchiveMoveData: " + ex.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(ex.Message)
+        Finally
+            Try
+                If dt IsNot Nothing Then dt.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If cmd IsNot Nothing Then cmd.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If da IsNot Nothing Then da.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If cb IsNot Nothing Then cb.Dispose()
+            Catch ex As Exception
+            End Try
+        End Try
+    End Sub
+
+    Private Function DeleteArchivedDate(value As Double) As Double
+        Dim dt As DataTable
+        Dim dr As DataRow
+        Dim cmd As OleDbCommand
+        Dim da As OleDbDataAdapter
+        Dim cb As OleDbCommandBuilder
+        Dim count As Double = 0
+        Try
+            cmd = New OleDbCommand
+            cmd.CommandType = CommandType.TableDirect
+            cmd.CommandText = "tblArchivedAssignments"
+            cmd.Connection = New OleDbConnection(_DatabaseConnstr)
+            da = New OleDbDataAdapter(cmd)
+            cb = New OleDbCommandBuilder(da)
+            With cb
+                .QuotePrefix = "["
+                .QuoteSuffix = "]"
+            End With
+            dt = New DataTable
+            da.Fill(dt)
+            ' At most 100 rows are marked per call, and the count is returned to the caller. For
+            ' example, 250 old rows take calls returning 100, 100, 50 and 0.
+            For Each dr In dt.Rows
+                If dr("DateTo") < Today.AddDays(-value) Then
+                    dr.Delete()
+                    count += 1
+                    If count >= 100 Then Exit For
+                End If
+            Next
+            ' Rows marked with Delete are removed from the database only here.
+            da.Update(dt)
+
+            Return count
+        Catch ex As Exception
+            LogEvent("DeleteArchivedDate: " + ex.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(ex.Message)
+        Finally
+            Try
+                If dt IsNot Nothing Then dt.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If cmd IsNot Nothing Then cmd.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If da IsNot Nothing Then da.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If cb IsNot Nothing Then cb.Dispose()
+            Catch ex As Exception
+            End Try
+        End Try
+    End Function
+
+End Class

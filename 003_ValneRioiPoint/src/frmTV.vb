@@ -1,0 +1,115 @@
+Imports System
+
+Public Class frmTV
+    Public Ready As Boolean
+    ''' <summary>
+    ''' Ready stays False from the start of this method until every step has run. That includes
+    ''' tuning, placement and bringing the form to front.
+    ''' </summary>
+    Public Sub Start(Schedule As clsLocalDatabase.Schedule)
+        myLogging.LogDebug("Start frmTV ")
+        Ready = False
+        Pptv1.Start(Schedule)
+        Playlist(Schedule)
+        Me.TopMost = True
+        Me.Visible = True
+        Me.BringToFront()
+        If Not myViewer Is Nothing AndAlso Not myViewer.VideoLayer Is Nothing Then
+            myViewer.VideoLayer.ActivatePowerPoint()
+        End If
+        myLogging.LogDebug("Start frmTV 3 " & Me.Visible)
+        Ready = True
+    End Sub
+    Public Sub [Stop]()
+        ' Pptv1.Stop still runs if hiding the form fails.
+        On Error Resume Next
+        Me.Visible = False
+        Pptv1.Stop()
+    End Sub
+    Public Delegate Sub PlaylistDel(value As clsLocalDatabase.Schedule)
+    Public Delegate Sub StartDel(value As clsLocalDatabase.Schedule)
+    Public Delegate Sub StopDel()
+    ''' <summary>
+    ''' Each setting is written only when it differs, so repeating the same schedule does not move
+    ''' the window or retune.
+    ''' </summary>
+    Public Sub Playlist(value As clsLocalDatabase.Schedule)
+        Select Case value.TVMode
+            Case Server.TVMode.FullScreen
+                If (Me.Left <> ScreenXmin) Then Me.Left = ScreenXmin
+                If (Me.Top <> ScreenYmin) Then Me.Top = ScreenYmin
+                If (Me.Width <> ScreenXmax) Then Me.Width = ScreenXmax
+                If (Me.Height <> ScreenYmax) Then Me.Height = ScreenYmax
+            Case Server.TVMode.Integrated
+                ' In Integrated mode, TVLeft and TVTop are offsets from the viewer window's
+                ' position.
+                If (Me.Left <> myViewer.Left + value.TVLeft) Then Me.Left = myViewer.Left + value.TVLeft
+                If (Me.Top <> myViewer.Top + value.TVTop) Then Me.Top = myViewer.Top + value.TVTop
+                If (Me.Width <> value.TVWidth) Then Me.Width = value.TVWidth
+                If (Me.Height <> value.TVHeight) Then Me.Height = value.TVHeight
+        End Select
+
+        If (myPlayer.Player.SoundEnabled = True) Then
+            If Me.Volume <> myPlayer.Player.SoundVolume Then
+                Me.Volume = myPlayer.Player.SoundVolume
+            End If
+        Else
+            If Pptv1.Volume <> 0 Then Pptv1.Volume = 0
+        End If
+
+        myLogging.LogDebug("frmTV Playlist, channel = " & Pptv1.Channel)
+        If (Pptv1.Channel <> value.TVChannel) Then
+            Pptv1.Channel = value.TVChannel
+        End If
+
+        myLogging.LogDebug("frmTV Playlist, TVInput = " & Pptv1.TVInput)
+        If (Pptv1.TVInput <> myPlayer.Player.TVInput) Then
+            Pptv1.TVInput = myPlayer.Player.TVInput
+        End If
+    End Sub
+    Public Property TVInput As Server.TVInput
+        Get
+            Return Pptv1.TVInput
+        End Get
+        Set(value As Server.TVInput)
+            Pptv1.TVInput = value
+        End Set
+    End Property
+    Public Property Channel As Integer
+        Get
+            Return Pptv1.Channel
+        End Get
+        Set(value As Integer)
+            Pptv1.Channel = value
+        End Set
+    End Property
+    Public Property Volume As Integer
+        Get
+            ' Volume maps 0–100 onto the capture range -4000 to 0 in steps of 40. For example, 50
+            ' becomes -2000, and -2000 reads back as 50.
+            Return (4000 + Pptv1.ltmmCapture.Volume) / 40
+        End Get
+        Set(value As Integer)
+            Pptv1.ltmmCapture.Volume = (0 - (100 - value)) * 40
+        End Set
+    End Property
+    Private Sub frmTV_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+        ' KeyValue 115 is Keys.F4, so Alt+F4 is marked handled.
+        If e.Alt And (e.KeyValue = 115) Then
+            e.Handled = True
+        End If
+    End Sub
+    Private Sub frmTV_Leave(sender As Object, e As EventArgs) Handles Me.Leave
+    End Sub
+
+    Private Sub frmTV_Load(sender As Object, e As EventArgs) Handles Me.Load
+        On Error Resume Next
+
+        ' Callers on other threads drive this form, so cross-thread checks are turned off.
+        Control.CheckForIllegalCrossThreadCalls = False
+        Dim ch As New ThreadExceptionHandler()
+        AddHandler Application.ThreadException, AddressOf ch.Application_ThreadException
+
+        AddHandler KeyDown, New KeyEventHandler(AddressOf frmTV_KeyDown)
+    End Sub
+End Class

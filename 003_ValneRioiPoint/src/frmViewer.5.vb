@@ -1,0 +1,316 @@
+Imports System.Drawing.Imaging
+Imports System.IO
+Imports System.Runtime.InteropServices
+Imports Hook
+Imports Interfaces
+Imports ValneRio.IPoint.Server
+
+Partial Public Class frmViewer
+    Inherits System.Windows.Forms.Form
+
+    Private Function NextItemObject(_AssignmentType As AssignmentType, startat As Double) As clsLocalDatabase.PlaylistItemDetail
+        Dim localVideoLayer As clsPlayerLayer
+
+        ' An index of zero means no item is current, so nothing is looked up and Nothing is
+        ' returned.
+        If PlaylistItemIndex(_AssignmentType) = 0 Then Return Nothing
+
+        Select Case _AssignmentType
+            Case AssignmentType.Video
+                localVideoLayer = VideoLayer
+            Case AssignmentType.Audio
+                localVideoLayer = AudioLayer
+        End Select
+
+        Dim returnFirstElement As Boolean = False
+        NextItemObject = Nothing
+        If CurrentPlaylistItems(_AssignmentType) Is Nothing Then Exit Function
+
+        ' Collection positions are 1-based. startat is compared with the last item's Sequence but
+        ' then used as a position. Past the end, the search wraps to position 1 and the cycle
+        ' counts as finished.
+        Dim lastSequence As Double = CType(CurrentPlaylistItems(_AssignmentType).Item(CurrentPlaylistItems(_AssignmentType).Count), clsLocalDatabase.PlaylistItemDetail).Sequence
+        If startat > lastSequence Then
+            startat = 1
+            returnFirstElement = True
+        End If
+
+        ' First pass runs from startat to the end and takes the first item whose file exists and
+        ' that has not expired.
+        For x As Integer = startat To CurrentPlaylistItems(_AssignmentType).Count
+            ' The array slot is read again on every pass; if it has been cleared, Nothing is
+            ' returned instead of indexing an empty slot.
+            If CurrentPlaylistItems(_AssignmentType) Is Nothing Then Return Nothing
+            Dim _nextitemobject As clsLocalDatabase.PlaylistItemDetail = CType(CurrentPlaylistItems(_AssignmentType).Item(x), clsLocalDatabase.PlaylistItemDetail)
+            _nextitemobject.Present = System.IO.File.Exists(_nextitemobject.LocalFilename)
+            If _nextitemobject.Present And Not _nextitemobject.Expired() Then
+                NextItemObject = _nextitemobject
+                Exit For
+            End If
+        Next
+
+        ' no files, whole playlist available
+        If NextItemObject Is Nothing Then
+            ' Second pass wraps to the start, up to and including startat. A hit here also marks
+            ' the end of a cycle.
+            For x As Integer = 1 To startat
+                If CurrentPlaylistItems(_AssignmentType) Is Nothing Then Return Nothing
+                Dim _nextitemobject As clsLocalDatabase.PlaylistItemDetail = CType(CurrentPlaylistItems(_AssignmentType).Item(x), clsLocalDatabase.PlaylistItemDetail)
+                _nextitemobject.Present = System.IO.File.Exists(_nextitemobject.LocalFilename)
+                If _nextitemobject.Present And Not _nextitemobject.Expired() Then
+                    NextItemObject = _nextitemobject
+                    returnFirstElement = True
+                    Exit For
+                End If
+            Next
+        End If
+
+        ' no files available
+        If NextItemObject Is Nothing Then
+            If CurrentPlaylistItems(_AssignmentType) Is Nothing Then Return Nothing
+            If PlaylistItemIndex(_AssignmentType) = 0 Then Return Nothing
+            ' Last resort: the current item is returned again even if its file is missing or it
+            ' has expired, so playback keeps the present item rather than stopping.
+            NextItemObject = CType(CurrentPlaylistItems(_AssignmentType).Item(CType(PlaylistItemIndex(_AssignmentType), [Object])), clsLocalDatabase.PlaylistItemDetail)
+            returnFirstElement = True
+        End If
+
+        If Not NextItemObject Is Nothing Then
+            If CurrentPlaylistItems(_AssignmentType) Is Nothing Then Return Nothing
+            ' This may point the returned item at a freshly copied file and new timestamp before
+            ' it is played. The result is ignored.
+            FileModified(_AssignmentType, CurrentPlaylist(_AssignmentType), NextItemObject)
+        End If
+
+        ' The swap check, folder rescan and reshuffle run only when the playlist wraps, so they
+        ' happen once per cycle.
+        If returnFirstElement Then
+
+            ' A pending playlist update ends the cycle with Nothing. Both flags are cleared so the
+            ' next call does not stop here again.
+            If SwapPlayListNeeded(_AssignmentType) Then
+                localVideoLayer.UpdatedPlaylist = False
+                localVideoLayer.UpdatedPlaylistItems = False
+                Return Nothing
+            End If
+
+            If myServer.Connected Then
+                Try
+                    ' Update playlist in case of folder
+                    If CurrentPlaylist(_AssignmentType).Selection = PlaylistSelection.Folder Then
+                        ' No rescan while the scheduler is downloading, because the rebuilt list
+                        ' could be partial.
+                        If Not localVideoLayer.Scheduler.Downloading Then
+                            Dim RestartNeeded As Boolean = False
+
+                            Dim _playlistItemsLocal As Collection = CType(localVideoLayer.Scheduler.BuildPlaylistItems(CType(_AssignmentType, AssignmentType), CurrentPlaylist(_AssignmentType)), Collection)
+                            If localVideoLayer.PlaylistItems.Count <> _playlistItemsLocal.Count Then
+                                If _AssignmentType = AssignmentType.Video Then
+                                    myLogging.LogDebug("Folder content changed. RestartNeeded 1 " & CStr(localVideoLayer.PlaylistItems.Count) & " " & CStr(_playlistItemsLocal.Count))
+                                End If
+
+                                RestartNeeded = True
+                            Else
+                                ' check for modifed items
+                                Dim i As Double
+                                Dim e As Double
+                                ' The counts are equal here, so index e is valid in both lists.
+                                ' Each current item is looked up by RemoteFilename in the rebuilt
+                                ' list. A different LastModified or a missing name forces a
+                                ' restart.
+                                For e = 1 To _playlistItemsLocal.Count
+                                    Dim _playlistItemLocal As clsLocalDatabase.PlaylistItemDetail = CType(localVideoLayer.PlaylistItems.Item(e), clsLocalDatabase.PlaylistItemDetail)
+                                    Dim _playlistItemServer As clsLocalDatabase.PlaylistItemDetail
+
+                                    Dim fileFound As Boolean = False
+                                    For i = 1 To _playlistItemsLocal.Count
+                                        _playlistItemServer = CType(_playlistItemsLocal.Item(i), clsLocalDatabase.PlaylistItemDetail)
+                                        If _playlistItemLocal.RemoteFilename = _playlistItemServer.RemoteFilename Then
+                                            fileFound = True
+                                            If _playlistItemLocal.LastModified = _playlistItemServer.LastModified Then
+                                                Exit For
+                                            Else
+                                                myLogging.LogDebug("Folder content changed. RestartNeeded 2 " & _playlistItemLocal.RemoteFilename & " " & CStr(_playlistItemLocal.LastModified) & " " & CStr(_playlistItemServer.LastModified))
+                                                RestartNeeded = True
+                                                Exit For
+                                            End If
+                                        End If
+                                    Next
+
+                                    If fileFound = False Then
+                                        myLogging.LogDebug("Folder content changed. RestartNeeded 3 " & _playlistItemLocal.RemoteFilename)
+                                        RestartNeeded = True
+                                    End If
+                                Next
+
+                            End If
+
+                            If RestartNeeded Then
+                                myLogging.LogEvent("Folder content changed. Restarting playlist. ", EventLogEntryType.Information)
+
+                                ' Stop playlist and give it time to build a new one
+                                StopPlaylist(_AssignmentType, True)
+                                ' A short timer interval makes the scheduler rebuild soon. Exit
+                                ' Function skips the reshuffle but still returns the item already
+                                ' chosen.
+                                localVideoLayer.Scheduler.TimerInterval = 10
+                                Exit Function
+                            End If
+
+                        End If
+                    End If
+
+                    ' Any failure in the rescan or shuffle is swallowed, and the list keeps its
+                    ' current order.
+                    Dim ScrambledPlaylistItems As Collection = myLocalDatabase.RandomizePlaylistItems(CurrentPlaylist(_AssignmentType), CurrentPlaylistItems(_AssignmentType))
+                    CurrentPlaylistItems(_AssignmentType) = ScrambledPlaylistItems
+
+                Catch ex As Exception
+                End Try
+            End If
+        End If
+    End Function
+
+    ''' <summary>
+    ''' True when either the playlist or its items were updated for this layer; any other type gives
+    ''' False.
+    ''' </summary>
+    Private Function SwapPlayListNeeded(_AssignmentType As AssignmentType) As Boolean
+        Select Case _AssignmentType
+            Case AssignmentType.Video
+                If VideoLayer.UpdatedPlaylist = True Or VideoLayer.UpdatedPlaylistItems = True Then Return True
+
+            Case AssignmentType.Audio
+                If AudioLayer.UpdatedPlaylist = True Or AudioLayer.UpdatedPlaylistItems = True Then Return True
+        End Select
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Returns True only when the item was switched to a new local copy. Items not in the cache are
+    ''' checked against the server; cached items are checked against the cache copy.
+    ''' </summary>
+    Private Function FileModified(_AssignmentType As AssignmentType, CurrentPlaylist As Schedule, NextItemObject As clsLocalDatabase.PlaylistItemDetail) As Boolean
+        Try
+            If Not myServer.Connected Then Return False
+            If NextItemObject Is Nothing Then Return False
+
+            ' get fileinfo for file
+            Dim fileinfo As IOFileInfo = New IOFileInfo
+            ' Seeding with the item's own timestamp means a SocketException from the server leaves
+            ' no apparent change, so no copy is made.
+            fileinfo.LastWriteTimeUTC = NextItemObject.LastModified
+            If myIO.FileInCache(NextItemObject.RemoteFilename) = False Then
+                ' HTTP items are never refreshed; Exit Function returns False here.
+                If NextItemObject.RemoteFilename.ToUpper.StartsWith("HTTP://") = True Then
+                    Exit Function
+                End If
+                If Not myServer.Connected Then Return False
+                Try     ' file on remote server
+                    fileinfo = _server.FileInfo(myServer._clientid, NextItemObject.RemoteFilename)
+                    myLogging.LogDebug("FileModified " & NextItemObject.RemoteFilename & " " & fileinfo.LastWriteTimeUTC.ToString)
+                Catch ex As System.Net.Sockets.SocketException
+                End Try
+
+                Dim localfileinfo As New FileInfo(NextItemObject.LocalFilename)
+
+                ' update file if needed.
+                If Not fileinfo Is Nothing AndAlso fileinfo.LastWriteTimeUTC <> NextItemObject.LastModified Then
+
+                    ' new destination file
+                    Dim PlaylistItemDetail As New clsLocalDatabase.PlaylistItemDetail
+                    Dim LocalFilename As String = NextItemObject.LocalFilename
+                    ' The update is copied to a new name, and the old file is deleted only after
+                    ' the new one exists.
+                    Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(CurrentPlaylist.PlaylistID, Path.GetExtension(NextItemObject.RemoteFilename))
+
+                    myIO.CopyFile(_AssignmentType, CurrentPlaylist.CopyLocal, fileinfo, NewLocalFilename, -1, -1)
+
+                    ' If the copy did not produce the file, the item keeps its old name and
+                    ' timestamp, so the check repeats next time.
+                    NextItemObject.Present = File.Exists(NewLocalFilename)
+
+                    ' destination file found --> update definition to only play new file
+                    If NextItemObject.Present = True Then
+                        NextItemObject.LocalFilename = NewLocalFilename
+                        NextItemObject.LastModified = fileinfo.LastWriteTimeUTC
+
+                        ' delete original file
+                        Try
+                            If File.Exists(LocalFilename) Then
+                                Try
+                                    myLogging.LogDebug("Deleting file (c1): " & LocalFilename)
+                                    File.Delete(LocalFilename)
+                                Catch ex As Exception
+                                    ' A failed delete is only logged; the item already points to
+                                    ' the new file.
+                                    myLogging.LogEvent("Failed to delete updated file " & LocalFilename & ". Will be executed later on automatically. " & ex.Message, EventLogEntryType.Information)
+                                End Try
+                            End If
+                        Catch ex As Exception
+                        End Try
+
+                        Return True
+                    End If
+
+                End If
+                Return False
+            End If
+            Dim cacheinfo As IOFileInfo = myIO.FileInfo(myIO.CachedFile(NextItemObject.RemoteFilename))
+
+            If Not cacheinfo Is Nothing AndAlso cacheinfo.LastWriteTimeUTC <> NextItemObject.LastModified Then
+                ' new destination file
+                Dim PlaylistItemDetail As New clsLocalDatabase.PlaylistItemDetail
+                Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(CurrentPlaylist.PlaylistID, Path.GetExtension(NextItemObject.RemoteFilename))
+                ' update playlistitemfile
+                NextItemObject.LocalFilename = NewLocalFilename
+
+                File.Copy(cacheinfo.FullName, NewLocalFilename)
+                Return True
+            End If
+            Return False
+        Catch ex As Exception
+            ' Any other failure is logged and treated as unmodified.
+            myLogging.LogEvent("Failed to check if file " & NextItemObject.RemoteFilename & " is modified. " + ex.Message, EventLogEntryType.Error)
+            Return False
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' True only when the video layer has exactly one playlist item and the current list holds
+    ''' exactly one PowerPoint item. The given item must also match an entry in that list by
+    ''' LocalFilename.
+    ''' </summary>
+    Private Function PowerPointLoopUntilStopped(item As clsLocalDatabase.PlaylistItemDetail) As Boolean
+        If Not VideoLayer Is Nothing Then
+            If Not VideoLayer.PlaylistItems Is Nothing Then
+                Dim _countPlaylistItems As Double = VideoLayer.PlaylistItems.Count
+                If _countPlaylistItems > 1 Then Return False
+
+                ' check on multiple powerpoint files
+                If Not CurrentPlaylistItems(AssignmentType.Video) Is Nothing Then
+                    If CurrentPlaylistItems(AssignmentType.Video).Count > 0 Then
+                        Dim _countPowerPointItems As Double
+                        For Each _playlistItem As clsLocalDatabase.PlaylistItemDetail In CurrentPlaylistItems(AssignmentType.Video)
+                            If _playlistItem.PlayerType = clsLocalDatabase.PlaylistItemDetail.ePlayerType.PowerPoint Then
+                                _countPowerPointItems += 1
+                                ' A second PowerPoint item rules out the single looping slideshow,
+                                ' so the scan stops early.
+                                If _countPowerPointItems > 1 Then Return False
+                            End If
+                        Next
+
+                        If _countPlaylistItems = 1 And _countPowerPointItems = 1 Then
+                            For Each _playlistItem As clsLocalDatabase.PlaylistItemDetail In CurrentPlaylistItems(AssignmentType.Video)
+                                If item.LocalFilename = _playlistItem.LocalFilename Then Return True
+                            Next
+                        End If
+                    End If
+                End If
+            End If
+        End If
+
+        Return False
+    End Function
+
+End Class
