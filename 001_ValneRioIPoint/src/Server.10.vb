@@ -48,7 +48,7 @@ Partial Public Class Server
                                     SyncLock _schedulerapplications
                                         If _schedulerapplications.Contains(se.Current.key) Then
                                             Dim pi As ConnectionInfo = CType(_schedulerapplications(se.Current.key), ConnectionInfo)
-                                            Dim a As IScheduler = pi.SchedulerApplication
+                                            Dim a As ISchedulerApplication = pi.SchedulerApplication
                                             _schedulerapplications.Remove(se.Current.key)
                                             LogEvent("Scheduler " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                         End If
@@ -56,7 +56,7 @@ Partial Public Class Server
                                     SyncLock _playerapplications
                                         If _playerapplications.Contains(se.Current.key) Then
                                             Dim pi As ConnectionInfo = CType(_playerapplications(se.Current.key), ConnectionInfo)
-                                            Dim a As IPlayer = pi.PlayerApplication
+                                            Dim a As IPlayerApplication = pi.PlayerApplication
                                             _playerapplications.Remove(se.Current.key)
                                             LogEvent("Player " + pi.Name + " removed from list due to inactivity. " +
                                                     "Last alive signal: " + tmp.ToLocalTime.ToString + ". ", EventLogEntryType.Information, True, Me)
@@ -65,7 +65,7 @@ Partial Public Class Server
                                     SyncLock _sdkapplications
                                         If _sdkapplications.Contains(se.Current.key) Then
                                             Dim pi As ConnectionInfo = CType(_sdkapplications(se.Current.key), ConnectionInfo)
-                                            Dim a As ISDK = pi.SDKApplication
+                                            Dim a As ISDKApplication = pi.SDKApplication
                                             _sdkapplications.Remove(se.Current.key)
                                             LogEvent("SDK " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                         End If
@@ -112,7 +112,7 @@ Partial Public Class Server
                     While se.MoveNext
 
                         pi = CType(se.Current.value, ConnectionInfo)
-                        Dim a As IPlayer = pi.PlayerApplication
+                        Dim a As IPlayerApplication = pi.PlayerApplication
 
                         Try
                             ' A player whose lowercased name equals this computer's name gets no

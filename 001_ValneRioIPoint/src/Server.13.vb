@@ -474,7 +474,6 @@ Partial Public Class Server
     End Class
 
     <Serializable()> Partial Public Class Player
-        Inherits IServer.Player
         Private _DBID As Double
         Private _Name As String
         Private _Description As String
@@ -524,7 +523,7 @@ Partial Public Class Server
         Private _NextPlaylistName As String
         Private _NextPlaylistAt As DateTime
 
-        Public Property DBID As Double
+        Public Property DBID As Double Implements IServer.Player.DBID
             Get
                 Return _DBID
             End Get
@@ -533,7 +532,7 @@ Partial Public Class Server
             End Set
         End Property
 
-        Public Property Name As String
+        Public Property Name As String Implements IServer.Player.Name
             Get
                 Return _Name
             End Get
@@ -542,7 +541,7 @@ Partial Public Class Server
             End Set
         End Property
 
-        Public Property Description As String
+        Public Property Description As String Implements IServer.Player.Description
             Get
                 Return _Description
             End Get

@@ -330,7 +330,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tRebootPlayer
@@ -363,7 +363,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tShutdownPlayer
@@ -396,7 +396,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tLogoffPlayer
@@ -429,7 +429,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tRestartPlayer
@@ -462,7 +462,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tStartViewer
@@ -495,7 +495,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tStopViewer
@@ -528,7 +528,7 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayer = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayer)
+                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tExitPlayer

@@ -305,7 +305,7 @@ Partial Public Class Server
                 Else
                     ' A blank item differs from the incoming one, so all fields are copied; it is
                     ' then always added, whatever save says.
-                    _existingItem = New IServer.PlaylistItem
+                    _existingItem = New PlaylistItem
                     _item = CType(value(o), IServer.PlaylistItem)
                 End If
                 If _existingItem.PlaylistID <> playlist.DBID Then
@@ -349,6 +349,150 @@ Partial Public Class Server
             LogEvent("SavePlaylistItems: " & obe.Message, EventLogEntryType.Error, False, Me)
             Throw New Exception(obe.Message)
         Finally
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Stores a new item and reads its ID back as the newest row with the same playlist and
+    ''' sequence.
+    ''' </summary>
+    Public Sub AddPlaylistItem(ByVal ConnectionID As System.Guid, ByVal value As IServer.PlayListItem)
+        Dim _record As DataRow
+        Dim _table As DataTable
+        Dim _cm As OleDbCommand
+        Dim _da As OleDbDataAdapter
+        Dim _cb As OleDbCommandBuilder
+        Try
+            If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
+
+            _cm = New OleDbCommand
+            _cm.CommandType = CommandType.TableDirect
+            _cm.CommandText = "tblplaylistitems"
+            _cm.Connection = New OleDbConnection(_DatabaseConnstr)
+            _da = New OleDbDataAdapter(_cm)
+            _cb = New OleDbCommandBuilder(_da)
+            _cb.QuotePrefix = "["
+            _cb.QuoteSuffix = "]"
+
+            _table = New DataTable
+            _da.Fill(_table)
+            _record = _table.NewRow
+            _record.Item("PlaylistID") = value.PlaylistID
+            _record.Item("Sequence") = value.Sequence
+            _record.Item("Folder") = value.Folder
+            _record.Item("Filename") = value.Filename
+            _record.Item("Description") = value.Description
+            _record.Item("Expiration") = value.Expiration
+            _table.Rows.Add(_record)
+            _da.Update(_table)
+            _cm.Connection.Close()
+            _cm.Connection.Dispose()
+
+            _cm.CommandType = CommandType.Text
+            _cm.CommandText = "SELECT * FROM tblPlaylistItems WHERE PlaylistID=? AND Sequence=? ORDER BY ID DESC"
+            _cm.Parameters.AddWithValue("PlaylistID", value.PlaylistID)
+            _cm.Parameters.AddWithValue("Sequence", value.Sequence)
+            _cm.Connection = New OleDbConnection(_DatabaseConnstr)
+            _da = New OleDbDataAdapter(_cm)
+            _table = New DataTable
+            _da.Fill(_table)
+            value.DBID = CType(_table.Rows(0)("ID"), Double)
+
+            _notify.PlaylistItemEvent(Me, Notifications.EventAction.Added, value)
+            LogEvent("Playlist item " & value.Sequence & " added to playlist " & value.PlaylistID, EventLogEntryType.Information, False, Me)
+        Catch obe As Exception
+            LogEvent("AddPlaylistItem: " & obe.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(obe.Message)
+        Finally
+            Try
+                If _table IsNot Nothing Then _table.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If _cm IsNot Nothing Then _cm.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If _da IsNot Nothing Then _da.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If _cb IsNot Nothing Then _cb.Dispose()
+            Catch ex As Exception
+            End Try
+        End Try
+    End Sub
+
+    Public Sub EditPlaylistItem(ByVal ConnectionID As System.Guid, ByVal value As IServer.PlayListItem)
+        EditOrDeletePlaylistItem(ConnectionID, value, Notifications.EventAction.Changed)
+    End Sub
+
+    Public Sub DeletePlaylistItem(ByVal ConnectionID As System.Guid, ByVal value As IServer.PlayListItem)
+        EditOrDeletePlaylistItem(ConnectionID, value, Notifications.EventAction.Deleted)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the item's fields to its row, or deletes the row, then tells the clients.
+    ''' </summary>
+    Private Sub EditOrDeletePlaylistItem(ByVal ConnectionID As System.Guid, ByVal value As IServer.PlayListItem, ByVal action As Notifications.EventAction)
+        Dim _table As DataTable
+        Dim _cm As OleDbCommand
+        Dim _da As OleDbDataAdapter
+        Dim _cb As OleDbCommandBuilder
+        Try
+            If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
+
+            _cm = New OleDbCommand
+            _cm.CommandType = CommandType.Text
+            _cm.CommandText = "SELECT * FROM tblPlaylistItems WHERE ID=?"
+            _cm.Parameters.AddWithValue("ID", value.DBID)
+            _cm.Connection = New OleDbConnection(_DatabaseConnstr)
+            _da = New OleDbDataAdapter(_cm)
+            _cb = New OleDbCommandBuilder(_da)
+            _cb.QuotePrefix = "["
+            _cb.QuoteSuffix = "]"
+
+            _table = New DataTable
+            _da.Fill(_table)
+            If _table.Rows.Count = 0 Then Throw New Exception("Playlist item " & value.DBID & " does not exist.")
+            If action = Notifications.EventAction.Deleted Then
+                _table.Rows(0).Delete()
+            Else
+                With _table.Rows(0)
+                    .Item("PlaylistID") = value.PlaylistID
+                    .Item("Sequence") = value.Sequence
+                    .Item("Folder") = value.Folder
+                    .Item("Filename") = value.Filename
+                    .Item("Description") = value.Description
+                    .Item("Expiration") = value.Expiration
+                End With
+            End If
+            _da.Update(_table)
+            _cm.Connection.Close()
+            _cm.Connection.Dispose()
+
+            _notify.PlaylistItemEvent(Me, action, value)
+            LogEvent("Playlist item " & value.DBID & " " & action.ToString.ToLower, EventLogEntryType.Information, False, Me)
+        Catch obe As Exception
+            LogEvent(action.ToString & " playlist item: " & obe.Message, EventLogEntryType.Error, False, Me)
+            Throw New Exception(obe.Message)
+        Finally
+            Try
+                If _table IsNot Nothing Then _table.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If _cm IsNot Nothing Then _cm.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If _da IsNot Nothing Then _da.Dispose()
+            Catch ex As Exception
+            End Try
+            Try
+                If _cb IsNot Nothing Then _cb.Dispose()
+            Catch ex As Exception
+            End Try
         End Try
     End Sub
 
@@ -397,7 +541,7 @@ Partial Public Class Server
                 ' With FoundFilesOnly False every row is returned. Rows not found come back with
                 ' an empty Folder and Filename in this overload.
                 If (_valid And FoundFilesOnly) Or (Not FoundFilesOnly) Then
-                    Dim value As New IServer.PlaylistItem
+                    Dim value As New PlaylistItem
                     value.DBID = CType(_row("ID"), Double)
                     value.PlaylistID = CType(_row("PlaylistID"), Double)
                     value.Sequence = CType(_row("Sequence"), Double)
@@ -464,7 +608,7 @@ Partial Public Class Server
                     End If
                 End If
                 If (_valid And FoundFilesOnly) Or (Not FoundFilesOnly) Then
-                    Dim value As New IServer.PlaylistItem
+                    Dim value As New PlaylistItem
                     value.DBID = CType(_row("ID"), Double)
                     value.PlaylistID = CType(_row("PlaylistID"), Double)
                     value.Sequence = CType(_row("Sequence"), Double)

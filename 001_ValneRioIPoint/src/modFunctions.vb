@@ -16,8 +16,8 @@ Module modFunctions
     ''' <remarks></remarks>
     Public Sub LogEvent(ByVal msg As String, _
                         ByVal EventType As System.Diagnostics.EventLogEntryType, _
-                        ByVal LogAsMail As Boolean, _
-                        ByVal Parent As Server)
+                        Optional ByVal LogAsMail As Boolean = False, _
+                        Optional ByVal Parent As Server = Nothing)
 
         Try
             If _notify IsNot Nothing Then _notify.LogServerMessage(Nothing, EventType, msg)

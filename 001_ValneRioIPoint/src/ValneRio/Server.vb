@@ -1,14 +1,11 @@
 Imports ValneRio.IPoint
 Imports System.Data.OleDb
-Imports ValneRio.IPoint.IServer
 
 Namespace Global.ValneRio
 Namespace IPoint
 Partial Public Class Server
     Inherits MarshalByRefObject
     Implements IServer
-
-    Public Shared _DatabaseConnstr As String
 
     '############################################## 
     '##############################################
@@ -110,6 +107,55 @@ Partial Public Class Server
             End Try
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Every ticker in the server database, ordered by name.
+    ''' </summary>
+    Public Function Tickers(ByVal ConnectionID As Guid) As Collection
+        Dim Table As DataTable
+
+        Try
+            If Not LoggedOn(ConnectionID) Then
+                Throw New Exception("You are not logged on.")
+            End If
+            Dim tags As New Collection
+
+            Table = Database.GetDataText(_DatabaseConnstr, "tbltickers", "select * from tbltickers order by name")
+            For Each row As DataRow In Table.Rows
+                Dim t As New Ticker
+                t.DBID = row("ID")
+                t.Name = row("Name") & ""
+                t.Description = row("Description") & ""
+                t.Mode = row("Mode")
+                t.Text = row("Text") & ""
+                If row("BackColor") & "" <> "" Then t.BackColor = System.Drawing.ColorTranslator.FromHtml(row("BackColor"))
+                If row("FontColor") & "" <> "" Then t.FontColor = System.Drawing.ColorTranslator.FromHtml(row("FontColor"))
+                t.Font = row("Font") & ""
+                t.Location = row("Location")
+                t.Size = row("Size")
+                t.Speed = row("Speed")
+                t.Direction = row("Direction")
+                t.Database = row("Database") & ""
+                t.DataObject = row("DataObject") & ""
+                t.DataField = row("DataField") & ""
+                t.RecordSeparator = row("RecordSeparator") & ""
+                t.RefreshRate = row("RefreshRate")
+                tags.Add(t)
+            Next
+
+            Return tags
+        Catch ex As Exception
+            LogEvent("Tickers: " & ex.Message, System.Diagnostics.EventLogEntryType.Error, False, Me)
+            Throw New Exception(ex.Message)
+        Finally
+            Try
+                If Not Table Is Nothing Then
+                    Table.Dispose()
+                End If
+            Catch ex As Exception
+            End Try
+        End Try
+    End Function
 
     '##############################################
     '##################### BCMessage

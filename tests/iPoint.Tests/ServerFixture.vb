@@ -1,0 +1,64 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Runtime.Remoting
+Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Channels.Tcp
+Imports System.Runtime.Serialization.Formatters
+Imports ValneRio.IPoint
+
+''' <summary>
+''' One Server for the whole test run, started as server.exe's Main starts it (a new system Guid,
+''' published at tcp://localhost:PORT/Connect) on fresh copies of database.mdb and usage.mdb beside
+''' server.exe, with the licence state set behind the check by the test itself.
+''' </summary>
+Public Class ServerFixture
+    Implements IDisposable
+
+    Public ReadOnly Port As Integer
+    Public ReadOnly Server As Server
+    Public ReadOnly Folder As String = Path.GetDirectoryName(GetType(Server).Assembly.Location)
+
+    Public Sub New()
+        For Each db As String In {"database.mdb", "usage.mdb"}
+            File.Copy(Path.Combine(Folder, "pristine", db), Path.Combine(Folder, db), True)
+        Next
+        ModServer._SystemGuid = Guid.NewGuid
+        Port = FreePort()
+        Dim provider As New BinaryServerFormatterSinkProvider With {.TypeFilterLevel = TypeFilterLevel.Full}
+        Dim props As New Hashtable From {{"port", Port}}
+        ChannelServices.RegisterChannel(New TcpChannel(props, New BinaryClientFormatterSinkProvider, provider), False)
+        Server = New Server
+        RemotingServices.Marshal(Server, "Connect")
+        SetLicence(Server, 100, Date.MaxValue)
+    End Sub
+
+    ''' <summary>The remote server as a client sees it.</summary>
+    Public Function Client() As IServer
+        Return CType(Activator.GetObject(GetType(Server), "tcp://localhost:" & Port & "/Connect"), IServer)
+    End Function
+
+    ''' <summary>Sets the server's licence state, as only a test may.</summary>
+    Public Shared Sub SetLicence(srv As Server, capacity As Double, validUntil As Date)
+        Dim lic As Object = GetType(Server).GetField("_licenseinfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(srv)
+        Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        lic.GetType.GetField("_Capacity", flags).SetValue(lic, capacity)
+        lic.GetType.GetField("_LicenseValidUntil", flags).SetValue(lic, validUntil)
+    End Sub
+
+    Public Shared Function FreePort() As Integer
+        Dim l As New TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        Dim p As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+        Return p
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemotingServices.Disconnect(Server)
+    End Sub
+End Class
+
+<CollectionDefinition("server")>
+Public Class ServerCollection
+    Implements ICollectionFixture(Of ServerFixture)
+End Class

@@ -1,0 +1,66 @@
+Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Channels.Tcp
+Imports ValneRio.IPoint
+
+<Collection("server")>
+Public Class ServerStartTests
+    Private ReadOnly fx As ServerFixture
+
+    Public Sub New(fixture As ServerFixture)
+        fx = fixture
+    End Sub
+
+    ''' <summary>
+    ''' server.exe started in a copy of its folder publishes the Server on the port from its
+    ''' settings file, and the licensing stand-in's refusal reaches the client.
+    ''' </summary>
+    <Fact>
+    Public Sub ServerExe_PublishesServer_AndRefusesUnlicensedClient()
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "ipoint-server-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(dir)
+        For Each f As String In {"server.exe", "ValneRio.Library.dll", "site.xml"}
+            File.Copy(Path.Combine(fx.Folder, f), Path.Combine(dir, f))
+        Next
+        For Each db As String In {"database.mdb", "usage.mdb"}
+            File.Copy(Path.Combine(fx.Folder, "pristine", db), Path.Combine(dir, db))
+        Next
+        Dim port As Integer = ServerFixture.FreePort()
+        Dim config As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ValneRio", "iPoint Enterprise Edition.xml")
+        Dim saved As String = If(File.Exists(config), File.ReadAllText(config), Nothing)
+        Directory.CreateDirectory(Path.GetDirectoryName(config))
+        File.WriteAllText(config, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings><add key=""ServerPortNumber"" value=""" & port & """ /></appSettings></configuration>")
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", "server.exe") With {.WorkingDirectory = dir, .UseShellExecute = False})
+        Try
+            Dim srv As IServer = CType(Activator.GetObject(GetType(Server), "tcp://localhost:" & port & "/Connect"), IServer)
+            Dim ex As Exception = Nothing
+            For i As Integer = 1 To 60
+                Try
+                    srv.Connect("*", "player1", False, CType(Nothing, IPlayerApplication), "", New Hashtable)
+                    Exit For
+                Catch e As System.Net.Sockets.SocketException
+                    Threading.Thread.Sleep(500)
+                Catch e As Exception
+                    ex = e
+                    Exit For
+                End Try
+            Next
+            Assert.NotNull(ex)
+            Assert.StartsWith("License problem.", ex.Message)
+        Finally
+            If saved Is Nothing Then File.Delete(config) Else File.WriteAllText(config, saved)
+            p.Kill()
+            p.WaitForExit()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PlayerConnect_ChecksAuthenticationString()
+        Dim srv As IServer = fx.Client()
+        srv.SaveSetting(ModServer._SystemGuid, "Authentication string player", "secret")
+        Dim id As Guid = srv.Connect("*", "player-auth", False, CType(Nothing, IPlayerApplication), "secret", New Hashtable)
+        Assert.NotEqual(Guid.Empty, id)
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() srv.Connect("*", "player-auth2", False, CType(Nothing, IPlayerApplication), "wrong", New Hashtable))
+        Assert.Equal("Invalid authentication string.", ex.Message)
+        srv.Disconnect(id)
+    End Sub
+End Class
