@@ -8,6 +8,15 @@ Partial Public Class Server
     Inherits MarshalByRefObject
     Implements IServer
 
+    ''' <summary>
+    ''' The published server lives as long as the process: its lease never runs out.
+    ''' </summary>
+    Public Overrides Function InitializeLifetimeService() As Object
+        Dim lease As ILease = CType(MyBase.InitializeLifetimeService(), ILease)
+        If lease.CurrentState = LeaseState.Initial Then lease.InitialLeaseTime = TimeSpan.Zero
+        Return lease
+    End Function
+
     Public Sub Disconnect(ByVal ConnectionID As Guid) Implements IServer.Disconnect
         Try
             ListAllPlayerConnections()
