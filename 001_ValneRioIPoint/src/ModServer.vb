@@ -40,8 +40,8 @@ Public Module ModServer
         provider.TypeFilterLevel = TypeFilterLevel.Full
         Dim props As New Hashtable
         props("port") = iPort
-        ChannelServices.RegisterChannel(New TcpChannel(props, New BinaryClientFormatterSinkProvider, provider), False)
         RemotingServices.Marshal(New Server, "Connect")
+        ChannelServices.RegisterChannel(New TcpChannel(props, New BinaryClientFormatterSinkProvider, provider), False)
         LogDebug("Server published at tcp://localhost:" & iPort & "/Connect")
 
         Threading.Thread.Sleep(Threading.Timeout.Infinite)

@@ -31,20 +31,17 @@ Public Class ServerStartTests
         File.WriteAllText(config, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings><add key=""ServerPortNumber"" value=""" & port & """ /></appSettings></configuration>")
         Dim p As Process = Process.Start(New ProcessStartInfo("mono", "server.exe") With {.WorkingDirectory = dir, .UseShellExecute = False})
         Try
-            Dim srv As IServer = CType(Activator.GetObject(GetType(Server), "tcp://localhost:" & port & "/Connect"), IServer)
-            Dim ex As Exception = Nothing
             For i As Integer = 1 To 60
                 Try
-                    srv.Connect("*", "player1", False, CType(Nothing, IPlayerApplication), "", New Hashtable)
+                    Using c As New System.Net.Sockets.TcpClient("127.0.0.1", port)
+                    End Using
                     Exit For
                 Catch e As System.Net.Sockets.SocketException
                     Threading.Thread.Sleep(500)
-                Catch e As Exception
-                    ex = e
-                    Exit For
                 End Try
             Next
-            Assert.NotNull(ex)
+            Dim srv As IServer = CType(Activator.GetObject(GetType(Server), "tcp://localhost:" & port & "/Connect"), IServer)
+            Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() srv.Connect("*", "player1", False, CType(Nothing, IPlayerApplication), "", New Hashtable))
             Assert.StartsWith("License problem.", ex.Message)
         Finally
             If saved Is Nothing Then File.Delete(config) Else File.WriteAllText(config, saved)
