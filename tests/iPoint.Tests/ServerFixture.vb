@@ -37,6 +37,11 @@ Public Class ServerFixture
         Return CType(Activator.GetObject(GetType(Server), "tcp://localhost:" & Port & "/Connect"), IServer)
     End Function
 
+    ''' <summary>A passive scheduler connected with the stored (empty) authentication string.</summary>
+    Public Function ConnectScheduler(name As String) As Guid
+        Return Client().Connect("*", name, False, CType(Nothing, ISchedulerApplication), "", New Hashtable)
+    End Function
+
     ''' <summary>Sets the server's licence state, as only a test may.</summary>
     Public Shared Sub SetLicence(srv As Server, capacity As Double, validUntil As Date)
         Dim lic As Object = GetType(Server).GetField("_licenseinfo", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(srv)

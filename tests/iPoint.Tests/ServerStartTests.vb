@@ -59,5 +59,6 @@ Public Class ServerStartTests
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() srv.Connect("*", "player-auth2", False, CType(Nothing, IPlayerApplication), "wrong", New Hashtable))
         Assert.Equal("Invalid authentication string.", ex.Message)
         srv.Disconnect(id)
+        srv.SaveSetting(ModServer._SystemGuid, "Authentication string player", "")
     End Sub
 End Class
