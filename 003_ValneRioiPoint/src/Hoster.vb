@@ -17,11 +17,11 @@
             Case TypeOf a Is Notifications.tAssignment
               With CType(a, ValneRio.IPoint.Notifications.tAssignment)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     AssignmentAdded(.Assignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     AssignmentChanged(.Assignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     AssignmentDeleted(.Assignment)
                 End Select
               End With
@@ -40,22 +40,22 @@
             Case TypeOf a Is Notifications.tPlayer
               With CType(a, ValneRio.IPoint.Notifications.tPlayer)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     PlayerAdded(.Player)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     PlayerChanged(.Player)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     PlayerChanged(.Player)
                 End Select
               End With
             Case TypeOf a Is Notifications.tGroup
               With CType(a, ValneRio.IPoint.Notifications.tGroup)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     GroupAdded(.Group)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     GroupChanged(.Group)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     GroupDeleted(.Group)
                 End Select
               End With
@@ -64,31 +64,31 @@
                 ' Only Add and Delete are acted on for group-player links. Any other action is
                 ' ignored.
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     GroupPlayerAdded(.GroupPlayer)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     GroupPlayerDeleted(.GroupPlayer)
                 End Select
               End With
             Case TypeOf a Is Notifications.tPlaylist
               With CType(a, ValneRio.IPoint.Notifications.tPlaylist)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     PlaylistAdded(.Playlist)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     PlaylistChanged(.Playlist)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     PlaylistDeleted(.Playlist)
                 End Select
               End With
             Case TypeOf a Is Notifications.tPlaylistItem
               With CType(a, ValneRio.IPoint.Notifications.tPlaylistItem)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     PlaylistItemAdded(.PlaylistItem)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     PlaylistItemChanged(.PlaylistItem)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     PlaylistItemDeleted(.PlaylistItem)
                 End Select
               End With
@@ -96,11 +96,11 @@
             Case TypeOf a Is Notifications.tTicker
               With CType(a, ValneRio.IPoint.Notifications.tTicker)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     TickerAdded(.Ticker)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     TickerChanged(.Ticker)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     TickerDeleted(.Ticker)
                 End Select
               End With
@@ -111,22 +111,22 @@
             Case TypeOf a Is Notifications.tTextMessage
               With CType(a, ValneRio.IPoint.Notifications.tTextMessage)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     TextMessageAdded(.TextMessage)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     TextMessageChanged(.TextMessage)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     TextMessageDeleted(.TextMessage)
                 End Select
               End With
             Case TypeOf a Is Notifications.tTextMessageAssignment
               With CType(a, ValneRio.IPoint.Notifications.tTextMessageAssignment)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     TextMessageAssignmentAdded(.TextMessageAssignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     TextMessageAssignmentChanged(.TextMessageAssignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     TextMessageAssignmentDeleted(.TextMessageAssignment)
                 End Select
               End With
@@ -135,11 +135,11 @@
             Case TypeOf a Is Notifications.tAssignment
               With CType(a, ValneRio.IPoint.Notifications.tAssignment)
                 Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Add
+                  Case ValneRio.IPoint.Notifications.EventAction.Added
                     AssignmentAdded(.Assignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Change
+                  Case ValneRio.IPoint.Notifications.EventAction.Changed
                     AssignmentChanged(.Assignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Delete
+                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
                     AssignmentDeleted(.Assignment)
                 End Select
               End With
@@ -604,7 +604,7 @@
       ' copy replaces the old one, and a repeated Add leaves a single entry. Deleting an unknown
       ' DBID changes nothing.
       If myLocalDatabase.Groups.Contains(value.DBID) Then
-        myLocalDatabase.Groups.Remove(value.DBID)
+        myLocalDatabase.Groups.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.Groups.Add(value, value.DBID)
       SpeedUpScheduleProcessing()
@@ -614,7 +614,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Groups.Contains(value.DBID) Then
-        myLocalDatabase.Groups.Remove(value.DBID)
+        myLocalDatabase.Groups.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.Groups.Add(value, value.DBID)
       SpeedUpScheduleProcessing()
@@ -624,7 +624,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Groups.Contains(value.DBID) Then
-        myLocalDatabase.Groups.Remove(value.DBID)
+        myLocalDatabase.Groups.Remove(CStr(value.DBID))
       End If
       SpeedUpScheduleProcessing()
     End If
@@ -633,7 +633,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.GroupPlayers.Contains(value.DBID) Then
-        myLocalDatabase.GroupPlayers.Remove(value.DBID)
+        myLocalDatabase.GroupPlayers.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.GroupPlayers.Add(value, value.DBID)
       SpeedUpScheduleProcessing()
@@ -643,7 +643,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.GroupPlayers.Contains(value.DBID) Then
-        myLocalDatabase.GroupPlayers.Remove(value.DBID)
+        myLocalDatabase.GroupPlayers.Remove(CStr(value.DBID))
       End If
       SpeedUpScheduleProcessing()
     End If
@@ -652,7 +652,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Playlists.Contains(value.DBID) Then
-        myLocalDatabase.Playlists.Remove(value.DBID)
+        myLocalDatabase.Playlists.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.Playlists.Add(value, value.DBID)
       SendPlaylistUpdate(value)
@@ -664,7 +664,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Playlists.Contains(value.DBID) Then
-        myLocalDatabase.Playlists.Remove(value.DBID)
+        myLocalDatabase.Playlists.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.Playlists.Add(value, value.DBID)
       SendPlaylistUpdate(value)
@@ -676,7 +676,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Playlists.Contains(value.DBID) Then
-        myLocalDatabase.Playlists.Remove(value.DBID)
+        myLocalDatabase.Playlists.Remove(CStr(value.DBID))
       End If
       SendPlaylistUpdate(value)
       If myLogging IsNot Nothing Then myLogging.LogEvent("Playlist " & value.Name & " deleted", EventLogEntryType.Information)
@@ -689,7 +689,7 @@
       ' Playlist item, ticker and text message updates do not speed up the schedulers. Only
       ' groups, group players, playlists and assignments do.
       If myLocalDatabase.PlaylistItems.Contains(value.DBID) Then
-        myLocalDatabase.PlaylistItems.Remove(value.DBID)
+        myLocalDatabase.PlaylistItems.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.PlaylistItems.Add(value, value.DBID)
       SendPlaylistItemsUpdate(value)
@@ -700,7 +700,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.PlaylistItems.Contains(value.DBID) Then
-        myLocalDatabase.PlaylistItems.Remove(value.DBID)
+        myLocalDatabase.PlaylistItems.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.PlaylistItems.Add(value, value.DBID)
       SendPlaylistItemsUpdate(value)
@@ -711,7 +711,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.PlaylistItems.Contains(value.DBID) Then
-        myLocalDatabase.PlaylistItems.Remove(value.DBID)
+        myLocalDatabase.PlaylistItems.Remove(CStr(value.DBID))
       End If
       SendPlaylistItemsUpdate(value)
       If myLogging IsNot Nothing Then myLogging.LogEvent("Playlist item " & value.Sequence & " deleted", EventLogEntryType.Information)
@@ -769,7 +769,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Tickers.Contains(value.DBID) Then
-        myLocalDatabase.Tickers.Remove(value.DBID)
+        myLocalDatabase.Tickers.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.Tickers.Add(value, value.DBID)
       If myLogging IsNot Nothing Then myLogging.LogEvent("Ticker " & value.Name & " added", EventLogEntryType.Information)
@@ -779,7 +779,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Tickers.Contains(value.DBID) Then
-        myLocalDatabase.Tickers.Remove(value.DBID)
+        myLocalDatabase.Tickers.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.Tickers.Add(value, value.DBID)
       If myLogging IsNot Nothing Then myLogging.LogEvent("Ticker " & value.Name & " updated", EventLogEntryType.Information)
@@ -789,7 +789,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.Tickers.Contains(value.DBID) Then
-        myLocalDatabase.Tickers.Remove(value.DBID)
+        myLocalDatabase.Tickers.Remove(CStr(value.DBID))
       End If
       If myLogging IsNot Nothing Then myLogging.LogEvent("Ticker " & value.Name & " deleted", EventLogEntryType.Information)
     End If
@@ -815,7 +815,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.TextMessages.Contains(value.DBID) Then
-        myLocalDatabase.TextMessages.Remove(value.DBID)
+        myLocalDatabase.TextMessages.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.TextMessages.Add(value, value.DBID)
       If myLogging IsNot Nothing Then myLogging.LogEvent("TextMessage " & value.Title & " added", EventLogEntryType.Information)
@@ -825,7 +825,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.TextMessages.Contains(value.DBID) Then
-        myLocalDatabase.TextMessages.Remove(value.DBID)
+        myLocalDatabase.TextMessages.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.TextMessages.Add(value, value.DBID)
       If myLogging IsNot Nothing Then myLogging.LogEvent("TextMessage " & value.Title & " updated", EventLogEntryType.Information)
@@ -835,7 +835,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.TextMessages.Contains(value.DBID) Then
-        myLocalDatabase.TextMessages.Remove(value.DBID)
+        myLocalDatabase.TextMessages.Remove(CStr(value.DBID))
       End If
       If myLogging IsNot Nothing Then myLogging.LogEvent("TextMessage " & value.Title & " deleted", EventLogEntryType.Information)
     End If
@@ -844,7 +844,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.TextMessageAssignments.Contains(value.DBID) Then
-        myLocalDatabase.TextMessageAssignments.Remove(value.DBID)
+        myLocalDatabase.TextMessageAssignments.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.TextMessageAssignments.Add(value, value.DBID)
       If myLogging IsNot Nothing Then myLogging.LogEvent("TextMessageAssignment " & value.DBID & " added", EventLogEntryType.Information)
@@ -854,7 +854,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.TextMessageAssignments.Contains(value.DBID) Then
-        myLocalDatabase.TextMessageAssignments.Remove(value.DBID)
+        myLocalDatabase.TextMessageAssignments.Remove(CStr(value.DBID))
       End If
       myLocalDatabase.TextMessageAssignments.Add(value, value.DBID)
       If myLogging IsNot Nothing Then myLogging.LogEvent("TextMessageAssignment " & value.DBID & " updated", EventLogEntryType.Information)
@@ -864,7 +864,7 @@
     On Error Resume Next
     If myLocalDatabase IsNot Nothing Then
       If myLocalDatabase.TextMessageAssignments.Contains(value.DBID) Then
-        myLocalDatabase.TextMessageAssignments.Remove(value.DBID)
+        myLocalDatabase.TextMessageAssignments.Remove(CStr(value.DBID))
       End If
       If myLogging IsNot Nothing Then myLogging.LogEvent("TextMessageAssignment " & value.DBID & " deleted", EventLogEntryType.Information)
     End If
@@ -910,7 +910,7 @@
       If myLocalDatabase IsNot Nothing AndAlso myLogging IsNot Nothing Then
         myLogging.LogDebug("Playlist assignment add arrived " & value.DBID)
         If myLocalDatabase.Assignments.Contains(value.DBID) Then
-          myLocalDatabase.Assignments.Remove(value.DBID)
+          myLocalDatabase.Assignments.Remove(CStr(value.DBID))
         End If
         myLocalDatabase.Assignments.Add(value, value.DBID)
         ' Playlists of the assignment's type are rebuilt after the local store has changed, so
@@ -943,7 +943,7 @@
         myLogging.LogDebug("Playlist assignment change arrived " & value.DBID)
         If myLocalDatabase.Assignments IsNot Nothing Then
           If myLocalDatabase.Assignments.Contains(value.DBID) Then
-            myLocalDatabase.Assignments.Remove(value.DBID)
+            myLocalDatabase.Assignments.Remove(CStr(value.DBID))
           End If
           myLocalDatabase.Assignments.Add(value, value.DBID)
           myLocalDatabase.RefreshPlaylists(value.Type)
@@ -972,7 +972,7 @@
         myLogging.LogDebug("Playlist assignment deletion arrived " & value.DBID)
         If myLocalDatabase.Assignments IsNot Nothing Then
           If myLocalDatabase.Assignments.Contains(value.DBID) Then
-            myLocalDatabase.Assignments.Remove(value.DBID)
+            myLocalDatabase.Assignments.Remove(CStr(value.DBID))
           End If
           ' The refresh also runs when the DBID was not stored, so the playlists for that type
           ' are rebuilt anyway.

@@ -39,9 +39,9 @@ Partial Public Class frmViewer
                     ' Only Video and Audio set CurrentPlaylist; for other assignment types the
                     ' previous value stays.
                     Select Case _AssignmentType
-                        Case ValneRio.IPoint.Server.AssignmentType.Video
+                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                             myViewer.CurrentPlaylist(_AssignmentType) = myViewer.VideoLayer.Playlist
-                        Case ValneRio.IPoint.Server.AssignmentType.Audio
+                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                             myViewer.CurrentPlaylist(_AssignmentType) = myViewer.AudioLayer.Playlist
                     End Select
                     myLogging.LogDebug("Set CurrentPlaylist StartPlaylistFirstFileReady myViewer.PresentationLayer.Playlist ")
@@ -334,9 +334,9 @@ Partial Public Class frmViewer
                                         ' one file is missing.
                                         If started = False Then
                                             Select Case AssignmentType
-                                                Case ValneRio.IPoint.Server.AssignmentType.Video
+                                                Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                                                     myLogging.LogEvent("[Video] Starting file download batch.", EventLogEntryType.Information)
-                                                Case ValneRio.IPoint.Server.AssignmentType.Audio
+                                                Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                                                     myLogging.LogEvent("[Audio] Starting file download batch.", EventLogEntryType.Information)
                                             End Select
                                             started = True
@@ -349,7 +349,7 @@ Partial Public Class frmViewer
                                         ' outer handler and counts as a batch error.
                                         If myIO.FileInCache(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename) = False Then
                                             Try
-                                                remotefileinfo = _server.FileInfo(CStr(myServer._clientid), CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename)
+                                                remotefileinfo = _server.FileInfo(myServer._clientid, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename)
                                                 myIO.CopyFile(AssignmentType, CopyLocal, remotefileinfo, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, index, PlaylistItems.Count)
 
                                                 Try
@@ -396,7 +396,7 @@ Partial Public Class frmViewer
                                         ' this many items; otherwise the outer handler logs it as
                                         ' an error for this file.
                                         Select Case AssignmentType
-                                            Case ValneRio.IPoint.Server.AssignmentType.Video
+                                            Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                                                 If myViewer IsNot Nothing Then
                                                     If myViewer.VideoLayer IsNot Nothing Then
                                                         If myViewer.VideoLayer.PlaylistItems IsNot Nothing Then
@@ -406,7 +406,7 @@ Partial Public Class frmViewer
                                                     End If
                                                 End If
 
-                                            Case ValneRio.IPoint.Server.AssignmentType.Audio
+                                            Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                                                 If myViewer IsNot Nothing Then
                                                     If myViewer.AudioLayer IsNot Nothing Then
                                                         If myViewer.AudioLayer.PlaylistItems IsNot Nothing Then
@@ -445,9 +445,9 @@ Partial Public Class frmViewer
                                     downloaderror += 1
                                 Catch ex As Exception
                                     Select Case AssignmentType
-                                        Case ValneRio.IPoint.Server.AssignmentType.Video
+                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                                             myLogging.LogEvent("[Video] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
-                                        Case ValneRio.IPoint.Server.AssignmentType.Audio
+                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                                             myLogging.LogEvent("[Audio] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
                                     End Select
                                     downloaderror += 1
@@ -462,9 +462,9 @@ Partial Public Class frmViewer
                             ' Other assignment types leave result as Nothing, which & treats as an
                             ' empty string, so the message has no prefix.
                             Select Case AssignmentType
-                                Case ValneRio.IPoint.Server.AssignmentType.Video
+                                Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                                     result = "[Video] "
-                                Case ValneRio.IPoint.Server.AssignmentType.Audio
+                                Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                                     result = "[Audio] "
                             End Select
 
@@ -505,9 +505,9 @@ Partial Public Class frmViewer
                                     End If
                                 Else
                                     Select Case AssignmentType
-                                        Case ValneRio.IPoint.Server.AssignmentType.Video
+                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                                             myLogging.LogEvent("[Video] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
-                                        Case ValneRio.IPoint.Server.AssignmentType.Audio
+                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                                             myLogging.LogEvent("[Audio] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
                                     End Select
                                     downloaderror += 1
@@ -519,9 +519,9 @@ Partial Public Class frmViewer
                             Dim result As String
 
                             Select Case AssignmentType
-                                Case ValneRio.IPoint.Server.AssignmentType.Video
+                                Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
                                     result = "[Video] "
-                                Case ValneRio.IPoint.Server.AssignmentType.Audio
+                                Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
                                     result = "[Audio] "
                             End Select
 

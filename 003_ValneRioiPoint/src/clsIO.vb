@@ -53,9 +53,9 @@ Public Class clsIO
                     s = "Copying file (tcpip mode) " & CurrentFileNumber & " of " & TotalFiles & " "
                 End If
                 Select Case AssignmentType
-                    Case Server.AssignmentType.Video
+                    Case Server.AssignmentType.VideoPlaylist
                         s = "[Video] " & s
-                    Case Server.AssignmentType.Audio
+                    Case Server.AssignmentType.AudioPlaylist
                         s = "[Audio] " & s
                 End Select
                 myLogging.LogEvent(s & RemoteFile.FullName & " to " & LocalFilename, EventLogEntryType.Information)

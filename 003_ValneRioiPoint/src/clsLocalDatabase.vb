@@ -583,11 +583,11 @@ Public Class clsLocalDatabase
             dtb = New DataTable()
             With dtb
                 Select Case type
-                    Case Server.AssignmentType.PowerPoint
+                    Case Server.AssignmentType.VideoPlaylist
                         .Columns.Add("Playlist", GetType(String))
-                    Case Server.AssignmentType.Image
+                    Case Server.AssignmentType.AudioPlaylist
                         .Columns.Add("Playlist", GetType(String))
-                    Case Server.AssignmentType.Video
+                    Case Server.AssignmentType.VideoSignal
                         .Columns.Add("AssignmentID", GetType(Double))
                     Case Server.AssignmentType.Ticker
                         .Columns.Add("Ticker", GetType(String))
@@ -616,11 +616,11 @@ Public Class clsLocalDatabase
                         If firstid <> "0" Then
                             row = dtb.NewRow()
                             Select Case type
-                                Case Server.AssignmentType.PowerPoint
+                                Case Server.AssignmentType.VideoPlaylist
                                     row.Item("Playlist") = tmps.Split(Chr(10))(0)
-                                Case Server.AssignmentType.Image
+                                Case Server.AssignmentType.AudioPlaylist
                                     row.Item("Playlist") = tmps.Split(Chr(10))(0)
-                                Case Server.AssignmentType.Video
+                                Case Server.AssignmentType.VideoSignal
                                     row.Item("AssignmentID") = tmps.Split(Chr(10))(0)
                                 Case Server.AssignmentType.Ticker
 
@@ -645,11 +645,11 @@ Public Class clsLocalDatabase
                 If tmps <> "0" & Chr(10) & "0" Then
                     row = dtb.NewRow()
                     Select Case type
-                        Case Server.AssignmentType.PowerPoint
+                        Case Server.AssignmentType.VideoPlaylist
                             row.Item("Playlist") = tmps.Split(Chr(10))(0)
-                        Case Server.AssignmentType.Image
+                        Case Server.AssignmentType.AudioPlaylist
                             row.Item("Playlist") = tmps.Split(Chr(10))(0)
-                        Case Server.AssignmentType.Video
+                        Case Server.AssignmentType.VideoSignal
                             row.Item("AssignmentID") = tmps.Split(Chr(10))(0)
                         Case Server.AssignmentType.Ticker
                             row.Item("Ticker") = tmps.Split(Chr(10))(0)
@@ -691,10 +691,10 @@ Public Class clsLocalDatabase
         Dim asg As Server.Assignment
         Dim sched As Schedule = Nothing
 
-        If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylist A1 ")
+        If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylist A1 ")
 
         If dtb.Rows.Count > 0 Then
-            If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylist A2 ")
+            If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylist A2 ")
             Dim tm As Date = Now()
             ' Builds a DataTable expression date literal, #MM/dd/yyyy HH:mm:ss#. The # in the
             ' first and last format strings is copied as text. Each part is formatted on its own
@@ -703,23 +703,23 @@ Public Class clsLocalDatabase
             Dim sql As String = tm.ToString("#MM") & "/" & tm.ToString("dd") & "/" & tm.ToString("yyyy") & " " & tm.ToString("HH") & ":" & tm.ToString("mm") & ":" & tm.ToString("ss#")
             If index = 0 Then
                 Try
-                    If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylist A3 ")
+                    If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylist A3 ")
                     ' Current: rows whose range contains now, ordered by Priority ascending, so
                     ' rows(0) has the lowest priority number.
                     rows = dtb.Select(sql & " >= TimeFrom AND " & sql & " <= TimeTo", "Priority")
-                    If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("length " & rows.Length)
+                    If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("length " & rows.Length)
                 Catch ex As Exception
                     myLogging.LogDebug(ex.Message)
                 End Try
             Else
-                If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylist A4 ")
+                If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylist A4 ")
                 Try
                     ' Next: rows starting after now, ordered by Priority rather than by start
                     ' time. rows(0) is the lowest priority number among all later rows, not the
                     ' soonest one. The timeline reaches only 15 minutes ahead, so starts beyond
                     ' that are not seen.
                     rows = dtb.Select("TimeFrom > " & sql, "Priority")
-                    If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("length " & rows.Length)
+                    If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("length " & rows.Length)
                 Catch ex As Exception
                     myLogging.LogDebug(ex.Message)
                 End Try
@@ -729,17 +729,17 @@ Public Class clsLocalDatabase
             End If
 
             If rows.Length >= 1 Then
-                If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylist A5 ")
+                If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylist A5 ")
                 sched = New Schedule()
                 ' Priority is stored as Double in the table. It passes through Integer to reach
                 ' the enum.
                 sched.Priority = CType(CType(rows(CInt(index)).Item("Priority"), Integer), IPoint.Server.PlaylistPriority)
                 sched.TimeFrom = CType(rows(CInt(index)).Item("TimeFrom"), Date)
                 sched.TimeTo = CType(rows(CInt(index)).Item("TimeTo"), Date)
-                If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("adv getplaylist " & CStr(dtb.Rows.Count) & " " & sched.TimeTo.ToShortTimeString)
+                If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("adv getplaylist " & CStr(dtb.Rows.Count) & " " & sched.TimeTo.ToShortTimeString)
                 Select Case type
-                    Case Server.AssignmentType.PowerPoint
-                        sched.Type = Server.AssignmentType.PowerPoint
+                    Case Server.AssignmentType.VideoPlaylist
+                        sched.Type = Server.AssignmentType.VideoPlaylist
                         sched.PlaylistID = GetPlaylistID(rows(CInt(index)).Item("Playlist"))
                         pl = GetServerPlaylist(sched.PlaylistID)
                         sched.Name = rows(CInt(index)).Item("Playlist")
@@ -752,8 +752,8 @@ Public Class clsLocalDatabase
                             sched.Selection = CType(pl.Selection, Server.PlaylistSelection)
                             sched.FolderFiles = CType(pl.FolderFiles, Server.PlaylistFolderFiles)
                         End If
-                    Case Server.AssignmentType.Image
-                        sched.Type = Server.AssignmentType.Image
+                    Case Server.AssignmentType.AudioPlaylist
+                        sched.Type = Server.AssignmentType.AudioPlaylist
                         sched.PlaylistID = GetPlaylistID(rows(CInt(index)).Item("Playlist"))
                         pl = GetServerPlaylist(sched.PlaylistID)
                         sched.Name = rows(CInt(index)).Item("Playlist")
@@ -766,8 +766,8 @@ Public Class clsLocalDatabase
                             sched.Selection = CType(pl.Selection, Server.PlaylistSelection)
                             sched.FolderFiles = CType(pl.FolderFiles, Server.PlaylistFolderFiles)
                         End If
-                    Case Server.AssignmentType.Video
-                        sched.Type = Server.AssignmentType.Video
+                    Case Server.AssignmentType.VideoSignal
+                        sched.Type = Server.AssignmentType.VideoSignal
                         sched.AssignmentID = CType(rows(CInt(index)).Item("AssignmentID"), Double)
                         asg = GetAssignment(sched.AssignmentID)
                         sched.Name = "Video channel " & CStr(asg.TVChannel)
@@ -890,13 +890,13 @@ Public Class clsLocalDatabase
             End SyncLock
             tempExport = GeneratePlaylistRecords(assignmentList)
 
-            If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylists 1")
+            If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylists 1")
             If tempExport.Rows.Count > 0 Then
-                If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylists 2")
+                If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylists 2")
                 GenerateScheduleRecords(type, tempExport, tline)
             End If
             scheduleTable = tline.ToDataTable(type)
-            If AdvancedLogging() And type = Server.AssignmentType.PowerPoint Then myLogging.LogDebug("GetPlaylists 3 " & scheduleTable.Rows.Count)
+            If AdvancedLogging() And type = Server.AssignmentType.VideoPlaylist Then myLogging.LogDebug("GetPlaylists 3 " & scheduleTable.Rows.Count)
             Return scheduleTable
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -1005,19 +1005,19 @@ Public Class clsLocalDatabase
     Private Sub GenerateScheduleRecords(ByVal type As Server.AssignmentType, ByVal dtRecords As DataTable, ByRef tl As TimeLine)
 
         Select Case type
-            Case Server.AssignmentType.PowerPoint
+            Case Server.AssignmentType.VideoPlaylist
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 100, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 101, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 102, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 103, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 104, tl)
-            Case Server.AssignmentType.Image
+            Case Server.AssignmentType.AudioPlaylist
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 100, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 101, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 102, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 103, tl)
                 GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 104, tl)
-            Case Server.AssignmentType.Video
+            Case Server.AssignmentType.VideoSignal
                 GenerateScheduleRecordsByPriorityTelevision(dtRecords, 200, tl)
             Case Server.AssignmentType.Ticker
                 GenerateScheduleRecordsByPriorityTicker(dtRecords, 300, tl)
@@ -1165,12 +1165,12 @@ Public Class clsLocalDatabase
             If _playlists Is Nothing Then Exit Sub
             SyncLock _playlists
                 For Each pl As Server.Playlist In _playlists
-                    If Not _CurrPlaylist(Server.AssignmentType.PowerPoint) Is Nothing AndAlso pl.DBID = _CurrPlaylist(Server.AssignmentType.PowerPoint).PlaylistID Then
+                    If Not _CurrPlaylist(Server.AssignmentType.VideoPlaylist) Is Nothing AndAlso pl.DBID = _CurrPlaylist(Server.AssignmentType.VideoPlaylist).PlaylistID Then
                         currplaylistname = pl.Name
                     End If
-                    If Not _NextPlaylist(Server.AssignmentType.PowerPoint) Is Nothing AndAlso pl.DBID = _NextPlaylist(Server.AssignmentType.PowerPoint).PlaylistID Then
+                    If Not _NextPlaylist(Server.AssignmentType.VideoPlaylist) Is Nothing AndAlso pl.DBID = _NextPlaylist(Server.AssignmentType.VideoPlaylist).PlaylistID Then
                         nextplaylistname = pl.Name
-                        nextplaylisttime = _NextPlaylist(Server.AssignmentType.PowerPoint).TimeFrom
+                        nextplaylisttime = _NextPlaylist(Server.AssignmentType.VideoPlaylist).TimeFrom
                     End If
                 Next
                 If Not myServer Is Nothing Then
@@ -1249,7 +1249,7 @@ Public Class clsLocalDatabase
             Dim extension As String = Path.GetExtension(filename)
 
             Select Case AssignmentType
-                Case Server.AssignmentType.Image
+                Case Server.AssignmentType.AudioPlaylist
                     Select Case extension.ToLower
                         Case ".mp2", ".mp3", ".mp4", ".wav", ".wma"
                             Return ePlayerType.Audio
@@ -1298,8 +1298,8 @@ Public Class clsLocalDatabase
         End Function
     End Class
     ''' <summary>
-    ''' Shuffles only when Randomize is set and the selection is Single, or Folder with Newest or
-    ''' FromDateTime files. Otherwise col is returned unchanged. Shuffling empties col and returns a
+    ''' Shuffles only when Randomize is set and the selection is Files, or Folder with LastModified
+    ''' files. Otherwise col is returned unchanged. Shuffling empties col and returns a
     ''' new collection with Sequence renumbered 1 to n. Returns Nothing when either argument is
     ''' Nothing.
     ''' </summary>
@@ -1316,10 +1316,10 @@ Public Class clsLocalDatabase
             If col Is Nothing Then Return Nothing
 
             If Playlist.Randomize Then
-                If Playlist.Selection = IPoint.Server.PlaylistSelection.Single Then
+                If Playlist.Selection = IPoint.Server.PlaylistSelection.Files Then
                     boolRandomize = True
                 ElseIf Playlist.Selection = IPoint.Server.PlaylistSelection.Folder Then
-                    If Playlist.FolderFiles = IPoint.Server.PlaylistFolderFiles.Newest Or Playlist.FolderFiles = IPoint.Server.PlaylistFolderFiles.FromDateTime Then
+                    If Playlist.FolderFiles = IPoint.Server.PlaylistFolderFiles.LastModified Then
                         boolRandomize = True
                     End If
                 End If

@@ -33,41 +33,41 @@ Public Class clsSynchronization
             dtNow = dtNow.AddMilliseconds(-dtNow.Millisecond)
             dtNow = dtNow.AddSeconds(-dtNow.Second)
             Select Case Schedule
-                Case PlayerSynchronizeSchedule.psyEvery1Minute
+                Case PlayerSynchronizeSchedule.Every1Minute
                     NextSynchronization = dtNow.AddMinutes(1)
-                Case PlayerSynchronizeSchedule.psyEvery5Minutes
+                Case PlayerSynchronizeSchedule.Every5Minutes
                     ' Rounds up to the next multiple of the interval. Example: at 10:07 with
                     ' every 15 minutes, 15 - 7 = 8 gives 10:15. At exactly 10:15 the result is
                     ' 10:30.
                     NextSynchronization = dtNow.AddMinutes(5 - (dtNow.Minute Mod 5))
-                Case PlayerSynchronizeSchedule.psyEvery15Minutes
+                Case PlayerSynchronizeSchedule.Every15Minutes
                     NextSynchronization = dtNow.AddMinutes(15 - (dtNow.Minute Mod 15))
-                Case PlayerSynchronizeSchedule.psyEvery30Minutes
+                Case PlayerSynchronizeSchedule.Every30Minutes
                     NextSynchronization = dtNow.AddMinutes(30 - (dtNow.Minute Mod 30))
-                Case PlayerSynchronizeSchedule.psyEvery1Hour
+                Case PlayerSynchronizeSchedule.EveryHour
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     NextSynchronization = dtNow.AddHours(1)
-                Case PlayerSynchronizeSchedule.psyEvery2Hours
+                Case PlayerSynchronizeSchedule.Every2Hours
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     ' Hour schedules align to multiples of the interval from midnight.
                     ' Example: at 13:25 with every 2 hours, 13:00 plus (2 - 1) hours gives
                     ' 14:00.
                     NextSynchronization = dtNow.AddHours(2 - (dtNow.Hour Mod 2))
-                Case PlayerSynchronizeSchedule.psyEvery3Hours
+                Case PlayerSynchronizeSchedule.Every3Hours
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     NextSynchronization = dtNow.AddHours(3 - (dtNow.Hour Mod 3))
-                Case PlayerSynchronizeSchedule.psyEvery6Hours
+                Case PlayerSynchronizeSchedule.Every6Hours
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     NextSynchronization = dtNow.AddHours(6 - (dtNow.Hour Mod 6))
-                Case PlayerSynchronizeSchedule.psyEvery12Hours
+                Case PlayerSynchronizeSchedule.Every12Hours
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     NextSynchronization = dtNow.AddHours(12 - (dtNow.Hour Mod 12))
-                Case PlayerSynchronizeSchedule.psyEvery24Hours
+                Case PlayerSynchronizeSchedule.EveryDay
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     ' Hour Mod 24 is the hour itself, so this always gives the coming
                     ' midnight.
                     NextSynchronization = dtNow.AddHours(24 - (dtNow.Hour Mod 24))
-                Case PlayerSynchronizeSchedule.psyAt
+                Case PlayerSynchronizeSchedule.RunOnce
                     dtNow = dtNow.AddMinutes(-dtNow.Minute)
                     dtNow = dtNow.AddHours(-dtNow.Hour)
                     ' SynchronizeAt is read as seconds after midnight. Example: 7200 gives

@@ -180,11 +180,10 @@ Public Class frmMain
                 ' Skips this process.
                 If localByName.Id <> clsProcess.Id Then
                     Try
-                        ' Only copies started from the same full executable path count, so copies
-                        ' in other folders keep running. MainModule throws for processes that
-                        ' cannot be inspected, such as other users' processes, and the Catch below
-                        ' skips them.
-                        If localByName.MainModule.FileName = clsProcess.MainModule.FileName Then
+                        ' Only copies started from the same full program path count, so copies
+                        ' in other folders keep running. Processes that cannot be inspected, such
+                        ' as other users' processes, throw here, and the Catch below skips them.
+                        If ProgramFileName(localByName) = ProgramFileName(clsProcess) Then
                             myLogging.LogDebug("Process " & clsProcess.MainModule.FileName & " " & clsProcess.Id & " found")
                             If Not clsProcess.HasExited Then
                                 myLogging.LogDebug("Killing process " & clsProcess.MainModule.FileName)
@@ -222,6 +221,21 @@ Public Class frmMain
 
         End Try
     End Sub
+
+    '--------------------------------------------------------------------------------
+    ''' <summary>
+    ''' The full path of the program a process runs. Under Mono, MainModule is the Mono runtime for
+    ''' every program: there the program is the .exe named on the process's command line, with the
+    ''' full path of the mapped file of that name.
+    ''' </summary>
+    Private Function ProgramFileName(ByVal p As Process) As String
+    '--------------------------------------------------------------------------------
+        If Type.GetType("Mono.Runtime") Is Nothing Then Return p.MainModule.FileName
+        Dim exe As String = Array.Find(IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Split(Chr(0)), Function(a) a.EndsWith(".exe", StringComparison.OrdinalIgnoreCase))
+        If exe Is Nothing Then Return p.MainModule.FileName
+        Dim mapped As String = Array.Find(IO.File.ReadAllLines("/proc/" & p.Id & "/maps"), Function(l) l.EndsWith("/" & IO.Path.GetFileName(exe)))
+        Return mapped.Substring(mapped.IndexOf("/"c))
+    End Function
 
     '--------------------------------------------------------------------------------
     Private Sub ConnectionSettings()

@@ -35,12 +35,12 @@ Public Class frmTV
     ''' </summary>
     Public Sub Playlist(value As clsLocalDatabase.Schedule)
         Select Case value.TVMode
-            Case Server.TVMode.FullScreen
+            Case Server.TVMode.Full
                 If (Me.Left <> ScreenXmin) Then Me.Left = ScreenXmin
                 If (Me.Top <> ScreenYmin) Then Me.Top = ScreenYmin
                 If (Me.Width <> ScreenXmax) Then Me.Width = ScreenXmax
                 If (Me.Height <> ScreenYmax) Then Me.Height = ScreenYmax
-            Case Server.TVMode.Integrated
+            Case Server.TVMode.Manual
                 ' In Integrated mode, TVLeft and TVTop are offsets from the viewer window's
                 ' position.
                 If (Me.Left <> myViewer.Left + value.TVLeft) Then Me.Left = myViewer.Left + value.TVLeft

@@ -123,16 +123,16 @@ Partial Public Class frmViewer
             End If
             Try
                 myLogging.LogDebug("New layers from frmviewerstart")
-                VideoLayer = New clsPlayerLayer(AssignmentType.atVideo)
-                AudioLayer = New clsPlayerLayer(AssignmentType.atAudio)
-                TelevisionLayer = New clsPlayerLayer(AssignmentType.atView)
-                TickerLayer = New clsPlayerLayer(AssignmentType.atTicker)
-                MMSLayer = New clsPlayerLayer(AssignmentType.atMMS)
+                VideoLayer = New clsPlayerLayer(AssignmentType.VideoPlaylist)
+                AudioLayer = New clsPlayerLayer(AssignmentType.AudioPlaylist)
+                TelevisionLayer = New clsPlayerLayer(AssignmentType.VideoSignal)
+                TickerLayer = New clsPlayerLayer(AssignmentType.Ticker)
+                MMSLayer = New clsPlayerLayer(AssignmentType.StreamingVideo)
 
-                PlaylistItemIndex(AssignmentType.atVideo) = 0
-                PlaylistItemIndex(AssignmentType.atAudio) = 0
-                CurrentPlaylistItem(AssignmentType.atVideo) = Nothing
-                CurrentPlaylistItem(AssignmentType.atAudio) = Nothing
+                PlaylistItemIndex(AssignmentType.VideoPlaylist) = 0
+                PlaylistItemIndex(AssignmentType.AudioPlaylist) = 0
+                CurrentPlaylistItem(AssignmentType.VideoPlaylist) = Nothing
+                CurrentPlaylistItem(AssignmentType.AudioPlaylist) = Nothing
 
                 If Not myViewer.VideoLayer Is Nothing Then myViewer.VideoLayer.Playlist = Nothing
                 If Not myViewer.AudioLayer Is Nothing Then myViewer.AudioLayer.Playlist = Nothing
@@ -265,11 +265,11 @@ Partial Public Class frmViewer
                 MMSLayer = Nothing
             End If
             myLogging.LogDebug("New layers from formuistartup")
-            VideoLayer = New clsPlayerLayer(AssignmentType.atVideo)
-            AudioLayer = New clsPlayerLayer(AssignmentType.atAudio)
-            TelevisionLayer = New clsPlayerLayer(AssignmentType.atView)
-            TickerLayer = New clsPlayerLayer(AssignmentType.atTicker)
-            MMSLayer = New clsPlayerLayer(AssignmentType.atMMS)
+            VideoLayer = New clsPlayerLayer(AssignmentType.VideoPlaylist)
+            AudioLayer = New clsPlayerLayer(AssignmentType.AudioPlaylist)
+            TelevisionLayer = New clsPlayerLayer(AssignmentType.VideoSignal)
+            TickerLayer = New clsPlayerLayer(AssignmentType.Ticker)
+            MMSLayer = New clsPlayerLayer(AssignmentType.StreamingVideo)
         Catch ex As Exception
 
         End Try
@@ -340,11 +340,11 @@ Partial Public Class frmViewer
         If Not myPlayer Is Nothing Then
             If Not myPlayer.Player Is Nothing Then
                 If myPlayer.Player.LogUsage Then
-                    myLogging.UsageStop(AssignmentType.atVideo)
-                    myLogging.UsageStop(AssignmentType.atAudio)
-                    myLogging.UsageStop(AssignmentType.atTicker)
-                    myLogging.UsageStop(AssignmentType.atView)
-                    myLogging.UsageStop(AssignmentType.atMMS)
+                    myLogging.UsageStop(AssignmentType.VideoPlaylist)
+                    myLogging.UsageStop(AssignmentType.AudioPlaylist)
+                    myLogging.UsageStop(AssignmentType.Ticker)
+                    myLogging.UsageStop(AssignmentType.VideoSignal)
+                    myLogging.UsageStop(AssignmentType.StreamingVideo)
                 End If
             End If
         End If
@@ -469,11 +469,11 @@ Partial Public Class frmViewer
         If Not myPlayer Is Nothing Then
             If Not myPlayer.Player Is Nothing Then
                 If myPlayer.Player.LogUsage Then
-                    myLogging.UsageStop(AssignmentType.atVideo)
-                    myLogging.UsageStop(AssignmentType.atAudio)
-                    myLogging.UsageStop(AssignmentType.atTicker)
-                    myLogging.UsageStop(AssignmentType.atView)
-                    myLogging.UsageStop(AssignmentType.atMMS)
+                    myLogging.UsageStop(AssignmentType.VideoPlaylist)
+                    myLogging.UsageStop(AssignmentType.AudioPlaylist)
+                    myLogging.UsageStop(AssignmentType.Ticker)
+                    myLogging.UsageStop(AssignmentType.VideoSignal)
+                    myLogging.UsageStop(AssignmentType.StreamingVideo)
                 End If
             End If
         End If

@@ -248,7 +248,7 @@ Partial Public Class frmViewer
             Else
                 'WPF(new) mode
 
-                If animation <> Server.PlaylistImageAnimation.none Then
+                If animation <> Server.PlaylistImageAnimation.None Then
                     Me.Refresh()
                 End If
 
@@ -266,21 +266,21 @@ Partial Public Class frmViewer
 
                 Select Case animation
 
-                    Case Server.PlaylistImageAnimation.none
+                    Case Server.PlaylistImageAnimation.None
 
                         animationduration = System.TimeSpan.FromMilliseconds(0)
 
-                    Case Server.PlaylistImageAnimation.fading
+                    Case Server.PlaylistImageAnimation.Fade
 
                         Select Case animationspeed
 
                             ' A slower level gives a longer fade: Slow1 takes 4000 ms, down to
                             ' Fast2 at 500 ms.
-                            Case Server.PlaylistImageAnimationSpeed.Slow1 : animationduration = System.TimeSpan.FromMilliseconds(4000)
-                            Case Server.PlaylistImageAnimationSpeed.Slow2 : animationduration = System.TimeSpan.FromMilliseconds(3000)
-                            Case Server.PlaylistImageAnimationSpeed.Slow3 : animationduration = System.TimeSpan.FromMilliseconds(2000)
-                            Case Server.PlaylistImageAnimationSpeed.Fast1 : animationduration = System.TimeSpan.FromMilliseconds(1000)
-                            Case Server.PlaylistImageAnimationSpeed.Fast2 : animationduration = System.TimeSpan.FromMilliseconds(500)
+                            Case Server.PlaylistImageAnimationSpeed.Slowest : animationduration = System.TimeSpan.FromMilliseconds(4000)
+                            Case Server.PlaylistImageAnimationSpeed.Slow : animationduration = System.TimeSpan.FromMilliseconds(3000)
+                            Case Server.PlaylistImageAnimationSpeed.Normal : animationduration = System.TimeSpan.FromMilliseconds(2000)
+                            Case Server.PlaylistImageAnimationSpeed.Fast : animationduration = System.TimeSpan.FromMilliseconds(1000)
+                            Case Server.PlaylistImageAnimationSpeed.Fastest : animationduration = System.TimeSpan.FromMilliseconds(500)
 
 
                         End Select

@@ -58,7 +58,7 @@ Partial Public Class frmViewer
             End If
             ' Only video and audio step through items by index. The other types hand the whole
             ' schedule to their own component.
-            If _AssignmentType = Server.AssignmentType.Video Or _AssignmentType = Server.AssignmentType.Audio Then
+            If _AssignmentType = Server.AssignmentType.VideoPlaylist Or _AssignmentType = Server.AssignmentType.AudioPlaylist Then
                 PlaylistItemIndex(_AssignmentType) = 0
             End If
             ' Energy saving is halted and the monitor is woken before anything plays. StopPlaylist
@@ -68,7 +68,7 @@ Partial Public Class frmViewer
                 myUI.TurnMonitorOn()
             End If
             Select Case _AssignmentType
-                Case Server.AssignmentType.Video
+                Case Server.AssignmentType.VideoPlaylist
                     ' FirstPlaylistItem returns Nothing when no item's file is present. The
                     ' playlist is then stopped and its info cleared instead of started.
                     Dim _PlaylistItemDetail As clsLocalDatabase.PlaylistItemDetail = FirstPlaylistItem(_AssignmentType)
@@ -84,7 +84,7 @@ Partial Public Class frmViewer
                     Else
                         StopPlaylist(_AssignmentType, True)
                     End If
-                Case Server.AssignmentType.Audio
+                Case Server.AssignmentType.AudioPlaylist
                     Dim _PlaylistItemDetail As clsLocalDatabase.PlaylistItemDetail = FirstPlaylistItem(_AssignmentType)
                     If Not _PlaylistItemDetail Is Nothing Then
                         StartPlaylistItem(_AssignmentType, _PlaylistItemDetail, False)
@@ -92,7 +92,7 @@ Partial Public Class frmViewer
                     Else
                         StopPlaylist(_AssignmentType, True)
                     End If
-                Case Server.AssignmentType.TelevisionChannels
+                Case Server.AssignmentType.VideoSignal
                     ' Ready is cleared before the asynchronous start. Code that reads it can then
                     ' wait until the TV form has actually started.
                     myViewer._pptv.Ready = False
@@ -102,7 +102,7 @@ Partial Public Class frmViewer
                     sdel.BeginInvoke(Schedule, Nothing, Nothing)
                 Case Server.AssignmentType.Ticker
                     StartTicker(Schedule)
-                Case Server.AssignmentType.MMS
+                Case Server.AssignmentType.StreamingVideo
                     Dim sdel As New frmMMS.PlaylistDel(AddressOf myViewer._ppmms.MMSStart)
                     sdel.BeginInvoke(Schedule, Nothing, Nothing)
             End Select
@@ -112,27 +112,27 @@ Partial Public Class frmViewer
                         ' Usage logging here only covers MMS, ticker and TV. Video and audio have
                         ' no case in this block.
                         Select Case _AssignmentType
-                            Case Server.AssignmentType.MMS
+                            Case Server.AssignmentType.StreamingVideo
                                 myLogging.UsageStart(Schedule.Name, _AssignmentType, "Streaming video " & Schedule.MMSChannel)
                             Case Server.AssignmentType.Ticker
                                 myLogging.UsageStart(Schedule.Name, _AssignmentType, "Ticker " & Schedule.Name)
-                            Case Server.AssignmentType.TelevisionChannels
+                            Case Server.AssignmentType.VideoSignal
                                 myLogging.UsageStart(Schedule.Name, _AssignmentType, "Channel " & Schedule.TVChannel)
                         End Select
                     End If
                 End If
             End If
             ' Begin and source signals are sent only for video playlists.
-            If _AssignmentType = Server.AssignmentType.Video Then
+            If _AssignmentType = Server.AssignmentType.VideoPlaylist Then
                 If Not myPlayer.Player Is Nothing Then
                     SendStartCOM(Schedule.PlaylistID)
                 End If
             End If
             Try
                 Select Case _AssignmentType
-                    Case Server.AssignmentType.Video
+                    Case Server.AssignmentType.VideoPlaylist
                         myLogging.LogEvent("[Video] Playlist " & Schedule.Name & " started", EventLogEntryType.Information)
-                    Case Server.AssignmentType.Audio
+                    Case Server.AssignmentType.AudioPlaylist
                         myLogging.LogEvent("[Audio] Playlist " & Schedule.Name & " started", EventLogEntryType.Information)
                 End Select
             Catch
@@ -314,7 +314,6 @@ Partial Public Class frmViewer
         Catch ex As Exception
         End Try
     End Sub
-    Public Property CurrentPlaylist As clsLocalDatabase.Schedule()
     ''' <summary>
     ''' With ClearPlaylistInfo False, playback stops but the index and playlist info are kept. The
     ''' scheduler interval is reset in both cases.
@@ -330,7 +329,7 @@ Partial Public Class frmViewer
             Catch Ex
             End Try
             Select Case _AssignmentType
-                Case Server.AssignmentType.Video
+                Case Server.AssignmentType.VideoPlaylist
                     ' Images and video are stopped first. Slideshows are closed before the
                     ' presentations that own them.
                     ImageStop()
@@ -350,7 +349,7 @@ Partial Public Class frmViewer
                     ' The video scheduler polls every 1000 ms after a stop. The other layers use
                     ' 3000 ms.
                     VideoLayer.Scheduler.TimerInterval = 1000
-                Case Server.AssignmentType.Audio
+                Case Server.AssignmentType.AudioPlaylist
                     AudioStop()
                     If ClearPlaylistInfo Then
                         PlaylistItemIndex(_AssignmentType) = 0
@@ -378,7 +377,7 @@ Partial Public Class frmViewer
                         End If
                     End If
                     TickerLayer.Scheduler.TimerInterval = 3000
-                Case Server.AssignmentType.TelevisionChannels
+                Case Server.AssignmentType.VideoSignal
                     If Not _pptv Is Nothing Then
                         _pptv.Stop()
                     End If
@@ -388,7 +387,7 @@ Partial Public Class frmViewer
                         End If
                     End If
                     TelevisionLayer.Scheduler.TimerInterval = 3000
-                Case Server.AssignmentType.MMS
+                Case Server.AssignmentType.StreamingVideo
                     If Not _ppmms Is Nothing Then
                         _ppmms.Stop()
                     End If

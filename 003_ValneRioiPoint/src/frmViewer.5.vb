@@ -16,9 +16,9 @@ Partial Public Class frmViewer
         If PlaylistItemIndex(_AssignmentType) = 0 Then Return Nothing
 
         Select Case _AssignmentType
-            Case AssignmentType.Video
+            Case AssignmentType.VideoPlaylist
                 localVideoLayer = VideoLayer
-            Case AssignmentType.Audio
+            Case AssignmentType.AudioPlaylist
                 localVideoLayer = AudioLayer
         End Select
 
@@ -105,7 +105,7 @@ Partial Public Class frmViewer
 
                             Dim _playlistItemsLocal As Collection = CType(localVideoLayer.Scheduler.BuildPlaylistItems(CType(_AssignmentType, AssignmentType), CurrentPlaylist(_AssignmentType)), Collection)
                             If localVideoLayer.PlaylistItems.Count <> _playlistItemsLocal.Count Then
-                                If _AssignmentType = AssignmentType.Video Then
+                                If _AssignmentType = AssignmentType.VideoPlaylist Then
                                     myLogging.LogDebug("Folder content changed. RestartNeeded 1 " & CStr(localVideoLayer.PlaylistItems.Count) & " " & CStr(_playlistItemsLocal.Count))
                                 End If
 
@@ -177,10 +177,10 @@ Partial Public Class frmViewer
     ''' </summary>
     Private Function SwapPlayListNeeded(_AssignmentType As AssignmentType) As Boolean
         Select Case _AssignmentType
-            Case AssignmentType.Video
+            Case AssignmentType.VideoPlaylist
                 If VideoLayer.UpdatedPlaylist = True Or VideoLayer.UpdatedPlaylistItems = True Then Return True
 
-            Case AssignmentType.Audio
+            Case AssignmentType.AudioPlaylist
                 If AudioLayer.UpdatedPlaylist = True Or AudioLayer.UpdatedPlaylistItems = True Then Return True
         End Select
         Return False
@@ -190,7 +190,7 @@ Partial Public Class frmViewer
     ''' Returns True only when the item was switched to a new local copy. Items not in the cache are
     ''' checked against the server; cached items are checked against the cache copy.
     ''' </summary>
-    Private Function FileModified(_AssignmentType As AssignmentType, CurrentPlaylist As Schedule, NextItemObject As clsLocalDatabase.PlaylistItemDetail) As Boolean
+    Private Function FileModified(_AssignmentType As AssignmentType, CurrentPlaylist As clsLocalDatabase.Schedule, NextItemObject As clsLocalDatabase.PlaylistItemDetail) As Boolean
         Try
             If Not myServer.Connected Then Return False
             If NextItemObject Is Nothing Then Return False
@@ -288,10 +288,10 @@ Partial Public Class frmViewer
                 If _countPlaylistItems > 1 Then Return False
 
                 ' check on multiple powerpoint files
-                If Not CurrentPlaylistItems(AssignmentType.Video) Is Nothing Then
-                    If CurrentPlaylistItems(AssignmentType.Video).Count > 0 Then
+                If Not CurrentPlaylistItems(AssignmentType.VideoPlaylist) Is Nothing Then
+                    If CurrentPlaylistItems(AssignmentType.VideoPlaylist).Count > 0 Then
                         Dim _countPowerPointItems As Double
-                        For Each _playlistItem As clsLocalDatabase.PlaylistItemDetail In CurrentPlaylistItems(AssignmentType.Video)
+                        For Each _playlistItem As clsLocalDatabase.PlaylistItemDetail In CurrentPlaylistItems(AssignmentType.VideoPlaylist)
                             If _playlistItem.PlayerType = clsLocalDatabase.PlaylistItemDetail.ePlayerType.PowerPoint Then
                                 _countPowerPointItems += 1
                                 ' A second PowerPoint item rules out the single looping slideshow,
@@ -301,7 +301,7 @@ Partial Public Class frmViewer
                         Next
 
                         If _countPlaylistItems = 1 And _countPowerPointItems = 1 Then
-                            For Each _playlistItem As clsLocalDatabase.PlaylistItemDetail In CurrentPlaylistItems(AssignmentType.Video)
+                            For Each _playlistItem As clsLocalDatabase.PlaylistItemDetail In CurrentPlaylistItems(AssignmentType.VideoPlaylist)
                                 If item.LocalFilename = _playlistItem.LocalFilename Then Return True
                             Next
                         End If

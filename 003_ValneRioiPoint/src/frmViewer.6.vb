@@ -437,10 +437,10 @@ Partial Public Class frmViewer
             If Not myPlayer Is Nothing AndAlso Not myPlayer.Player Is Nothing Then
                 If myPlayer.Player.LogUsage Then
                     Select Case _AssignmentType
-                        Case AssignmentType.Video
-                            myLogging.UsageStart(_CurrentPlaylist(AssignmentType.Video).Name, AssignmentType.Video, item.RemoteFilename)
-                        Case AssignmentType.Audio
-                            myLogging.UsageStart(_CurrentPlaylist(AssignmentType.Audio).Name, AssignmentType.Audio, item.RemoteFilename)
+                        Case AssignmentType.VideoPlaylist
+                            myLogging.UsageStart(_CurrentPlaylist(AssignmentType.VideoPlaylist).Name, AssignmentType.VideoPlaylist, item.RemoteFilename)
+                        Case AssignmentType.AudioPlaylist
+                            myLogging.UsageStart(_CurrentPlaylist(AssignmentType.AudioPlaylist).Name, AssignmentType.AudioPlaylist, item.RemoteFilename)
                     End Select
                 End If
             End If
@@ -528,9 +528,9 @@ Partial Public Class frmViewer
                 myLogging.LogEvent("Stopping playlist due to playlist modification.", EventLogEntryType.Information)
                 StopPlaylist(_AssignmentType, True)
                 Select Case _AssignmentType
-                    Case AssignmentType.Video
+                    Case AssignmentType.VideoPlaylist
                         VideoLayer.Playlist = Nothing
-                    Case AssignmentType.Audio
+                    Case AssignmentType.AudioPlaylist
                         AudioLayer.Playlist = Nothing
                 End Select
             End If

@@ -30,7 +30,7 @@ Partial Public Class frmViewer
                         ' PresentationElapsedTime above 0.1 keeps a show that has only just
                         ' started on its first visible slide from being ended at once. It is read
                         ' only when a slide show window exists.
-                        If myPowerPointSingleSlideShowMode And (PlaylistItemPresentCount(Server.AssignmentType.Video) > 1 Or Me.VideoLayer.UpdatedPlaylist Or Me.VideoLayer.UpdatedPlaylistItems) AndAlso myPowerPoint.SlideShowWindows(1).View.PresentationElapsedTime > 0.1 Then
+                        If myPowerPointSingleSlideShowMode And (PlaylistItemPresentCount(Server.AssignmentType.VideoPlaylist) > 1 Or Me.VideoLayer.UpdatedPlaylist Or Me.VideoLayer.UpdatedPlaylistItems) AndAlso myPowerPoint.SlideShowWindows(1).View.PresentationElapsedTime > 0.1 Then
 
                             Dim LastSlide As Double = 0
                             Dim SlideShowPresentation As PowerPoint.Presentation = myPowerPoint.SlideShowWindows(1).Presentation
@@ -78,7 +78,7 @@ Partial Public Class frmViewer
                         End If
                         ' A single-item playlist waits one second of show time instead of 0.1
                         ' before acting on the end of a pass.
-                        If myPowerPointSingleSlideShowMode And PlaylistItemPresentCount(Server.AssignmentType.Video) = 1 And myPowerPoint.SlideShowWindows.Count > 0 AndAlso myPowerPoint.SlideShowWindows(1).View.PresentationElapsedTime > 1 Then
+                        If myPowerPointSingleSlideShowMode And PlaylistItemPresentCount(Server.AssignmentType.VideoPlaylist) = 1 And myPowerPoint.SlideShowWindows.Count > 0 AndAlso myPowerPoint.SlideShowWindows(1).View.PresentationElapsedTime > 1 Then
 
                             Dim LastSlide As Double = 0
                             Dim SlideShowPresentation As PowerPoint.Presentation = myPowerPoint.SlideShowWindows(1).Presentation
@@ -97,19 +97,19 @@ Partial Public Class frmViewer
 
                                 If pos = LastSlide Then
                                     'Check folder and restart playlist and reload this single file
-                                    If FileModified(Server.AssignmentType.Video, Me.CurrentPlaylist(Server.AssignmentType.Video), Me.CurrentPlaylistItem(Server.AssignmentType.Video)) Then
+                                    If FileModified(Server.AssignmentType.VideoPlaylist, Me.CurrentPlaylist(Server.AssignmentType.VideoPlaylist), Me.CurrentPlaylistItem(Server.AssignmentType.VideoPlaylist)) Then
                                         If .SlideShowSettings.LoopUntilStopped <> MsoTriState.msoFalse Then
                                             .SlideShowSettings.LoopUntilStopped = MsoTriState.msoFalse
                                             .Saved = MsoTriState.msoTrue
                                         End If
-                                        Me.StopPlaylist(Server.AssignmentType.Video, True)
+                                        Me.StopPlaylist(Server.AssignmentType.VideoPlaylist, True)
                                     Else
                                         Try
-                                            If CurrentPlaylist(Server.AssignmentType.Video).Selection = Server.PlaylistSelection.PlayInOrder Then
+                                            If CurrentPlaylist(Server.AssignmentType.VideoPlaylist).Selection = Server.PlaylistSelection.Folder Then
                                                 If Not Me.VideoLayer.Scheduler.Downloading Then
 
                                                     Dim Restart As Boolean = False
-                                                    Dim sPlaylistItems As Collection = VideoLayer.Scheduler.BuildPlaylistItems(Server.AssignmentType.Video, Me.CurrentPlaylist(Server.AssignmentType.Video))
+                                                    Dim sPlaylistItems As Collection = VideoLayer.Scheduler.BuildPlaylistItems(Server.AssignmentType.VideoPlaylist, Me.CurrentPlaylist(Server.AssignmentType.VideoPlaylist))
 
                                                     ' A different item count forces a restart. With
                                                     ' equal counts, every current item must match an
@@ -156,7 +156,7 @@ Partial Public Class frmViewer
 
                                                     If Restart Then
                                                         myLogging.LogEvent("Folder content changed. Restarting playlist. ", EventLogEntryType.Information)
-                                                        StopPlaylist(Server.AssignmentType.Video, True)
+                                                        StopPlaylist(Server.AssignmentType.VideoPlaylist, True)
                                                         VideoLayer.Scheduler.TimerInterval = 10
                                                         Exit Sub
                                                     End If
@@ -167,9 +167,9 @@ Partial Public Class frmViewer
 
                                             ' This runs on every pass that needs no restart,
                                             ' including while downloading or when the selection is
-                                            ' not PlayInOrder. Errors are swallowed, so a failure
+                                            ' not Folder. Errors are swallowed, so a failure
                                             ' keeps the previous order.
-                                            CurrentPlaylistItems(Server.AssignmentType.Video) = myLocalDatabase.RandomizePlaylistItems(CurrentPlaylist(Server.AssignmentType.Video), CurrentPlaylistItems(Server.AssignmentType.Video))
+                                            CurrentPlaylistItems(Server.AssignmentType.VideoPlaylist) = myLocalDatabase.RandomizePlaylistItems(CurrentPlaylist(Server.AssignmentType.VideoPlaylist), CurrentPlaylistItems(Server.AssignmentType.VideoPlaylist))
 
                                         Catch ex As Exception
 
@@ -629,8 +629,8 @@ Partial Public Class frmViewer
                     Catch ex As Exception
 
                     End Try
-                    Dim VRP As String = Me.TelevisionLayer.Playlist
-                    Dim TSP As String = Me.TickerLayer.Playlist
+                    Dim VRP As clsLocalDatabase.Schedule = Me.TelevisionLayer.Playlist
+                    Dim TSP As clsLocalDatabase.Schedule = Me.TickerLayer.Playlist
 
                     If modFunctions.AdvancedLogging() Then
                         myLogging.LogDebug("StartPowerPointSlideShow 12")

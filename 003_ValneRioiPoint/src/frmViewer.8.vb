@@ -9,8 +9,6 @@ Imports System.Threading
 
 Imports AxLTMMLib
 Imports _Interfaces
-Imports Interop.LTMMLib
-Imports Interop.LMDSKernelLib2
 Imports LMDSKernelLib
 Imports Hook
 
@@ -18,7 +16,6 @@ Imports AudioSwitcher.AudioApi
 Imports AudioSwitcher.AudioApi.CoreAudio
 Imports System.Management
 Imports System.Runtime.InteropServices
-Imports Interop.IWshRuntimeLibrary
 Imports System.Security.Principal
 
 Imports System.Windows.Forms.Integration
@@ -123,7 +120,7 @@ Partial Public Class frmViewer
             ' the stop message once when video playback ends.
             Static LastPlaylistID As String = "-1"
 
-            If AdvancedLogging() And _AssignmentType = AssignmentType.Video Then myLogging.LogDebug("_tmrPlaylists_Elapsed 1 " & _tmrPlaylists.Interval.ToString)
+            If AdvancedLogging() And _AssignmentType = AssignmentType.VideoPlaylist Then myLogging.LogDebug("_tmrPlaylists_Elapsed 1 " & _tmrPlaylists.Interval.ToString)
             Try
                 If myViewer Is Nothing Then
                     Exit Sub
@@ -136,13 +133,13 @@ Partial Public Class frmViewer
                 Dim CurrentPlaylist As clsLocalDatabase.Schedule = myLocalDatabase(_AssignmentType)
                 Dim NextPlaylist As clsLocalDatabase.Schedule = myLocalDatabase.NextPlaylist(_AssignmentType)
 
-                If _AssignmentType = AssignmentType.Video AndAlso Not CurrentPlaylist Is Nothing Then
+                If _AssignmentType = AssignmentType.VideoPlaylist AndAlso Not CurrentPlaylist Is Nothing Then
                     LastPlaylistID = CurrentPlaylist.PlaylistID
                 End If
 
                 ' PowerPoint is ended on every video tick, before any playlist is started or
                 ' changed.
-                If _AssignmentType = AssignmentType.Video Then
+                If _AssignmentType = AssignmentType.VideoPlaylist Then
                     If Not myViewer Is Nothing Then
                         If Not myViewer.VideoLayer Is Nothing Then
                             myViewer.VideoLayer.KillPowerPoint()
@@ -158,7 +155,7 @@ Partial Public Class frmViewer
                     If NextPlaylist.TimeFrom <= Now Then
                         If Not myViewer Is Nothing Then
                             Select Case _AssignmentType
-                                Case AssignmentType.Video
+                                Case AssignmentType.VideoPlaylist
                                     If Not myViewer.VideoLayer Is Nothing Then
                                         If myViewer.VideoLayer.Playlist Is Nothing Then
                                             myLocalDatabase.RefreshPlaylists(_AssignmentType)
@@ -169,7 +166,7 @@ Partial Public Class frmViewer
                                             End If
                                         End If
                                     End If
-                                Case AssignmentType.Audio
+                                Case AssignmentType.AudioPlaylist
                                     If Not myViewer.AudioLayer Is Nothing Then
                                         If myViewer.AudioLayer.Playlist Is Nothing Then
                                             myLocalDatabase.RefreshPlaylists(_AssignmentType)
@@ -191,7 +188,7 @@ Partial Public Class frmViewer
                                             End If
                                         End If
                                     End If
-                                Case AssignmentType.Television
+                                Case AssignmentType.VideoSignal
                                     If Not myViewer.TelevisionLayer Is Nothing Then
                                         If myViewer.TelevisionLayer.Playlist Is Nothing Then
                                             myLocalDatabase.RefreshPlaylists(_AssignmentType)
@@ -202,7 +199,7 @@ Partial Public Class frmViewer
                                             End If
                                         End If
                                     End If
-                                Case AssignmentType.MMS
+                                Case AssignmentType.StreamingVideo
                                     If Not myViewer.MMSLayer Is Nothing Then
                                         If myViewer.MMSLayer.Playlist Is Nothing Then
                                             myLocalDatabase.RefreshPlaylists(_AssignmentType)
@@ -226,18 +223,18 @@ Partial Public Class frmViewer
                         ' down stops them.
                         If CurrentPlaylist.TimeTo < Now Then    'Exit playlist if out of timewindow
                             Select Case _AssignmentType
-                                Case AssignmentType.Video
-                                Case AssignmentType.Audio
+                                Case AssignmentType.VideoPlaylist
+                                Case AssignmentType.AudioPlaylist
                                 Case AssignmentType.Ticker
                                     StopPlaylist(AssignmentType.Ticker)
-                                Case AssignmentType.Television
-                                    StopPlaylist(AssignmentType.Television)
-                                Case AssignmentType.MMS
-                                    StopPlaylist(AssignmentType.MMS)
+                                Case AssignmentType.VideoSignal
+                                    StopPlaylist(AssignmentType.VideoSignal)
+                                Case AssignmentType.StreamingVideo
+                                    StopPlaylist(AssignmentType.StreamingVideo)
                             End Select
                         Else    'Start playlist
                             Select Case _AssignmentType
-                                Case AssignmentType.Video
+                                Case AssignmentType.VideoPlaylist
                                     If Not myViewer.VideoLayer Is Nothing Then
                                         If myViewer.VideoLayer.Playlist Is Nothing Then
                                             Try
@@ -282,7 +279,7 @@ Partial Public Class frmViewer
                                         End If
                                     End If
 
-                                Case AssignmentType.Audio
+                                Case AssignmentType.AudioPlaylist
                                     If Not myViewer.AudioLayer Is Nothing Then
                                         If myViewer.AudioLayer.Playlist Is Nothing Then
                                             Try
@@ -361,7 +358,7 @@ Partial Public Class frmViewer
                                         End If
                                     End If
 
-                                Case AssignmentType.Television
+                                Case AssignmentType.VideoSignal
                                     If Not myViewer.TelevisionLayer Is Nothing Then
                                         If myViewer.TelevisionLayer.Playlist Is Nothing Then
                                             Try
@@ -407,7 +404,7 @@ Partial Public Class frmViewer
 
                                     End If
 
-                                Case AssignmentType.MMS
+                                Case AssignmentType.StreamingVideo
                                     If Not myViewer.MMSLayer Is Nothing Then
                                         If myViewer.MMSLayer.Playlist Is Nothing Then
                                             Try
@@ -451,12 +448,12 @@ Partial Public Class frmViewer
                         ' With no current schedule, a layer that still has a playlist is stopped.
                         ' A layer that is already empty is left alone.
                         Select Case _AssignmentType
-                            Case AssignmentType.Video
+                            Case AssignmentType.VideoPlaylist
                                 If Not myViewer Is Nothing Then
                                     If Not myViewer.VideoLayer Is Nothing Then
                                         If Not myViewer.VideoLayer.Playlist Is Nothing Then
                                             myLogging.LogDebug("StopPlaylist from 91: ")
-                                            StopPlaylist(AssignmentType.Video)
+                                            StopPlaylist(AssignmentType.VideoPlaylist)
 
                                             ' The stop message goes out only when nothing is due
                                             ' now: either there is no next playlist, or its
@@ -473,11 +470,11 @@ Partial Public Class frmViewer
                                         End If
                                     End If
                                 End If
-                            Case AssignmentType.Audio
+                            Case AssignmentType.AudioPlaylist
                                 If Not myViewer Is Nothing Then
                                     If Not myViewer.AudioLayer Is Nothing Then
                                         If Not myViewer.AudioLayer.Playlist Is Nothing Then
-                                            StopPlaylist(AssignmentType.Audio)
+                                            StopPlaylist(AssignmentType.AudioPlaylist)
                                         End If
                                     End If
                                 End If
@@ -489,19 +486,19 @@ Partial Public Class frmViewer
                                         End If
                                     End If
                                 End If
-                            Case AssignmentType.Television
+                            Case AssignmentType.VideoSignal
                                 If Not myViewer Is Nothing Then
                                     If Not myViewer.TelevisionLayer Is Nothing Then
                                         If Not myViewer.TelevisionLayer.Playlist Is Nothing Then
-                                            StopPlaylist(AssignmentType.Television)
+                                            StopPlaylist(AssignmentType.VideoSignal)
                                         End If
                                     End If
                                 End If
-                            Case AssignmentType.MMS
+                            Case AssignmentType.StreamingVideo
                                 If Not myViewer Is Nothing Then
                                     If Not myViewer.MMSLayer Is Nothing Then
                                         If Not myViewer.MMSLayer.Playlist Is Nothing Then
-                                            StopPlaylist(AssignmentType.MMS)
+                                            StopPlaylist(AssignmentType.StreamingVideo)
                                         End If
                                     End If
                                 End If
@@ -555,7 +552,7 @@ Partial Public Class frmViewer
                 myLogging.LogDebug("StartPlaylist")
                 If Not myViewer Is Nothing Then
                     Select Case _AssignmentType
-                        Case AssignmentType.Video
+                        Case AssignmentType.VideoPlaylist
                             ' The previous copy thread is aborted before a new one is started in
                             ' its place. This scheduler keeps only one in _DownloadThread.
                             If Not _DownloadThread Is Nothing Then
@@ -603,7 +600,7 @@ Partial Public Class frmViewer
                             ' Downloading becomes True as soon as the thread starts. In this class
                             ' it is set False only when a copy thread is aborted.
                             _Downloading = True
-                        Case AssignmentType.Audio
+                        Case AssignmentType.AudioPlaylist
                             If Not _DownloadThread Is Nothing Then
                                 _DownloadThread.Abort()
                                 _Downloading = False
@@ -643,10 +640,10 @@ Partial Public Class frmViewer
                             ' the tick handler does.
                             myViewer.TickerLayer.Playlist = Schedule
                             myViewer.StartPlaylist(_AssignmentType, Schedule)
-                        Case AssignmentType.Television
+                        Case AssignmentType.VideoSignal
                             myViewer.TelevisionLayer.Playlist = Schedule
                             myViewer.StartPlaylist(_AssignmentType, Schedule)
-                        Case AssignmentType.MMS
+                        Case AssignmentType.StreamingVideo
                             myViewer.MMSLayer.Playlist = Schedule
                             myViewer.StartPlaylist(_AssignmentType, Schedule)
                     End Select

@@ -1,4 +1,4 @@
-Imports clsLocalDatabase
+Imports ValneRio.iPoint.clsLocalDatabase
 
 
 Imports System

@@ -26,7 +26,7 @@ Public Class ucfTicker
     Dim _foreground As Drawing.Color = Drawing.Color.White
     Dim _background As Drawing.Color = Drawing.Color.Black
     Dim _location As Server.TickerLocation = Server.TickerLocation.Bottom
-    Dim _direction As Server.TickerDirection = Server.TickerDirection.Right2Left
+    Dim _direction As Server.TickerDirection = Server.TickerDirection.RightToLeft
     ''' <summary>
     ''' Declared WithEvents so daX_Completed fires; every run replaces it with a new animation.
     ''' </summary>
@@ -247,7 +247,7 @@ Public Class ucfTicker
                 ' stays constant. For example, 1000 + 500 px at 10 ms per px gives 15000 ms.
                 Dim d1 As System.Windows.Duration = New System.Windows.Duration(TimeSpan.FromMilliseconds((Me.Width + tickerActualWidth) * _tickerSpeed))
                 Select Case _direction
-                    Case Server.TickerDirection.Left2Right
+                    Case Server.TickerDirection.LeftToRight
                         ' Left2Right starts with the text fully off the left edge and ends just
                         ' past the right edge.
                         daX = New System.Windows.Media.Animation.DoubleAnimation(-tickerActualWidth, Me.Width, d1)

@@ -1,0 +1,28 @@
+''' <summary>
+''' One layer of the viewer (presentation, audio, video signal, ticker, streaming video): the
+''' schedule it plays and its scheduler. Filled by the viewer issues: here it holds only the
+''' members the viewer calls, with the plainest bodies.
+''' </summary>
+Public Class clsPlayerLayer
+    Public ReadOnly AssignmentType As Server.AssignmentType
+    Public Playlist As clsLocalDatabase.Schedule
+    Public NextPlaylist As clsLocalDatabase.Schedule
+    Public PlaylistItems As Collection
+    Public Scheduler As frmViewer.clsScheduler
+    Public UpdatedPlaylist As Boolean
+    Public UpdatedPlaylistItems As Boolean
+    Public TickerText As String
+
+    Public Sub New(ByVal AssignmentType As Server.AssignmentType)
+        Me.AssignmentType = AssignmentType
+    End Sub
+
+    Public Sub Dispose()
+    End Sub
+
+    Public Sub KillPowerPoint()
+    End Sub
+
+    Public Sub ActivatePowerPoint()
+    End Sub
+End Class
