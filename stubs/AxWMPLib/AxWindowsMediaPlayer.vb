@@ -40,6 +40,7 @@ Namespace Global.AxWMPLib
 
         Friend Sub SetState(ByVal state As Integer)
             _playState = state
+            If _timer IsNot Nothing Then _timer.Dispose()
             If state = 3 Then _timer = New System.Threading.Timer(AddressOf Ended, Nothing, 1000, System.Threading.Timeout.Infinite)
             RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(state))
         End Sub
