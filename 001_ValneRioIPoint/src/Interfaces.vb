@@ -9,6 +9,7 @@ Public Interface ISchedulerApplication
     Sub ServerSetting(ByVal name As String, ByVal value As Object)
     Sub PlayerIsAlive(ByVal id As Double)
     Sub PlayerConnected(ByVal id As Double)
+    Sub PlayerDisconnected(ByVal id As Double)
     Sub PlayerPlaylistInfo(ByVal value As IServer.Player, ByVal CurrentPlaylistName As String, ByVal CurrentPlaylistFilename As String, ByVal CurrentPlaylistSequence As String, ByVal NextPlaylistName As String, ByVal NextPlaylistAt As Date)
     Sub PlayerThumbnail(ByVal value As IServer.Player, ByVal Thumbnail() As Byte)
     Sub PlayerAdded(ByVal value As IServer.Player)

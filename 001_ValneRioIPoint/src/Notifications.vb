@@ -385,7 +385,7 @@ Public Class Notifications
         Public Sub Send()
             Try
                 If Not SchedulerApp Is Nothing Then
-                    SchedulerApp.PlayerConnected(ID)
+                    SchedulerApp.PlayerDisconnected(ID)
                 End If
             Catch ex As Exception
             End Try

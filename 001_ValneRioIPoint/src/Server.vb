@@ -249,17 +249,18 @@ Partial Public Class Server
             End If
             Dim schedulerapplicationsclone As Hashtable
             Try
-                schedulerapplicationsclone = CType(_playerapplications.Clone, Hashtable)
+                schedulerapplicationsclone = CType(_schedulerapplications.Clone, Hashtable)
             Catch ex As Exception
                 Dim message As String = "Connect Scheduler clone error. Rebuilding required. "
                 LogDebug(message)
                 'rebuild
                 _schedulerapplications = New Hashtable
+                schedulerapplicationsclone = CType(_schedulerapplications.Clone, Hashtable)
             End Try
             ' Capacity counts every registered scheduler connection. For example, with Capacity 3
             ' and three schedulers connected, the fourth attempt is refused.
-            If _schedulerapplications.Count >= _licenseinfo.Capacity Then
-                Dim message As String = "License problem. There are already " & _schedulerapplications.Count & " schedulers logged on on this server. Please try again later. "
+            If schedulerapplicationsclone.Count >= _licenseinfo.Capacity Then
+                Dim message As String = "License problem. There are already " & schedulerapplicationsclone.Count & " schedulers logged on on this server. Please try again later. "
                 If ActiveConnection = True Then
                     message &= "Attempt from computer " & client.SchedulerName & ". "
                 Else
@@ -433,7 +434,7 @@ Partial Public Class Server
             ci.ActiveConnection = ActiveConnection
             ci.Notifications = New ArrayList
             ci.Properties = Properties
-            _sdkapplications.Add(ConGuid, client)
+            _sdkapplications.Add(ConGuid, ci)
             _alivetimestamps.Add(ConGuid, DateTime.UtcNow)
             LogEvent("SDK connected from " & ci.Name, EventLogEntryType.Information, , Me)
             Return ConGuid
