@@ -164,7 +164,12 @@ Partial Public Class Server
             'add new records
             Dim ngp As GroupPlayer
             For Each gp In col
-                If Not value.Contains(gp.Player) Then
+                ' value holds player names as items; Collection.Contains would test its keys.
+                exists = False
+                For Each name As Object In value
+                    If gp.Player = name Then exists = True
+                Next
+                If Not exists Then
                     DeleteGroupPlayer(ConnectionID, gp)
                 End If
             Next
