@@ -1,3 +1,6 @@
+Imports System.Collections.Generic
+Imports System.Data
+Imports System.Linq
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.Runtime.Remoting
@@ -40,6 +43,22 @@ Public Class ServerFixture
     ''' <summary>A passive scheduler connected with the stored (empty) authentication string.</summary>
     Public Function ConnectScheduler(name As String) As Guid
         Return Client().Connect("*", name, False, CType(Nothing, ISchedulerApplication), "", New Hashtable)
+    End Function
+
+    ''' <summary>What a passive client finds queued for it (GetNotifications), never Nothing.</summary>
+    Public Function Drain(id As Guid) As List(Of Object)
+        Dim queued As ArrayList = Client().GetNotifications(id)
+        Return If(queued Is Nothing, New List(Of Object), queued.Cast(Of Object).ToList)
+    End Function
+
+    ''' <summary>Runs one pass of a server timer (its Elapsed handler) at once.</summary>
+    Public Sub RunTimer(name As String)
+        GetType(Server).GetMethod("_" & name & "_Elapsed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Server, {Nothing, Nothing})
+    End Sub
+
+    ''' <summary>A query on the server's database, through the server's own data access.</summary>
+    Public Function Query(sql As String) As DataTable
+        Return CType(GetType(Server).Assembly.GetType("ValneRio.IPoint.Database").GetMethod("GetDataText").Invoke(Nothing, {Server._DatabaseConnstr, "query", sql}), DataTable)
     End Function
 
     ''' <summary>Sets the server's licence state, as only a test may.</summary>
