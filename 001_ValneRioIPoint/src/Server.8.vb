@@ -80,7 +80,50 @@ Partial Public Class Server
             ' no group, player, playlist or ticker.
             tbl = Database.GetDataText(_DatabaseConnstr, "tblassignments", "SELECT TblAssignments.*, TblGroups.Name, TblPlayers.Name, TblPlaylists.Name, TblTickers.Name FROM (((TblAssignments LEFT JOIN TblGroups ON TblAssignments.GroupID = TblGroups.ID) LEFT JOIN TblPlayers ON TblAssignments.PlayerID = TblPlayers.ID) LEFT JOIN TblPlaylists ON TblAssignments.PlaylistID = TblPlaylists.ID) LEFT JOIN TblTickers ON TblAssignments.TickerID = TblTickers.ID;")
             For Each tblRow As DataRow In tbl.Rows
-                col.Add(NewAssignment(tblRow))
+                Dim n As New Server.Assignment
+
+                n.DBID = tblRow("ID")
+                ' The LEFT JOIN gives DBNull where there is no match. Concatenating with "" turns
+                ' that into an empty string.
+                n.Group = tblRow("TblGroups.Name") & ""
+                n.Player = tblRow("TblPlayers.Name") & ""
+                ' This and the other columns read without & "" must not be null. A DBNull fails
+                ' the conversion and the whole call throws.
+                n.Type = tblRow("Type")
+                n.Playlist = tblRow("TblPlaylists.Name") & ""
+                n.Ticker = tblRow("TblTickers.Name") & ""
+                n.Priority = tblRow("Priority")
+                n.DateFrom = tblRow("DateFrom")
+                n.DateTo = tblRow("DateTo")
+                ' Only the time of day is kept, with no fractional seconds. A stored 14:05:30 on
+                ' any date becomes 14:05:30.
+                Dim d As Date = tblRow("TimeFrom")
+                n.TimeFrom = New TimeSpan(d.Hour, d.Minute, d.Second)
+                d = tblRow("TimeTo")
+                n.TimeTo = New TimeSpan(d.Hour, d.Minute, d.Second)
+                n.Mondays = tblRow("Mondays")
+                n.Tuesdays = tblRow("Tuesdays")
+                n.Wednesdays = tblRow("Wednesdays")
+                n.Thursdays = tblRow("Thursdays")
+                n.Fridays = tblRow("Fridays")
+                n.Saturdays = tblRow("Saturdays")
+                n.Sundays = tblRow("Sundays")
+
+                n.TVMode = tblRow("TVMode")
+                n.TVLeft = tblRow("TVLeft")
+                n.TVTop = tblRow("TVTop")
+                n.TVWidth = tblRow("TVWidth")
+                n.TVHeight = tblRow("TVHeight")
+                n.TVChannel = tblRow("TVChannel")
+
+                n.MMSMode = tblRow("MMSMode")
+                n.MMSLeft = tblRow("MMSLeft")
+                n.MMSTop = tblRow("MMSTop")
+                n.MMSWidth = tblRow("MMSWidth")
+                n.MMSHeight = tblRow("MMSHeight")
+                n.MMSChannel = tblRow("MMSChannel") & ""
+
+                col.Add(n)
             Next
             Return col
         Catch ex As Exception
@@ -106,7 +149,43 @@ Partial Public Class Server
                 If IsDBNull(tblRow("Groupid")) = False AndAlso tblRow("Groupid") = GroupId Then add = True
 
                 If add Then
-                    col.Add(NewAssignment(tblRow))
+                    Dim n As New Server.Assignment
+                    n.DBID = tblRow("ID")
+                    n.Group = tblRow("TblGroups.Name") & ""
+                    n.Player = tblRow("TblPlayers.Name") & ""
+                    n.Type = tblRow("Type")
+                    n.Playlist = tblRow("TblPlaylists.Name") & ""
+                    n.Ticker = tblRow("TblTickers.Name") & ""
+                    n.Priority = tblRow("Priority")
+                    n.DateFrom = tblRow("DateFrom")
+                    n.DateTo = tblRow("DateTo")
+                    Dim d As Date = tblRow("TimeFrom")
+                    n.TimeFrom = New TimeSpan(d.Hour, d.Minute, d.Second)
+                    d = tblRow("TimeTo")
+                    n.TimeTo = New TimeSpan(d.Hour, d.Minute, d.Second)
+                    n.Mondays = tblRow("Mondays")
+                    n.Tuesdays = tblRow("Tuesdays")
+                    n.Wednesdays = tblRow("Wednesdays")
+                    n.Thursdays = tblRow("Thursdays")
+                    n.Fridays = tblRow("Fridays")
+                    n.Saturdays = tblRow("Saturdays")
+                    n.Sundays = tblRow("Sundays")
+
+                    n.TVMode = tblRow("TVMode")
+                    n.TVLeft = tblRow("TVLeft")
+                    n.TVTop = tblRow("TVTop")
+                    n.TVWidth = tblRow("TVWidth")
+                    n.TVHeight = tblRow("TVHeight")
+                    n.TVChannel = tblRow("TVChannel")
+
+                    n.MMSMode = tblRow("MMSMode")
+                    n.MMSLeft = tblRow("MMSLeft")
+                    n.MMSTop = tblRow("MMSTop")
+                    n.MMSWidth = tblRow("MMSWidth")
+                    n.MMSHeight = tblRow("MMSHeight")
+                    n.MMSChannel = tblRow("MMSChannel") & ""
+
+                    col.Add(n)
                 End If
             Next
             Return col
@@ -159,7 +238,43 @@ Partial Public Class Server
                 If IsDBNull(tblRow("Playerid")) = False AndAlso tblRow("playerid") = playerid Then add = True
 
                 If add Then
-                    col.Add(NewAssignment(tblRow))
+                    Dim assignment As New Server.Assignment
+                    assignment.DBID = tblRow("ID")
+                    assignment.Group = tblRow("TblGroups.Name") & ""
+                    assignment.Player = tblRow("TblPlayers.Name") & ""
+                    assignment.Type = tblRow("Type")
+                    assignment.Playlist = tblRow("TblPlaylists.Name") & ""
+                    assignment.Ticker = tblRow("TblTickers.Name") & ""
+                    assignment.Priority = tblRow("Priority")
+                    assignment.DateFrom = tblRow("DateFrom")
+                    assignment.DateTo = tblRow("DateTo")
+                    Dim d As Date = tblRow("TimeFrom")
+                    assignment.TimeFrom = New TimeSpan(d.Hour, d.Minute, d.Second)
+                    d = tblRow("TimeTo")
+                    assignment.TimeTo = New TimeSpan(d.Hour, d.Minute, d.Second)
+                    assignment.Mondays = tblRow("Mondays")
+                    assignment.Tuesdays = tblRow("Tuesdays")
+                    assignment.Wednesdays = tblRow("Wednesdays")
+                    assignment.Thursdays = tblRow("Thursdays")
+                    assignment.Fridays = tblRow("Fridays")
+                    assignment.Saturdays = tblRow("Saturdays")
+                    assignment.Sundays = tblRow("Sundays")
+
+                    assignment.TVMode = tblRow("TVMode")
+                    assignment.TVLeft = tblRow("TVLeft")
+                    assignment.TVTop = tblRow("TVTop")
+                    assignment.TVWidth = tblRow("TVWidth")
+                    assignment.TVHeight = tblRow("TVHeight")
+                    assignment.TVChannel = tblRow("TVChannel")
+
+                    assignment.MMSMode = tblRow("MMSMode")
+                    assignment.MMSLeft = tblRow("MMSLeft")
+                    assignment.MMSTop = tblRow("MMSTop")
+                    assignment.MMSWidth = tblRow("MMSWidth")
+                    assignment.MMSHeight = tblRow("MMSHeight")
+                    assignment.MMSChannel = tblRow("MMSChannel") & ""
+
+                    col.Add(assignment)
                 End If
             Next
             Return col
@@ -169,56 +284,6 @@ Partial Public Class Server
         Finally
             Try : tbl.Dispose() : Catch : End Try
         End Try
-    End Function
-    ''' <summary>
-    ''' One assignment from a row of the joined assignments query, all its fields filled; the three
-    ''' Assignments lists build theirs here.
-    ''' </summary>
-    Private Function NewAssignment(ByVal tblRow As DataRow) As Server.Assignment
-        Dim n As New Server.Assignment
-
-        n.DBID = tblRow("ID")
-        ' The LEFT JOIN gives DBNull where there is no match. Concatenating with "" turns
-        ' that into an empty string.
-        n.Group = tblRow("TblGroups.Name") & ""
-        n.Player = tblRow("TblPlayers.Name") & ""
-        ' This and the other columns read without & "" must not be null. A DBNull fails
-        ' the conversion and the whole call throws.
-        n.Type = tblRow("Type")
-        n.Playlist = tblRow("TblPlaylists.Name") & ""
-        n.Ticker = tblRow("TblTickers.Name") & ""
-        n.Priority = tblRow("Priority")
-        n.DateFrom = tblRow("DateFrom")
-        n.DateTo = tblRow("DateTo")
-        ' Only the time of day is kept, with no fractional seconds. A stored 14:05:30 on
-        ' any date becomes 14:05:30.
-        Dim d As Date = tblRow("TimeFrom")
-        n.TimeFrom = New TimeSpan(d.Hour, d.Minute, d.Second)
-        d = tblRow("TimeTo")
-        n.TimeTo = New TimeSpan(d.Hour, d.Minute, d.Second)
-        n.Mondays = tblRow("Mondays")
-        n.Tuesdays = tblRow("Tuesdays")
-        n.Wednesdays = tblRow("Wednesdays")
-        n.Thursdays = tblRow("Thursdays")
-        n.Fridays = tblRow("Fridays")
-        n.Saturdays = tblRow("Saturdays")
-        n.Sundays = tblRow("Sundays")
-
-        n.TVMode = tblRow("TVMode")
-        n.TVLeft = tblRow("TVLeft")
-        n.TVTop = tblRow("TVTop")
-        n.TVWidth = tblRow("TVWidth")
-        n.TVHeight = tblRow("TVHeight")
-        n.TVChannel = tblRow("TVChannel")
-
-        n.MMSMode = tblRow("MMSMode")
-        n.MMSLeft = tblRow("MMSLeft")
-        n.MMSTop = tblRow("MMSTop")
-        n.MMSWidth = tblRow("MMSWidth")
-        n.MMSHeight = tblRow("MMSHeight")
-        n.MMSChannel = tblRow("MMSChannel") & ""
-
-        Return n
     End Function
     Private Function GetGroupID(ByVal Name As String) As Double
         Dim tbl As DataTable = Nothing

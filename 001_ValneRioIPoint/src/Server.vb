@@ -255,12 +255,11 @@ Partial Public Class Server
                 LogDebug(message)
                 'rebuild
                 _schedulerapplications = New Hashtable
-                schedulerapplicationsclone = CType(_schedulerapplications.Clone, Hashtable)
             End Try
             ' Capacity counts every registered scheduler connection. For example, with Capacity 3
             ' and three schedulers connected, the fourth attempt is refused.
-            If schedulerapplicationsclone.Count >= _licenseinfo.Capacity Then
-                Dim message As String = "License problem. There are already " & schedulerapplicationsclone.Count & " schedulers logged on on this server. Please try again later. "
+            If _schedulerapplications.Count >= _licenseinfo.Capacity Then
+                Dim message As String = "License problem. There are already " & _schedulerapplications.Count & " schedulers logged on on this server. Please try again later. "
                 If ActiveConnection = True Then
                     message &= "Attempt from computer " & client.SchedulerName & ". "
                 Else

@@ -26,6 +26,17 @@ Public Class ServerStartTests
         Next
         Dim port As Integer = ServerFixture.FreePort()
         Dim config As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ValneRio", "iPoint Enterprise Edition.xml")
+        ' The settings file is the machine's own: test runs side by side take turns with it.
+        Dim lock As String = Path.Combine(Path.GetTempPath(), "ipoint-server-settings.lock")
+        For i As Integer = 1 To 600
+            Try
+                File.Open(lock, FileMode.CreateNew).Dispose()
+                Exit For
+            Catch e As IOException
+                If File.GetCreationTimeUtc(lock) < DateTime.UtcNow.AddMinutes(-2) Then File.Delete(lock)
+                Threading.Thread.Sleep(100)
+            End Try
+        Next
         Dim saved As String = If(File.Exists(config), File.ReadAllText(config), Nothing)
         Directory.CreateDirectory(Path.GetDirectoryName(config))
         File.WriteAllText(config, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings><add key=""ServerPortNumber"" value=""" & port & """ /></appSettings></configuration>")
@@ -40,11 +51,12 @@ Public Class ServerStartTests
                     Threading.Thread.Sleep(500)
                 End Try
             Next
+            If saved Is Nothing Then File.Delete(config) Else File.WriteAllText(config, saved)
+            File.Delete(lock)
             Dim srv As IServer = CType(Activator.GetObject(GetType(Server), "tcp://localhost:" & port & "/Connect"), IServer)
             Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() srv.Connect("*", "player1", False, CType(Nothing, IPlayerApplication), "", New Hashtable))
             Assert.StartsWith("License problem.", ex.Message)
         Finally
-            If saved Is Nothing Then File.Delete(config) Else File.WriteAllText(config, saved)
             p.Kill()
             p.WaitForExit()
         End Try
