@@ -550,13 +550,13 @@ Partial Public Class Server
 
     ''' <summary>
     ''' Both sides go through Path.GetFullPath, so ".." segments are resolved before comparing. The
-    ''' base gets a trailing backslash so a sibling such as "D:\Home2\x" does not pass for home
-    ''' "D:\Home". A request naming the home folder itself, e.g. ".", resolves to "D:\Home" without
-    ''' the backslash and is rejected too.
+    ''' base gets a trailing separator (the system's: GetFullPath gives "/" under Mono) so a sibling
+    ''' such as "D:\Home2\x" does not pass for home "D:\Home". A request naming the home folder
+    ''' itself, e.g. ".", resolves to "D:\Home" without the separator and is rejected too.
     ''' </summary>
     Private Shared Sub CheckInsideHomeFolder(ByVal homeFolder As String, ByVal path As String)
         Dim _base As String = System.IO.Path.GetFullPath(homeFolder)
-        If Not _base.EndsWith("\") Then _base = _base & "\"
+        If Not _base.EndsWith(System.IO.Path.DirectorySeparatorChar) Then _base = _base & System.IO.Path.DirectorySeparatorChar
         Dim _full As String = System.IO.Path.GetFullPath(path)
         If Not _full.StartsWith(_base, StringComparison.OrdinalIgnoreCase) Then Throw New Exception("Path is outside the home folder.")
     End Sub

@@ -1,7 +1,8 @@
 ' Stand-in for the Jet OLE DB provider (Microsoft.Jet.OLEDB.4.0): the command. It hands the Jet
 ' SQL on to SQLite through Mono.Data.Sqlite after translating what the callers send: TableDirect,
-' #date# literals, ? and @name placeholders bound by position, and the Jet DDL types. Yes/No is
-' stored as -1/0 and dates as "yyyy-MM-dd HH:mm:ss" text; a time of day alone lies on 1899-12-30.
+' #date# literals, ? and @name placeholders bound by position, @@IDENTITY, and the Jet DDL types.
+' Yes/No is stored as -1/0 and dates as "yyyy-MM-dd HH:mm:ss" text; a time of day alone lies on
+' 1899-12-30.
 Option Strict On
 
 Namespace Global.System.Data.OleDb
@@ -126,8 +127,9 @@ Namespace Global.System.Data.OleDb
 
         ''' <summary>
         ''' The SQLite text for a Jet command. Quoted strings and [names] pass untouched; ? and @name
-        ''' become @p0, @p1... in order; #M/d/yyyy#, #H:mm:ss# and both together become date text;
-        ''' ALTER/CREATE TABLE get SQLite types. Example: "SELECT * FROM t WHERE A=? AND D=#03/05/2024#"
+        ''' become @p0, @p1... in order; @@IDENTITY becomes last_insert_rowid() (both per connection);
+        ''' #M/d/yyyy#, #H:mm:ss# and both together become date text; ALTER/CREATE TABLE get SQLite
+        ''' types. Example: "SELECT * FROM t WHERE A=? AND D=#03/05/2024#"
         ''' gives "SELECT * FROM t WHERE A=@p0 AND D='2024-03-05 00:00:00'".
         ''' </summary>
         Friend Shared Function TranslateSql(text As String, type As CommandType, ByRef count As Integer) As String
@@ -159,6 +161,12 @@ Namespace Global.System.Data.OleDb
                         sql.Append("@p" & count) : count += 1
                         i += 1
                     Case "@"c
+                        ' @@IDENTITY: the AutoNumber that this connection's last INSERT gave.
+                        If String.Compare(text, i, "@@IDENTITY", 0, 10, StringComparison.OrdinalIgnoreCase) = 0 Then
+                            sql.Append("last_insert_rowid()")
+                            i += 10
+                            Continue While
+                        End If
                         j = i + 1
                         While j < text.Length AndAlso (Char.IsLetterOrDigit(text(j)) OrElse text(j) = "_"c)
                             j += 1

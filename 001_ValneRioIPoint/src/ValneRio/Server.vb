@@ -230,7 +230,11 @@ Partial Public Class Server
             Row("RequestAcknowledgement") = value.RequestAcknowledgement
             Row("UserClose") = value.UserClose
             Table.Rows.Add(Row)
+            ' The ID is an AutoNumber, left out of the INSERT whatever the row holds: the number Jet
+            ' gave is read with @@IDENTITY on the connection that inserted it, kept open for that.
+            Command.Connection.Open()
             Adapter.Update(Table)
+            value.DBID = New OleDbCommand("SELECT @@IDENTITY", Command.Connection).ExecuteScalar()
 
             Command.Connection.Close()
             Command.Connection.Dispose()
@@ -464,12 +468,14 @@ Partial Public Class Server
         Try
             Dim tags As New Collection
 
-            Table = Database.GetDataText(_DatabaseConnstr, "tblTextMessageAssignments", "select * from tblTextMessageAssignments order by ID")
+            ' The player's name comes from TblPlayers by PlayerID. The assignments table has no Name
+            ' column of its own, so the joined one keeps the plain name "Name".
+            Table = Database.GetDataText(_DatabaseConnstr, "tblTextMessageAssignments", "SELECT TblTextMessageAssignments.*, TblPlayers.Name FROM TblTextMessageAssignments LEFT JOIN TblPlayers ON TblTextMessageAssignments.PlayerID = TblPlayers.ID ORDER BY TblTextMessageAssignments.ID")
             For Each row As DataRow In Table.Rows
                 Dim tm As New TextMessageAssignment
                 tm.DBID = row("ID")
                 tm.TextMessageID = row("TextMessageID")
-                tm.Player = row("TblPlayers.Name") & ""
+                tm.Player = row("Name") & ""
                 tm.Arrived = row("Arrived")
                 tm.Displayed = row("Displayed")
                 tm.Acknowledged = row("Acknowledged")
@@ -529,7 +535,10 @@ Partial Public Class Server
             Row("Acknowledged") = value.Acknowledged
             Row("Closed") = value.Closed
             Table.Rows.Add(Row)
+            ' As in AddTextMessage: the AutoNumber the insert gave, read on the same connection.
+            Command.Connection.Open()
             Adapter.Update(Table)
+            value.DBID = New OleDbCommand("SELECT @@IDENTITY", Command.Connection).ExecuteScalar()
 
             Command.Connection.Close()
             Command.Connection.Dispose()
