@@ -115,9 +115,9 @@ Partial Public Class Server
                         Dim a As IPlayerApplication = pi.PlayerApplication
 
                         Try
-                            ' A player whose lowercased name equals this computer's name gets no
-                            ' time broadcast.
-                            If pi.Name.ToLower <> My.Computer.Name Then
+                            ' A player whose name equals this computer's name, ignoring case, gets
+                            ' no time broadcast.
+                            If pi.Name.ToLower <> My.Computer.Name.ToLower Then
                                 s = "Broadcasting current time to player " + pi.Name
                                 LogDebug(s)
                                 SendCurrentTime(pi.Name)

@@ -179,11 +179,9 @@ Partial Public Class Server
                 System.IO.Directory.CreateDirectory(_dirTemp)
             End If
 
-            Dim _filename As String = _dirTemp & "\" & pl.Name & ccThumbnailExtension
-
             ' Replaces "/" so a player name cannot create a subfolder, e.g. "Hall/A" is stored as
             ' "Hall_A.jpg".
-            If _filename.Contains("/") Then _filename = _filename.Replace("/", "_")
+            Dim _filename As String = _dirTemp & "\" & pl.Name.Replace("/", "_") & ccThumbnailExtension
 
             If System.IO.Directory.Exists(_dirTemp) Then
                 Dim ms As New System.IO.MemoryStream(Thumbnail)
@@ -195,7 +193,9 @@ Partial Public Class Server
                 Dim b As Bitmap = bf.Deserialize(ms)
 
                 If System.IO.File.Exists(_filename) Then System.IO.File.Delete(_filename)
-                b.Save(_filename)
+                Dim jpg As New System.IO.MemoryStream
+                b.Save(jpg, Imaging.ImageFormat.Jpeg)
+                System.IO.File.WriteAllBytes(_filename, jpg.ToArray)
 
                 'Upload to the players FTP Site
                 Try
@@ -281,8 +281,7 @@ Partial Public Class Server
                 System.IO.Directory.CreateDirectory(_dirTemp)
             End If
 
-            Dim _filename As String = _dirTemp & "\" & pl.Name & ccThumbnailExtension
-            If _filename.Contains("/") Then _filename = _filename.Replace("/", "_")
+            Dim _filename As String = _dirTemp & "\" & pl.Name.Replace("/", "_") & ccThumbnailExtension
             If System.IO.Directory.Exists(_dirTemp) Then
                 If System.IO.File.Exists(_filename) Then
                     System.IO.File.Delete(_filename)
@@ -303,7 +302,7 @@ Partial Public Class Server
                     _delete.Folder = GetSetting(ConnectionID, "FTP folder")
                     _delete.Username = GetSetting(ConnectionID, "FTP username")
                     _delete.Password = GetSetting(ConnectionID, "FTP password")
-                    _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(pl.Name) & ccThumbnailExtension
+                    _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(pl.Name.Replace("/", "_")) & ccThumbnailExtension
                     bUpload = True
 
                 Case FTPUploadPlayersMode.UsePlayerSettings
@@ -316,7 +315,7 @@ Partial Public Class Server
                         If pl.FTPFilename <> "" Then
                             _delete.Filename = pl.FTPFilename & ccThumbnailExtension
                         Else
-                            _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(pl.Name) & ccThumbnailExtension
+                            _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(pl.Name.Replace("/", "_")) & ccThumbnailExtension
                         End If
 
                         bUpload = True
@@ -354,7 +353,7 @@ Partial Public Class Server
                             ' Players are looked up under _SystemGuid, while the FTP credentials
                             ' in "All" mode come from ConnectionID.
                             For Each pl As Player In Players(_SystemGuid)
-                                If System.IO.Path.GetFileNameWithoutExtension(_fi.FullName) = pl.Name Then
+                                If System.IO.Path.GetFileNameWithoutExtension(_fi.FullName) = pl.Name.Replace("/", "_") Then
 
                                     Dim _delete As New tDeleteFTPThumbnail
                                     Dim _mode As FTPUploadPlayersMode = CInt(GetSetting(_SystemGuid, "FTP upload mode"))
