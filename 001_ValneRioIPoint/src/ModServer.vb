@@ -1,9 +1,3 @@
-Imports System.IO
-Imports System.Runtime.Remoting
-Imports System.Runtime.Remoting.Channels
-Imports System.Runtime.Remoting.Channels.Tcp
-Imports System.Runtime.Serialization.Formatters
-
 ''' <summary>
 ''' The server's shared state: the connection tables, the alive timestamps and ticker texts, the
 ''' paths resolved at start, and the start itself (Sub Main of server.exe).
@@ -31,17 +25,17 @@ Public Module ModServer
     Public Sub Main()
         _SystemGuid = Guid.NewGuid
 
-        Dim iPort As Integer = Val(GetConfigFileSetting(Path.GetDirectoryName(Path.GetDirectoryName(My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData)) & "\" & ccProgramFullGroupName & ".xml", "ServerPortNumber"))
+        Dim iPort As Integer = Val(GetConfigFileSetting(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(My.Computer.FileSystem.SpecialDirectories.AllUsersApplicationData)) & "\" & ccProgramFullGroupName & ".xml", "ServerPortNumber"))
         If iPort = 0 Then
             iPort = 8000
         End If
 
-        Dim provider As New BinaryServerFormatterSinkProvider
-        provider.TypeFilterLevel = TypeFilterLevel.Full
+        Dim provider As New Runtime.Remoting.Channels.BinaryServerFormatterSinkProvider
+        provider.TypeFilterLevel = Runtime.Serialization.Formatters.TypeFilterLevel.Full
         Dim props As New Hashtable
         props("port") = iPort
-        RemotingServices.Marshal(New Server, "Connect")
-        ChannelServices.RegisterChannel(New TcpChannel(props, New BinaryClientFormatterSinkProvider, provider), False)
+        Runtime.Remoting.RemotingServices.Marshal(New Server, "Connect")
+        Runtime.Remoting.Channels.ChannelServices.RegisterChannel(New Runtime.Remoting.Channels.Tcp.TcpChannel(props, New Runtime.Remoting.Channels.BinaryClientFormatterSinkProvider, provider), False)
         LogDebug("Server published at tcp://localhost:" & iPort & "/Connect")
 
         Threading.Thread.Sleep(Threading.Timeout.Infinite)
