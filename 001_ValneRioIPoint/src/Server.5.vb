@@ -183,7 +183,7 @@ Partial Public Class Server
 
             ' Replaces "/" so a player name cannot create a subfolder, e.g. "Hall/A" is stored as
             ' "Hall_A.jpg".
-            If _filename.Contains("/") Then _filename = _filename.Replace("/", "_")
+            If pl.Name.Contains("/") Then _filename = _dirTemp & "\" & pl.Name.Replace("/", "_") & ccThumbnailExtension
 
             If System.IO.Directory.Exists(_dirTemp) Then
                 Dim ms As New System.IO.MemoryStream(Thumbnail)
@@ -195,7 +195,7 @@ Partial Public Class Server
                 Dim b As Bitmap = bf.Deserialize(ms)
 
                 If System.IO.File.Exists(_filename) Then System.IO.File.Delete(_filename)
-                b.Save(_filename)
+                b.Save(IO.Path.GetFullPath(_filename))
 
                 'Upload to the players FTP Site
                 Try
@@ -282,7 +282,7 @@ Partial Public Class Server
             End If
 
             Dim _filename As String = _dirTemp & "\" & pl.Name & ccThumbnailExtension
-            If _filename.Contains("/") Then _filename = _filename.Replace("/", "_")
+            If pl.Name.Contains("/") Then _filename = _dirTemp & "\" & pl.Name.Replace("/", "_") & ccThumbnailExtension
             If System.IO.Directory.Exists(_dirTemp) Then
                 If System.IO.File.Exists(_filename) Then
                     System.IO.File.Delete(_filename)
