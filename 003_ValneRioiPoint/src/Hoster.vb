@@ -45,7 +45,7 @@
                   Case ValneRio.IPoint.Notifications.EventAction.Changed
                     PlayerChanged(.Player)
                   Case ValneRio.IPoint.Notifications.EventAction.Deleted
-                    PlayerChanged(.Player)
+                    PlayerDeleted(.Player)
                 End Select
               End With
             Case TypeOf a Is Notifications.tGroup
@@ -392,9 +392,9 @@
         Threading.Thread.Sleep(1000)
         myLogging.LogDebug("RestartThread 6")
         filename = System.Reflection.Assembly.GetExecutingAssembly.Location
-        ' The new process is looked for next to this assembly. Player.EXE is preferred, and the
-        ' kernel executable is used only when Player.EXE is missing.
-        filename = System.IO.Path.GetDirectoryName(filename) & "\Player.EXE"
+        ' The new process is looked for next to this assembly. Player.exe is preferred, and the
+        ' kernel executable is used only when Player.exe is missing.
+        filename = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(filename), "Player.exe")
         If Not System.IO.File.Exists(filename) Then
           Dim f As String = System.IO.Path.GetDirectoryName(filename) & "\PowerSignPlayerKernel.EXE"
           If System.IO.File.Exists(f) Then
@@ -928,7 +928,7 @@
           Case 4
             myLogging.LogEvent("Playlist assignment (ticker) " & value.Ticker & " added", EventLogEntryType.Information)
           Case 5
-            myLogging.LogEvent("Playlist assignment (streaming video) " & value.Ticker & " added", EventLogEntryType.Information)
+            myLogging.LogEvent("Playlist assignment (streaming video) " & value.MMSChannel & " added", EventLogEntryType.Information)
         End Select
         SpeedUpScheduleProcessing()
 
@@ -957,7 +957,7 @@
             Case 4
               myLogging.LogEvent("Playlist assignment (ticker) " & value.Ticker & " updated", EventLogEntryType.Information)
             Case 5
-              myLogging.LogEvent("Playlist assignment (streaming video) " & value.Ticker & " updated", EventLogEntryType.Information)
+              myLogging.LogEvent("Playlist assignment (streaming video) " & value.MMSChannel & " updated", EventLogEntryType.Information)
           End Select
           SpeedUpScheduleProcessing()
         End If
@@ -987,7 +987,7 @@
             Case 4
               myLogging.LogEvent("Playlist assignment (ticker) " & value.Ticker & " deleted", EventLogEntryType.Information)
             Case 5
-              myLogging.LogEvent("Playlist assignment (streaming video) " & value.Ticker & " deleted", EventLogEntryType.Information)
+              myLogging.LogEvent("Playlist assignment (streaming video) " & value.MMSChannel & " deleted", EventLogEntryType.Information)
           End Select
           SpeedUpScheduleProcessing()
         End If

@@ -7,6 +7,16 @@ Public Class PlayerApplication
     Inherits MarshalByRefObject
     Implements IPlayerApplication
 
+    ''' <summary>
+    ''' The server keeps calling an active player's object however long it stays idle: its lease
+    ''' never runs out.
+    ''' </summary>
+    Public Overrides Function InitializeLifetimeService() As Object
+        Dim lease As System.Runtime.Remoting.Lifetime.ILease = CType(MyBase.InitializeLifetimeService(), System.Runtime.Remoting.Lifetime.ILease)
+        If lease.CurrentState = System.Runtime.Remoting.Lifetime.LeaseState.Initial Then lease.InitialLeaseTime = TimeSpan.Zero
+        Return lease
+    End Function
+
     Public Overridable ReadOnly Property PlayerName As String Implements IPlayerApplication.PlayerName
         Get
             Return Nothing

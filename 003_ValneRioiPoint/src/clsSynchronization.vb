@@ -300,16 +300,18 @@ Public Class clsSynchronization
                             Dim SubDirName As String = FromSubDir.Name
                             ' Server names that start with the root folder (any case) are cut
                             ' down to a path relative to the root, such as "Clips\Intro". The
-                            ' local full path can then be rebuilt as _to & name.
-                            If SubDirName.ToUpper.StartsWith(FolderName.ToUpper) Then
-                                SubDirName = FromSubDir.Name.Replace(FolderName, String.Empty)
+                            ' local full path can then be rebuilt as _to & name. The root is
+                            ' compared in its full form, as the server writes the names.
+                            Dim FullFolderName As String = System.IO.Path.GetFullPath(FolderName)
+                            If SubDirName.ToUpper.StartsWith(FullFolderName.ToUpper) Then
+                                SubDirName = FromSubDir.Name.Replace(FullFolderName, String.Empty)
                             End If
                             If SubFolderName = "" Then
                                 ' The match against local paths is exact and case-sensitive. A
                                 ' local folder survives only if the server name rebuilds the
                                 ' same string as its FullName; otherwise it is deleted below.
-                                If arrToDelete.Contains(Path & SubDirName) Then
-                                    arrToDelete.Remove(Path & SubDirName)
+                                If arrToDelete.Contains(System.IO.Path.GetFullPath(Path & SubDirName)) Then
+                                    arrToDelete.Remove(System.IO.Path.GetFullPath(Path & SubDirName))
                                 End If
                                 Try
                                     ' A failing subfolder is swallowed so its siblings, the
@@ -318,8 +320,8 @@ Public Class clsSynchronization
                                 Catch ex As Exception
                                 End Try
                             Else
-                                If arrToDelete.Contains(Path & SubDirName) Then
-                                    arrToDelete.Remove(Path & SubDirName)
+                                If arrToDelete.Contains(System.IO.Path.GetFullPath(Path & SubDirName)) Then
+                                    arrToDelete.Remove(System.IO.Path.GetFullPath(Path & SubDirName))
                                 End If
                                 Try
                                     SynchronizeFolder(FolderName, IncludeSubFolders, SubDirName)
@@ -382,11 +384,11 @@ Public Class clsSynchronization
                             Else
                                 FileName = _to & SubFolderName & "\" & f.Name
                             End If
-                            ' Names are built in the same form as FileInfo.FullName so
+                            ' Names are brought to the form of FileInfo.FullName so
                             ' Contains can match them. A file stays only if its server name
                             ' produces the exact same string.
-                            If arrToDelete.Contains(FileName) Then
-                                arrToDelete.Remove(FileName)
+                            If arrToDelete.Contains(System.IO.Path.GetFullPath(FileName)) Then
+                                arrToDelete.Remove(System.IO.Path.GetFullPath(FileName))
                             End If
                         Next
 
@@ -550,9 +552,9 @@ Public Class clsSynchronization
         Private Function IsInsideLocalFolder(PathName As String) As Boolean
             Try
                 Dim root As String = System.IO.Path.GetFullPath(_to)
-                If root.EndsWith("\") = False Then root = root & "\"
+                If root.EndsWith(System.IO.Path.DirectorySeparatorChar) = False Then root = root & System.IO.Path.DirectorySeparatorChar
                 Dim full As String = System.IO.Path.GetFullPath(PathName)
-                ' The root gets a trailing "\" so that "D:\Media2\x" is not taken as inside
+                ' The root gets a trailing separator so that "D:\Media2\x" is not taken as inside
                 ' "D:\Media". The path must also be longer than the root, so the root itself
                 ' does not count as inside. Paths that cannot be resolved count as outside.
                 Return full.Length > root.Length AndAlso full.StartsWith(root, StringComparison.OrdinalIgnoreCase)

@@ -46,6 +46,8 @@ Module modFunctions
                 If (myServer IsNot Nothing) And (myServer?.ServerComputerName IsNot Nothing) Then
                     If myServer.Connected Then
                         newline &= " - Connected to " & myServer.ServerComputerName
+                    ElseIf myServer.LastError <> "" Then
+                        newline &= " - " & myServer.LastError
                     Else
                         newline &= " - Disconnected from " & myServer.ServerComputerName
                     End If
