@@ -1,0 +1,233 @@
+''' <summary>
+''' The player's connection through its own classes (modVars.myServer and the Hoster it makes)
+''' against the fixture's Server: each test writes the player's settings file, adds its player on
+''' the server as a scheduler would and starts myServer as frmMain does.
+''' </summary>
+<Collection("server")>
+Public Class PlayerConnectionTests
+    Implements IDisposable, IClassFixture(Of PlayerConnectionTests.DataFolder)
+
+    ''' <summary>The player's own application data (logs, local database, Upgrade folder).</summary>
+    Friend Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-conn-" & Guid.NewGuid.ToString("N"))
+    Private ReadOnly fx As ServerFixture
+    Private ReadOnly srv As IServer
+    Private ReadOnly sched As Guid
+    Private ReadOnly Name As String = "conn-" & Guid.NewGuid.ToString("N").Substring(0, 8)
+
+    Shared Sub New()
+        Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Root, "config"))
+        Directory.CreateDirectory(Path.Combine(Root, "config"))
+    End Sub
+
+    Public Sub New(fixture As ServerFixture)
+        fx = fixture
+        srv = fx.Client()
+        sched = fx.ConnectScheduler("conn-scheduler")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        modVars.myServer.Stop()
+        srv.Disconnect(sched)
+    End Sub
+
+    ''' <summary>Adds this test's player on the server and starts the player's connection.</summary>
+    Private Sub StartPlayer(active As Boolean, Optional auth As String = "", Optional player As Server.Player = Nothing)
+        If player Is Nothing Then player = New Server.Player
+        player.Name = Name
+        srv.AddPlayer(sched, player)
+        modVars._configfile = Path.Combine(Root, Name & ".xml")
+        File.WriteAllText(modVars._configfile, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" &
+            "<add key=""ServerComputerName"" value=""127.0.0.1"" /><add key=""ServerPortNumber"" value=""" & fx.Port & """ />" &
+            "<add key=""ServerAuthenticationString"" value=""" & auth & """ /><add key=""ServerActiveConnection"" value=""" & If(active, "1", "0") & """ />" &
+            "<add key=""PlayerComputerName"" value=""" & Name & """ /></appSettings></configuration>")
+        modVars.myServer.Start()
+    End Sub
+
+    Private Shared Sub WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15)
+        For i As Integer = 1 To seconds * 10
+            If condition() Then Exit Sub
+            Threading.Thread.Sleep(100)
+        Next
+        Assert.True(condition(), "condition not met in time")
+    End Sub
+
+    ''' <summary>
+    ''' A wrong authentication string is refused and the refusal shows in the tray text; with the
+    ''' right one the player connects in the mode its settings ask for and loads its Player.
+    ''' </summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub Connect_RefusedWithWrongAuthentication_ThenConnectsInItsMode(active As Boolean)
+        modVars.myNotify = New NotifyIcon
+        Try
+            StartPlayer(active, "wrong")
+            WaitFor(Function() modVars.myNotify.Text = "iPoint Player - Invalid authentication string.")
+            Assert.False(modVars.myServer.Connected)
+
+            modVars.myServer.ServerAuthenticationString = ""
+            WaitFor(Function() modVars.myNotify.Text = "iPoint Player - Connected to 127.0.0.1")
+            Assert.Equal(Name, modVars.myPlayer.Player.Name)
+            Dim ci As Server.ConnectionInfo = CType(ModServer._playerapplications(modVars.myServer._clientid), Server.ConnectionInfo)
+            Assert.Equal(active, ci.ActiveConnection)
+            Assert.Equal(active, ci.PlayerApplication IsNot Nothing)
+        Finally
+            modVars.myNotify = Nothing
+        End Try
+    End Sub
+
+    ''' <summary>A playlist added on the server reaches the player's local database in each mode.</summary>
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub PlaylistAddedOnServer_ReachesLocalDatabase(active As Boolean)
+        StartPlayer(active)
+        WaitFor(Function() modVars.myServer.Connected)
+        srv.AddPlaylist(sched, New Server.Playlist With {.Name = Name & "-added"})
+        WaitFor(Function() modVars.myLocalDatabase.Playlists.Cast(Of Server.Playlist).Any(Function(p) p.Name = Name & "-added"))
+    End Sub
+
+    ''' <summary>A playlist assigned to the player on the server becomes its current playlist.</summary>
+    <Fact>
+    Public Sub PlaylistAssignedOnServer_BecomesCurrentPlaylist()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        srv.AddPlaylist(sched, New Server.Playlist With {.Name = Name & "-now"})
+        srv.AddAssignment(sched, New Server.Assignment With {.Player = Name, .Type = Server.AssignmentType.VideoPlaylist, .Playlist = Name & "-now", .Priority = 100,
+            .DateFrom = Today, .DateTo = Today, .Mondays = True, .Tuesdays = True, .Wednesdays = True, .Thursdays = True, .Fridays = True, .Saturdays = True, .Sundays = True})
+        WaitFor(Function() modVars.myLocalDatabase.CurrentPlaylist(Server.AssignmentType.VideoPlaylist)?.Name = Name & "-now")
+    End Sub
+
+    ''' <summary>
+    ''' The server's SynchronizeFolder command makes the player copy its RemoteFolder: new files
+    ''' come, a changed one is fetched again, an unchanged one is left, and what the server no
+    ''' longer has goes.
+    ''' </summary>
+    <Fact>
+    Public Sub SynchronizeFolderCommand_CopiesUpdatesAndDeletesFiles()
+        Dim remote As String = Path.Combine(Root, Name, "remote")
+        Dim local As String = Path.Combine(Root, Name, "local")
+        Directory.CreateDirectory(Path.Combine(remote, "sub"))
+        Directory.CreateDirectory(local)
+        File.WriteAllText(Path.Combine(remote, "a.txt"), "one")
+        File.WriteAllText(Path.Combine(remote, "b.txt"), "two")
+        File.WriteAllText(Path.Combine(remote, "keep.txt"), "keep")
+        File.WriteAllText(Path.Combine(remote, "sub", "c.txt"), "three")
+        File.WriteAllText(Path.Combine(local, "stale.txt"), "stale")
+        StartPlayer(False, player:=New Server.Player With {.FolderSynchronization = True, .SynchronizeSchedule = Server.PlayerSynchronizeSchedule.EveryDay, .RemoteFolder = remote, .LocalFolder = local})
+        WaitFor(Function() modVars.myServer.Connected)
+
+        srv.SynchronizeFolder(sched, Name)
+        WaitFor(Function() File.Exists(Path.Combine(local, "b.txt")) AndAlso Not modVars.mySynchronization.SynchronizationRunning)
+        Assert.Equal("one", File.ReadAllText(Path.Combine(local, "a.txt")))
+        Assert.Equal("keep", File.ReadAllText(Path.Combine(local, "keep.txt")))
+        Assert.Equal("three", File.ReadAllText(Path.Combine(local, "sub", "c.txt")))
+        Assert.False(File.Exists(Path.Combine(local, "stale.txt")))
+
+        File.WriteAllText(Path.Combine(remote, "a.txt"), "one changed")
+        File.SetLastWriteTimeUtc(Path.Combine(remote, "a.txt"), Date.UtcNow.AddMinutes(1))
+        File.Delete(Path.Combine(remote, "b.txt"))
+        srv.SynchronizeFolder(sched, Name)
+        WaitFor(Function() Not File.Exists(Path.Combine(local, "b.txt")) AndAlso Not modVars.mySynchronization.SynchronizationRunning)
+        Assert.Equal("one changed", File.ReadAllText(Path.Combine(local, "a.txt")))
+        Assert.Equal("three", File.ReadAllText(Path.Combine(local, "sub", "c.txt")))
+        Assert.Equal(1, Regex.Matches(PlayerLog(), Regex.Escape("Synchronizing file " & Path.Combine(remote, "keep.txt"))).Count)
+    End Sub
+
+    ''' <summary>When the server drops the player, its next IsAlive fails and it connects again.</summary>
+    <Fact>
+    Public Sub ServerDropsThePlayer_PlayerConnectsAgain()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim first As Guid = modVars.myServer._clientid
+        modVars.myPlayer.ConnectionDeadAfter = 2
+        srv.Disconnect(first)
+        WaitFor(Function() modVars.myServer.Connected AndAlso modVars.myServer._clientid <> first)
+    End Sub
+
+    ''' <summary>The player's log entries reach the server, which hands them to the schedulers.</summary>
+    <Fact>
+    Public Sub LogEvent_ReachesTheSchedulers()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim received As New ArrayList
+        modVars.myLogging.LogEvent("Hello from " & Name, EventLogEntryType.Information)
+        WaitFor(Function()
+                    received.AddRange(If(srv.GetNotifications(sched), New ArrayList))
+                    Return received.OfType(Of Notifications.tLogPlayerMessage).Any(Function(m) m.Player = Name AndAlso m.Message = "Hello from " & Name)
+                End Function)
+    End Sub
+
+    ''' <summary>With the player's LogUsage on, a finished play is recorded on the server.</summary>
+    <Fact>
+    Public Sub UsageWithLogUsageOn_IsRecordedOnTheServer()
+        StartPlayer(False, player:=New Server.Player With {.LogUsage = True})
+        WaitFor(Function() modVars.myServer.Connected)
+        modVars.myLogging.UsageStart(Name & "-list", Server.AssignmentType.VideoPlaylist, "item.jpg")
+        modVars.myLogging.UsageStop(Server.AssignmentType.VideoPlaylist)
+        WaitFor(Function() fx.Server.GetUsage(ModServer._SystemGuid, {Name}, {0.0}, Today.AddDays(-1), Today.AddDays(1)).Select("Playlist = '" & Name & "-list' AND Item = 'item.jpg'").Length = 1)
+    End Sub
+
+    ''' <summary>
+    ''' A file the server puts on an active player lands in its Upgrade folder; a name that climbs
+    ''' out of that folder is refused and logged.
+    ''' </summary>
+    <Fact>
+    Public Sub PutFile_WritesIntoTheUpgradeFolder_AndRefusesANameOutsideIt()
+        StartPlayer(True)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim upgrade As String = Path.Combine(Root, "config", "ValneRio", "iPoint Enterprise Edition", "iPoint Player", "Upgrade")
+        srv.PutFile(sched, Name, "sub\" & Name & ".txt", {1, 2, 3})
+        srv.PutFile(sched, Name, "..\" & Name & ".txt", {4, 5, 6})
+        WaitFor(Function() File.Exists(Path.Combine(upgrade, "sub", Name & ".txt")) AndAlso PlayerLog().Contains("put file: File name ..\" & Name & ".txt does not lie within"))
+        Assert.Equal({CByte(1), CByte(2), CByte(3)}, File.ReadAllBytes(Path.Combine(upgrade, "sub", Name & ".txt")))
+        Assert.False(File.Exists(Path.Combine(upgrade, "..", Name & ".txt")))
+    End Sub
+
+    ''' <summary>A deleted player is handled as deleted: it does not replace the player's own settings.</summary>
+    <Fact>
+    Public Sub PlayerDeletedNotification_IsNotAppliedAsAChange()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim own As Server.Player = modVars.myPlayer.Player
+        Dim deleted As New Server.Player With {.Name = Name, .DBID = -1}
+        Call New Hoster().Notifications(New ArrayList From {New Notifications.tPlayer With {.Action = Notifications.EventAction.Deleted, .Player = deleted}})
+        Assert.Same(own, modVars.myPlayer.Player)
+    End Sub
+
+    ''' <summary>
+    ''' A capture of the viewer reaches the server, which keeps it as the player's thumbnail and
+    ''' hands it to the schedulers as a Bitmap.
+    ''' </summary>
+    <Fact>
+    Public Sub ScreenCapture_SendsAThumbnailOfTheViewer()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim received As New ArrayList
+        modVars.myServer.ScreenCapture(modVars.myServer._clientid, modVars.myViewer.Handle)
+        WaitFor(Function()
+                    received.AddRange(If(srv.GetNotifications(sched), New ArrayList))
+                    Return received.OfType(Of Notifications.tPlayerThumbnail).Any(Function(t) t.Player.Name = Name)
+                End Function)
+        Dim bytes() As Byte = received.OfType(Of Notifications.tPlayerThumbnail).First(Function(t) t.Player.Name = Name).Thumbnail
+        Dim thumbnail As Bitmap = CType(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(New MemoryStream(bytes)), Bitmap)
+        Assert.Equal(320, thumbnail.Width)
+        Dim saved As String = Path.Combine(Path.GetTempPath(), "ValneRio", "iPoint Server", "Thumbnails", Name & ".jpg")
+        Assert.True(File.Exists(saved))
+        File.Delete(saved)
+    End Sub
+
+    ''' <summary>Removes the player's application data once the class's tests have run.</summary>
+    Public Class DataFolder
+        Implements IDisposable
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Directory.Delete(Root, True)
+        End Sub
+    End Class
+
+    Private Shared Function PlayerLog() As String
+        Threading.Thread.Sleep(500)
+        Return String.Join("", Directory.GetFiles(Path.Combine(Root, "config"), "Logfile*", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
+    End Function
+End Class
