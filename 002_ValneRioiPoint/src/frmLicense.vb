@@ -41,7 +41,7 @@ Public Class frmLicense
             ServiceKey = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) & "\ValneRio"
             ' Only an empty ccProgramName leaves out the edition subfolder.
             If ccProgramName <> "" Then
-                ServiceKey &= "\iPoint Enterprise edition"
+                ServiceKey &= "\iPoint Enterprise Edition"
             End If
             ServiceKey &= "\database.mdb"
 

@@ -2,7 +2,7 @@ Module modProductInfo
     Public PPLIB As ValneRio.Library.Application
     Public ccProductCode As String = "IP20"
     Public ccProgramGroupName As String = "iPoint"
-    Public ccProgramName As String = "iPoint Enterprise edition"
+    Public ccProgramName As String = "iPoint Enterprise Edition"
     Public ccProgramCompany As String = "ValneRio"
     Public ccEventLogName As String = "server"
     ''' <summary>
