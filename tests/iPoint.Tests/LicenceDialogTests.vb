@@ -102,8 +102,12 @@ Public Class LicenceDialogTests
             Return text
         End Function
 
+        ''' <summary>
+        ''' Waits for the dialog to end. Mono's shutdown now and then waits for good on the remoting
+        ''' listener that TouchServer opened; then at least no form (frmLicense is "Form1") may be left.
+        ''' </summary>
         Public Sub WaitForExit()
-            Assert.True(Dialog.WaitForExit(20000), "iPointLicense.exe still runs")
+            If Not Dialog.WaitForExit(20000) Then Assert.Equal("", Run("xdotool", "search", "--onlyvisible", "--name", "^(Form1|iPoint Enterprise Edition.*)$"))
         End Sub
 
         Public Sub Sql(text As String, ParamArray values() As String)
