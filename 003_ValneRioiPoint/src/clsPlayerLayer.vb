@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One layer of the viewer (presentation, audio, video signal, ticker, streaming video): the
-''' schedule it plays and its scheduler. Filled by the viewer issues: here it holds only the
-''' members the viewer calls, with the plainest bodies.
+''' schedule it plays and its scheduler, which takes the layer's current schedule from the local
+''' database. The PowerPoint members have the plainest bodies.
 ''' </summary>
 Public Class clsPlayerLayer
     Public ReadOnly AssignmentType As Server.AssignmentType
@@ -15,9 +15,11 @@ Public Class clsPlayerLayer
 
     Public Sub New(ByVal AssignmentType As Server.AssignmentType)
         Me.AssignmentType = AssignmentType
+        Scheduler = New frmViewer.clsScheduler(AssignmentType)
     End Sub
 
     Public Sub Dispose()
+        Scheduler.Dispose()
     End Sub
 
     Public Sub KillPowerPoint()

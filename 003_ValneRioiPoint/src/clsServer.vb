@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The player's side of the connection to the server. Filled by the connection issue: here it
-''' holds only the members the other files call, and never connects (Connected is False).
+''' holds only the members the other files call, and never connects: it counts as connected once
+''' a client id is set.
 ''' </summary>
 Public Class clsServer
     Public ServerComputerName As String
@@ -11,7 +12,7 @@ Public Class clsServer
     Public _clientid As Guid
 
     Public Function Connected() As Boolean
-        Return False
+        Return _clientid <> Guid.Empty
     End Function
 
     Public Sub Start()

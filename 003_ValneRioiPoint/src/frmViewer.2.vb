@@ -79,6 +79,14 @@ Partial Public Class frmViewer
     End Sub
 
     Sub Start()
+        ' The starting thread runs the viewer's message loop, modal, so that the viewer paints and
+        ' answers until its DialogResult is set; Start goes on inside the loop.
+        If Not Modal Then
+            If Not IsHandleCreated Then CreateHandle()
+            BeginInvoke(New MethodInvoker(AddressOf Start))
+            ShowDialog()
+            Exit Sub
+        End If
         Try
             Me.Visible = True
             Me.Refresh()
@@ -308,7 +316,7 @@ Partial Public Class frmViewer
         ' Otherwise it is hidden.
         If ForStarting = False And _
            Me.Visible = True Then
-            Me.Visible = False
+            CloseOnOwnThread()
         End If
         ResetCursor()
         myUI.ShowTaskBar()
@@ -424,7 +432,7 @@ Partial Public Class frmViewer
         Running = False
         If ForStarting = False And _
            Me.Visible = True Then
-            Me.Visible = False
+            CloseOnOwnThread()
         End If
         ResetCursor()
         ' Releases a StopFromRemote wait if one is pending.

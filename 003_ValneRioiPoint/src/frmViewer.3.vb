@@ -246,6 +246,21 @@ Partial Public Class frmViewer
                 PictureBox1.Image = System.Drawing.Image.FromFile(localfilename) 'rid of white areas
 
             Else
+                ImageUpdateWPF(id, remotefilename, localfilename, animation, animationspeed)
+            End If
+
+        Catch ex As Exception
+            myLogging.LogEvent("Failed to update image " + remotefilename + ": " + ex.Message, EventLogEntryType.Error)
+        End Try
+
+    End Sub
+
+    ''' <summary>
+    ''' The WPF branch of ImageUpdate, apart from it: a method that declares a WPF local cannot run
+    ''' where WPF is missing.
+    ''' </summary>
+    Private Sub ImageUpdateWPF(ByVal id As Byte, ByVal remotefilename As String, ByVal localfilename As String, ByVal animation As Server.PlaylistImageAnimation, ByVal animationspeed As Server.PlaylistImageAnimationSpeed)
+
                 'WPF(new) mode
 
                 If animation <> Server.PlaylistImageAnimation.None Then
@@ -289,12 +304,6 @@ Partial Public Class frmViewer
                         Dim da2 As New System.Windows.Media.Animation.DoubleAnimation(0.0, 1.0, animationduration)
 
                 End Select
-
-            End If
-
-        Catch ex As Exception
-            myLogging.LogEvent("Failed to update image " + remotefilename + ": " + ex.Message, EventLogEntryType.Error)
-        End Try
 
     End Sub
 
@@ -408,13 +417,12 @@ Partial Public Class frmViewer
 
     Private Sub _tmrWatchDog_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrWatchDog.Elapsed
 
-        ' This exit is outside the Try, so the Finally that restarts the watchdog timer does not
-        ' run here.
-        If _PowerPointSlideShowRunning = False Then Exit Sub
-
         Dim restart As Boolean = False
 
         Try
+
+            ' Inside the Try, so the Finally restarts the watchdog timer on this exit too.
+            If _PowerPointSlideShowRunning = False Then Exit Sub
 
 
             ' Check if Powerpoint is running
