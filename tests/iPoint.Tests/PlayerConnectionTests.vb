@@ -196,15 +196,18 @@ Public Class PlayerConnectionTests
     End Sub
 
     ''' <summary>
-    ''' A capture of the viewer reaches the server, which keeps it as the player's thumbnail and
+    ''' A capture of a window reaches the server, which keeps it as the player's thumbnail and
     ''' hands it to the schedulers as a Bitmap.
     ''' </summary>
     <Fact>
-    Public Sub ScreenCapture_SendsAThumbnailOfTheViewer()
+    Public Sub ScreenCapture_SendsAThumbnail()
         StartPlayer(False)
         WaitFor(Function() modVars.myServer.Connected)
         Dim received As New ArrayList
-        modVars.myServer.ScreenCapture(modVars.myServer._clientid, modVars.myViewer.Handle)
+        ' A window of the test's own: the viewer's window belongs to the viewer's thread.
+        Using shown As New Form
+            modVars.myServer.ScreenCapture(modVars.myServer._clientid, shown.Handle)
+        End Using
         WaitFor(Function()
                     received.AddRange(If(srv.GetNotifications(sched), New ArrayList))
                     Return received.OfType(Of Notifications.tPlayerThumbnail).Any(Function(t) t.Player.Name = Name)
