@@ -1,5 +1,3 @@
-Imports ValneRio.IPoint
-
 ''' <summary>Issue 4, job 4: the home folder that schedulers manage under the "HomeFolder" setting.</summary>
 <Collection("server")>
 Public Class HomeFolderTests

@@ -1,5 +1,3 @@
-Imports ValneRio.IPoint
-
 ''' <summary>Issue 4, job 5: the server's files as players fetch them.</summary>
 <Collection("server")>
 Public Class ServerFileTests

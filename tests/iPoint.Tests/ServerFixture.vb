@@ -1,14 +1,3 @@
-Imports System.Collections.Generic
-Imports System.Data
-Imports System.Linq
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Runtime.Remoting
-Imports System.Runtime.Remoting.Channels
-Imports System.Runtime.Remoting.Channels.Tcp
-Imports System.Runtime.Serialization.Formatters
-Imports ValneRio.IPoint
-
 ''' <summary>
 ''' One Server for the whole test run, started as server.exe's Main starts it (a new system Guid,
 ''' published at tcp://localhost:PORT/Connect) on fresh copies of database.mdb and usage.mdb beside

@@ -1,10 +1,3 @@
-Imports System.Collections.Generic
-Imports System.Linq
-Imports System.Runtime.Remoting.Messaging
-Imports System.Runtime.Remoting.Proxies
-Imports ValneRio.IPoint
-Imports ValneRio.IPoint.Notifications
-
 ''' <summary>
 ''' The jobs a scheduler drives through IServer: each change is made by one connected scheduler, on
 ''' the server's database, and a second, passive scheduler finds the notifications in its queue.

@@ -1,7 +1,3 @@
-Imports System.Runtime.Remoting.Channels
-Imports System.Runtime.Remoting.Channels.Tcp
-Imports ValneRio.IPoint
-
 <Collection("server")>
 Public Class ServerStartTests
     Private ReadOnly fx As ServerFixture

@@ -1,5 +1,3 @@
-Imports ValneRio.IPoint
-
 ''' <summary>Issue 4, job 1: settings, their cache and notice to clients; mapped drives.</summary>
 <Collection("server")>
 Public Class SettingsTests

@@ -1,5 +1,3 @@
-Imports Mono.Data.Sqlite
-
 ''' <summary>
 ''' Helpers of the server job tests: direct access to an .mdb file (an SQLite file under the Jet
 ''' stand-in) for rows the server has no call for, and the notifications queued for a client.

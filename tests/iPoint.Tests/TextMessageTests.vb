@@ -1,5 +1,3 @@
-Imports ValneRio.IPoint
-
 ''' <summary>Issue 4, job 3: text messages and their assignments to players.</summary>
 <Collection("server")>
 Public Class TextMessageTests

@@ -1,5 +1,3 @@
-Imports ValneRio.IPoint
-
 ''' <summary>Issue 4, job 2: tickers and the running text the server builds for them.</summary>
 <Collection("server")>
 Public Class TickerTests

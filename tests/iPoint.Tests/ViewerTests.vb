@@ -1,8 +1,3 @@
-Imports System.Drawing
-Imports System.Threading
-Imports System.Windows.Forms
-Imports ValneRio.iPoint
-
 ''' <summary>
 ''' The player in this process, joined as Player.exe joins it: the program's modules, the tray
 ''' form with the settings folder its Load names (in a temp folder), and the player's local data
