@@ -226,7 +226,7 @@ Partial Public Class frmViewer
                                                         item.LocalFilename = item.RemoteFilename
                                                     Else
                                                         item.LocalFilename = item.NewFilename(playlist.DBID, System.IO.Path.GetExtension(item.RemoteFilename))
-                                                        If usecache = False AndAlso myIO.FileInCache(item.RemoteFilename) Then
+                                                        If usecache AndAlso myIO.FileInCache(item.RemoteFilename) Then
                                                             item.Cached = True
                                                         End If
                                                     End If

@@ -11,7 +11,15 @@ Public Class clsPlayerLayer
     Public Scheduler As frmViewer.clsScheduler
     Public UpdatedPlaylist As Boolean
     Public UpdatedPlaylistItems As Boolean
-    Public TickerText As String
+    ''' <summary>The running ticker's text: frmViewer.TickerText.</summary>
+    Public Property TickerText As String
+        Get
+            Return myViewer.TickerText
+        End Get
+        Set(ByVal value As String)
+            myViewer.TickerText = value
+        End Set
+    End Property
 
     Public Sub New(ByVal AssignmentType As Server.AssignmentType)
         Me.AssignmentType = AssignmentType

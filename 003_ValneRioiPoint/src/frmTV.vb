@@ -7,6 +7,12 @@ Public Class frmTV
     ''' tuning, placement and bringing the form to front.
     ''' </summary>
     Public Sub Start(Schedule As clsLocalDatabase.Schedule)
+        ' The form's window belongs to the viewer's thread: callers on other threads hand the work
+        ' to it, here and in Stop and Playlist.
+        If InvokeRequired Then
+            BeginInvoke(New StartDel(AddressOf Start), Schedule)
+            Exit Sub
+        End If
         myLogging.LogDebug("Start frmTV ")
         Ready = False
         Pptv1.Start(Schedule)
@@ -23,6 +29,10 @@ Public Class frmTV
     Public Sub [Stop]()
         ' Pptv1.Stop still runs if hiding the form fails.
         On Error Resume Next
+        If InvokeRequired Then
+            BeginInvoke(New StopDel(AddressOf [Stop]))
+            Exit Sub
+        End If
         Me.Visible = False
         Pptv1.Stop()
     End Sub
@@ -34,6 +44,10 @@ Public Class frmTV
     ''' the window or retune.
     ''' </summary>
     Public Sub Playlist(value As clsLocalDatabase.Schedule)
+        If InvokeRequired Then
+            BeginInvoke(New PlaylistDel(AddressOf Playlist), value)
+            Exit Sub
+        End If
         Select Case value.TVMode
             Case Server.TVMode.Full
                 If (Me.Left <> ScreenXmin) Then Me.Left = ScreenXmin
@@ -54,7 +68,7 @@ Public Class frmTV
                 Me.Volume = myPlayer.Player.SoundVolume
             End If
         Else
-            If Pptv1.Volume <> 0 Then Pptv1.Volume = 0
+            If Me.Volume <> 0 Then Me.Volume = 0
         End If
 
         myLogging.LogDebug("frmTV Playlist, channel = " & Pptv1.Channel)

@@ -123,18 +123,18 @@ Public Class frmTicker
     End Property
     Public Property Background() As Color
         Get
-            Return Ticker1.BackColor
+            Return Ticker1.TickerBackground
         End Get
         Set(ByVal value As Color)
-            Ticker1.BackColor = value
+            Ticker1.TickerBackground = value
         End Set
     End Property
     Public Property ForeGround() As Color
         Get
-            Return Ticker1.ForeColor
+            Return Ticker1.TickerForeGround
         End Get
         Set(ByVal value As Color)
-            Ticker1.ForeColor = value
+            Ticker1.TickerForeGround = value
         End Set
     End Property
     Private Sub frmTicker_Resize(sender As Object, e As EventArgs) Handles Me.Resize

@@ -10,6 +10,13 @@ Partial Public Class frmViewer
     Private Sub frmViewer_FormClosed(sender As Object, e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         myLogging.LogDebug("FormClosed 1")
         CompletelyStopped = True
+        ' The TV and streaming windows belong to this thread, which ends with the viewer: they close
+        ' with it, and the next start, on a new thread, makes them anew (SetFormSize once shown).
+        If _pptv IsNot Nothing Then _pptv.Dispose()
+        If _ppmms IsNot Nothing Then _ppmms.Dispose()
+        _pptv = Nothing
+        _ppmms = Nothing
+        bshown = False
     End Sub
 
     Private Sub frmViewer_FormClosing(sender As Object, e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing

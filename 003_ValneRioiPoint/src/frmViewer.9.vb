@@ -139,7 +139,18 @@ Partial Public Class frmViewer
         End If
     End Sub
 
+    ''' <summary>
+    ''' Starts the schedule's ticker; its display runs on a thread of its own, in the single-threaded
+    ''' apartment WPF needs.
+    ''' </summary>
     Public Sub StartTicker(ByVal Schedule As clsLocalDatabase.Schedule)
+        _ppTicker = New clsTicker
+        _ppTicker.Schedule = Schedule
+        _ppTicker.ResetProperties()
+        _tTickerThread = New System.Threading.Thread(AddressOf _ppTicker.Start)
+        _tTickerThread.SetApartmentState(System.Threading.ApartmentState.STA)
+        _tTickerThread.IsBackground = True
+        _tTickerThread.Start()
     End Sub
 
     Public Sub StartPowerPoint()

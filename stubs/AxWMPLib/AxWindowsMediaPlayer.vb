@@ -5,6 +5,8 @@
 ' (playing) and raises PlayStateChange(3); one second later every item "ends": playState becomes
 ' 8 (media ended), PlayStateChange(8) is raised, then 1 (stopped) and PlayStateChange(1). The
 ' later events come on the control's thread when it has a window, else on a thread-pool thread.
+' A live stream (a URL of the streaming schemes mms:// or rtsp://, as a streaming channel names it)
+' has no end: it plays until it is stopped.
 ' Ctlcontrols.stop sets 1 and raises PlayStateChange(1) at once.
 Namespace Global.AxWMPLib
 
@@ -41,7 +43,7 @@ Namespace Global.AxWMPLib
         Friend Sub SetState(ByVal state As Integer)
             _playState = state
             If _timer IsNot Nothing Then _timer.Dispose()
-            If state = 3 Then _timer = New System.Threading.Timer(AddressOf Ended, Nothing, 1000, System.Threading.Timeout.Infinite)
+            If state = 3 And Not (_url.StartsWith("mms://") Or _url.StartsWith("rtsp://")) Then _timer = New System.Threading.Timer(AddressOf Ended, Nothing, 1000, System.Threading.Timeout.Infinite)
             RaiseEvent PlayStateChange(Me, New _WMPOCXEvents_PlayStateChangeEvent(state))
         End Sub
 

@@ -104,12 +104,12 @@ Public Class ViewerTests
         Assert.True(watchdog.Enabled)
     End Sub
 
-    Private Sub StartViewer()
+    Friend Sub StartViewer()
         Main.StartToolStripMenuItem_Click(Nothing, Nothing)
     End Sub
 
     ''' <summary>The viewer in its loop, past its splash and the rest of its start.</summary>
-    Private Shared Sub WaitForStarted()
+    Friend Shared Sub WaitForStarted()
         WaitFor(Function() myViewer.Modal AndAlso myViewer.Running AndAlso Not myViewer.ProgressBar1.Visible, 30)
         Thread.Sleep(1000)
     End Sub
@@ -158,7 +158,7 @@ Public Class ViewerTests
     End Function
 
     ''' <summary>The player's data as the connection leaves it: the player, its assignments, connected.</summary>
-    Private Shared Sub Connect(ParamArray assignments()() As Object)
+    Friend Shared Sub Connect(ParamArray assignments()() As Object)
         myPlayer.Player = New Server.Player With {.DBID = 1, .Name = myPlayer.PlayerName, .TempFolder = Root, .SoundEnabled = False, .SoundVolume = 30, .MonitorEnergySaveMode = True}
         Dim pls As New Collection, items As New Collection, asgs As New Collection
         For Each a As Object() In assignments
@@ -178,7 +178,7 @@ Public Class ViewerTests
         _server = CType(Activator.GetObject(GetType(Server), "tcp://127.0.0.1:1/Connect"), Server)
     End Sub
 
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), seconds As Integer)
+    Friend Shared Sub WaitFor(condition As Func(Of Boolean), seconds As Integer)
         Dim until As Date = Now.AddSeconds(seconds)
         Do Until condition()
             Assert.True(Now < until, "timed out")
