@@ -152,8 +152,31 @@ Public Class clsPowerPointSpecific
 
     End Sub
 
+    ''' <summary>
+    ''' Compares PowerPoint's slide shows with what was recorded: fewer shows raise SlideShowEnded,
+    ''' another position of the first show raises SlideShowNextSlide, and a PowerPoint that fails
+    ''' to answer raises ErrorsOnPowerPoint. The watch goes on until PowerPointSlideShowStopped or
+    ''' a new PowerPointSlideShowStarted takes the timer away.
+    ''' </summary>
     Private Sub _tmrPowerPointEvents_Elapsed(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrPowerPointEvents.Elapsed
-
+        Try
+            Dim windows As SlideShowWindows = modVars.myViewer.myPowerPoint.SlideShowWindows
+            Dim count As Integer = windows.Count
+            Dim position As Integer = _currentSlideShowPosition
+            If count > 0 Then position = windows(1).View.CurrentShowPosition
+            If count < _currentSlideshows Then
+                _currentSlideshows = count
+                RaiseEvent SlideShowEnded()
+            ElseIf position <> _currentSlideShowPosition Then
+                _currentSlideShowPosition = position
+                RaiseEvent SlideShowNextSlide(position)
+            End If
+        Catch ex As Exception
+            modVars.myLogging.LogDebug("(warning) PowerPoint events " & ex.Message)
+            If sender Is _tmrPowerPointEvents Then RaiseEvent ErrorsOnPowerPoint()
+        End Try
+        Dim tmr As System.Timers.Timer = _tmrPowerPointEvents
+        If sender Is tmr Then tmr.Start()
     End Sub
 
 #End Region

@@ -634,7 +634,7 @@ Partial Public Class frmViewer
 
     Private Sub myPowerPoint_SlideShowEnd(ByVal Pres As Microsoft.Office.Interop.PowerPoint.Presentation)
 
-        myLogging.LogDebug(">>>> PowerPoint Slideshow ended " + Pres.FullName)
+        myLogging.LogDebug(">>>> PowerPoint Slideshow ended " + If(Pres Is Nothing, "", Pres.FullName))
         _PowerPointSlideShowRunning = False
 
         Try

@@ -297,7 +297,10 @@ Partial Public Class frmViewer
                                     myLogging.LogDebug("StartPlaylistItem kxd 11 ")
 
                                     StartPowerPointSlideShow(myPresentation, LoopUntilStopped)
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(myPresentation)
+                                    Try
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(myPresentation)
+                                    Catch ex As Exception
+                                    End Try
 
                                     Exit For
                                 Catch ex As System.Exception

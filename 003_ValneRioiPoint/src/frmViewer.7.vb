@@ -224,11 +224,10 @@ Partial Public Class frmViewer
             If p IsNot Nothing AndAlso p.Tags IsNot Nothing Then
                 t = 1
                 For i As Integer = 1 To p.Tags.Count
-                    ' An existing tag is only deleted here, and the method returns. The filename
-                    ' is written only when no tag was present.
+                    ' An existing tag is deleted first, so the filename is written afresh.
                     If p.Tags.Name(i) = "IPOINT FILENAME" Then
                         p.Tags.Delete("IPOINT FILENAME")
-                        Exit Sub
+                        Exit For
                     End If
                 Next
                 p.Tags.Add("IPOINT FILENAME", filename)
@@ -666,6 +665,165 @@ Partial Public Class frmViewer
             Throw New System.Exception(ex.Message)
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Starts PowerPoint for the slide shows, with its alerts off.
+    ''' </summary>
+    Public Sub StartPowerPoint()
+        Try
+            myLogging.LogDebug("StartPowerPoint")
+            myPowerPoint = CreateObject("PowerPoint.Application")
+            PowerPointSpecific.DisplayAlerts()
+            myPowerpointRunning = True
+        Catch ex As Exception
+            myLogging.LogEvent("Failed to start PowerPoint: " & ex.Message, EventLogEntryType.Error)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Ends the watch on the slide shows and quits PowerPoint; a PowerPoint that no longer answers
+    ''' is let go all the same.
+    ''' </summary>
+    Public Sub StopPowerPoint()
+        myLogging.LogDebug("StopPowerPoint")
+        _PowerPointSlideShowRunning = False
+        PowerPointSpecific.PowerPointSlideShowStopped()
+        Try
+            If myPowerPoint IsNot Nothing Then myPowerPoint.Quit()
+        Catch ex As Exception
+            myLogging.LogDebug("(warning) StopPowerPoint " & ex.Message)
+        End Try
+        myPowerPoint = Nothing
+        myPowerpointRunning = False
+    End Sub
+
+    ''' <summary>
+    ''' Ends the running slide shows, the watch on them first, so that their end starts no next item.
+    ''' </summary>
+    Public Sub ClosePowerPointSlideShows()
+        _PowerPointSlideShowRunning = False
+        PowerPointSpecific.PowerPointSlideShowStopped()
+        Try
+            If myPowerPoint Is Nothing Then Exit Sub
+            For i As Integer = myPowerPoint.SlideShowWindows.Count To 1 Step -1
+                myPowerPoint.SlideShowWindows(i).View.Exit()
+            Next
+        Catch ex As Exception
+            myLogging.LogDebug("(warning) ClosePowerPointSlideShows " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Closes the open presentations, marked as saved so that PowerPoint asks nothing.
+    ''' </summary>
+    Public Sub ClosePowerPointPresentations()
+        Try
+            If myPowerPoint Is Nothing Then Exit Sub
+            For i As Integer = myPowerPoint.Presentations.Count To 1 Step -1
+                myPowerPoint.Presentations(i).Saved = MsoTriState.msoTrue
+                myPowerPoint.Presentations(i).Close()
+            Next
+        Catch ex As Exception
+            myLogging.LogDebug("(warning) ClosePowerPointPresentations " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Activates the slide show of the presentation of that full name, bringing it to the front.
+    ''' </summary>
+    Public Sub BringPowerPointToFront(ByVal presentationname As String)
+        Try
+            If myPowerPoint Is Nothing Then Exit Sub
+            For i As Integer = 1 To myPowerPoint.SlideShowWindows.Count
+                If myPowerPoint.SlideShowWindows(i).Presentation.FullName = presentationname Then myPowerPoint.SlideShowWindows(i).Activate()
+            Next
+        Catch ex As Exception
+            myLogging.LogDebug("(warning) BringPowerPointToFront " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The media (sound and movie files) on the slides plays once from its start as its slide is
+    ''' entered.
+    ''' </summary>
+    Private Sub ScanForSyncFiles(ByVal p As PowerPoint.Presentation)
+        For s As Integer = 1 To p.Slides.Count
+            Dim slide As PowerPoint.Slide = p.Slides(s)
+            For i As Integer = 1 To slide.Shapes.Count
+                Dim shape As PowerPoint.Shape = slide.Shapes(i)
+                If shape.Type = MsoShapeType.msoMedia Then PowerPointSpecific.AddEffect(slide, shape)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' True when the slides already have the shape of the viewer's screen.
+    ''' </summary>
+    Private Function AspectRatioSet(ByVal p As PowerPoint.Presentation) As Boolean
+        Return Math.Abs(p.PageSetup.SlideWidth / p.PageSetup.SlideHeight - ScreenXmax / ScreenYmax) < 0.01
+    End Function
+
+    ''' <summary>
+    ''' With a shape, the shape keeps its aspect ratio when the slides are resized; without one, the
+    ''' slides take the shape of the viewer's screen at their height.
+    ''' </summary>
+    Private Sub SetAspectRatio(ByVal p As PowerPoint.Presentation, Optional ByVal shape As PowerPoint.Shape = Nothing)
+        If shape IsNot Nothing Then
+            shape.LockAspectRatio = MsoTriState.msoTrue
+        Else
+            p.PageSetup.SlideWidth = p.PageSetup.SlideHeight * ScreenXmax / ScreenYmax
+            p.Saved = MsoTriState.msoTrue
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The slide show that PowerPointSpecific saw end is the one of the presentation layer's
+    ''' current item; its presentation, or Nothing when it is no longer open, goes to
+    ''' myPowerPoint_SlideShowEnd.
+    ''' </summary>
+    Private Sub PowerPointSpecific_SlideShowEnded() Handles PowerPointSpecific.SlideShowEnded
+        Dim pres As PowerPoint.Presentation = Nothing
+        Try
+            For i As Integer = 1 To myPowerPoint.Presentations.Count
+                If myPowerPoint.Presentations(i).FullName = CurrentPlaylistItem(Server.AssignmentType.VideoPlaylist).LocalFilename Then pres = myPowerPoint.Presentations(i)
+            Next
+        Catch ex As Exception
+        End Try
+        myPowerPoint_SlideShowEnd(pres)
+    End Sub
+
+    ''' <summary>
+    ''' A show that has moved on to another slide goes to myPowerPoint_SlideShowNextSlide with its
+    ''' window; a show that has ended meanwhile is left to SlideShowEnded.
+    ''' </summary>
+    Private Sub PowerPointSpecific_SlideShowNextSlide(ByVal Position As Integer) Handles PowerPointSpecific.SlideShowNextSlide
+        Try
+            myPowerPoint_SlideShowNextSlide(myPowerPoint.SlideShowWindows(1))
+        Catch ex As Exception
+            myLogging.LogDebug("(warning) SlideShowNextSlide " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' PowerPoint failed to answer: as when a presentation fails to open, PowerPoint is restarted
+    ''' and the presentation layer's playlist cleared, so that its scheduler starts it again.
+    ''' </summary>
+    Private Sub PowerPointSpecific_ErrorsOnPowerPoint() Handles PowerPointSpecific.ErrorsOnPowerPoint
+        If Stopping Then Exit Sub
+        myLogging.LogDebug("Restart PowerPoint ErrorsOnPowerPoint")
+        RestartingPowerPointAfterError = True
+        StopPowerPoint()
+        If VideoLayer IsNot Nothing Then VideoLayer.Playlist = Nothing
+        StartPowerPoint()
+    End Sub
+
+    ''' <summary>
+    ''' The DataPoint add-in's error watch: while a slide show runs PowerPoint's alerts are kept
+    ''' off, so that an error of the add-in puts no message box over the show.
+    ''' </summary>
+    Private Sub _tmrDataPointErrors_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrDataPointErrors.Elapsed
+        If _PowerPointSlideShowRunning Then PowerPointSpecific.DisplayAlerts()
     End Sub
 
 End Class

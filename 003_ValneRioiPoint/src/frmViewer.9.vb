@@ -1,5 +1,5 @@
 ' Members of frmViewer that its other parts and the player call, and the handlers of its events.
-' The PowerPoint and ticker members have the signature their callers need and the plainest body.
+' The ticker members have the signature their callers need and the plainest body.
 Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form
 
@@ -140,31 +140,6 @@ Partial Public Class frmViewer
     End Sub
 
     Public Sub StartTicker(ByVal Schedule As clsLocalDatabase.Schedule)
-    End Sub
-
-    Public Sub StartPowerPoint()
-    End Sub
-
-    Public Sub StopPowerPoint()
-    End Sub
-
-    Public Sub ClosePowerPointSlideShows()
-    End Sub
-
-    Public Sub ClosePowerPointPresentations()
-    End Sub
-
-    Public Sub BringPowerPointToFront(ByVal presentationname As String)
-    End Sub
-
-    Private Sub ScanForSyncFiles(ByVal p As Microsoft.Office.Interop.PowerPoint.Presentation)
-    End Sub
-
-    Private Function AspectRatioSet(ByVal p As Microsoft.Office.Interop.PowerPoint.Presentation) As Boolean
-        Return False
-    End Function
-
-    Private Sub SetAspectRatio(ByVal p As Microsoft.Office.Interop.PowerPoint.Presentation, Optional ByVal shape As Microsoft.Office.Interop.PowerPoint.Shape = Nothing)
     End Sub
 
     ''' <summary>Plays the next item of a layer on its own thread.</summary>

@@ -1,8 +1,20 @@
 ' Stand-in for PowerPoint's object model (Microsoft.Office.Interop.PowerPoint and the shared
-' Microsoft.Office.Core enums); PowerPoint does not exist here. It shows nothing. It keeps the
-' open presentations (Open adds one named after the file, with no slides, shapes or title master)
-' and the running slide shows (SlideShowSettings.Run adds a window for its presentation, View.Exit
-' takes it away); every other value is kept as it is given. It raises no events.
+' Microsoft.Office.Core enums); PowerPoint does not exist here. It renders nothing and raises no
+' events. It keeps the open presentations with their slides and the running slide shows with
+' their positions; every other value is kept as it is given.
+' Rule for slides: Presentations.Open reads the file as text, one slide per non-blank line, the
+' line giving the seconds after which the show moves on from that slide
+' (SlideShowTransition.AdvanceTime, invariant culture). A file that can't be read so is not opened
+' (Open throws).
+' Rule for shows: SlideShowSettings.Run starts a window on its own clock. Its
+' View.CurrentShowPosition is the slide whose time holds the seconds since Run, by the slides'
+' AdvanceTime as they stand. Past the last slide a show that loops (LoopUntilStopped when Run was
+' called) starts over; one that doesn't has ended and its window leaves SlideShowWindows (a show
+' without slides ends at once). View.Exit ends a show, Presentation.Close takes a presentation
+' away.
+' Rule for Quit: the presentations and shows are gone, and from then on Presentations,
+' SlideShowWindows and Quit throw COMException 0x800706BA (the RPC server is unavailable), as a
+' PowerPoint that has gone away does.
 Namespace Global.Microsoft.Office.Core
 
     Public Enum MsoTriState
@@ -72,11 +84,59 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     <System.Runtime.InteropServices.ProgId("PowerPoint.Application")>
     Public Class Application
-        Public ReadOnly Property Presentations As New Presentations(Me)
-        Public ReadOnly Property SlideShowWindows As New StandInList(Of SlideShowWindow)
+        Private ReadOnly _presentations As New Presentations(Me)
+        Private ReadOnly _windows As New SlideShowWindows
+        Private _gone As Boolean
         Public Property WindowState As PpWindowState = PpWindowState.ppWindowNormal
         Public Property DisplayAlerts As PpAlertLevel
         Public Property ShowStartupDialog As Core.MsoTriState
+
+        Public ReadOnly Property Presentations As Presentations
+            Get
+                Answer()
+                Return _presentations
+            End Get
+        End Property
+
+        ''' <summary>The running shows; a show that has ended leaves the list here.</summary>
+        Public ReadOnly Property SlideShowWindows As SlideShowWindows
+            Get
+                Answer()
+                SyncLock _windows.List
+                    _windows.List.RemoveAll(Function(w) w.View.Ended)
+                End SyncLock
+                Return _windows
+            End Get
+        End Property
+
+        Public Sub Quit()
+            Answer()
+            _gone = True
+            _presentations.List.Clear()
+            SyncLock _windows.List
+                _windows.List.Clear()
+            End SyncLock
+        End Sub
+
+        Private Sub Answer()
+            If _gone Then Throw New System.Runtime.InteropServices.COMException("The RPC server is unavailable. (Exception from HRESULT: 0x800706BA)", &H800706BA)
+        End Sub
+
+        Friend Sub AddWindow(ByVal w As SlideShowWindow)
+            SyncLock _windows.List
+                _windows.List.Add(w)
+            End SyncLock
+        End Sub
+
+        Friend Sub RemoveWindow(ByVal w As SlideShowWindow)
+            SyncLock _windows.List
+                _windows.List.Remove(w)
+            End SyncLock
+        End Sub
+    End Class
+
+    Public Class SlideShowWindows
+        Inherits StandInList(Of SlideShowWindow)
     End Class
 
     Public Class Presentations
@@ -89,12 +149,20 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
         Public Function Open(ByVal FileName As String, Optional ByVal [ReadOnly] As Core.MsoTriState = Core.MsoTriState.msoFalse, Optional ByVal Untitled As Core.MsoTriState = Core.MsoTriState.msoFalse, Optional ByVal WithWindow As Core.MsoTriState = Core.MsoTriState.msoTrue) As Presentation
             Dim p As New Presentation(_app, FileName)
+            For Each line As String In System.IO.File.ReadAllLines(FileName)
+                If line.Trim <> "" Then
+                    Dim s As New Slide
+                    s.SlideShowTransition.AdvanceTime = Single.Parse(line, System.Globalization.CultureInfo.InvariantCulture)
+                    p.Slides.List.Add(s)
+                End If
+            Next
             List.Add(p)
             Return p
         End Function
     End Class
 
     Public Class Presentation
+        Private ReadOnly _app As Application
         Public ReadOnly Property FullName As String
         Public Property Saved As Core.MsoTriState = Core.MsoTriState.msoTrue
         Public ReadOnly Property SlideShowSettings As SlideShowSettings
@@ -103,12 +171,24 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
         Public ReadOnly Property TitleMaster As New Master
         Public ReadOnly Property Tags As New Tags
         Public ReadOnly Property Windows As New StandInList(Of DocumentWindow)
+        Public ReadOnly Property PageSetup As New PageSetup
 
         Friend Sub New(ByVal app As Application, ByVal fileName As String)
+            _app = app
             _FullName = fileName
             _SlideShowSettings = New SlideShowSettings(app, Me)
             Windows.List.Add(New DocumentWindow)
         End Sub
+
+        Public Sub Close()
+            _app.Presentations.List.Remove(Me)
+        End Sub
+    End Class
+
+    ''' <summary>Slide size in points, PowerPoint's 4:3 default.</summary>
+    Public Class PageSetup
+        Public Property SlideWidth As Single = 720
+        Public Property SlideHeight As Single = 540
     End Class
 
     Public Class SlideShowSettings
@@ -123,7 +203,7 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
         Public Function Run() As SlideShowWindow
             Dim w As New SlideShowWindow(_app, _pres)
-            _app.SlideShowWindows.List.Add(w)
+            _app.AddWindow(w)
             Return w
         End Function
     End Class
@@ -148,14 +228,16 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
     Public Class SlideShowView
         Private ReadOnly _app As Application
         Private ReadOnly _window As SlideShowWindow
+        Private ReadOnly _loops As Boolean
         Private ReadOnly _started As Date = Date.Now
-        Public Property CurrentShowPosition As Integer = 1
+        Private _exited As Boolean
         Public Property PointerType As PpSlideShowPointerType
         Public Property State As PpSlideShowState = PpSlideShowState.ppSlideShowRunning
 
         Friend Sub New(ByVal app As Application, ByVal window As SlideShowWindow)
             _app = app
             _window = window
+            _loops = window.Presentation.SlideShowSettings.LoopUntilStopped <> Core.MsoTriState.msoFalse
         End Sub
 
         ''' <summary>Seconds since the slide show began.</summary>
@@ -165,8 +247,37 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
             End Get
         End Property
 
+        ''' <summary>The slide whose time holds the seconds since Run; the last once it has ended.</summary>
+        Public ReadOnly Property CurrentShowPosition As Integer
+            Get
+                Dim slides As System.Collections.Generic.List(Of Slide) = _window.Presentation.Slides.List
+                Dim t As Double = PresentationElapsedTime
+                If _loops AndAlso ShowTime() > 0 Then t = t Mod ShowTime()
+                For i As Integer = 1 To slides.Count
+                    t -= slides(i - 1).SlideShowTransition.AdvanceTime
+                    If t < 0 Then Return i
+                Next
+                Return slides.Count
+            End Get
+        End Property
+
+        Friend ReadOnly Property Ended As Boolean
+            Get
+                Return _exited OrElse ShowTime() <= 0 OrElse (Not _loops AndAlso PresentationElapsedTime >= ShowTime())
+            End Get
+        End Property
+
+        Private Function ShowTime() As Double
+            Dim total As Double = 0
+            For Each s As Slide In _window.Presentation.Slides.List
+                total += s.SlideShowTransition.AdvanceTime
+            Next
+            Return total
+        End Function
+
         Public Sub [Exit]()
-            _app.SlideShowWindows.List.Remove(_window)
+            _exited = True
+            _app.RemoveWindow(_window)
         End Sub
     End Class
 
@@ -186,10 +297,12 @@ Namespace Global.Microsoft.Office.Interop.PowerPoint
 
     Public Class SlideShowTransition
         Public Property Hidden As Core.MsoTriState = Core.MsoTriState.msoFalse
+        Public Property AdvanceTime As Single
     End Class
 
     Public Class Shape
         Public Property Type As Core.MsoShapeType
+        Public Property LockAspectRatio As Core.MsoTriState
     End Class
 
     Public Class TimeLine

@@ -15,7 +15,7 @@ Imports ValneRio.iPoint
 Public Class ViewerTests
     Implements IDisposable
 
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-viewer-" & Guid.NewGuid.ToString("N"))
+    Friend Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-viewer-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly Main As frmMain
 
     Shared Sub New()
@@ -145,7 +145,7 @@ Public Class ViewerTests
     ''' A playlist of the files, played in place, assigned to this player from slot start to end
     ''' on every day (whole days when both are midnight); id is also the type: 1 video, 2 audio.
     ''' </summary>
-    Private Shared Function Assignment(id As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
+    Friend Shared Function Assignment(id As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
         Dim pl As New Server.Playlist With {.DBID = id, .Name = name, .Type = id, .AdvanceTime = advance, .CopyLocal = False, .Selection = 1}
         Dim items As New List(Of Server.PlaylistItem)
         For i As Integer = 0 To files.Length - 1
@@ -158,7 +158,7 @@ Public Class ViewerTests
     End Function
 
     ''' <summary>The player's data as the connection leaves it: the player, its assignments, connected.</summary>
-    Private Shared Sub Connect(ParamArray assignments()() As Object)
+    Friend Shared Sub Connect(ParamArray assignments()() As Object)
         myPlayer.Player = New Server.Player With {.DBID = 1, .Name = myPlayer.PlayerName, .TempFolder = Root, .SoundEnabled = False, .SoundVolume = 30, .MonitorEnergySaveMode = True}
         Dim pls As New Collection, items As New Collection, asgs As New Collection
         For Each a As Object() In assignments
@@ -178,7 +178,7 @@ Public Class ViewerTests
         _server = CType(Activator.GetObject(GetType(Server), "tcp://127.0.0.1:1/Connect"), Server)
     End Sub
 
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), seconds As Integer)
+    Friend Shared Sub WaitFor(condition As Func(Of Boolean), seconds As Integer)
         Dim until As Date = Now.AddSeconds(seconds)
         Do Until condition()
             Assert.True(Now < until, "timed out")
