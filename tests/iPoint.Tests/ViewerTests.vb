@@ -10,7 +10,7 @@
 Public Class ViewerTests
     Implements IDisposable
 
-    Private Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-viewer-" & Guid.NewGuid.ToString("N"))
+    Friend Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-viewer-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly Main As frmMain
 
     Shared Sub New()
@@ -140,7 +140,7 @@ Public Class ViewerTests
     ''' A playlist of the files, played in place, assigned to this player from slot start to end
     ''' on every day (whole days when both are midnight); id is also the type: 1 video, 2 audio.
     ''' </summary>
-    Private Shared Function Assignment(id As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
+    Friend Shared Function Assignment(id As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
         Dim pl As New Server.Playlist With {.DBID = id, .Name = name, .Type = id, .AdvanceTime = advance, .CopyLocal = False, .Selection = 1}
         Dim items As New List(Of Server.PlaylistItem)
         For i As Integer = 0 To files.Length - 1
