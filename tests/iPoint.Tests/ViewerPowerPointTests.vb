@@ -7,19 +7,11 @@ Public Class ViewerPowerPointTests
     Implements IDisposable
 
     Private Shared ReadOnly Root As String = ViewerTests.Root
-    Private ReadOnly Main As frmMain
-
-    Public Sub New()
-        Main = New frmMain
-        _mainform = Main
-        _configfile = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(FileIO.SpecialDirectories.CurrentUserApplicationData)), "iPoint Player.xml")
-        Directory.CreateDirectory(Path.GetDirectoryName(_configfile))
-    End Sub
+    Private ReadOnly Viewer As New ViewerTests
 
     ''' <summary>The tray menu's Exit; preloading back to its default.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        Main.ExitToolStripMenuItem.PerformClick()
-        ViewerTests.WaitFor(Function() Not myViewer.Visible AndAlso Not myViewer.IsHandleCreated, 20)
+        Viewer.Dispose()
         PowerPointPresentationPreLoading = True
     End Sub
 
@@ -33,7 +25,7 @@ Public Class ViewerPowerPointTests
         Dim a As String = Presentation("a.ppt", 1, 1), b As String = Presentation("b.ppt", 1)
         ViewerTests.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a, b))
         myPlayer.Player.PowerPointObjectResize = True
-        Main.StartToolStripMenuItem_Click(Nothing, Nothing)
+        Viewer.StartViewer()
         ViewerTests.WaitFor(Function() Position(a) = 2, 30)
         ViewerTests.WaitFor(Function() Position(b) = 1, 3)
         ViewerTests.WaitFor(Function() Position(a) = 1, 3)
@@ -52,7 +44,7 @@ Public Class ViewerPowerPointTests
         PowerPointPresentationPreLoading = False
         Dim a As String = Presentation("a.ppt", 1, 1), b As String = Presentation("b.ppt", 1)
         ViewerTests.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a))
-        Main.StartToolStripMenuItem_Click(Nothing, Nothing)
+        Viewer.StartViewer()
         ViewerTests.WaitFor(Function() Position(a) = 2, 30)
         Dim show As Microsoft.Office.Interop.PowerPoint.SlideShowWindow = RunningShow(a)
         ViewerTests.WaitFor(Function() Position(a) = 1, 3)
@@ -70,7 +62,7 @@ Public Class ViewerPowerPointTests
     Public Sub PowerPointGoneAway_IsRestarted_AndThePresentationShowsAgain()
         Dim a As String = Presentation("a.ppt", 1, 1)
         ViewerTests.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a))
-        Main.StartToolStripMenuItem_Click(Nothing, Nothing)
+        Viewer.StartViewer()
         ViewerTests.WaitFor(Function() Position(a) > 0, 30)
         Dim gone As Microsoft.Office.Interop.PowerPoint.Application = myViewer.myPowerPoint
         gone.Quit()
