@@ -296,22 +296,23 @@ Public Class clsSynchronization
                         For Each ToSubDir In ToSubDir.GetDirectories
                             arrToDelete.Add(ToSubDir.FullName)
                         Next
+                        ' The root is compared in its full form, as the server writes the names.
+                        Dim FullFolderName As String = System.IO.Path.GetFullPath(FolderName)
                         For Each FromSubDir In FromDir.GetDirectories
                             Dim SubDirName As String = FromSubDir.Name
                             ' Server names that start with the root folder (any case) are cut
                             ' down to a path relative to the root, such as "Clips\Intro". The
-                            ' local full path can then be rebuilt as _to & name. The root is
-                            ' compared in its full form, as the server writes the names.
-                            Dim FullFolderName As String = System.IO.Path.GetFullPath(FolderName)
+                            ' local full path can then be rebuilt as _to & name.
                             If SubDirName.ToUpper.StartsWith(FullFolderName.ToUpper) Then
                                 SubDirName = FromSubDir.Name.Replace(FullFolderName, String.Empty)
                             End If
+                            Dim LocalSubDir As String = System.IO.Path.GetFullPath(Path & SubDirName)
                             If SubFolderName = "" Then
                                 ' The match against local paths is exact and case-sensitive. A
                                 ' local folder survives only if the server name rebuilds the
                                 ' same string as its FullName; otherwise it is deleted below.
-                                If arrToDelete.Contains(System.IO.Path.GetFullPath(Path & SubDirName)) Then
-                                    arrToDelete.Remove(System.IO.Path.GetFullPath(Path & SubDirName))
+                                If arrToDelete.Contains(LocalSubDir) Then
+                                    arrToDelete.Remove(LocalSubDir)
                                 End If
                                 Try
                                     ' A failing subfolder is swallowed so its siblings, the
@@ -320,8 +321,8 @@ Public Class clsSynchronization
                                 Catch ex As Exception
                                 End Try
                             Else
-                                If arrToDelete.Contains(System.IO.Path.GetFullPath(Path & SubDirName)) Then
-                                    arrToDelete.Remove(System.IO.Path.GetFullPath(Path & SubDirName))
+                                If arrToDelete.Contains(LocalSubDir) Then
+                                    arrToDelete.Remove(LocalSubDir)
                                 End If
                                 Try
                                     SynchronizeFolder(FolderName, IncludeSubFolders, SubDirName)
@@ -387,8 +388,9 @@ Public Class clsSynchronization
                             ' Names are brought to the form of FileInfo.FullName so
                             ' Contains can match them. A file stays only if its server name
                             ' produces the exact same string.
-                            If arrToDelete.Contains(System.IO.Path.GetFullPath(FileName)) Then
-                                arrToDelete.Remove(System.IO.Path.GetFullPath(FileName))
+                            FileName = System.IO.Path.GetFullPath(FileName)
+                            If arrToDelete.Contains(FileName) Then
+                                arrToDelete.Remove(FileName)
                             End If
                         Next
 

@@ -39,10 +39,12 @@ Public Class clsTicker
             TickerText = Schedule.TickerText
         Else
             For Each t As Server.Ticker In myLocalDatabase.Tickers
-                If t.DBID = Schedule.TickerID AndAlso t.Mode = Server.TickerDisplayMode.DatabaseText Then
-                    TickerText = GetDatabaseTickerText(t.Database, t.DataObject, t.DataField, t.RecordSeparator)
-                ElseIf t.DBID = Schedule.TickerID Then
-                    TickerText = t.Text
+                If t.DBID = Schedule.TickerID Then
+                    If t.Mode = Server.TickerDisplayMode.DatabaseText Then
+                        TickerText = GetDatabaseTickerText(t.Database, t.DataObject, t.DataField, t.RecordSeparator)
+                    Else
+                        TickerText = t.Text
+                    End If
                 End If
             Next
         End If
