@@ -1277,7 +1277,7 @@ Public Class clsLocalDatabase
             Dim filename As String
 
             Try
-                Path = myIO.TempFolder & "\" & ccProgramCompany & "\" & playlistid
+                Path = System.IO.Path.Combine(myIO.TempFolder, ccProgramCompany, CStr(playlistid))
                 If Not System.IO.Directory.Exists(Path) Then
                     System.IO.Directory.CreateDirectory(Path)
                 End If
@@ -1291,7 +1291,7 @@ Public Class clsLocalDatabase
                     Case ".PPS"
                         extension = ".ppt"
                 End Select
-                NewFilename = Path & "\" & filename & extension
+                NewFilename = System.IO.Path.Combine(Path, filename & extension)
             Catch ex As Exception
             End Try
             Return NewFilename

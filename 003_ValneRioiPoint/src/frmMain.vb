@@ -68,7 +68,7 @@ Public Class frmMain
             ' Goes two folders up from CurrentUserApplicationData and names the file after
             ' ccProgramName. For example ...\Roaming\A\B\C becomes
             ' ...\Roaming\A\<ccProgramName>.xml.
-            _configfile = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData)) & "\" & ccProgramName & ".xml"
+            _configfile = IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(My.Computer.FileSystem.SpecialDirectories.CurrentUserApplicationData)), ccProgramName & ".xml")
             Me.Text = ccProgramName
             NotifyIcon1.Text = ccProgramName
 
@@ -391,11 +391,15 @@ Public Class frmMain
     '--------------------------------------------------------------------------------
     Private Sub fswSettings_Changed(ByVal sender As Object, ByVal e As System.IO.FileSystemEventArgs) Handles fswSettings.Changed
     '--------------------------------------------------------------------------------
-        If e.FullPath.ToLower = _configfile.ToLower Then
-            ' Other files in the same folder are ignored. The comparison ignores case, as Windows
-            ' paths do.
-            CheckStartScreenSaver(True)
-        End If
+        ' Under Mono the watcher raises the changes of one save at once, on several threads: they
+        ' are taken one after another, as CheckStartScreenSaver's FlagBusy expects.
+        SyncLock fswSettings
+            If e.FullPath.ToLower = _configfile.ToLower Then
+                ' Other files in the same folder are ignored. The comparison ignores case, as Windows
+                ' paths do.
+                CheckStartScreenSaver(True)
+            End If
+        End SyncLock
     End Sub
 
     '--------------------------------------------------------------------------------

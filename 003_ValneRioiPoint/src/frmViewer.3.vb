@@ -616,7 +616,8 @@ Partial Public Class frmViewer
 
     Public Function KeyStroke() As Boolean
 
-        On Error Resume Next
+        ' A key query that fails (user32 is not there outside Windows) is no key stroke.
+        On Error GoTo NoKeyStroke
 
         For keyCode As Integer = 0 To 127
             ' GetAsyncKeyState returns -32767 only when the key is down now and was also pressed
@@ -628,6 +629,7 @@ Partial Public Class frmViewer
             End If
         Next
 
+NoKeyStroke:
         KeyStroke = False
 
     End Function

@@ -194,6 +194,8 @@ Partial Public Class frmViewer
         Try
             If Not myServer.Connected Then Return False
             If NextItemObject Is Nothing Then Return False
+            ' An item played in place (playlist CopyLocal off) has no copy to renew.
+            If NextItemObject.LocalFilename = NextItemObject.RemoteFilename Then Return False
 
             ' get fileinfo for file
             Dim fileinfo As IOFileInfo = New IOFileInfo
