@@ -159,6 +159,10 @@
               With CType(a, ValneRio.IPoint.Server.tShutdownPlayer)
                 Shutdown()
               End With
+            Case TypeOf a Is ValneRio.IPoint.Server.tExitPlayer
+              With CType(a, ValneRio.IPoint.Server.tExitPlayer)
+                [Exit]()
+              End With
             Case TypeOf a Is ValneRio.IPoint.Server.tStartViewer
               With CType(a, ValneRio.IPoint.Server.tStartViewer)
                 StartViewer()

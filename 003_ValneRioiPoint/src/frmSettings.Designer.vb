@@ -25,12 +25,13 @@ Partial Class frmSettings
         Me.lblServerComputerName = New System.Windows.Forms.Label()
         Me.txtServerComputerName = New System.Windows.Forms.TextBox()
         Me.lblServerPortNumber = New System.Windows.Forms.Label()
-        Me.txtServerPortNumber = New System.Windows.Forms.TextBox()
+        Me.nudServerPortNumber = New System.Windows.Forms.NumericUpDown()
         Me.lblServerAuthenticationString = New System.Windows.Forms.Label()
         Me.txtServerAuthenticationString = New System.Windows.Forms.TextBox()
         Me.chkActiveConnection = New System.Windows.Forms.CheckBox()
         Me.btnOK = New System.Windows.Forms.Button()
         Me.btnCancel = New System.Windows.Forms.Button()
+        CType(Me.nudServerPortNumber, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
         'lblServerComputerName
@@ -54,12 +55,14 @@ Partial Class frmSettings
         Me.lblServerPortNumber.Name = "lblServerPortNumber"
         Me.lblServerPortNumber.Text = "Server port number"
         '
-        'txtServerPortNumber
+        'nudServerPortNumber
         '
-        Me.txtServerPortNumber.Location = New System.Drawing.Point(160, 38)
-        Me.txtServerPortNumber.Name = "txtServerPortNumber"
-        Me.txtServerPortNumber.Size = New System.Drawing.Size(80, 20)
-        Me.txtServerPortNumber.TabIndex = 1
+        Me.nudServerPortNumber.Location = New System.Drawing.Point(160, 38)
+        Me.nudServerPortNumber.Maximum = New Decimal(New Integer() {65535, 0, 0, 0})
+        Me.nudServerPortNumber.Minimum = New Decimal(New Integer() {1, 0, 0, 0})
+        Me.nudServerPortNumber.Name = "nudServerPortNumber"
+        Me.nudServerPortNumber.Size = New System.Drawing.Size(80, 20)
+        Me.nudServerPortNumber.TabIndex = 1
         '
         'lblServerAuthenticationString
         '
@@ -112,7 +115,7 @@ Partial Class frmSettings
         Me.Controls.Add(Me.lblServerComputerName)
         Me.Controls.Add(Me.txtServerComputerName)
         Me.Controls.Add(Me.lblServerPortNumber)
-        Me.Controls.Add(Me.txtServerPortNumber)
+        Me.Controls.Add(Me.nudServerPortNumber)
         Me.Controls.Add(Me.lblServerAuthenticationString)
         Me.Controls.Add(Me.txtServerAuthenticationString)
         Me.Controls.Add(Me.chkActiveConnection)
@@ -125,6 +128,7 @@ Partial Class frmSettings
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
         Me.Text = "Connection settings"
         Me.TopMost = True
+        CType(Me.nudServerPortNumber, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
@@ -132,7 +136,7 @@ Partial Class frmSettings
     Friend WithEvents lblServerComputerName As System.Windows.Forms.Label
     Friend WithEvents txtServerComputerName As System.Windows.Forms.TextBox
     Friend WithEvents lblServerPortNumber As System.Windows.Forms.Label
-    Friend WithEvents txtServerPortNumber As System.Windows.Forms.TextBox
+    Friend WithEvents nudServerPortNumber As System.Windows.Forms.NumericUpDown
     Friend WithEvents lblServerAuthenticationString As System.Windows.Forms.Label
     Friend WithEvents txtServerAuthenticationString As System.Windows.Forms.TextBox
     Friend WithEvents chkActiveConnection As System.Windows.Forms.CheckBox

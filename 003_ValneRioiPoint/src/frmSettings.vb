@@ -16,15 +16,14 @@ Public Class frmSettings
     End Property
 
     ''' <summary>
-    ''' The port as typed; text that is not a number fails the conversion here, as a stored one
-    ''' does when frmMain reads the settings file.
+    ''' The port: its field holds only a port number (1 to 65535).
     ''' </summary>
     Public Property ServerPortNumber As Integer
         Get
-            Return CInt(txtServerPortNumber.Text)
+            Return CInt(nudServerPortNumber.Value)
         End Get
         Set(ByVal value As Integer)
-            txtServerPortNumber.Text = CStr(value)
+            nudServerPortNumber.Value = value
         End Set
     End Property
 

@@ -25,7 +25,9 @@ Module modFunctions
     Public Sub CloseAll()
         On Error Resume Next
 
-        Application.Exit()
+        ' Ends the program as the tray menu's Exit does, on the tray form's thread: under Mono,
+        ' Application.Exit on another thread leaves the tray form's message loop running.
+        _mainform.BeginInvoke(New MethodInvoker(AddressOf _mainform.ExitToolStripMenuItem.PerformClick))
 
     End Sub
     Public Function AdvancedLogging() As Boolean
