@@ -1,9 +1,9 @@
 ''' <summary>
-''' The player's side of the connection to the server. Start reads the connection settings and
-''' runs a background thread that connects as a player (active: the server calls a Hoster over
-''' remoting; passive: the thread polls GetNotifications and hands them to the Hoster), loads the
-''' server's data into myPlayer and myLocalDatabase, sends IsAlive, and connects again when the
-''' server goes away or refuses.
+''' The player's side of the connection to the server. Start runs a background thread that connects
+''' as a player with the connection settings that frmMain's ConnectionSettings has set (active: the
+''' server calls a Hoster over remoting; passive: the thread polls GetNotifications and hands them
+''' to the Hoster), loads the server's data into myPlayer and myLocalDatabase, sends IsAlive, and
+''' connects again when the server goes away or refuses.
 ''' </summary>
 Public Class clsServer
     Public ServerComputerName As String
@@ -12,13 +12,12 @@ Public Class clsServer
     Public ServerAuthenticationString As String
     Public ServerActiveConnection As Boolean
     Public _clientid As Guid
-    ''' <summary>
-    ''' Why the last connect failed or the connection was lost (a refusal is the server's message);
-    ''' "" while connected. SetNotifyIconText shows it.
-    ''' </summary>
-    Public LastError As String = ""
 
     Private _hoster As Hoster
+    ''' <summary>
+    ''' The reason of the last failed connect, so that a server that keeps refusing is logged once.
+    ''' </summary>
+    Private _lastfailure As String = ""
     Private _thread As Threading.Thread
     Private _stopping As Boolean
     Private _lastalive As Date
@@ -33,22 +32,10 @@ Public Class clsServer
     End Function
 
     ''' <summary>
-    ''' Reads the connection settings from the config file (the same rules as frmMain's
-    ''' ConnectionSettings) and starts the connection thread, unless it still runs.
+    ''' Starts the connection thread, unless it still runs.
     ''' </summary>
     Public Sub Start()
         Try
-            ServerComputerName = myLogging.GetConfigFileSetting(_configfile, "ServerComputerName") & ""
-            ServerPortNumber = CInt(Val(myLogging.GetConfigFileSetting(_configfile, "ServerPortNumber")))
-            If ServerPortNumber = 0 Then ServerPortNumber = 8000
-            ServerPublicMachineName = myLogging.GetConfigFileSetting(_configfile, "PublicMachineName") & ""
-            ServerAuthenticationString = myLogging.GetConfigFileSetting(_configfile, "ServerAuthenticationString") & ""
-            Select Case myLogging.GetConfigFileSetting(_configfile, "ServerActiveConnection") & ""
-                Case "", "1"
-                    ServerActiveConnection = True
-                Case "0"
-                    ServerActiveConnection = False
-            End Select
             myPlayer.PlayerName = MyEnvironmentMachineName()
 
             _stopping = False
@@ -164,7 +151,7 @@ Public Class clsServer
         _server = srv
         _clientid = id
         _lastalive = Now
-        LastError = ""
+        _lastfailure = ""
         myLogging.LogEvent("Connected to server " & ServerComputerName & ":" & ServerPortNumber & IIf(ServerActiveConnection, " (active)", " (passive)"), EventLogEntryType.Information)
         SetNotifyIconText()
         GetServerSettings()
@@ -179,12 +166,12 @@ Public Class clsServer
     Private Sub ConnectionFailed(ByVal reason As String)
         If Connected() Then
             myLogging.LogEvent("Connection to server " & ServerComputerName & " lost: " & reason, EventLogEntryType.Warning)
-        ElseIf reason <> LastError Then
+        ElseIf reason <> _lastfailure Then
             myLogging.LogEvent("Could not connect to server " & ServerComputerName & ":" & ServerPortNumber & ": " & reason, EventLogEntryType.Error)
         End If
         _clientid = Guid.Empty
         _server = Nothing
-        LastError = reason
+        _lastfailure = reason
         SetNotifyIconText()
     End Sub
 

@@ -48,8 +48,6 @@ Module modFunctions
                 If (myServer IsNot Nothing) And (myServer?.ServerComputerName IsNot Nothing) Then
                     If myServer.Connected Then
                         newline &= " - Connected to " & myServer.ServerComputerName
-                    ElseIf myServer.LastError <> "" Then
-                        newline &= " - " & myServer.LastError
                     Else
                         newline &= " - Disconnected from " & myServer.ServerComputerName
                     End If

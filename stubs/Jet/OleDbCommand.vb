@@ -3,7 +3,6 @@
 ' #date# literals, ? and @name placeholders bound by position, @@IDENTITY, and the Jet DDL types.
 ' Yes/No is stored as -1/0 and dates as "yyyy-MM-dd HH:mm:ss" text; a time of day alone lies on
 ' 1899-12-30.
-Option Strict On
 
 Namespace Global.System.Data.OleDb
 

@@ -1,7 +1,6 @@
 ' Stand-in for the Jet OLE DB provider (Microsoft.Jet.OLEDB.4.0): the command builder.
 ' DbCommandBuilder writes the INSERT, UPDATE and DELETE from the select's schema, which SQLite
 ' gives through Mono.Data.Sqlite; the parameters are ? placeholders, bound by position.
-Option Strict On
 
 Namespace Global.System.Data.OleDb
 

@@ -1,7 +1,6 @@
 ' Stand-in for the Jet OLE DB provider (Microsoft.Jet.OLEDB.4.0): the connection. It hands on to
 ' SQLite through Mono.Data.Sqlite, so an .mdb file is an SQLite file. Only "Data Source" is read
 ' from the connection string; "\" in the path is taken as "/", as MONO_IOMAP would.
-Option Strict On
 
 Namespace Global.System.Data.OleDb
 

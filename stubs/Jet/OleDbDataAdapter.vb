@@ -2,7 +2,6 @@
 ' Update come from DbDataAdapter and run through OleDbCommand, which hands on to SQLite through
 ' Mono.Data.Sqlite. Fill names columns as Jet does: a name that several joined tables give is
 ' written "Table.Column".
-Option Strict On
 
 Namespace Global.System.Data.OleDb
 

@@ -1,6 +1,5 @@
 ' Stand-in for the Jet OLE DB provider (Microsoft.Jet.OLEDB.4.0): parameters. They are handed on
 ' to SQLite by OleDbCommand, by position whatever their names, as OLE DB binds them.
-Option Strict On
 
 Namespace Global.System.Data.OleDb
 
