@@ -15,7 +15,7 @@ Public Class LicenceDialogTests
     <Fact>
     Public Sub StoredKeys_RoundTrip_AndRestartIsLeftToTheUser()
         Using d As New DialogRun(True)
-            d.Sql("insert into tbllicenses (SchedulerKey, PlayerKey, DataPointKey) values (?, ?, ?)", "SCH-1", "PLY-2", "DP-3")
+            TestData.Execute(Path.Combine(d.Dir, "database.mdb"), "insert into tbllicenses (SchedulerKey, PlayerKey, DataPointKey) values (?, ?, ?)", "SCH-1", "PLY-2", "DP-3")
             d.Start()
             d.Answer(Subscription)
             Assert.Contains("Could not automatically restart service iPointServer. A manual restart of this service is required", d.Answer(Box, True))
@@ -46,47 +46,18 @@ Public Class LicenceDialogTests
         End Using
     End Sub
 
-    Private Shared Function Run(file As String, ParamArray args() As String) As String
-        Dim psi As New ProcessStartInfo(file, String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        Using x As Process = Process.Start(psi)
-            Dim output As String = x.StandardOutput.ReadToEnd()
-            x.WaitForExit()
-            Return output.Trim()
-        End Using
-    End Function
-
     ''' <summary>iPointLicense.exe in a copy of the program folder, with or without database.mdb.</summary>
     Private Class DialogRun
-        Implements IDisposable
-
-        Public ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ipoint-licence-" & Guid.NewGuid.ToString("N"))
-        Private Dialog As Process
+        Inherits ProgramRun
 
         Public Sub New(withDatabase As Boolean)
-            Directory.CreateDirectory(Dir)
-            For Each f As String In Directory.GetFiles(Folder)
-                Dim name As String = Path.GetFileName(f)
-                If name.EndsWith(".dll") OrElse name.StartsWith("iPointLicense.exe") OrElse name = "server.exe" OrElse name = "site.xml" Then File.Copy(f, Path.Combine(Dir, name))
-            Next
+            MyBase.New("iPointLicense.exe", "server.exe", "site.xml")
             If withDatabase Then File.Copy(Path.Combine(Folder, "pristine", "database.mdb"), Path.Combine(Dir, "database.mdb"))
-        End Sub
-
-        Public Sub Start()
-            Dim psi As New ProcessStartInfo("mono", "iPointLicense.exe") With {.WorkingDirectory = Dir, .UseShellExecute = False}
-            psi.EnvironmentVariables("MONO_IOMAP") = "all"
-            Dialog = Process.Start(psi)
         End Sub
 
         ''' <summary>Waits for the window, copies its text if asked, and presses Return in it until it is gone.</summary>
         Public Function Answer(name As String, Optional copy As Boolean = False) As String
-            Dim id As String = ""
-            For i As Integer = 1 To 120
-                id = Run("xdotool", "search", "--name", name)
-                If id <> "" Then Exit For
-                Assert.False(Dialog.HasExited, "iPointLicense.exe ended")
-                Threading.Thread.Sleep(500)
-            Next
-            Assert.NotEqual("", id)
+            Dim id As String = WaitForWindow(name)
             Dim text As String = ""
             For i As Integer = 1 To 20
                 If Not copy OrElse text <> "" Then Exit For
@@ -107,19 +78,7 @@ Public Class LicenceDialogTests
         ''' listener that TouchServer opened; then at least no form (frmLicense is "Form1") may be left.
         ''' </summary>
         Public Sub WaitForExit()
-            If Not Dialog.WaitForExit(20000) Then Assert.Equal("", Run("xdotool", "search", "--onlyvisible", "--name", "^(Form1|iPoint Enterprise Edition.*)$"))
-        End Sub
-
-        Public Sub Sql(text As String, ParamArray values() As String)
-            Using c As New SqliteConnection("Data Source=" & Path.Combine(Dir, "database.mdb"))
-                c.Open()
-                Using cmd As New SqliteCommand(text, c)
-                    For Each v As String In values
-                        cmd.Parameters.Add(New SqliteParameter With {.Value = v})
-                    Next
-                    cmd.ExecuteNonQuery()
-                End Using
-            End Using
+            If Not Program.WaitForExit(20000) Then Assert.Equal("", Run("xdotool", "search", "--onlyvisible", "--name", "^(Form1|iPoint Enterprise Edition.*)$"))
         End Sub
 
         ''' <summary>The rows of tbllicenses as "SchedulerKey|PlayerKey|DataPointKey", NULL spelt out.</summary>
@@ -135,11 +94,5 @@ Public Class LicenceDialogTests
             End Using
             Return result.ToArray()
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Dialog IsNot Nothing AndAlso Not Dialog.HasExited Then Dialog.Kill()
-            Dialog?.WaitForExit()
-            Directory.Delete(Dir, True)
-        End Sub
     End Class
 End Class

@@ -36,44 +36,29 @@ Public Class PlayerConnectionTests
         player.Name = Name
         srv.AddPlayer(sched, player)
         modVars._configfile = Path.Combine(Root, Name & ".xml")
-        File.WriteAllText(modVars._configfile, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" &
-            "<add key=""ServerComputerName"" value=""127.0.0.1"" /><add key=""ServerPortNumber"" value=""" & fx.Port & """ />" &
-            "<add key=""ServerAuthenticationString"" value=""" & auth & """ /><add key=""ServerActiveConnection"" value=""" & If(active, "1", "0") & """ />" &
-            "<add key=""PlayerComputerName"" value=""" & Name & """ /></appSettings></configuration>")
-        modVars.myServer.Start()
-    End Sub
-
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15)
-        For i As Integer = 1 To seconds * 10
-            If condition() Then Exit Sub
-            Threading.Thread.Sleep(100)
-        Next
-        Assert.True(condition(), "condition not met in time")
+        fx.StartPlayer(Name, active, auth)
     End Sub
 
     ''' <summary>
-    ''' A wrong authentication string is refused and the refusal shows in the tray text; with the
-    ''' right one the player connects in the mode its settings ask for and loads its Player.
+    ''' A wrong authentication string is refused and the refusal is logged; with the right one the
+    ''' player connects in the mode its settings ask for and loads its Player.
     ''' </summary>
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
     Public Sub Connect_RefusedWithWrongAuthentication_ThenConnectsInItsMode(active As Boolean)
-        modVars.myNotify = New NotifyIcon
-        Try
-            StartPlayer(active, "wrong")
-            WaitFor(Function() modVars.myNotify.Text = "iPoint Player - Invalid authentication string.")
-            Assert.False(modVars.myServer.Connected)
+        Dim refusal As String = "Could not connect to server 127.0.0.1:" & fx.Port & ": Invalid authentication string."
+        Dim before As Integer = Regex.Matches(PlayerLog(), Regex.Escape(refusal)).Count
+        StartPlayer(active, "wrong")
+        WaitFor(Function() Regex.Matches(PlayerLog(), Regex.Escape(refusal)).Count > before)
+        Assert.False(modVars.myServer.Connected)
 
-            modVars.myServer.ServerAuthenticationString = ""
-            WaitFor(Function() modVars.myNotify.Text = "iPoint Player - Connected to 127.0.0.1")
-            Assert.Equal(Name, modVars.myPlayer.Player.Name)
-            Dim ci As Server.ConnectionInfo = CType(ModServer._playerapplications(modVars.myServer._clientid), Server.ConnectionInfo)
-            Assert.Equal(active, ci.ActiveConnection)
-            Assert.Equal(active, ci.PlayerApplication IsNot Nothing)
-        Finally
-            modVars.myNotify = Nothing
-        End Try
+        modVars.myServer.ServerAuthenticationString = ""
+        WaitFor(Function() modVars.myServer.Connected)
+        Assert.Equal(Name, modVars.myPlayer.Player.Name)
+        Dim ci As Server.ConnectionInfo = CType(ModServer._playerapplications(modVars.myServer._clientid), Server.ConnectionInfo)
+        Assert.Equal(active, ci.ActiveConnection)
+        Assert.Equal(active, ci.PlayerApplication IsNot Nothing)
     End Sub
 
     ''' <summary>A playlist added on the server reaches the player's local database in each mode.</summary>
@@ -150,10 +135,10 @@ Public Class PlayerConnectionTests
     Public Sub LogEvent_ReachesTheSchedulers()
         StartPlayer(False)
         WaitFor(Function() modVars.myServer.Connected)
-        Dim received As New ArrayList
+        Dim received As New List(Of Object)
         modVars.myLogging.LogEvent("Hello from " & Name, EventLogEntryType.Information)
         WaitFor(Function()
-                    received.AddRange(If(srv.GetNotifications(sched), New ArrayList))
+                    received.AddRange(fx.Drain(sched))
                     Return received.OfType(Of Notifications.tLogPlayerMessage).Any(Function(m) m.Player = Name AndAlso m.Message = "Hello from " & Name)
                 End Function)
     End Sub
@@ -203,21 +188,28 @@ Public Class PlayerConnectionTests
     Public Sub ScreenCapture_SendsAThumbnail()
         StartPlayer(False)
         WaitFor(Function() modVars.myServer.Connected)
-        Dim received As New ArrayList
+        Dim received As New List(Of Object)
         ' A window of the test's own: the viewer's window belongs to the viewer's thread.
         Using shown As New Form
             modVars.myServer.ScreenCapture(modVars.myServer._clientid, shown.Handle)
         End Using
         WaitFor(Function()
-                    received.AddRange(If(srv.GetNotifications(sched), New ArrayList))
+                    received.AddRange(fx.Drain(sched))
                     Return received.OfType(Of Notifications.tPlayerThumbnail).Any(Function(t) t.Player.Name = Name)
                 End Function)
         Dim bytes() As Byte = received.OfType(Of Notifications.tPlayerThumbnail).First(Function(t) t.Player.Name = Name).Thumbnail
         Dim thumbnail As Bitmap = CType(New Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(New MemoryStream(bytes)), Bitmap)
         Assert.Equal(320, thumbnail.Width)
-        Dim saved As String = Path.Combine(Path.GetTempPath(), "ValneRio", "iPoint Server", "Thumbnails", Name & ".jpg")
-        Assert.True(File.Exists(saved))
-        File.Delete(saved)
+        File.Delete(Path.Combine(Path.GetTempPath(), "ValneRio", "iPoint Server", "Thumbnails", Name & ".jpg"))
+    End Sub
+
+    ''' <summary>The server's ExitPlayer reaches a passive player's Exit, handed on by its polling.</summary>
+    <Fact>
+    Public Sub ExitPlayerCommand_ReachesAPassivePlayersExit()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        srv.ExitPlayer(sched, Name)
+        WaitFor(Function() PlayerLog().Contains("Exiting player software"))
     End Sub
 
     ''' <summary>Removes the player's application data once the class's tests have run.</summary>

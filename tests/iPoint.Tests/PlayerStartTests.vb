@@ -1,14 +1,19 @@
 ''' <summary>
-''' Player.exe started as its README says (mono with MONO_IOMAP=all) under the test run's X
-''' display, from its own copy of the program folder and with its own home, so that its settings
-''' file and registry stay in a temp folder; it is driven with xdotool as a user would.
+''' Player.exe started as its README says (ProgramRun), with its own settings file; where it
+''' connects, it connects to the fixture's Server, which a scheduler has told of the player.
 ''' </summary>
+<Collection("server")>
 Public Class PlayerStartTests
-    Private Shared ReadOnly Folder As String = AppDomain.CurrentDomain.BaseDirectory
+    Private ReadOnly fx As ServerFixture
+    Private ReadOnly Name As String = "start-" & Guid.NewGuid.ToString("N").Substring(0, 8)
+
+    Public Sub New(fixture As ServerFixture)
+        fx = fixture
+    End Sub
 
     ''' <summary>
-    ''' The first start finds no server configured and asks for one: OK writes the four values
-    ''' into "iPoint Player.xml", and the tray form stays up.
+    ''' The first start finds no server configured and asks for one: a letter typed into the port
+    ''' is not taken, OK writes the four values into "iPoint Player.xml", and the tray form stays up.
     ''' </summary>
     <Fact>
     Public Sub FirstStart_SettingsDialogOK_WritesTheConnectionSettings()
@@ -17,19 +22,16 @@ Public Class PlayerStartTests
             Xdo("windowfocus", dialog)
             Xdo("type", "--delay", "30", "localhost")
             Xdo("key", "Tab", "ctrl+a")
-            Xdo("type", "--delay", "30", "8123")
+            Xdo("type", "--delay", "30", "81x23")
             Xdo("key", "Tab")
             Xdo("type", "--delay", "30", "secret")
             Xdo("key", "Tab", "space", "Return")
-            For i As Integer = 1 To 60
-                If p.Setting("ServerActiveConnection") IsNot Nothing Then Exit For
-                Threading.Thread.Sleep(500)
-            Next
+            WaitFor(Function() p.Setting("ServerActiveConnection") IsNot Nothing, 30)
             Assert.Equal("localhost", p.Setting("ServerComputerName"))
             Assert.Equal("8123", p.Setting("ServerPortNumber"))
             Assert.Equal("secret", p.Setting("ServerAuthenticationString"))
             Assert.Equal("0", p.Setting("ServerActiveConnection"))
-            Assert.False(p.Player.HasExited)
+            Assert.False(p.Program.HasExited)
         End Using
     End Sub
 
@@ -39,7 +41,7 @@ Public Class PlayerStartTests
     ''' </summary>
     <Fact>
     Public Sub TrayMenuExit_EndsThePlayer()
-        Dim tray As Process = Process.Start(New ProcessStartInfo("trayer", "--edge top --align left --widthtype pixel --width 30 --heighttype pixel --height 30") With {.UseShellExecute = False})
+        Dim tray As Process = StartTray()
         Try
             Using p As New PlayerRun("<add key=""ServerComputerName"" value=""localhost"" /><add key=""StartWarningGiven"" value=""1"" />")
                 p.WaitForWindow("^iPoint Player$")
@@ -48,11 +50,11 @@ Public Class PlayerStartTests
                     Xdo("mousemove", "15", "15", "click", "3")
                     Threading.Thread.Sleep(1000)
                     Xdo("key", "Up", "Return")
-                    If p.Player.WaitForExit(5000) Then Exit For
+                    If p.Program.WaitForExit(5000) Then Exit For
                 Next
-                Assert.True(p.Player.HasExited)
-                Assert.Equal(0, p.Player.ExitCode)
-                Assert.Contains("ExitToolStripMenuItem_Click", String.Join("", Directory.GetFiles(p.ConfigFolder, "Logfile*", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText)))
+                Assert.True(p.Program.HasExited)
+                Assert.Equal(0, p.Program.ExitCode)
+                Assert.Contains("ExitToolStripMenuItem_Click", p.Log())
             End Using
         Finally
             tray.Kill()
@@ -60,21 +62,67 @@ Public Class PlayerStartTests
         End Try
     End Sub
 
-    Private Shared Function Xdo(ParamArray args() As String) As String
-        Dim psi As New ProcessStartInfo("xdotool", String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        Using x As Process = Process.Start(psi)
-            Dim output As String = x.StandardOutput.ReadToEnd()
-            x.WaitForExit()
-            Return output.Trim()
+    ''' <summary>The server's ExitPlayer to an active player, its icon in the tray, ends its program.</summary>
+    <Fact>
+    Public Sub ExitPlayerCommand_EndsAnActivePlayer()
+        Dim sched As Guid = fx.ConnectScheduler("start-scheduler")
+        Dim tray As Process = StartTray()
+        Try
+            Using p As New PlayerRun(Connection(sched, True))
+                WaitFor(Function() p.Log().Contains("Connected to server"), 60)
+                fx.Client().ExitPlayer(sched, Name)
+                Assert.True(p.Program.WaitForExit(20000))
+            End Using
+        Finally
+            tray.Kill()
+            tray.WaitForExit()
+        End Try
+        fx.Client().Disconnect(sched)
+    End Sub
+
+    ''' <summary>
+    ''' ScreenSaverActive=1 written into the settings file starts the viewer in screensaver mode; it
+    ''' runs until the pointer leaves the place where the viewer parked it, and then writes
+    ''' ScreenSaverActive=0 back.
+    ''' </summary>
+    <Fact>
+    Public Sub ScreenSaverActiveInTheSettingsFile_StartsTheViewer_UntilThePointerMoves()
+        Dim sched As Guid = fx.ConnectScheduler("start-scheduler")
+        Xdo("mousemove", "0", "0")
+        Using p As New PlayerRun(Connection(sched, False))
+            WaitFor(Function() p.Log().Contains("Connected to server"), 60)
+            Dim settings As String = Path.Combine(p.ConfigFolder, "iPoint Player.xml")
+            File.WriteAllText(settings, File.ReadAllText(settings).Replace("</appSettings>", "<add key=""ScreenSaverActive"" value=""1"" /></appSettings>"))
+            WaitFor(Function() p.Log().Contains("ScreenSaverMode=True"), 30)
+            WaitFor(Function() Xdo("getmouselocation").StartsWith("x:" & (Screen.PrimaryScreen.Bounds.Width - 1) & " "), 30)
+            Threading.Thread.Sleep(2000)
+            Assert.DoesNotContain("Screen saver ended", p.Log())
+            Xdo("mousemove", "100", "100")
+            WaitFor(Function() p.Log().Contains("Screen saver ended by mouse movement") AndAlso p.Setting("ScreenSaverActive") = "0", 10)
         End Using
+        fx.Client().Disconnect(sched)
+    End Sub
+
+    ''' <summary>The settings of a player that connects to the fixture's Server, added there as Name.</summary>
+    Private Function Connection(sched As Guid, active As Boolean) As String
+        fx.Client().AddPlayer(sched, New Server.Player With {.Name = Name})
+        Return "<add key=""ServerComputerName"" value=""127.0.0.1"" /><add key=""ServerPortNumber"" value=""" & fx.Port & """ />" &
+            "<add key=""ServerActiveConnection"" value=""" & If(active, "1", "0") & """ /><add key=""PlayerComputerName"" value=""" & Name & """ />" &
+            "<add key=""StartWarningGiven"" value=""1"" />"
     End Function
 
-    ''' <summary>Player.exe running from a copy of its folder, with its own home.</summary>
-    Private Class PlayerRun
-        Implements IDisposable
+    ''' <summary>A tray on the display, as a desktop has, for the player's tray icon.</summary>
+    Private Shared Function StartTray() As Process
+        Return Process.Start(New ProcessStartInfo("trayer", "--edge top --align left --widthtype pixel --width 30 --heighttype pixel --height 30") With {.UseShellExecute = False})
+    End Function
 
-        Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-player-" & Guid.NewGuid.ToString("N"))
-        Public ReadOnly Player As Process
+    Private Shared Function Xdo(ParamArray args() As String) As String
+        Return ProgramRun.Run("xdotool", args)
+    End Function
+
+    ''' <summary>Player.exe with the settings given, started.</summary>
+    Private Class PlayerRun
+        Inherits ProgramRun
 
         ''' <summary>The folder of "iPoint Player.xml": two above the user's application data.</summary>
         Public ReadOnly Property ConfigFolder As String
@@ -84,18 +132,10 @@ Public Class PlayerStartTests
         End Property
 
         Public Sub New(settings As String)
-            Dim bin As String = Path.Combine(Root, "bin")
-            Directory.CreateDirectory(bin)
-            For Each f As String In Directory.GetFiles(Folder)
-                If f.EndsWith(".dll") OrElse Path.GetFileName(f).StartsWith("Player.exe") OrElse f.EndsWith("server.exe") Then File.Copy(f, Path.Combine(bin, Path.GetFileName(f)))
-            Next
+            MyBase.New("Player.exe", "server.exe")
             Directory.CreateDirectory(ConfigFolder)
             If settings <> "" Then File.WriteAllText(Path.Combine(ConfigFolder, "iPoint Player.xml"), "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" & settings & "</appSettings></configuration>")
-            Dim psi As New ProcessStartInfo("mono", "Player.exe") With {.WorkingDirectory = bin, .UseShellExecute = False}
-            psi.EnvironmentVariables("MONO_IOMAP") = "all"
-            psi.EnvironmentVariables("HOME") = Path.Combine(Root, "home")
-            psi.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(Root, "home", ".config")
-            Player = Process.Start(psi)
+            Start()
         End Sub
 
         ''' <summary>The value of a key in "iPoint Player.xml", or Nothing.</summary>
@@ -109,23 +149,9 @@ Public Class PlayerStartTests
             End Try
         End Function
 
-        Public Function WaitForWindow(name As String) As String
-            For i As Integer = 1 To 120
-                Dim ids As String = Xdo("search", "--name", name)
-                If ids <> "" Then
-                    Threading.Thread.Sleep(1000)
-                    Return ids.Split(ControlChars.Lf)(0)
-                End If
-                Assert.False(Player.HasExited, "Player.exe ended")
-                Threading.Thread.Sleep(500)
-            Next
-            Throw New TimeoutException("No window " & name)
+        ''' <summary>The player's log.</summary>
+        Public Function Log() As String
+            Return String.Join("", Directory.GetFiles(ConfigFolder, "Logfile*", SearchOption.AllDirectories).Select(AddressOf File.ReadAllText))
         End Function
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            If Not Player.HasExited Then Player.Kill()
-            Player.WaitForExit()
-            Directory.Delete(Root, True)
-        End Sub
     End Class
 End Class

@@ -40,6 +40,20 @@ Public Class ServerFixture
         Return If(queued Is Nothing, New List(Of Object), queued.Cast(Of Object).ToList)
     End Function
 
+    ''' <summary>
+    ''' Starts this process's player as Player.exe does: the settings file names the player
+    ''' (PlayerComputerName), frmMain's ConnectionSettings sets myServer's fields, and myServer.Start
+    ''' connects to this Server.
+    ''' </summary>
+    Public Sub StartPlayer(name As String, active As Boolean, Optional auth As String = "")
+        File.WriteAllText(modVars._configfile, "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings><add key=""PlayerComputerName"" value=""" & name & """ /></appSettings></configuration>")
+        modVars.myServer.ServerComputerName = "127.0.0.1"
+        modVars.myServer.ServerPortNumber = Port
+        modVars.myServer.ServerAuthenticationString = auth
+        modVars.myServer.ServerActiveConnection = active
+        modVars.myServer.Start()
+    End Sub
+
     ''' <summary>Runs one pass of a server timer (its Elapsed handler) at once.</summary>
     Public Sub RunTimer(name As String)
         GetType(Server).GetMethod("_" & name & "_Elapsed", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Server, {Nothing, Nothing})
@@ -71,7 +85,11 @@ Public Class ServerFixture
     End Sub
 End Class
 
-<CollectionDefinition("server")>
+''' <summary>
+''' The tests of the fixture's Server. They run alone: the viewer's tests take the screen and the
+''' pointer, and Player.exe is driven with xdotool.
+''' </summary>
+<CollectionDefinition("server", DisableParallelization:=True)>
 Public Class ServerCollection
     Implements ICollectionFixture(Of ServerFixture)
 End Class

@@ -39,11 +39,6 @@ Public Class ServerJobsTests
         Return srv.Playlists(sched).Cast(Of Server.Playlist).SingleOrDefault(Function(p) p.Name = name)
     End Function
 
-    ''' <summary>The observer's queued notifications of one kind.</summary>
-    Private Function Queued(Of T)() As List(Of T)
-        Return fx.Drain(observer).OfType(Of T).ToList
-    End Function
-
     Private Shared Function NewAssignment(type As Double, dateTo As Date, Optional group As String = "", Optional player As String = "", Optional playlist As String = "") As Server.Assignment
         Return New Server.Assignment With {.Type = type, .Group = group, .Player = player, .Playlist = playlist, .Ticker = "", .Priority = 1,
             .DateFrom = dateTo.AddDays(-10), .DateTo = dateTo, .TimeFrom = New TimeSpan(8, 30, 0), .TimeTo = New TimeSpan(17, 0, 0),
@@ -116,7 +111,7 @@ Public Class ServerJobsTests
     <Fact>
     Public Sub Players_AddEditDelete_StoreConnectProperties_AndNotify()
         srv.AddPlayer(sched, New Server.Player With {.Name = "player-a", .Description = "first"})
-        Dim a As Server.Player = Queued(Of tPlayer).Single(Function(n) n.Action = EventAction.Added).Player
+        Dim a As Server.Player = fx.Drain(observer).OfType(Of tPlayer).Single(Function(n) n.Action = EventAction.Added).Player
         Assert.Equal(Player("player-a").DBID, a.DBID)
 
         Dim id As Guid = srv.Connect("*", "player-a", False, CType(Nothing, IPlayerApplication), "", New Hashtable From {{"VERSION", "9.1"}, {"SCREENWIDTH", 1920}, {"SCREENHEIGHT", 1080}})
@@ -126,10 +121,10 @@ Public Class ServerJobsTests
         a.Description = "changed"
         srv.EditPlayer(sched, a)
         Assert.Equal("changed", Player("player-a").Description)
-        Assert.Equal("changed", Queued(Of tPlayer).Single(Function(n) n.Action = EventAction.Changed).Player.Description)
+        Assert.Equal("changed", fx.Drain(observer).OfType(Of tPlayer).Single(Function(n) n.Action = EventAction.Changed).Player.Description)
 
         srv.UpdatePlaylistInfo(id, a, "lobby", "a.jpg", "1", 0, "night", Date.Today)
-        Assert.Equal("lobby", Queued(Of tPlayerPlaylistInfo).Single.CurrentPlaylistName)
+        Assert.Equal("lobby", fx.Drain(observer).OfType(Of tPlayerPlaylistInfo).Single.CurrentPlaylistName)
 
         ' Capacity counts the connected players without "/" in their names, other than the new one.
         Try
@@ -147,7 +142,7 @@ Public Class ServerJobsTests
         Assert.Null(Player("player-a"))
         Assert.DoesNotContain(srv.GroupPlayers(sched).Cast(Of Server.GroupPlayer), Function(gp) gp.Player = "player-a")
         Assert.DoesNotContain(srv.Assignments(sched).Cast(Of Server.Assignment), Function(x) x.Player = "player-a")
-        Assert.Equal("player-a", Queued(Of tPlayer).Single(Function(n) n.Action = EventAction.Deleted).Player.Name)
+        Assert.Equal("player-a", fx.Drain(observer).OfType(Of tPlayer).Single(Function(n) n.Action = EventAction.Deleted).Player.Name)
         srv.Disconnect(id)
     End Sub
 
@@ -158,14 +153,14 @@ Public Class ServerJobsTests
         Next
         srv.AddGroup(sched, New Server.Group With {.Name = "group-g", .Description = "first"})
         Dim g As Server.Group = Group("group-g")
-        Assert.Equal(g.DBID, Queued(Of tGroup).Single(Function(n) n.Action = EventAction.Added).Group.DBID)
+        Assert.Equal(g.DBID, fx.Drain(observer).OfType(Of tGroup).Single(Function(n) n.Action = EventAction.Added).Group.DBID)
         g.Description = "changed"
         srv.EditGroup(sched, g)
         Assert.Equal("changed", Group("group-g").Description)
-        Assert.Equal("changed", Queued(Of tGroup).Single(Function(n) n.Action = EventAction.Changed).Group.Description)
+        Assert.Equal("changed", fx.Drain(observer).OfType(Of tGroup).Single(Function(n) n.Action = EventAction.Changed).Group.Description)
 
         srv.AddGroupPlayer(sched, New Server.GroupPlayer With {.Group = "group-g", .Player = "member-1"})
-        Assert.Equal("member-1", Queued(Of tGroupPlayer).Single(Function(n) n.Action = EventAction.Added).GroupPlayer.Player)
+        Assert.Equal("member-1", fx.Drain(observer).OfType(Of tGroupPlayer).Single(Function(n) n.Action = EventAction.Added).GroupPlayer.Player)
         Assert.Throws(Of Exception)(Sub() srv.AddGroupPlayer(sched, New Server.GroupPlayer With {.Group = "group-g", .Player = "member-1"}))
         Dim members As Func(Of List(Of Server.GroupPlayer)) = Function() srv.GroupPlayers(sched, g.DBID).Cast(Of Server.GroupPlayer).OrderBy(Function(gp) gp.Player).ToList
         Dim first As Double = members()(0).DBID
@@ -176,7 +171,7 @@ Public Class ServerJobsTests
         Assert.Equal(first, members()(0).DBID)
         srv.SaveGroupPlayers(sched, g, New Collection From {"member-2", "member-3"})
         Assert.Equal({"member-2", "member-3"}, members().Select(Function(gp) gp.Player))
-        Dim notes As List(Of tGroupPlayer) = Queued(Of tGroupPlayer)()
+        Dim notes As List(Of tGroupPlayer) = fx.Drain(observer).OfType(Of tGroupPlayer).ToList
         Assert.Equal({"member-2", "member-3"}, notes.Where(Function(n) n.Action = EventAction.Added).Select(Function(n) n.GroupPlayer.Player))
         Assert.Equal({"member-1"}, notes.Where(Function(n) n.Action = EventAction.Deleted).Select(Function(n) n.GroupPlayer.Player))
 
@@ -189,7 +184,7 @@ Public Class ServerJobsTests
         Assert.Null(Group("group-g"))
         Assert.DoesNotContain(srv.GroupPlayers(sched).Cast(Of Server.GroupPlayer), Function(gp) gp.Group = "group-g")
         Assert.DoesNotContain(srv.Assignments(sched).Cast(Of Server.Assignment), Function(x) x.Group = "group-g")
-        Assert.Equal("group-g", Queued(Of tGroup).Single(Function(n) n.Action = EventAction.Deleted).Group.Name)
+        Assert.Equal("group-g", fx.Drain(observer).OfType(Of tGroup).Single(Function(n) n.Action = EventAction.Deleted).Group.Name)
     End Sub
 
     <Fact>
@@ -201,11 +196,11 @@ Public Class ServerJobsTests
 
         srv.AddPlaylist(sched, New Server.Playlist With {.Name = "playlist-p", .Description = "", .AdvanceTime = 5})
         Dim p As Server.Playlist = Playlist("playlist-p")
-        Assert.Equal(p.DBID, Queued(Of tPlaylist).Single(Function(n) n.Action = EventAction.Added).Playlist.DBID)
+        Assert.Equal(p.DBID, fx.Drain(observer).OfType(Of tPlaylist).Single(Function(n) n.Action = EventAction.Added).Playlist.DBID)
         p.AdvanceTime = 7
         srv.EditPlaylist(sched, p)
         Assert.Equal(7.0, Playlist("playlist-p").AdvanceTime)
-        Assert.Equal(7.0, Queued(Of tPlaylist).Single(Function(n) n.Action = EventAction.Changed).Playlist.AdvanceTime)
+        Assert.Equal(7.0, fx.Drain(observer).OfType(Of tPlaylist).Single(Function(n) n.Action = EventAction.Changed).Playlist.AdvanceTime)
 
         ' Items are saved by position; only those whose file or folder exists count as found.
         Dim expires As New Date(2030, 12, 31)
@@ -217,13 +212,13 @@ Public Class ServerJobsTests
         Assert.Equal({"file", "folder", "missing"}, items(False).Select(Function(i) i.Description))
         Assert.Equal({"file", "folder"}, items(True).Select(Function(i) i.Description))
         Assert.Equal(expires, items(False)(0).Expiration)
-        Assert.Equal(3, Queued(Of tPlaylistItem).Where(Function(n) n.Action = EventAction.Added).Count)
+        Assert.Equal(3, fx.Drain(observer).OfType(Of tPlaylistItem).Where(Function(n) n.Action = EventAction.Added).Count)
 
         Dim kept As Double = items(False)(0).DBID
         srv.SavePlaylistItems(sched, p, New Collection From {New Server.PlaylistItem With {.Sequence = 1, .Filename = file, .Folder = "", .Description = "renamed", .Expiration = expires}})
         Assert.Equal({kept}, items(False).Select(Function(i) i.DBID))
         Assert.Equal("renamed", items(False)(0).Description)
-        Dim notes As List(Of tPlaylistItem) = Queued(Of tPlaylistItem)()
+        Dim notes As List(Of tPlaylistItem) = fx.Drain(observer).OfType(Of tPlaylistItem).ToList
         Assert.Equal({"Changed", "Deleted", "Deleted"}, notes.Select(Function(n) n.Action.ToString))
 
         ' Deleting a playlist takes its items and the assignments that show it along.
@@ -232,7 +227,7 @@ Public Class ServerJobsTests
         Assert.Null(Playlist("playlist-p"))
         Assert.Empty(items(False))
         Assert.DoesNotContain(srv.Assignments(sched).Cast(Of Server.Assignment), Function(x) x.Playlist = "playlist-p")
-        Assert.Equal("playlist-p", Queued(Of tPlaylist).Single(Function(n) n.Action = EventAction.Deleted).Playlist.Name)
+        Assert.Equal("playlist-p", fx.Drain(observer).OfType(Of tPlaylist).Single(Function(n) n.Action = EventAction.Deleted).Playlist.Name)
         Directory.Delete(dir, True)
     End Sub
 
@@ -247,7 +242,7 @@ Public Class ServerJobsTests
 
         ' The new assignment's ID is found again by all its fields (#date# literals, Yes/No as -1).
         srv.AddAssignment(sched, NewAssignment(2, Date.Today.AddDays(30), group:="group-as", playlist:="playlist-as"))
-        Dim added As Server.Assignment = Queued(Of tAssignment).Single(Function(n) n.Action = EventAction.Added).Assignment
+        Dim added As Server.Assignment = fx.Drain(observer).OfType(Of tAssignment).Single(Function(n) n.Action = EventAction.Added).Assignment
         Dim a As Server.Assignment = srv.Assignments(sched, gid).Cast(Of Server.Assignment).Single
         Assert.True(a.DBID > 0)
         Assert.Equal(a.DBID, added.DBID)
@@ -259,7 +254,7 @@ Public Class ServerJobsTests
         a.Priority = 3
         srv.EditAssignment(sched, a)
         Assert.Equal(3.0, srv.Assignments(sched).Cast(Of Server.Assignment).Single(Function(x) x.DBID = a.DBID).Priority)
-        Assert.Equal(3.0, Queued(Of tAssignment).Single(Function(n) n.Action = EventAction.Changed).Assignment.Priority)
+        Assert.Equal(3.0, fx.Drain(observer).OfType(Of tAssignment).Single(Function(n) n.Action = EventAction.Changed).Assignment.Priority)
 
         ' Saving a group's list leaves unchanged ones alone, adds the new and deletes the missing.
         Dim b As Server.Assignment = NewAssignment(2, Date.Today.AddDays(60), group:="group-as", playlist:="playlist-as")
@@ -267,12 +262,12 @@ Public Class ServerJobsTests
         Dim saved As List(Of Server.Assignment) = srv.Assignments(sched, gid).Cast(Of Server.Assignment).OrderBy(Function(x) x.DBID).ToList
         Assert.Equal(a.DBID, saved(0).DBID)
         Assert.Equal(Date.Today.AddDays(60), saved(1).DateTo)
-        Assert.Equal({"Added"}, Queued(Of tAssignment).Select(Function(n) n.Action.ToString))
+        Assert.Equal({"Added"}, fx.Drain(observer).OfType(Of tAssignment).Select(Function(n) n.Action.ToString))
         srv.SaveAssignments(sched, gid, 0, New Collection From {saved(1)})
         Assert.Equal({saved(1).DBID}, srv.Assignments(sched, gid).Cast(Of Server.Assignment).Select(Function(x) x.DBID))
         srv.DeleteAssignment(sched, saved(1))
         Assert.Empty(srv.Assignments(sched, gid))
-        Assert.Equal({"Deleted", "Deleted"}, Queued(Of tAssignment).Select(Function(n) n.Action.ToString))
+        Assert.Equal({"Deleted", "Deleted"}, fx.Drain(observer).OfType(Of tAssignment).Select(Function(n) n.Action.ToString))
 
         ' The daily archive pass: "Archive Action" 2 moves assignments past "Archive Value" days to
         ' tblArchivedAssignments, 1 deletes them; archived rows past "Archive Permanent Delete" go.

@@ -23,23 +23,6 @@ Public Class ServerMoreJobTests
         Return Srv().Connect("*", name, app IsNot Nothing, app, "", New Hashtable)
     End Function
 
-    ''' <summary>Polls until the condition holds, at most timeoutSeconds.</summary>
-    Private Shared Function WaitFor(condition As Func(Of Boolean), timeoutSeconds As Integer) As Boolean
-        Dim until As Date = Now.AddSeconds(timeoutSeconds)
-        While Not condition()
-            If Now > until Then Return False
-            Threading.Thread.Sleep(200)
-        End While
-        Return True
-    End Function
-
-    ''' <summary>The queued notifications of a passive client, gathered over several calls.</summary>
-    Private Function Drain(conn As Guid, into As List(Of Object)) As List(Of Object)
-        Dim got As ArrayList = Srv().GetNotifications(conn)
-        If got IsNot Nothing Then into.AddRange(got.ToArray)
-        Return into
-    End Function
-
     ''' <summary>Saves a setting as the server itself and gives back its old value.</summary>
     Private Function SetSetting(name As String, value As String) As String
         Dim old As String = fx.Client().GetSetting(ModServer._SystemGuid, name)
@@ -81,7 +64,7 @@ Public Class ServerMoreJobTests
         Srv().UpdateThumbnail(conn, p, thumb)
         Dim saved As Byte() = File.ReadAllBytes(ThumbnailFile(name))
         Assert.Equal(New Byte() {&HFF, &HD8, &HFF}, saved.Take(3).ToArray)
-        Dim sent = Drain(sched, New List(Of Object)).OfType(Of Notifications.tPlayerThumbnail).Single(Function(n) n.Player.Name = name)
+        Dim sent = fx.Drain(sched).OfType(Of Notifications.tPlayerThumbnail).Single(Function(n) n.Player.Name = name)
         Assert.Equal(thumb, sent.Thumbnail)
         Assert.True(Srv().ThumbnailNeeded(conn))
         Assert.False(Srv().ThumbnailNeeded(Guid.NewGuid))
@@ -107,14 +90,14 @@ Public Class ServerMoreJobTests
                 Dim file As String = ThumbnailFile(name & "_a")
                 Dim remote As String = "/thumbs/" & name & "_a.jpg"
                 Srv().UpdateThumbnail(conn, p, SerializedBitmap())
-                Assert.True(WaitFor(Function() ftp.Stored.ContainsKey(remote), 10), "no upload")
+                WaitFor(Function() ftp.Stored.ContainsKey(remote), 10)
                 Assert.Equal(IO.File.ReadAllBytes(file), ftp.Stored(remote))
                 IO.File.SetLastWriteTime(file, Now.AddMinutes(-5))
-                Assert.True(WaitFor(Function() ftp.Deleted.Contains(remote), 40), "no remote delete")
+                WaitFor(Function() ftp.Deleted.Contains(remote), 40)
                 Assert.False(IO.File.Exists(file))
                 ' A changed player's thumbnail is deleted from the FTP site too.
                 fx.Client().EditPlayer(ModServer._SystemGuid, p)
-                Assert.True(WaitFor(Function() ftp.Deleted.Where(Function(d) d = remote).Count = 2, 10), "no remote delete on change")
+                WaitFor(Function() ftp.Deleted.Where(Function(d) d = remote).Count = 2, 10)
                 Srv().Disconnect(conn)
             Finally
                 For Each kv In olds
@@ -145,7 +128,7 @@ Public Class ServerMoreJobTests
         pass.Start()
         Try
             ' The pass paces its deletes over some 20 minutes; the old row goes with the first one.
-            Assert.True(WaitFor(Function() items().Count = 1, 15))
+            WaitFor(Function() items().Count = 1, 15)
             Assert.Equal("new.jpg", items()(0))
         Finally
             pass.Abort()
@@ -170,7 +153,7 @@ Public Class ServerMoreJobTests
                 Srv().AddMail(ModServer._SystemGuid, text)
                 ' Other alerts may go out first; quoted-printable lines end in "=".
                 Dim mine = Function() sink.Messages.FirstOrDefault(Function(m) m.Replace("=" & vbCrLf, "").Contains(text))
-                Assert.True(WaitFor(Function() mine() IsNot Nothing, 30), "no mail")
+                WaitFor(Function() mine() IsNot Nothing, 30)
                 Assert.Contains("admin@example.com", mine())
             Finally
                 For Each kv In olds
@@ -206,10 +189,13 @@ Public Class ServerMoreJobTests
         clock.Start()
 
         Dim expected As String() = {"Reboot", "Shutdown", "Logoff", "Restart", "StartViewer", "StopViewer", "Exit", "SynchronizeNow", "PutFile a.txt 3", "SetSystemTime"}
-        Assert.True(WaitFor(Function() expected.All(Function(c) app.Calls.Contains(c)), 10), String.Join(",", app.Calls))
+        WaitFor(Function() expected.All(Function(c) app.Calls.Contains(c)), 10)
         Dim queued As New List(Of Object)
         Dim types As String() = {"tRebootPlayer", "tShutdownPlayer", "tLogoffPlayer", "tRestartPlayer", "tStartViewer", "tStopViewer", "tExitPlayer", "tSynchronizeFolder", "tPutFile", "tSetSystemTime"}
-        Assert.True(WaitFor(Function() types.All(Function(t) Drain(passive, queued).Any(Function(n) n.GetType.Name = t)), 10))
+        WaitFor(Function()
+                    queued.AddRange(fx.Drain(passive))
+                    Return types.All(Function(t) queued.Any(Function(n) n.GetType.Name = t))
+                End Function, 10)
         Assert.Equal(New Byte() {1, 2, 3}, queued.OfType(Of Notifications.tPutFile).Single.File)
         s.Disconnect(active)
         s.Disconnect(passive)
@@ -227,7 +213,7 @@ Public Class ServerMoreJobTests
         Dim player As Guid = ConnectPlayer(playerName)
         Srv().LogPlayerMessage(player, EventLogEntryType.Warning, playerName, "disk full")
 
-        Dim queued As List(Of Object) = Drain(sched, New List(Of Object))
+        Dim queued As List(Of Object) = fx.Drain(sched)
         Dim logged As Notifications.tLogServerMessage = queued.OfType(Of Notifications.tLogServerMessage).Single(Function(n) n.Message.Contains(nobody))
         Assert.Equal(EventLogEntryType.Error, logged.EventType)
         Dim fromPlayer As Notifications.tLogPlayerMessage = queued.OfType(Of Notifications.tLogPlayerMessage).Single(Function(n) n.Player = playerName)
@@ -265,80 +251,42 @@ Public Class ServerMoreJobTests
         End Try
     End Sub
 
-    ''' <summary>An active player's callback object: it records what the server calls.</summary>
+    ''' <summary>An active player's callback object, on the player's own base: it records what the server calls.</summary>
     Public Class FakePlayer
-        Inherits MarshalByRefObject
-        Implements IPlayerApplication
+        Inherits PlayerApplication
 
         Public ReadOnly Calls As New Concurrent.ConcurrentBag(Of String)
 
-        Public Overrides Function InitializeLifetimeService() As Object
-            Return Nothing
-        End Function
-
-        Public ReadOnly Property PlayerName As String Implements IPlayerApplication.PlayerName
-            Get
-                Return "fake"
-            End Get
-        End Property
-        Public Sub SetSystemTime(value As Date) Implements IPlayerApplication.SetSystemTime
+        Public Overrides Sub SetSystemTime(value As Date)
             Calls.Add("SetSystemTime")
         End Sub
-        Public Sub PutFile(name As String, file() As Byte) Implements IPlayerApplication.PutFile
+        Public Overrides Sub PutFile(name As String, file() As Byte)
             Calls.Add("PutFile " & name & " " & file.Length)
         End Sub
-        Public Sub Reboot() Implements IPlayerApplication.Reboot
+        Public Overrides Sub Reboot()
             Calls.Add("Reboot")
         End Sub
-        Public Sub Shutdown() Implements IPlayerApplication.Shutdown
+        Public Overrides Sub Shutdown()
             Calls.Add("Shutdown")
         End Sub
-        Public Sub Logoff() Implements IPlayerApplication.Logoff
+        Public Overrides Sub Logoff()
             Calls.Add("Logoff")
         End Sub
-        Public Sub Restart() Implements IPlayerApplication.Restart
+        Public Overrides Sub Restart()
             Calls.Add("Restart")
         End Sub
-        Public Sub StartViewer() Implements IPlayerApplication.StartViewer
+        Public Overrides Sub StartViewer()
             Calls.Add("StartViewer")
         End Sub
-        Public Sub StopViewer() Implements IPlayerApplication.StopViewer
+        Public Overrides Sub StopViewer()
             Calls.Add("StopViewer")
         End Sub
-        Public Sub [Exit]() Implements IPlayerApplication.Exit
+        Public Overrides Sub [Exit]()
             Calls.Add("Exit")
         End Sub
-        Public Sub SynchronizeNow() Implements IPlayerApplication.SynchronizeNow
+        Public Overrides Sub SynchronizeNow()
             Calls.Add("SynchronizeNow")
         End Sub
-        Public Sub ServerSetting(name As String, value As Object) Implements IPlayerApplication.ServerSetting : End Sub
-        Public Sub TickerTextChanged(tickerid As Double, text As String) Implements IPlayerApplication.TickerTextChanged : End Sub
-        Public Sub PlayerAdded(value As IServer.Player) Implements IPlayerApplication.PlayerAdded : End Sub
-        Public Sub PlayerChanged(value As IServer.Player) Implements IPlayerApplication.PlayerChanged : End Sub
-        Public Sub PlayerDeleted(value As IServer.Player) Implements IPlayerApplication.PlayerDeleted : End Sub
-        Public Sub GroupAdded(value As IServer.Group) Implements IPlayerApplication.GroupAdded : End Sub
-        Public Sub GroupChanged(value As IServer.Group) Implements IPlayerApplication.GroupChanged : End Sub
-        Public Sub GroupDeleted(value As IServer.Group) Implements IPlayerApplication.GroupDeleted : End Sub
-        Public Sub GroupPlayerAdded(value As IServer.GroupPlayer) Implements IPlayerApplication.GroupPlayerAdded : End Sub
-        Public Sub GroupPlayerDeleted(value As IServer.GroupPlayer) Implements IPlayerApplication.GroupPlayerDeleted : End Sub
-        Public Sub PlaylistAdded(value As IServer.Playlist) Implements IPlayerApplication.PlaylistAdded : End Sub
-        Public Sub PlaylistChanged(value As IServer.Playlist) Implements IPlayerApplication.PlaylistChanged : End Sub
-        Public Sub PlaylistDeleted(value As IServer.Playlist) Implements IPlayerApplication.PlaylistDeleted : End Sub
-        Public Sub PlaylistItemAdded(value As IServer.PlayListItem) Implements IPlayerApplication.PlaylistItemAdded : End Sub
-        Public Sub PlaylistItemChanged(value As IServer.PlayListItem) Implements IPlayerApplication.PlaylistItemChanged : End Sub
-        Public Sub PlaylistItemDeleted(value As IServer.PlayListItem) Implements IPlayerApplication.PlaylistItemDeleted : End Sub
-        Public Sub TickerAdded(value As IServer.Ticker) Implements IPlayerApplication.TickerAdded : End Sub
-        Public Sub TickerChanged(value As IServer.Ticker) Implements IPlayerApplication.TickerChanged : End Sub
-        Public Sub TickerDeleted(value As IServer.Ticker) Implements IPlayerApplication.TickerDeleted : End Sub
-        Public Sub TextMessageAdded(value As IServer.TextMessage) Implements IPlayerApplication.TextMessageAdded : End Sub
-        Public Sub TextMessageChanged(value As IServer.TextMessage) Implements IPlayerApplication.TextMessageChanged : End Sub
-        Public Sub TextMessageDeleted(value As IServer.TextMessage) Implements IPlayerApplication.TextMessageDeleted : End Sub
-        Public Sub TextMessageAssignmentAdded(value As IServer.TextMessageAssignment) Implements IPlayerApplication.TextMessageAssignmentAdded : End Sub
-        Public Sub TextMessageAssignmentChanged(value As IServer.TextMessageAssignment) Implements IPlayerApplication.TextMessageAssignmentChanged : End Sub
-        Public Sub TextMessageAssignmentDeleted(value As IServer.TextMessageAssignment) Implements IPlayerApplication.TextMessageAssignmentDeleted : End Sub
-        Public Sub AssignmentAdded(value As IServer.Assignment) Implements IPlayerApplication.AssignmentAdded : End Sub
-        Public Sub AssignmentChanged(value As IServer.Assignment) Implements IPlayerApplication.AssignmentChanged : End Sub
-        Public Sub AssignmentDeleted(value As IServer.Assignment) Implements IPlayerApplication.AssignmentDeleted : End Sub
     End Class
 
     ''' <summary>A line-protocol server on 127.0.0.1: Serve answers one client connection at a time.</summary>

@@ -57,16 +57,4 @@ Public Class ServerStartTests
             p.WaitForExit()
         End Try
     End Sub
-
-    <Fact>
-    Public Sub PlayerConnect_ChecksAuthenticationString()
-        Dim srv As IServer = fx.Client()
-        srv.SaveSetting(ModServer._SystemGuid, "Authentication string player", "secret")
-        Dim id As Guid = srv.Connect("*", "player-auth", False, CType(Nothing, IPlayerApplication), "secret", New Hashtable)
-        Assert.NotEqual(Guid.Empty, id)
-        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() srv.Connect("*", "player-auth2", False, CType(Nothing, IPlayerApplication), "wrong", New Hashtable))
-        Assert.Equal("Invalid authentication string.", ex.Message)
-        srv.Disconnect(id)
-        srv.SaveSetting(ModServer._SystemGuid, "Authentication string player", "")
-    End Sub
 End Class

@@ -24,7 +24,7 @@ Public Class SettingsTests
             srv.GetNotifications(sched)
             srv.SaveSetting(sched, "settings-test", "one")
             Assert.Equal("one", srv.GetSetting(sched, "settings-test"))
-            Dim sent As Notifications.tServerSettingEvent = TestData.Notes(Of Notifications.tServerSettingEvent)(srv, sched).Single
+            Dim sent As Notifications.tServerSettingEvent = fx.Drain(sched).OfType(Of Notifications.tServerSettingEvent).Single
             Assert.Equal({"settings-test", "one"}, {sent.Name, CStr(sent.Value)})
 
             TestData.Execute(Path.Combine(fx.Folder, "database.mdb"), "UPDATE TblSettings SET [Value]=? WHERE Name=?", "two", "settings-test")

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Helpers of the server job tests: direct access to an .mdb file (an SQLite file under the Jet
-''' stand-in) for rows the server has no call for, and the notifications queued for a client.
+''' Helpers of the tests: direct access to an .mdb file (an SQLite file under the Jet stand-in) for
+''' rows the server has no call for, and waiting for what a program does on its own threads.
 ''' </summary>
 Public Module TestData
 
@@ -25,11 +25,13 @@ Public Module TestData
         End Using
     End Function
 
-    ''' <summary>The notifications of one kind queued for a passive client (log messages and the rest dropped).</summary>
-    Public Function Notes(Of T)(srv As ValneRio.IPoint.IServer, id As Guid) As List(Of T)
-        Dim all As ArrayList = srv.GetNotifications(id)
-        If all Is Nothing Then Return New List(Of T)
-        Return all.OfType(Of T).ToList
-    End Function
+    ''' <summary>Waits until the condition holds; the test fails when it does not in time.</summary>
+    Public Sub WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15)
+        Dim until As Date = Now.AddSeconds(seconds)
+        Do Until condition()
+            Assert.True(Now < until, "timed out")
+            Thread.Sleep(100)
+        Loop
+    End Sub
 
 End Module

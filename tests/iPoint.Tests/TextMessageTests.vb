@@ -26,7 +26,7 @@ Public Class TextMessageTests
             Assert.Equal({"textmessage-drill", "textmessage-lunch"}, messages.Select(Function(m) m.Title).ToArray)
             Dim drill As Server.TextMessage = messages(0)
             Assert.Equal({"At two." & vbCrLf & "By the stairs.", CStr(sendAt), "30", "True", "False"}, {drill.Message, CStr(drill.SendAt), CStr(drill.AutoClose), CStr(drill.RequestAcknowledgement), CStr(drill.UserClose)})
-            Assert.Equal(messages.Select(Function(m) m.DBID).ToArray, TestData.Notes(Of Notifications.tTextMessage)(srv, sched).Select(Function(n) n.TextMessage.DBID).ToArray)
+            Assert.Equal(messages.Select(Function(m) m.DBID).ToArray, fx.Drain(sched).OfType(Of Notifications.tTextMessage).Select(Function(n) n.TextMessage.DBID).ToArray)
 
             drill.Title = "textmessage-drill today"
             srv.EditTextMessage(sched, drill)
@@ -36,7 +36,7 @@ Public Class TextMessageTests
             srv.AddTextMessageAssignment(sched, New Server.TextMessageAssignment With {.TextMessageID = drill.DBID, .Player = "textmessage-player", .Arrived = arrived})
             Dim ta As Server.TextMessageAssignment = srv.TextMessageAssignments(sched).Cast(Of Server.TextMessageAssignment).Single(Function(a) a.TextMessageID = drill.DBID)
             Assert.Equal({"textmessage-player", CStr(arrived)}, {ta.Player, CStr(ta.Arrived)})
-            Assert.Equal(ta.DBID, TestData.Notes(Of Notifications.tTextMessageAssignment)(srv, sched).Single.TextMessageAssignment.DBID)
+            Assert.Equal(ta.DBID, fx.Drain(sched).OfType(Of Notifications.tTextMessageAssignment).Single.TextMessageAssignment.DBID)
             ta.Displayed = arrived.AddSeconds(1)
             srv.EditTextMessageAssignment(sched, ta)
             Assert.Equal(ta.Displayed, srv.TextMessageAssignments(sched).Cast(Of Server.TextMessageAssignment).Single(Function(a) a.DBID = ta.DBID).Displayed)

@@ -37,7 +37,7 @@ Public Class TickerTests
             srv.DeleteTicker(sched, gone)
             Assert.DoesNotContain(CType(srv, Server).Tickers(sched).Cast(Of Server.Ticker), Function(t) t.DBID = goneId)
             Assert.DoesNotContain(srv.Assignments(sched).Cast(Of Server.Assignment), Function(a) a.DBID = assignmentId)
-            Dim deleted As Notifications.tTicker = TestData.Notes(Of Notifications.tTicker)(srv, sched).Single
+            Dim deleted As Notifications.tTicker = fx.Drain(sched).OfType(Of Notifications.tTicker).Single
             Assert.Equal({Notifications.EventAction.Deleted, CDbl(goneId)}, {deleted.Action, deleted.Ticker.DBID})
             Assert.Equal("Time: ={VAR NOW HH:mm} Welcome", srv.TickerText(player, fixedId))
             Assert.Equal("Rain at noon +++ Trains on time", srv.TickerText(player, dbId))
@@ -47,7 +47,7 @@ Public Class TickerTests
             Dim sent As New List(Of Notifications.tTickerTextChanged)
             For i As Integer = 1 To 50
                 Threading.Thread.Sleep(200)
-                sent.AddRange(TestData.Notes(Of Notifications.tTickerTextChanged)(srv, player))
+                sent.AddRange(fx.Drain(player).OfType(Of Notifications.tTickerTextChanged))
                 If sent.Count > 0 Then Exit For
             Next
             Dim expected As String = "Rain at noon +++ Trains on time +++ Sun tomorrow"

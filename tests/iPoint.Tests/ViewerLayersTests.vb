@@ -3,12 +3,16 @@
 ''' started by the tray menu and ended by its Exit as in ViewerTests; each assignment reaches the
 ''' running player as the server sends it (Hoster).
 ''' </summary>
-<Collection("viewer")>
+<Collection("server")>
 Public Class ViewerLayersTests
     Implements IDisposable
 
-    Private ReadOnly Viewer As New ViewerTests
+    Private ReadOnly Viewer As ViewerTests
     Private ReadOnly Host As New Hoster
+
+    Public Sub New(fixture As ServerFixture)
+        Viewer = New ViewerTests(fixture)
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Viewer.Dispose()
@@ -21,7 +25,7 @@ Public Class ViewerLayersTests
     ''' </summary>
     <Fact>
     Public Sub TVAssignment_OpensFrmTV_OnItsChannel()
-        ViewerTests.Connect()
+        Viewer.Connect()
         myPlayer.Player.TVInput = Server.TVInput.Cable
         Viewer.StartViewer()
         ViewerTests.WaitForStarted()
@@ -29,11 +33,11 @@ Public Class ViewerLayersTests
         asg.TVMode = Server.TVMode.Manual : asg.TVLeft = 10 : asg.TVTop = 20 : asg.TVWidth = 320 : asg.TVHeight = 240 : asg.TVChannel = 12
         Host.AssignmentAdded(asg)
         Dim tv As frmTV = myViewer._pptv
-        ViewerTests.WaitFor(Function() tv.Visible AndAlso tv.Ready, 10)
+        WaitFor(Function() tv.Visible AndAlso tv.Ready, 10)
         Assert.Equal(New Rectangle(myViewer.Left + 10, myViewer.Top + 20, 320, 240), tv.Bounds)
         Assert.Equal({12, 0, -4000}, {tv.Channel, tv.Pptv1.ltmmCapture.TVTuner.InputType, tv.Pptv1.ltmmCapture.Volume})
         Host.AssignmentDeleted(asg)
-        ViewerTests.WaitFor(Function() Not tv.Visible AndAlso tv.Pptv1.ltmmCapture.TVTuner Is Nothing, 5)
+        WaitFor(Function() Not tv.Visible AndAlso tv.Pptv1.ltmmCapture.TVTuner Is Nothing, 5)
     End Sub
 
     ''' <summary>
@@ -43,18 +47,18 @@ Public Class ViewerLayersTests
     ''' </summary>
     <Fact>
     Public Sub StreamingAssignment_OpensFrmMMS_AndFollowsItsChannel()
-        ViewerTests.Connect()
+        Viewer.Connect()
         Viewer.StartViewer()
         ViewerTests.WaitForStarted()
         Host.AssignmentAdded(Streaming("mms://127.0.0.1/news"))
         Dim mms As frmMMS = myViewer._ppmms
-        ViewerTests.WaitFor(Function() mms.Visible AndAlso mms.wmStream.playState = 3, 10)
+        WaitFor(Function() mms.Visible AndAlso mms.wmStream.playState = 3, 10)
         Assert.Equal(New Rectangle(ScreenXmin, ScreenYmin, ScreenXmax, ScreenYmax), mms.Bounds)
         Assert.Equal({"mms://127.0.0.1/news", "True"}, {mms.wmStream.URL, CStr(mms.wmStream.settings.mute)})
         Host.AssignmentChanged(Streaming("mms://127.0.0.1/sport"))
-        ViewerTests.WaitFor(Function() mms.wmStream.URL = "mms://127.0.0.1/sport" AndAlso mms.wmStream.playState = 3, 5)
+        WaitFor(Function() mms.wmStream.URL = "mms://127.0.0.1/sport" AndAlso mms.wmStream.playState = 3, 5)
         Host.AssignmentDeleted(Streaming("mms://127.0.0.1/sport"))
-        ViewerTests.WaitFor(Function() Not mms.Visible AndAlso mms.wmStream.playState = 1, 5)
+        WaitFor(Function() Not mms.Visible AndAlso mms.wmStream.playState = 1, 5)
     End Sub
 
     ''' <summary>
@@ -65,18 +69,18 @@ Public Class ViewerLayersTests
     ''' </summary>
     <Fact>
     Public Sub TickerAssignment_HandsItsTextToClsTicker()
-        ViewerTests.Connect()
+        Viewer.Connect()
         myLocalDatabase.Tickers = New Collection From {New Server.Ticker With {.DBID = 7, .Name = "news", .Mode = Server.TickerDisplayMode.FixedText, .Text = "Welcome"}}
-        Dim srv As New TickerServer
+        Dim srv As New TickerServer(_server)
         _server = CType(srv.GetTransparentProxy(), Server)
         Viewer.StartViewer()
         ViewerTests.WaitForStarted()
         Dim asg As Server.Assignment = Assignment(4, 300)
         asg.Ticker = "news"
         Host.AssignmentAdded(asg)
-        ViewerTests.WaitFor(Function() myViewer._ppTicker IsNot Nothing AndAlso myViewer._ppTicker.TickerText = "Welcome", 10)
+        WaitFor(Function() myViewer._ppTicker IsNot Nothing AndAlso myViewer._ppTicker.TickerText = "Welcome", 10)
         srv.Text = "Rain at noon"
-        ViewerTests.WaitFor(Function() myViewer._ppTicker.TickerText = "Rain at noon", 5)
+        WaitFor(Function() myViewer._ppTicker.TickerText = "Rain at noon", 5)
         srv.Text = "Sun tomorrow"
         Host.Notifications(New ArrayList From {New Notifications.tTickerTextChanged With {.ID = 7, .text = "Sun tomorrow"}})
         Assert.Equal("Sun tomorrow", myViewer._ppTicker.TickerText)
@@ -100,21 +104,23 @@ Public Class ViewerLayersTests
     End Function
 
     ''' <summary>
-    ''' The server as the player reaches it: TickerText answers with Text, every other call fails
-    ''' as with a server out of reach.
+    ''' The server as the player reaches it: TickerText answers with Text, every other call goes
+    ''' on to the fixture's Server.
     ''' </summary>
     Private Class TickerServer
         Inherits Runtime.Remoting.Proxies.RealProxy
         Public Text As String
+        Private ReadOnly Real As Server
 
-        Public Sub New()
+        Public Sub New(real As Server)
             MyBase.New(GetType(Server))
+            Me.Real = real
         End Sub
 
         Public Overrides Function Invoke(msg As Runtime.Remoting.Messaging.IMessage) As Runtime.Remoting.Messaging.IMessage
             Dim m As Runtime.Remoting.Messaging.IMethodCallMessage = CType(msg, Runtime.Remoting.Messaging.IMethodCallMessage)
             If m.MethodName = "TickerText" Then Return New Runtime.Remoting.Messaging.ReturnMessage(Text, Nothing, 0, m.LogicalCallContext, m)
-            Return New Runtime.Remoting.Messaging.ReturnMessage(New SocketException(10061), m)
+            Return RemotingServices.ExecuteMessage(Real, m)
         End Function
     End Class
 End Class

@@ -2,12 +2,16 @@
 ''' Presentations in the viewer, run in this process as ViewerTests runs it. The PowerPoint
 ''' stand-in reads a presentation file as one line a slide, the line giving the slide's seconds.
 ''' </summary>
-<Collection("viewer")>
+<Collection("server")>
 Public Class ViewerPowerPointTests
     Implements IDisposable
 
     Private Shared ReadOnly Root As String = ViewerTests.Root
-    Private ReadOnly Viewer As New ViewerTests
+    Private ReadOnly Viewer As ViewerTests
+
+    Public Sub New(fixture As ServerFixture)
+        Viewer = New ViewerTests(fixture)
+    End Sub
 
     ''' <summary>The tray menu's Exit; preloading back to its default.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -23,12 +27,12 @@ Public Class ViewerPowerPointTests
     <Fact>
     Public Sub Presentations_PlayTheirSlides_AndMoveOnAtTheirEnd()
         Dim a As String = Presentation("a.ppt", 1, 1), b As String = Presentation("b.ppt", 1)
-        ViewerTests.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a, b))
+        Viewer.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a, b))
         myPlayer.Player.PowerPointObjectResize = True
         Viewer.StartViewer()
-        ViewerTests.WaitFor(Function() Position(a) = 2, 30)
-        ViewerTests.WaitFor(Function() Position(b) = 1, 3)
-        ViewerTests.WaitFor(Function() Position(a) = 1, 3)
+        WaitFor(Function() Position(a) = 2, 30)
+        WaitFor(Function() Position(b) = 1, 3)
+        WaitFor(Function() Position(a) = 1, 3)
         Dim pres As Microsoft.Office.Interop.PowerPoint.Presentation = RunningShow(a).Presentation
         Assert.Equal(2, myViewer.myPowerPoint.Presentations.Count)
         Assert.Equal(a, pres.Tags.Value(1))
@@ -36,21 +40,23 @@ Public Class ViewerPowerPointTests
     End Sub
 
     ''' <summary>
-    ''' Without preloading, the playlist's one presentation loops; an item added to the playlist
-    ''' ends the show at the end of its round, and the playlist starts again with both.
+    ''' Without preloading, the playlist's one presentation loops; an item added to the playlist on
+    ''' the server ends the show at the end of its round, and the playlist starts again with both.
     ''' </summary>
     <Fact>
     Public Sub SinglePresentation_Loops_UntilItsPlaylistGetsAnotherItem()
         PowerPointPresentationPreLoading = False
         Dim a As String = Presentation("a.ppt", 1, 1), b As String = Presentation("b.ppt", 1)
-        ViewerTests.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a))
+        Viewer.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a))
         Viewer.StartViewer()
-        ViewerTests.WaitFor(Function() Position(a) = 2, 30)
+        WaitFor(Function() Position(a) = 2, 30)
         Dim show As Microsoft.Office.Interop.PowerPoint.SlideShowWindow = RunningShow(a)
-        ViewerTests.WaitFor(Function() Position(a) = 1, 3)
+        WaitFor(Function() Position(a) = 1, 3)
         Assert.Same(show, RunningShow(a))
-        Call New Hoster().PlaylistItemAdded(New Server.PlaylistItem With {.DBID = 11, .PlaylistID = 1, .Sequence = 2, .Filename = b, .Expiration = #12/31/9999#})
-        ViewerTests.WaitFor(Function() Position(b) = 1, 10)
+        Dim srv As IServer = Viewer.fx.Client()
+        Dim pl As Server.Playlist = srv.Playlists(Viewer.sched).Cast(Of Server.Playlist).Single(Function(p) p.Name = Viewer.Name & "-slides")
+        srv.SavePlaylistItems(Viewer.sched, pl, CType(ViewerTests.Assignment(1, "slides", 5, Today, Today, a, b)(1), Collection))
+        WaitFor(Function() Position(b) = 1, 10)
         Assert.Equal(1, myViewer.myPowerPoint.Presentations.Count)
     End Sub
 
@@ -61,12 +67,12 @@ Public Class ViewerPowerPointTests
     <Fact>
     Public Sub PowerPointGoneAway_IsRestarted_AndThePresentationShowsAgain()
         Dim a As String = Presentation("a.ppt", 1, 1)
-        ViewerTests.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a))
+        Viewer.Connect(ViewerTests.Assignment(1, "slides", 5, Today, Today, a))
         Viewer.StartViewer()
-        ViewerTests.WaitFor(Function() Position(a) > 0, 30)
+        WaitFor(Function() Position(a) > 0, 30)
         Dim gone As Microsoft.Office.Interop.PowerPoint.Application = myViewer.myPowerPoint
         gone.Quit()
-        ViewerTests.WaitFor(Function() myViewer.myPowerPoint IsNot gone AndAlso Position(a) = 2, 10)
+        WaitFor(Function() myViewer.myPowerPoint IsNot gone AndAlso Position(a) = 2, 10)
     End Sub
 
     ''' <summary>A presentation file as the stand-in reads it.</summary>

@@ -1,23 +1,28 @@
 ''' <summary>
 ''' The player in this process, joined as Player.exe joins it: the program's modules, the tray
-''' form with the settings folder its Load names (in a temp folder), and the player's local data
-''' filled as the connection fills it; the viewer is started by the tray menu's Start viewer.
-''' The tray form is not loaded here: its Load ends other copies of the program, which for a test
-''' host are every test host of the machine. The viewer takes the screen and the pointer, so
-''' these tests run alone.
+''' form with the settings folder its Load names (in a temp folder), and the player connected to
+''' the fixture's Server, which has its playlists and assignments as a scheduler adds them; the
+''' viewer is started by the tray menu's Start viewer. The tray form is not loaded here: its Load
+''' ends other copies of the program, which for a test host are every test host of the machine.
 ''' </summary>
-<Collection("viewer")>
+<Collection("server")>
 Public Class ViewerTests
     Implements IDisposable
 
     Friend Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "ipoint-viewer-" & Guid.NewGuid.ToString("N"))
     Private ReadOnly Main As frmMain
+    Friend ReadOnly fx As ServerFixture
+    Friend ReadOnly sched As Guid
+    ''' <summary>This test's player and the prefix of its playlists on the server.</summary>
+    Friend ReadOnly Name As String = "viewer-" & Guid.NewGuid.ToString("N").Substring(0, 8)
 
     Shared Sub New()
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Root)
     End Sub
 
-    Public Sub New()
+    Public Sub New(fixture As ServerFixture)
+        fx = fixture
+        sched = fx.ConnectScheduler("viewer-scheduler")
         Main = New frmMain
         _mainform = Main
         _configfile = Path.Combine(Path.GetDirectoryName(Path.GetDirectoryName(FileIO.SpecialDirectories.CurrentUserApplicationData)), "iPoint Player.xml")
@@ -28,21 +33,24 @@ Public Class ViewerTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Main.ExitToolStripMenuItem.PerformClick()
         WaitFor(Function() Not myViewer.Visible AndAlso Not myViewer.IsHandleCreated, 20)
+        myServer.Stop()
+        fx.Client().Disconnect(sched)
     End Sub
 
     ''' <summary>
-    ''' Two pictures in turn, each for the playlist's AdvanceTime, until the time slot ends; the
-    ''' player's sound off reaches the sound device, and with nothing left to show the monitor's
-    ''' energy saving starts.
+    ''' Two pictures played in place, in turn, each for the playlist's AdvanceTime, and the first
+    ''' again, until the time slot ends; the player's sound off reaches the sound device, and with
+    ''' nothing left to show the monitor's energy saving starts.
     ''' </summary>
     <Fact>
     Public Sub ImagePlaylist_ShowsItsItemsInTurn_UntilItsTimeSlotEnds()
-        Dim slotEnd As Date = Now.AddSeconds(25)
+        Dim slotEnd As Date = Now.AddSeconds(30)
         slotEnd = slotEnd.AddTicks(-(slotEnd.Ticks Mod TimeSpan.TicksPerSecond))
         Connect(Assignment(1, "images", 2, slotEnd.AddMinutes(-5), slotEnd.AddSeconds(-1), Picture("red.png", 60, Color.Red), Picture("blue.png", 40, Color.Blue)))
         StartViewer()
         WaitFor(Function() ShownWidth() = 60, 30)
         WaitFor(Function() ShownWidth() = 40, 4)
+        WaitFor(Function() ShownWidth() = 60, 4)
         Assert.True(myViewer.PictureBox1.Visible)
         Assert.True(New AudioSwitcher.AudioApi.CoreAudio.CoreAudioController().DefaultPlaybackDevice.IsMuted)
         WaitFor(Function() myViewer.VideoLayer.Playlist Is Nothing AndAlso myViewer.PictureBox1.Image Is Nothing, CInt((slotEnd - Now).TotalSeconds) + 5)
@@ -50,9 +58,20 @@ Public Class ViewerTests
         Assert.True(ViewerMember(Of System.Timers.Timer)("_tmrMonitorEnergy").Enabled)
     End Sub
 
+    ''' <summary>A picture of a playlist copied to the player is fetched from the server and shown.</summary>
+    <Fact>
+    Public Sub CopiedPicture_IsShown()
+        Dim asg As Object() = Assignment(1, "copied", 5, Today, Today, Picture("green.png", 50, Color.Green))
+        CType(asg(0), Server.Playlist).CopyLocal = True
+        Connect(asg)
+        StartViewer()
+        WaitFor(Function() ShownWidth() = 50, 30)
+        Assert.DoesNotContain("Failed to update image", String.Join("", Directory.GetFiles(myLogging.LogFolder(), "Logfile*").Select(AddressOf File.ReadAllText)))
+    End Sub
+
     ''' <summary>
     ''' The media player stand-in ends each item after a second: the video and the audio
-    ''' playlist each move on to their second file.
+    ''' playlist each move on to their second file and back to their first.
     ''' </summary>
     <Fact>
     Public Sub VideoAndAudioPlaylists_MoveOnWhenAnItemEnds()
@@ -61,6 +80,7 @@ Public Class ViewerTests
         StartViewer()
         WaitFor(Function() myViewer.wmvideo.URL = v1 AndAlso myViewer.wmvideo.Visible, 30)
         WaitFor(Function() myViewer.wmvideo.URL = v2, 5)
+        WaitFor(Function() myViewer.wmvideo.URL = v1, 5)
         WaitFor(Function() myViewer.wmAudio.URL = a2, 5)
         Assert.True(myViewer.wmAudio.settings.mute)
     End Sub
@@ -137,51 +157,40 @@ Public Class ViewerTests
     End Function
 
     ''' <summary>
-    ''' A playlist of the files, played in place, assigned to this player from slot start to end
-    ''' on every day (whole days when both are midnight); id is also the type: 1 video, 2 audio.
+    ''' A playlist of the files, played in place, with its assignment from slot start to end on
+    ''' every day (whole days when both are midnight); type is 1 video, 2 audio.
     ''' </summary>
-    Friend Shared Function Assignment(id As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
-        Dim pl As New Server.Playlist With {.DBID = id, .Name = name, .Type = id, .AdvanceTime = advance, .CopyLocal = False, .Selection = 1}
-        Dim items As New List(Of Server.PlaylistItem)
+    Friend Shared Function Assignment(type As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
+        Dim pl As New Server.Playlist With {.Name = name, .Description = "", .Type = type, .AdvanceTime = advance, .CopyLocal = False, .Selection = 1}
+        Dim items As New Collection
         For i As Integer = 0 To files.Length - 1
-            items.Add(New Server.PlaylistItem With {.DBID = id * 10 + i, .PlaylistID = id, .Sequence = i + 1, .Filename = files(i), .Expiration = #12/31/9999#})
+            items.Add(New Server.PlaylistItem With {.Sequence = i + 1, .Filename = files(i), .Folder = "", .Description = "", .Expiration = #12/31/9999#})
         Next
-        Dim asg As New Server.Assignment With {.DBID = id, .Player = myPlayer.PlayerName, .Type = id, .Playlist = name, .Priority = 100,
+        Dim asg As New Server.Assignment With {.Type = type, .Priority = 100,
             .DateFrom = Today, .DateTo = Today, .TimeFrom = slotStart.TimeOfDay, .TimeTo = slotEnd.TimeOfDay,
             .Mondays = True, .Tuesdays = True, .Wednesdays = True, .Thursdays = True, .Fridays = True, .Saturdays = True, .Sundays = True}
         Return {pl, items, asg}
     End Function
 
-    ''' <summary>The player's data as the connection leaves it: the player, its assignments, connected.</summary>
-    Friend Shared Sub Connect(ParamArray assignments()() As Object)
-        myPlayer.Player = New Server.Player With {.DBID = 1, .Name = myPlayer.PlayerName, .TempFolder = Root, .SoundEnabled = False, .SoundVolume = 30, .MonitorEnergySaveMode = True}
-        Dim pls As New Collection, items As New Collection, asgs As New Collection
+    ''' <summary>
+    ''' This test's player on the server with the playlists and their assignments, added as a
+    ''' scheduler adds them, and the player connected to it as Player.exe connects (passive).
+    ''' </summary>
+    Friend Sub Connect(ParamArray assignments()() As Object)
+        Dim srv As IServer = fx.Client()
+        srv.AddPlayer(sched, New Server.Player With {.Name = Name, .TempFolder = Root, .SoundEnabled = False, .SoundVolume = 30, .MonitorEnergySaveMode = True})
         For Each a As Object() In assignments
-            pls.Add(a(0))
-            For Each i As Server.PlaylistItem In CType(a(1), List(Of Server.PlaylistItem))
-                items.Add(i)
-            Next
-            asgs.Add(a(2))
+            Dim pl As Server.Playlist = CType(a(0), Server.Playlist)
+            pl.Name = Name & "-" & pl.Name
+            srv.AddPlaylist(sched, pl)
+            pl = srv.Playlists(sched).Cast(Of Server.Playlist).Single(Function(p) p.Name = pl.Name)
+            srv.SavePlaylistItems(sched, pl, CType(a(1), Collection))
+            Dim asg As Server.Assignment = CType(a(2), Server.Assignment)
+            asg.Player = Name
+            asg.Playlist = pl.Name
+            srv.AddAssignment(sched, asg)
         Next
-        myLocalDatabase.Groups = New Collection
-        myLocalDatabase.GroupPlayers = New Collection
-        myLocalDatabase.Tickers = New Collection
-        myLocalDatabase.Playlists = pls
-        myLocalDatabase.PlaylistItems = items
-        myLocalDatabase.Assignments = asgs
-        myServer._clientid = Guid.NewGuid
-        _server = CType(Activator.GetObject(GetType(Server), "tcp://127.0.0.1:1/Connect"), Server)
+        fx.StartPlayer(Name, False)
+        WaitFor(Function() myServer.Connected, 30)
     End Sub
-
-    Friend Shared Sub WaitFor(condition As Func(Of Boolean), seconds As Integer)
-        Dim until As Date = Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(Now < until, "timed out")
-            Thread.Sleep(100)
-        Loop
-    End Sub
-End Class
-
-<CollectionDefinition("viewer", DisableParallelization:=True)>
-Public Class ViewerCollection
 End Class
