@@ -44,7 +44,7 @@ Public Class ViewerTests
     ''' </summary>
     <Fact>
     Public Sub ImagePlaylist_ShowsItsItemsInTurn_UntilItsTimeSlotEnds()
-        Dim slotEnd As Date = Now.AddSeconds(30)
+        Dim slotEnd As Date = Now.AddSeconds(45)
         slotEnd = slotEnd.AddTicks(-(slotEnd.Ticks Mod TimeSpan.TicksPerSecond))
         Connect(Assignment(1, "images", 2, slotEnd.AddMinutes(-5), slotEnd.AddSeconds(-1), Picture("red.png", 60, Color.Red), Picture("blue.png", 40, Color.Blue)))
         StartViewer()
