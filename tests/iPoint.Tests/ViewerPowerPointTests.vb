@@ -55,7 +55,7 @@ Public Class ViewerPowerPointTests
         Assert.Same(show, RunningShow(a))
         Dim srv As IServer = Viewer.fx.Client()
         Dim pl As Server.Playlist = srv.Playlists(Viewer.sched).Cast(Of Server.Playlist).Single(Function(p) p.Name = Viewer.Name & "-slides")
-        srv.SavePlaylistItems(Viewer.sched, pl, CType(ViewerTests.Assignment(1, "slides", 5, Today, Today, a, b)(1), Collection))
+        srv.SavePlaylistItems(Viewer.sched, pl, ViewerTests.Items(a, b))
         WaitFor(Function() Position(b) = 1, 10)
         Assert.Equal(1, myViewer.myPowerPoint.Presentations.Count)
     End Sub

@@ -162,14 +162,19 @@ Public Class ViewerTests
     ''' </summary>
     Friend Shared Function Assignment(type As Integer, name As String, advance As Double, slotStart As Date, slotEnd As Date, ParamArray files() As String) As Object()
         Dim pl As New Server.Playlist With {.Name = name, .Description = "", .Type = type, .AdvanceTime = advance, .CopyLocal = False, .Selection = 1}
-        Dim items As New Collection
-        For i As Integer = 0 To files.Length - 1
-            items.Add(New Server.PlaylistItem With {.Sequence = i + 1, .Filename = files(i), .Folder = "", .Description = "", .Expiration = #12/31/9999#})
-        Next
         Dim asg As New Server.Assignment With {.Type = type, .Priority = 100,
             .DateFrom = Today, .DateTo = Today, .TimeFrom = slotStart.TimeOfDay, .TimeTo = slotEnd.TimeOfDay,
             .Mondays = True, .Tuesdays = True, .Wednesdays = True, .Thursdays = True, .Fridays = True, .Saturdays = True, .Sundays = True}
-        Return {pl, items, asg}
+        Return {pl, Items(files), asg}
+    End Function
+
+    ''' <summary>A playlist's items: the files in their order, never expiring.</summary>
+    Friend Shared Function Items(ParamArray files() As String) As Collection
+        Dim result As New Collection
+        For i As Integer = 0 To files.Length - 1
+            result.Add(New Server.PlaylistItem With {.Sequence = i + 1, .Filename = files(i), .Folder = "", .Description = "", .Expiration = #12/31/9999#})
+        Next
+        Return result
     End Function
 
     ''' <summary>
