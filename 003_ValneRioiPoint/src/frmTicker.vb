@@ -33,7 +33,7 @@ Public Class frmTicker
         Me.Height = Ticker1.Height
         myLogging.LogDebug("PrepareTicker (c2): " & Me.Height)
         myLogging.LogDebug("PrepareTicker (c3): " & Me.Bottom)
-        Me.Top = Me.Bottom - Me.Height
+        Me.Top = ScreenYmax - Me.Height
 
         ' This resyncs the ticker to the form width after the height change.
         Ticker1.Width = (Me.Width)
