@@ -83,6 +83,7 @@ Partial Public Class frmViewer
                         NextPlaylistItem(_AssignmentType) = NextItemObject(_AssignmentType)
                     Else
                         StopPlaylist(_AssignmentType, True)
+                        Exit Sub
                     End If
                 Case Server.AssignmentType.AudioPlaylist
                     Dim _PlaylistItemDetail As clsLocalDatabase.PlaylistItemDetail = FirstPlaylistItem(_AssignmentType)
@@ -91,6 +92,7 @@ Partial Public Class frmViewer
                         NextPlaylistItem(_AssignmentType) = NextItemObject(_AssignmentType)
                     Else
                         StopPlaylist(_AssignmentType, True)
+                        Exit Sub
                     End If
                 Case Server.AssignmentType.VideoSignal
                     ' Ready is cleared before the asynchronous start. Code that reads it can then
