@@ -314,7 +314,11 @@ Partial Public Class frmViewer
                             ' objects whose finalizers only ran during the first wait.
                             Try
                                 If Not myPresentation Is Nothing Then
-                                    System.Runtime.InteropServices.Marshal.ReleaseComObject(myPresentation)
+                                    ' The show's start above may have released it already.
+                                    Try
+                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(myPresentation)
+                                    Catch
+                                    End Try
                                     myPresentation = Nothing
                                     GC.Collect()
                                     GC.WaitForPendingFinalizers()
