@@ -548,7 +548,9 @@ Partial Public Class frmViewer
                         End With
                     Next
 
+                Catch ex As System.Threading.ThreadAbortException
                 Catch ex As Exception
+                    myLogging.LogEvent("File download batch error: " & VB.Replace(ex.Message, vbCrLf, ""), EventLogEntryType.Error)
                 Finally
                     ' Downloading is cleared on every exit path, including the early Exit Sub
                     ' returns and swallowed errors.

@@ -51,7 +51,7 @@ Public Class clsPowerPointSpecific
 
     Public WriteOnly Property ShowStartupDialog(ByVal ppt As Microsoft.Office.Interop.PowerPoint.Application) As Boolean
         Set(ByVal Value As Boolean)
-            ppt.ShowStartupDialog = Microsoft.Office.Core.MsoTriState.msoFalse
+            ppt.ShowStartupDialog = If(Value, Microsoft.Office.Core.MsoTriState.msoTrue, Microsoft.Office.Core.MsoTriState.msoFalse)
 
             Try
                 ' This decrements the shared runtime wrapper count, so the caller's reference to

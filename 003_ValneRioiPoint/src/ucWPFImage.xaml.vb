@@ -86,7 +86,7 @@ Public Class ucWPFImage
         Else
             ImageIndex = CInt(1)
         End If
-        ImageUpdate(2, RemoteFilename, LocalFilename, Animation, AnimationSpeed)
+        ImageUpdate(CType(ImageIndex, Byte), RemoteFilename, LocalFilename, Animation, AnimationSpeed)
         LastImageFilename = LocalFilename
         If err = "" Then
             LoadedCount = 1
