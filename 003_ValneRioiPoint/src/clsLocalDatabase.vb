@@ -802,7 +802,7 @@ Public Class clsLocalDatabase
                         sched.Type = Server.AssignmentType.StreamingVideo
                         sched.AssignmentID = CType(rows(CInt(index)).Item("AssignmentID"), Double)
                         asg = GetAssignment(sched.AssignmentID)
-                        sched.Name = "Streaming video " & asg.MMSChannel
+                        sched.Name = "Streaming video " & asg?.MMSChannel
                         If Not asg Is Nothing Then
                             sched.MMSMode = asg.MMSMode
                             sched.MMSLeft = asg.MMSLeft

@@ -52,8 +52,9 @@ Module modFunctions
                         newline &= " - Disconnected from " & myServer.ServerComputerName
                     End If
                 End If
-                ' Longer text is cut to its first 61 characters plus "...", 64 in all.
-                If newline.Length > 64 Then newline = Left(newline, 61) & "..."
+                ' The tray icon takes at most 63 characters: longer text is cut to its first 60
+                ' characters plus "...".
+                If newline.Length > 63 Then newline = Left(newline, 60) & "..."
                 .Text = newline
             End With
         End If
