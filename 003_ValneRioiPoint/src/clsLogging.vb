@@ -386,7 +386,10 @@ Public Class clsLogging
         Catch ex As Exception
             ' Failures are reported to the Windows event log under the product name. They are
             ' never passed to the caller.
-            EventLog.WriteEntry(My.Application.Info.ProductName, "Failed to write to file " & LogFile() & ". Error returned = " & ex.Message, EventLogEntryType.Error)
+            Try
+                EventLog.WriteEntry(My.Application.Info.ProductName, "Failed to write to file " & LogFile() & ". Error returned = " & ex.Message, EventLogEntryType.Error)
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -457,39 +460,44 @@ Public Class clsLogging
         'End the previous one, if exists
         Dim n As Date = Date.UtcNow()
 
-        If UsageInfo(CInt(Type)) Is Nothing Then UsageInfo(CInt(Type)) = New cUsageInfo
+        ' The usage timer reads and restarts the same slots on its own thread.
+        SyncLock UsageInfo
+            If UsageInfo(CInt(Type)) Is Nothing Then UsageInfo(CInt(Type)) = New cUsageInfo
 
-        With UsageInfo(CInt(Type))
-            ' #1/1/2000# is the "not set" marker. A record is reported only if it was started and
-            ' not yet stopped. A new cUsageInfo has default dates, so its first UsageStart reports
-            ' nothing.
-            If .Start <> #1/1/2000# And .Stop = #1/1/2000# Then
-                .Stop = n
-                SignalUsage(.Playlist, Type, .Item, .Start, .Stop)
-            End If
-            .Playlist = Playlist
-            .Item = Item
-            .Start = n
-            ' Reset the stop date
-            .Stop = #1/1/2000#
-        End With
-    End Sub
-
-    Public Sub UsageStop(ByVal Type As Server.AssignmentType)
-        If UsageInfo(CInt(Type)) IsNot Nothing Then
             With UsageInfo(CInt(Type))
+                ' #1/1/2000# is the "not set" marker. A record is reported only if it was started and
+                ' not yet stopped. A new cUsageInfo has default dates, so its first UsageStart reports
+                ' nothing.
                 If .Start <> #1/1/2000# And .Stop = #1/1/2000# Then
-                    .Stop = Date.UtcNow
+                    .Stop = n
                     SignalUsage(.Playlist, Type, .Item, .Start, .Stop)
                 End If
-                ' Clearing playlist and item also makes the timer skip this slot.
-                .Playlist = ""
-                .Item = ""
-                .Start = #1/1/2000#
+                .Playlist = Playlist
+                .Item = Item
+                .Start = n
                 ' Reset the stop date
                 .Stop = #1/1/2000#
             End With
-        End If
+        End SyncLock
+    End Sub
+
+    Public Sub UsageStop(ByVal Type As Server.AssignmentType)
+        SyncLock UsageInfo
+            If UsageInfo(CInt(Type)) IsNot Nothing Then
+                With UsageInfo(CInt(Type))
+                    If .Start <> #1/1/2000# And .Stop = #1/1/2000# Then
+                        .Stop = Date.UtcNow
+                        SignalUsage(.Playlist, Type, .Item, .Start, .Stop)
+                    End If
+                    ' Clearing playlist and item also makes the timer skip this slot.
+                    .Playlist = ""
+                    .Item = ""
+                    .Start = #1/1/2000#
+                    ' Reset the stop date
+                    .Stop = #1/1/2000#
+                End With
+            End If
+        End SyncLock
     End Sub
 
     Private Sub SignalUsage(ByVal Playlist As String, ByVal Type As Server.AssignmentType, ByVal Item As String, ByVal Start As Date, ByVal [Stop] As Date)
@@ -539,18 +547,20 @@ Public Class clsLogging
             For c = 1 To 5
                 ' A slot counts as in progress only while Stop still holds the #1/1/2000# marker
                 ' and both playlist and item are non-empty. The loop covers indices 1 to 5 only.
-                If UsageInfo(c) IsNot Nothing AndAlso (UsageInfo(c).Playlist <> "" And UsageInfo(c).Item <> "") AndAlso UsageInfo(c).Stop = #1/1/2000# Then
-                    Dim lastFlush As Date = UsageInfo(c).Start
-                    ' Each open play record is split into chunks: once it has run 15 minutes,
-                    ' calling UsageStart with the same playlist and item reports the elapsed part
-                    ' and restarts the clock. For example, an item started at 10:00 UTC is
-                    ' reported as 10:00 to about 10:15 on the first timer tick after 10:15, then
-                    ' again roughly every 15 minutes.
-                    lastFlush = lastFlush.AddMinutes(_tmrFlushInterval)
-                    If lastFlush < Date.UtcNow Then
-                        UsageStart(UsageInfo(c).Playlist, CType(c, Server.AssignmentType), UsageInfo(c).Item)
+                SyncLock UsageInfo
+                    If UsageInfo(c) IsNot Nothing AndAlso (UsageInfo(c).Playlist <> "" And UsageInfo(c).Item <> "") AndAlso UsageInfo(c).Stop = #1/1/2000# Then
+                        Dim lastFlush As Date = UsageInfo(c).Start
+                        ' Each open play record is split into chunks: once it has run 15 minutes,
+                        ' calling UsageStart with the same playlist and item reports the elapsed part
+                        ' and restarts the clock. For example, an item started at 10:00 UTC is
+                        ' reported as 10:00 to about 10:15 on the first timer tick after 10:15, then
+                        ' again roughly every 15 minutes.
+                        lastFlush = lastFlush.AddMinutes(_tmrFlushInterval)
+                        If lastFlush < Date.UtcNow Then
+                            UsageStart(UsageInfo(c).Playlist, CType(c, Server.AssignmentType), UsageInfo(c).Item)
+                        End If
                     End If
-                End If
+                End SyncLock
             Next
         Catch ex As Exception
         End Try
