@@ -509,8 +509,9 @@ Public Class frmMain
         Dim ServerSettings As String = myLogging.GetConfigFileSetting(_configfile, "ServerSettings") & ""
         If ServerSettings <> "" Then
             If ServerSettings = "1" Then
-                ' The handler ignores its arguments, so Nothing is accepted.
-                SettingsToolStripMenuItem_Click(Nothing, Nothing)
+                ' The handler ignores its arguments, so Nothing is accepted. It runs on the tray
+                ' form's thread, as from its menu, and returns when the dialog has closed.
+                Me.Invoke(New EventHandler(AddressOf SettingsToolStripMenuItem_Click), Nothing, Nothing)
                 ' Saving this setting rewrites the watched file and raises Changed again. That
                 ' pass reads "0" and does not reopen the dialog.
                 myLogging.SaveConfigFileSetting(_configfile, "ServerSettings", "0")
