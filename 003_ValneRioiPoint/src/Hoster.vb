@@ -593,9 +593,9 @@
       End If
       ' FileMode.Create overwrites an existing file of the same name. An empty byte array leaves
       ' a zero-length file, and a Nothing array fails at Write and is only logged.
-      Dim fs As New IO.FileStream(fn, IO.FileMode.Create)
-      fs.Write(file, 0, file.Length)
-      fs.Close()
+      Using fs As New IO.FileStream(fn, IO.FileMode.Create)
+        fs.Write(file, 0, file.Length)
+      End Using
       If myLogging IsNot Nothing Then myLogging.LogEvent("New file " & name & " written to " & fn, EventLogEntryType.Information)
     Catch ex As Exception
       If myLogging IsNot Nothing Then myLogging.LogEvent("put file: " & ex.Message, EventLogEntryType.Error)

@@ -128,11 +128,11 @@ Public Class clsIO
                 Dim RemoteFolder As String = myPlayer.Player.RemoteFolder
                 Dim LocalFolder As String = myPlayer.Player.LocalFolder
                 Dim LocalFile As String = ""
-                ' Maps a file under RemoteFolder onto LocalFolder, matching the prefix
-                ' case-insensitively. For example, "\\srv\media\a\b.mp4" with RemoteFolder
+                ' Maps a file under RemoteFolder onto LocalFolder, matching the folder up to its
+                ' separator case-insensitively. For example, "\\srv\media\a\b.mp4" with RemoteFolder
                 ' "\\srv\media" and LocalFolder "C:\cache" becomes "C:\cache\a\b.mp4".
                 If myPlayer.Player.FolderSynchronization AndAlso RemoteFolder <> "" Then
-                    If filename.ToUpper.StartsWith(RemoteFolder.ToUpper()) Then
+                    If filename.ToUpper.StartsWith(RemoteFolder.ToUpper().TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar) Then
                         If Not LocalFolder.EndsWith("\") Then LocalFolder += "\"
                         LocalFile = filename.Substring(Len(RemoteFolder))
                         If LocalFile.StartsWith("\") Then LocalFile = LocalFile.Substring(1)

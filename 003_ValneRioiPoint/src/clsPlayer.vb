@@ -86,18 +86,20 @@ Public Class clsPlayer
         Try
             'Save DataPoint RT Registry Entries
             Dim sKeyPath As String = "HKEY_CURRENT_USER\SOFTWARE\ValneRio\DataPoint RT 1.1"
+            ' CurrentUser's own calls take the path below the hive.
+            Dim sSubKeyPath As String = sKeyPath.Substring("HKEY_CURRENT_USER\".Length)
             Dim sRemoteSyncFolder As String = ""
             If Me.Player.FolderSynchronization Then sRemoteSyncFolder = Me.Player.RemoteFolder
             ' The key is created first if it is absent, because OpenSubKey with write access
             ' returns Nothing for a missing key.
-            If My.Computer.Registry.CurrentUser.OpenSubKey(sKeyPath) Is Nothing Then My.Computer.Registry.CurrentUser.CreateSubKey(sKeyPath)
-            My.Computer.Registry.CurrentUser.OpenSubKey(sKeyPath, True).CreateSubKey("RemoteSyncFolder")
+            If My.Computer.Registry.CurrentUser.OpenSubKey(sSubKeyPath) Is Nothing Then My.Computer.Registry.CurrentUser.CreateSubKey(sSubKeyPath)
+            My.Computer.Registry.CurrentUser.OpenSubKey(sSubKeyPath, True).CreateSubKey("RemoteSyncFolder")
             My.Computer.Registry.SetValue(sKeyPath, "RemoteSyncFolder", sRemoteSyncFolder, Microsoft.Win32.RegistryValueKind.String)
 
             Dim sLocalSyncFolder As String = ""
             If Me.Player.FolderSynchronization Then sLocalSyncFolder = Me.Player.LocalFolder
-            If My.Computer.Registry.CurrentUser.OpenSubKey(sKeyPath) Is Nothing Then My.Computer.Registry.CurrentUser.CreateSubKey(sKeyPath)
-            My.Computer.Registry.CurrentUser.OpenSubKey(sKeyPath, True).CreateSubKey("LocalSyncFolder")
+            If My.Computer.Registry.CurrentUser.OpenSubKey(sSubKeyPath) Is Nothing Then My.Computer.Registry.CurrentUser.CreateSubKey(sSubKeyPath)
+            My.Computer.Registry.CurrentUser.OpenSubKey(sSubKeyPath, True).CreateSubKey("LocalSyncFolder")
             My.Computer.Registry.SetValue(sKeyPath, "LocalSyncFolder", sLocalSyncFolder, Microsoft.Win32.RegistryValueKind.String)
         Catch ex As Exception
         End Try

@@ -32,7 +32,8 @@ Public Module m1
                 .wMilliseconds = value.Millisecond
             End With
 
-            SetSystemTime(newtime)
+            ' Declare sets the last error, which the exception reads when the call fails.
+            If SetSystemTime(newtime) = 0 Then Throw New System.ComponentModel.Win32Exception()
             myLogging.LogDebug("New time " & value.ToString & " set")
         Catch ex As Exception
             myLogging.LogEvent("Failed to set new system time. " & ex.Message, EventLogEntryType.Error)
