@@ -174,6 +174,7 @@ Partial Public Class Server
 
     Public Sub LogPlayerMessage(ByVal ConnectionID As Guid, ByVal EventType As EventLogEntryType, ByVal name As String, ByVal s As String) Implements IServer.LogPlayerMessage
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             _notify.LogPlayerMessage(EventType, name, s)
         Catch ex As Exception
             LogEvent("LogPlayerMessage: " + ex.Message, EventLogEntryType.Error, False, Me)
@@ -223,6 +224,7 @@ Partial Public Class Server
         'Returns nothing
         'Throws an exception if the function fails
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim hasplayer As Boolean = False
 
             For Each playerconnectioninfo In CType(_playerapplications.Clone, Hashtable)
@@ -468,6 +470,7 @@ Partial Public Class Server
 
     Public Function TickerText(ConnectionID As System.Guid, tickerid As Double) As String Implements IServer.TickerText
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             If _tickertexts.Contains(tickerid) Then
                 Dim t As TickerRuntime = CType(_tickertexts(tickerid), TickerRuntime)
                 Return t.RuntimeText

@@ -20,6 +20,8 @@ Partial Public Class Server
 #Region "Players"
     Public Function Players(ByVal ConnectionID As Guid) As Collection Implements IServer.Players
         Dim _table As DataTable = Nothing
+        ' Checked before the Try: its Catch reads the players again.
+        If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
         Try
             Dim _result As New Collection
             If _licenseinfo Is Nothing Then

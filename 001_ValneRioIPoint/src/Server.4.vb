@@ -326,6 +326,7 @@ Partial Public Class Server
     Public Sub RebootPlayer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.RebootPlayer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
@@ -359,6 +360,7 @@ Partial Public Class Server
     Public Sub ShutdownPlayer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.ShutdownPlayer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
@@ -392,6 +394,7 @@ Partial Public Class Server
     Public Sub LogoffPlayer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.LogoffPlayer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
@@ -425,6 +428,7 @@ Partial Public Class Server
     Public Sub RestartPlayer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.RestartPlayer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
@@ -458,6 +462,7 @@ Partial Public Class Server
     Public Sub StartViewer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.StartViewer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
@@ -491,6 +496,7 @@ Partial Public Class Server
     Public Sub StopViewer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.StopViewer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
@@ -524,6 +530,7 @@ Partial Public Class Server
     Public Sub ExitPlayer(ConnectionID As System.Guid, name As String) Implements ValneRio.IPoint.IServer.ExitPlayer
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim found As Boolean = False
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try

@@ -20,6 +20,7 @@ Partial Public Class Server
     ''' <param name="name"></param>
     Public Sub SynchronizeFolder(ByVal ConnectionID As System.Guid, ByVal name As String) Implements IServer.SynchronizeFolder
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim bFound As Boolean = False
 
             ' Enumerates a shallow clone, so connections added or removed while looping do not

@@ -398,6 +398,7 @@ Partial Public Class Server
     Public Function Playlists(ByVal ConnectionID As Guid) As Collection Implements IServer.Playlists
         Dim dt As DataTable
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim col As New Collection
 
             dt = Database.GetDataText(_DatabaseConnstr, "tblplaylists", "select * from tblplaylists order by name")

@@ -197,6 +197,15 @@ Public Class ServerMoreJobTests
                     Return types.All(Function(t) queued.Any(Function(n) n.GetType.Name = t))
                 End Function, 10)
         Assert.Equal(New Byte() {1, 2, 3}, queued.OfType(Of Notifications.tPutFile).Single.File)
+        ' A caller that has not logged on is refused.
+        Dim stranger As Guid = Guid.NewGuid
+        For Each c As Action In {Sub() s.Players(stranger), Sub() s.Playlists(stranger), Sub() s.TextMessages(stranger), Sub() s.TextMessageAssignments(stranger),
+                                 Sub() s.TickerText(stranger, 1), Sub() s.LogPlayerMessage(stranger, EventLogEntryType.Error, passiveName, "x"),
+                                 Sub() s.RebootPlayer(stranger, passiveName), Sub() s.ShutdownPlayer(stranger, passiveName), Sub() s.LogoffPlayer(stranger, passiveName),
+                                 Sub() s.RestartPlayer(stranger, passiveName), Sub() s.StartViewer(stranger, passiveName), Sub() s.StopViewer(stranger, passiveName),
+                                 Sub() s.ExitPlayer(stranger, passiveName), Sub() s.SynchronizeFolder(stranger, passiveName), Sub() s.PutFile(stranger, passiveName, "a.txt", {1})}
+            Assert.Equal("You are not logged on.", Assert.ThrowsAny(Of Exception)(c).Message)
+        Next
         s.Disconnect(active)
         s.Disconnect(passive)
         s.Disconnect(sched)

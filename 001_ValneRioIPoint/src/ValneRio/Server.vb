@@ -165,6 +165,7 @@ Partial Public Class Server
         Dim Table As DataTable
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim tags As New Collection
 
             Table = Database.GetDataText(_DatabaseConnstr, "tblTextMessage", "select * from tblTextMessages order by title")
@@ -466,6 +467,7 @@ Partial Public Class Server
         Dim Table As DataTable
 
         Try
+            If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             Dim tags As New Collection
 
             ' The player's name comes from TblPlayers by PlayerID. The assignments table has no Name
