@@ -189,6 +189,9 @@ Partial Public Class Server
             If LoggedOn(ConnectionID) = False Then
                 Throw New Exception("You are not logged on.")
             End If
+            If ServedFile(FileName) = False Then
+                Throw New Exception("File " + FileName + " is not in a folder the server serves.")
+            End If
 
             Dim offs As Long
 
@@ -216,6 +219,39 @@ Partial Public Class Server
         Finally
 
         End Try
+    End Function
+
+    ''' <summary>
+    ''' The files GetFile hands out: those in the home folder, in a player's remote
+    ''' (synchronization) folder or in a playlist item's folder, with their subfolders, and each
+    ''' playlist item's own file. Stored and mapped names both count, as Players and PlaylistItems
+    ''' give either. A stored name that is no path (a web address, an empty one) serves nothing.
+    ''' </summary>
+    Private Function ServedFile(ByVal FileName As String) As Boolean
+        Dim full As String = Path.GetFullPath(FileName)
+        Dim folders As New ArrayList
+        folders.Add(GetSetting("*", "HomeFolder") & "")
+        Using dt As DataTable = Database.GetDataText(_DatabaseConnstr, "served", "SELECT Folder, Filename FROM TblPlaylistItems UNION ALL SELECT RemoteFolder, Null FROM TblPlayers")
+            For Each dr As DataRow In dt.Rows
+                For Each name As String In {dr("Filename") & "", MappedName(dr("Filename") & "")}
+                    Try
+                        If String.Equals(Path.GetFullPath(name), full, StringComparison.OrdinalIgnoreCase) Then Return True
+                    Catch
+                    End Try
+                Next
+                folders.Add(dr("Folder") & "")
+                folders.Add(MappedName(dr("Folder") & ""))
+            Next
+        End Using
+        For Each name As String In folders
+            Try
+                Dim base As String = Path.GetFullPath(name)
+                If Not base.EndsWith(Path.DirectorySeparatorChar) Then base = base + Path.DirectorySeparatorChar
+                If full.StartsWith(base, StringComparison.OrdinalIgnoreCase) Then Return True
+            Catch
+            End Try
+        Next
+        Return False
     End Function
 
     Public Sub PutFile(ByVal ConnectionID As Guid, ByVal playername As String, ByVal filename As String, ByVal file As System.Byte()) Implements IServer.PutFile

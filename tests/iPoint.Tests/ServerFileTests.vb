@@ -18,6 +18,8 @@ Public Class ServerFileTests
         Dim srv As IServer = fx.Client()
         Dim player As Guid = srv.Connect("*", "files-player", False, CType(Nothing, IPlayerApplication), "", New Hashtable)
         Dim folder As String = Path.Combine(Path.GetTempPath(), "ipoint-files-" & Guid.NewGuid.ToString("N"))
+        Dim home As String = srv.GetSetting(player, "HomeFolder")
+        srv.SaveSetting(player, "HomeFolder", folder)
         Try
             Directory.CreateDirectory(Path.Combine(folder, "sub"))
             Directory.CreateDirectory(Path.Combine(folder, ".cache"))
@@ -37,6 +39,9 @@ Public Class ServerFileTests
             Next
             Assert.Equal(data, read.ToArray)
             Assert.Equal(data.Skip(1500).ToArray, srv.GetFile(player, big, 1500, 1000))
+            ' Only files in the folders the server serves are read (here the home folder).
+            File.WriteAllText(folder & "-outside.txt", "o")
+            Assert.Contains("is not in a folder the server serves", Assert.ThrowsAny(Of Exception)(Function() srv.GetFile(player, folder & "-outside.txt", 0, 1000)).Message)
 
             Dim info As IOFileInfo = srv.FileInfo(player, big)
             Assert.Equal({"b.bin", big, CStr(File.GetLastWriteTimeUtc(big))}, {info.Name, info.FullName, CStr(info.LastWriteTimeUTC)})
@@ -50,8 +55,10 @@ Public Class ServerFileTests
             listing = srv.FolderInfo(player, folder, True)
             Assert.Equal({"a.txt", "b.bin", "c.txt"}, listing.GetFiles.Select(Function(f) f.Name).ToArray)
         Finally
+            srv.SaveSetting(player, "HomeFolder", If(home, ""))
             srv.Disconnect(player)
             Directory.Delete(folder, True)
+            File.Delete(folder & "-outside.txt")
         End Try
     End Sub
 End Class
