@@ -342,10 +342,10 @@ Partial Public Class Server
             Else
                 row("PlayerID") = PlayerID
             End If
-            ' Both IDs are written whatever the Type. PlaylistID is 0 when no playlist was looked
-            ' up, and TickerID is -1 when the ticker name was empty.
-            row("PlaylistID") = PlaylistID
-            row("TickerID") = TickerID
+            ' As AddAssignment stores them: only types 1 and 2 carry a playlist and only type 4
+            ' a ticker (-1, an empty name, is none); the others are NULL.
+            If value.Type = 1 Or value.Type = 2 Then row("PlaylistID") = PlaylistID Else row("PlaylistID") = DBNull.Value
+            If value.Type = 4 And TickerID <> -1 Then row("TickerID") = TickerID Else row("TickerID") = DBNull.Value
             row("Type") = value.Type
             row("Priority") = value.Priority
             row("DateFrom") = value.DateFrom

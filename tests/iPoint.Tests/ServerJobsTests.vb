@@ -254,6 +254,8 @@ Public Class ServerJobsTests
         a.Priority = 3
         srv.EditAssignment(sched, a)
         Assert.Equal(3.0, srv.Assignments(sched).Cast(Of Server.Assignment).Single(Function(x) x.DBID = a.DBID).Priority)
+        ' A playlist assignment has no ticker: NULL, as AddAssignment stores it.
+        Assert.True(IsDBNull(fx.Query("SELECT TickerID FROM tblassignments WHERE ID=" & a.DBID).Rows(0)(0)))
         Assert.Equal(3.0, fx.Drain(observer).OfType(Of tAssignment).Single(Function(n) n.Action = EventAction.Changed).Assignment.Priority)
 
         ' Saving a group's list leaves unchanged ones alone, adds the new and deletes the missing.
@@ -290,7 +292,6 @@ Public Class ServerJobsTests
         srv.SaveSetting(sched, "Archive Action", "1")
         srv.AddAssignment(sched, NewAssignment(3, Date.Today.AddDays(-40), player:="player-as"))
         Dim deleted As Double = srv.Assignments(sched, member.DBID, False).Cast(Of Server.Assignment).Single.DBID
-        archive()
         Assert.Empty(srv.Assignments(sched, member.DBID, False))
         Assert.DoesNotContain(deleted, ids("tblArchivedAssignments"))
         Assert.DoesNotContain(deleted, ids("tblAssignments"))
