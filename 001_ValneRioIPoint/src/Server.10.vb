@@ -171,11 +171,13 @@ Partial Public Class Server
                         LogEvent("Archive done", EventLogEntryType.Information, False, Me)
                     End If
                     ' Archived rows are purged in batches of up to 100. The loop repeats until a
-                    ' call deletes nothing.
-                    Do
-                    Loop Until DeleteArchivedDate(CDbl(ArchiveDeleteDate)) = 0
-                    ' Usage data is purged only for a positive day count. The archived purge above
-                    ' has no such check.
+                    ' call deletes nothing. As with usage data below, only a positive day count
+                    ' purges: an unset or zero one keeps the archive.
+                    If CDbl(ArchiveDeleteDate) > 0 Then
+                        Do
+                        Loop Until DeleteArchivedDate(CDbl(ArchiveDeleteDate)) = 0
+                    End If
+                    ' Usage data is purged only for a positive day count.
                     If CDbl(UsageDeleteDate) > 0 Then DeleteUsageDate(CDbl(UsageDeleteDate))
                 Catch ex As Exception
                     Throw New Exception(ex.Message)

@@ -292,6 +292,11 @@ Public Class ServerJobsTests
         srv.SaveSetting(sched, "Archive Action", "1")
         srv.AddAssignment(sched, NewAssignment(3, Date.Today.AddDays(-40), player:="player-as"))
         Dim deleted As Double = srv.Assignments(sched, member.DBID, False).Cast(Of Server.Assignment).Single.DBID
+        ' A zero "Archive Permanent Delete" keeps the archived rows.
+        srv.SaveSetting(sched, "Archive Permanent Delete", "0")
+        archive()
+        Assert.Contains(old(1), ids("tblArchivedAssignments"))
+        srv.SaveSetting(sched, "Archive Permanent Delete", "365")
         Assert.Empty(srv.Assignments(sched, member.DBID, False))
         Assert.DoesNotContain(deleted, ids("tblArchivedAssignments"))
         Assert.DoesNotContain(deleted, ids("tblAssignments"))
