@@ -1671,8 +1671,9 @@ Partial Public Class Server
                 r.Method = Net.WebRequestMethods.Ftp.DeleteFile
 
                 ' GetResponse is what sends the delete. A missing remote file or a refused login
-                ' shows up here as a WebException, which the Catch logs.
-                r.GetResponse()
+                ' shows up here as a WebException, which the Catch logs. Closing the response
+                ' releases its connection.
+                r.GetResponse().Close()
             Catch ex As Exception
                 LogEvent("tDeleteFTPThumbnail.Delete: " & ex.Message, EventLogEntryType.Error, False, Nothing)
             End Try
