@@ -221,23 +221,27 @@ Partial Public Class Server
             ' Nothing.
             If _DatabaseConnstr = "" Then Return Nothing
             If Name Is Nothing OrElse Name.Length = 0 Then Return Nothing
-            ' All settings are loaded once into the cache. Nothing means not loaded yet.
-            If _htSettings Is Nothing Then
-                _htSettings = New SortedList
-                SyncLock _htSettings
+            ' All settings are loaded once into the cache. Nothing means not loaded yet. The cache
+            ' is taken once, and a new one is filled before it is put in place, so a save that
+            ' drops it meanwhile or a failed read leaves no empty or half-filled cache behind.
+            Dim htSettings As SortedList = _htSettings
+            If htSettings Is Nothing Then
+                htSettings = New SortedList
+                SyncLock htSettings
                     dt = Database.GetDataText(_DatabaseConnstr, "tblsettings", "select * from tblsettings order by name")
                     'Add all available settings to container
                     For Each dr As DataRow In dt.Rows
                         ' When a name appears more than once, the first row wins. DBNull values
                         ' are stored as "".
-                        If Not _htSettings.Contains(dr("Name")) Then _htSettings.Add(dr("Name"), dr("Value") & "")
+                        If Not htSettings.Contains(dr("Name")) Then htSettings.Add(dr("Name"), dr("Value") & "")
                     Next
                     dt.Dispose()
                 End SyncLock
+                _htSettings = htSettings
             End If
-            If _htSettings Is Nothing Then Return Nothing
-            If _htSettings.Contains(Name) Then
-                Return _htSettings(Name)
+            If htSettings Is Nothing Then Return Nothing
+            If htSettings.Contains(Name) Then
+                Return htSettings(Name)
             Else
                 Return Nothing
             End If

@@ -10,8 +10,9 @@ Public Class SettingsTests
     ''' <summary>
     ''' A saved setting is read back and a passive scheduler is told of it (tServerSettingEvent).
     ''' Settings are cached: a value changed behind the server's back is read only once a save has
-    ''' dropped the cache. Saving "Mapped Network Drive Z" reloads the drive letters, so a player's
-    ''' remote folder "X:\media" is listed at the root mapped to X.
+    ''' dropped the cache, also when a read failed in between. Saving "Mapped Network Drive Z"
+    ''' reloads the drive letters, so a player's remote folder "X:\media" is listed at the root
+    ''' mapped to X.
     ''' </summary>
     <Fact>
     Public Sub SaveSetting_NotifiesAndDropsCache_MappedDriveReachesPlayers()
@@ -30,6 +31,12 @@ Public Class SettingsTests
             TestData.Execute(Path.Combine(fx.Folder, "database.mdb"), "UPDATE TblSettings SET [Value]=? WHERE Name=?", "two", "settings-test")
             Assert.Equal("one", srv.GetSetting(sched, "settings-test"))
             srv.SaveSetting(sched, "Mapped Network Drive X", share)
+            TestData.Execute(Path.Combine(fx.Folder, "database.mdb"), "ALTER TABLE TblSettings RENAME TO TblSettingsGone")
+            Try
+                Assert.ThrowsAny(Of Exception)(Function() srv.GetSetting(sched, "settings-test"))
+            Finally
+                TestData.Execute(Path.Combine(fx.Folder, "database.mdb"), "ALTER TABLE TblSettingsGone RENAME TO TblSettings")
+            End Try
             Assert.Equal("two", srv.GetSetting(sched, "settings-test"))
 
             srv.SaveSetting(sched, "Mapped Network Drive Z", "")
