@@ -181,7 +181,8 @@ Partial Public Class Server
             Else
                 condition &= " AND PlayerID=" & PlayerID
             End If
-            If TickerID = -1 Then
+            ' The row keeps its ticker only for Type 4, so any other type is matched as NULL.
+            If TickerID = -1 Or value.Type <> 4 Then
                 condition &= " AND TickerID IS NULL"
             Else
                 condition &= " AND TickerID=" & TickerID

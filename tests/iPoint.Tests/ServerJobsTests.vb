@@ -250,6 +250,17 @@ Public Class ServerJobsTests
                      {CStr(a.Type), a.Group, a.Playlist, a.TimeFrom.ToString, a.TimeTo.ToString, CStr(a.Mondays), CStr(a.Tuesdays), CStr(a.TVChannel), a.MMSChannel})
         Assert.Equal({a.DBID}, srv.Assignments(sched, member.DBID, True).Cast(Of Server.Assignment).Select(Function(x) x.DBID))
         Assert.Empty(srv.Assignments(sched, member.DBID, False))
+        ' A playlist's assignment that names a ticker is stored without it and found again all the same.
+        Dim db As String = Path.Combine(fx.Folder, "database.mdb")
+        Dim tickerId As Long = TestData.Execute(db, "INSERT INTO TblTickers (Name, Mode, RefreshRate) VALUES (?, ?, ?)", "ticker-as", 1, 1)
+        Dim ticked As Server.Assignment = NewAssignment(2, Date.Today.AddDays(30), player:="player-as", playlist:="playlist-as")
+        ticked.Ticker = "ticker-as"
+        srv.AddAssignment(sched, ticked)
+        TestData.Execute(db, "DELETE FROM TblTickers WHERE ID=?", tickerId)
+        ticked = fx.Drain(observer).OfType(Of tAssignment).Single(Function(n) n.Action = EventAction.Added).Assignment
+        Assert.Equal(srv.Assignments(sched, member.DBID, False).Cast(Of Server.Assignment).Single.DBID, ticked.DBID)
+        srv.DeleteAssignment(sched, ticked)
+        fx.Drain(observer)
 
         a.Priority = 3
         srv.EditAssignment(sched, a)
