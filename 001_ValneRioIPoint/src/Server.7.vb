@@ -603,6 +603,9 @@ Partial Public Class Server
                     ElseIf File.Exists(MappedName(CType(_row("filename"), String))) Then
                         _valid = True
                         _filename = MappedName(CType(_row("filename"), String))
+                    ElseIf (CType(_row("Filename") & "", String).ToUpper.StartsWith("HTTP://")) Then
+                        _valid = True
+                        _filename = CType(_row("Filename"), String)
                     Else
                         LogEvent("File " & _row("Filename") & " was not found on the server. This item is removed from the playlist.", EventLogEntryType.Warning, False, Me)
                     End If

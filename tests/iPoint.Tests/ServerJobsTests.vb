@@ -202,24 +202,25 @@ Public Class ServerJobsTests
         Assert.Equal(7.0, Playlist("playlist-p").AdvanceTime)
         Assert.Equal(7.0, fx.Drain(observer).OfType(Of tPlaylist).Single(Function(n) n.Action = EventAction.Changed).Playlist.AdvanceTime)
 
-        ' Items are saved by position; only those whose file or folder exists count as found.
+        ' Items are saved by position; only those whose file or folder exists, or web addresses, count as found.
         Dim expires As New Date(2030, 12, 31)
         srv.SavePlaylistItems(sched, p, New Collection From {
             New Server.PlaylistItem With {.Sequence = 1, .Filename = file, .Folder = "", .Description = "file", .Expiration = expires},
             New Server.PlaylistItem With {.Sequence = 2, .Filename = "", .Folder = Path.Combine(dir, "folder"), .Description = "folder", .Expiration = expires},
-            New Server.PlaylistItem With {.Sequence = 3, .Filename = Path.Combine(dir, "missing.jpg"), .Folder = "", .Description = "missing", .Expiration = expires}})
+            New Server.PlaylistItem With {.Sequence = 3, .Filename = Path.Combine(dir, "missing.jpg"), .Folder = "", .Description = "missing", .Expiration = expires},
+            New Server.PlaylistItem With {.Sequence = 4, .Filename = "http://localhost/news.html", .Folder = "", .Description = "web", .Expiration = expires}})
         Dim items As Func(Of Boolean, List(Of Server.PlaylistItem)) = Function(found) srv.PlaylistItems(sched, p.DBID, found).Cast(Of Server.PlaylistItem).ToList
-        Assert.Equal({"file", "folder", "missing"}, items(False).Select(Function(i) i.Description))
-        Assert.Equal({"file", "folder"}, items(True).Select(Function(i) i.Description))
+        Assert.Equal({"file", "folder", "missing", "web"}, items(False).Select(Function(i) i.Description))
+        Assert.Equal({"file", "folder", "web"}, items(True).Select(Function(i) i.Description))
         Assert.Equal(expires, items(False)(0).Expiration)
-        Assert.Equal(3, fx.Drain(observer).OfType(Of tPlaylistItem).Where(Function(n) n.Action = EventAction.Added).Count)
+        Assert.Equal(4, fx.Drain(observer).OfType(Of tPlaylistItem).Where(Function(n) n.Action = EventAction.Added).Count)
 
         Dim kept As Double = items(False)(0).DBID
         srv.SavePlaylistItems(sched, p, New Collection From {New Server.PlaylistItem With {.Sequence = 1, .Filename = file, .Folder = "", .Description = "renamed", .Expiration = expires}})
         Assert.Equal({kept}, items(False).Select(Function(i) i.DBID))
         Assert.Equal("renamed", items(False)(0).Description)
         Dim notes As List(Of tPlaylistItem) = fx.Drain(observer).OfType(Of tPlaylistItem).ToList
-        Assert.Equal({"Changed", "Deleted", "Deleted"}, notes.Select(Function(n) n.Action.ToString))
+        Assert.Equal({"Changed", "Deleted", "Deleted", "Deleted"}, notes.Select(Function(n) n.Action.ToString))
 
         ' Deleting a playlist takes its items and the assignments that show it along.
         srv.AddAssignment(sched, NewAssignment(1, Date.Today.AddDays(30), playlist:="playlist-p"))
