@@ -190,13 +190,15 @@ Partial Public Class Server
             mail.ConnectionID = ConnectionID
             mail.Body = Body
             Dim stamp As DateTime = Now
-            If _MailMessages.ContainsKey(stamp) Then
-                Dim existing As Server.MailMessage = CType(_MailMessages(stamp), Server.MailMessage)
-                existing.Body = existing.Body & " " & Body
-                _MailMessages(stamp) = existing
-            Else
-                _MailMessages.Add(stamp, mail)
-            End If
+            SyncLock _MailMessages
+                If _MailMessages.ContainsKey(stamp) Then
+                    Dim existing As Server.MailMessage = CType(_MailMessages(stamp), Server.MailMessage)
+                    existing.Body = existing.Body & " " & Body
+                    _MailMessages(stamp) = existing
+                Else
+                    _MailMessages.Add(stamp, mail)
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub
