@@ -96,6 +96,7 @@ Partial Public Class Server
             logger.Run()
             _UsageConnWritten += 1
         Catch ex As Exception
+            LogEvent("UsageLog: " & ex.Message, EventLogEntryType.Error, False, Me)
         End Try
     End Sub
 
