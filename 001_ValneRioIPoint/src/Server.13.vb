@@ -29,10 +29,12 @@ Partial Public Class Server
                     runtime.RuntimeText = If(modTicker.OneLineText(runtime.RuntimeText), "")
                     If oldTexts IsNot Nothing AndAlso oldTexts.Contains(tickerItem.DBID) Then
                         Dim previous As TickerRuntime = CType(oldTexts(tickerItem.DBID), TickerRuntime)
-                        modFunctions._notify.TickerTextChangedEvent(Me, tickerItem.DBID, runtime.RuntimeText)
                         If previous.RuntimeText <> runtime.RuntimeText Then
+                            modFunctions._notify.TickerTextChangedEvent(Me, tickerItem.DBID, runtime.RuntimeText)
                             LogEvent("Ticker " & tickerItem.Name & " text updated to: " & runtime.RuntimeText, EventLogEntryType.Information, False, False, Me)
                         End If
+                    Else
+                        modFunctions._notify.TickerTextChangedEvent(Me, tickerItem.DBID, runtime.RuntimeText)
                     End If
                     newTexts.Add(tickerItem.DBID, runtime)
                 Catch ex As Exception
