@@ -80,6 +80,7 @@ Partial Public Class Server
             _da = New OleDbDataAdapter(_cm)
             _table = New DataTable
             _da.Fill(_table)
+            _cm.Connection.Dispose()
             ' Throws if no row matches; the Catch below logs and rethrows it.
             value.DBID = CType(_table.Rows(0)("ID"), Double)
 
