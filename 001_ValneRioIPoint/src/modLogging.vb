@@ -181,6 +181,8 @@ Module modLogging
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            myEventLogSickness.Dispose()
         End Try
     End Function
 

@@ -166,6 +166,8 @@ Module modLogging
             ' Every failure, including missing rights to create the source, is reported only as
             ' False.
             Return False
+        Finally
+            objEventLog.Dispose()
         End Try
     End Function
 
