@@ -1635,10 +1635,13 @@ Partial Public Class Server
                 r.Method = Net.WebRequestMethods.Ftp.UploadFile
 
                 Dim s As IO.Stream = r.GetRequestStream
-                ' Writes the whole byte array in one call; Thumbnail.Length is read here.
-                s.Write(Me.Thumbnail, 0, Me.Thumbnail.Length)
-                s.Close()
-                s.Dispose()
+                Try
+                    ' Writes the whole byte array in one call; Thumbnail.Length is read here.
+                    s.Write(Me.Thumbnail, 0, Me.Thumbnail.Length)
+                Finally
+                    s.Close()
+                    s.Dispose()
+                End Try
             Catch ex As Exception
                 LogEvent("tCreateFTPThumbnail.Create: " & ex.Message, EventLogEntryType.Error, False, Nothing)
             End Try

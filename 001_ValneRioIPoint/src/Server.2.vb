@@ -184,6 +184,7 @@ Partial Public Class Server
     End Sub
 
     Public Function GetFile(ByVal ConnectionID As Guid, ByVal FileName As String, offset As Integer, count As Integer) As Byte() Implements IServer.GetFile
+        Dim fs As IO.FileStream = Nothing
         Try
             If LoggedOn(ConnectionID) = False Then
                 Throw New Exception("You are not logged on.")
@@ -191,7 +192,7 @@ Partial Public Class Server
 
             Dim offs As Long
 
-            Dim fs As New IO.FileStream(FileName, FileMode.Open, _
+            fs = New IO.FileStream(FileName, FileMode.Open, _
             FileAccess.Read, FileShare.ReadWrite)
             Dim br As New BinaryReader(fs)
 
@@ -213,7 +214,7 @@ Partial Public Class Server
             LogEvent("GetFile: " + FileName + " " + ex.Message, EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
         Finally
-
+            If fs IsNot Nothing Then fs.Close()
         End Try
     End Function
 

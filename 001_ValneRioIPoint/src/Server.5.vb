@@ -196,6 +196,9 @@ Partial Public Class Server
                 Dim jpg As New System.IO.MemoryStream
                 b.Save(jpg, Imaging.ImageFormat.Jpeg)
                 System.IO.File.WriteAllBytes(_filename, jpg.ToArray)
+                jpg.Dispose()
+                b.Dispose()
+                ms.Dispose()
 
                 'Upload to the players FTP Site
                 Try
@@ -493,8 +496,11 @@ Partial Public Class Server
             If System.IO.File.Exists(_fil) Then Throw New Exception("File " & filename & " does already exist.")
 
             Dim fi As System.IO.FileStream = New System.IO.FileStream(_fil, System.IO.FileMode.Create)
-            fi.Write(file, 0, file.Length)
-            fi.Close()
+            Try
+                fi.Write(file, 0, file.Length)
+            Finally
+                fi.Close()
+            End Try
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
