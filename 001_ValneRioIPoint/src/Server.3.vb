@@ -172,6 +172,18 @@ Partial Public Class Server
                     If IsDBNull(_row.Item("ScreenHeight")) = False Then
                         _newPlayer.ScreenHeight = CType(_row.Item("ScreenHeight"), Integer)
                     End If
+                    _newPlayer.LogFileFolder = CType(_row.Item("Logfilefolder") & "", String)
+                    _newPlayer.StorageFolder = CType(_row.Item("Storagefolder") & "", String)
+                    _newPlayer.OperatingSystem = CType(_row.Item("OperatingSystem") & "", String)
+                    _newPlayer.ExcludeFromMaintenance = CType(_row.Item("ExcludeFromMaintenance"), Boolean)
+                    _newPlayer.PlaylistSendSignals = CType(_row.Item("PlaylistSendSignals"), Boolean)
+                    _newPlayer.PlaylistSignalCOMPort = CType(_row.Item("PlaylistSignalCOMPort") & "", String)
+                    _newPlayer.PlaylistSignalBegin = CType(_row.Item("PlaylistSignalBegin") & "", String)
+                    _newPlayer.PlaylistSignalEnd = CType(_row.Item("PlaylistSignalEnd") & "", String)
+                    _newPlayer.PlaylistSignalSource = CType(_row.Item("PlaylistSignalsource") & "", String)
+                    If IsDBNull(_row.Item("PlaylistSignalWait")) = False Then
+                        _newPlayer.PlaylistSignalWait = CType(_row.Item("PlaylistSignalWait"), Double)
+                    End If
                     If System.IO.Directory.Exists(CType(_row.Item("remotefolder") & "", String)) Then
                         _newPlayer.RemoteFolder = CType(_row.Item("remotefolder") & "", String)
                     Else
