@@ -29,10 +29,12 @@ Partial Public Class Server
                     runtime.RuntimeText = If(modTicker.OneLineText(runtime.RuntimeText), "")
                     If oldTexts IsNot Nothing AndAlso oldTexts.Contains(tickerItem.DBID) Then
                         Dim previous As TickerRuntime = CType(oldTexts(tickerItem.DBID), TickerRuntime)
-                        modFunctions._notify.TickerTextChangedEvent(Me, tickerItem.DBID, runtime.RuntimeText)
                         If previous.RuntimeText <> runtime.RuntimeText Then
+                            modFunctions._notify.TickerTextChangedEvent(Me, tickerItem.DBID, runtime.RuntimeText)
                             LogEvent("Ticker " & tickerItem.Name & " text updated to: " & runtime.RuntimeText, EventLogEntryType.Information, False, False, Me)
                         End If
+                    Else
+                        modFunctions._notify.TickerTextChangedEvent(Me, tickerItem.DBID, runtime.RuntimeText)
                     End If
                     newTexts.Add(tickerItem.DBID, runtime)
                 Catch ex As Exception
@@ -96,6 +98,7 @@ Partial Public Class Server
             logger.Run()
             _UsageConnWritten += 1
         Catch ex As Exception
+            LogEvent("UsageLog: " & ex.Message, EventLogEntryType.Error, False, Me)
         End Try
     End Sub
 
@@ -190,13 +193,15 @@ Partial Public Class Server
             mail.ConnectionID = ConnectionID
             mail.Body = Body
             Dim stamp As DateTime = Now
-            If _MailMessages.ContainsKey(stamp) Then
-                Dim existing As Server.MailMessage = CType(_MailMessages(stamp), Server.MailMessage)
-                existing.Body = existing.Body & " " & Body
-                _MailMessages(stamp) = existing
-            Else
-                _MailMessages.Add(stamp, mail)
-            End If
+            SyncLock _MailMessages
+                If _MailMessages.ContainsKey(stamp) Then
+                    Dim existing As Server.MailMessage = CType(_MailMessages(stamp), Server.MailMessage)
+                    existing.Body = existing.Body & " " & Body
+                    _MailMessages(stamp) = existing
+                Else
+                    _MailMessages.Add(stamp, mail)
+                End If
+            End SyncLock
         Catch ex As Exception
         End Try
     End Sub

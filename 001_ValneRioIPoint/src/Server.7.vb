@@ -80,6 +80,7 @@ Partial Public Class Server
             _da = New OleDbDataAdapter(_cm)
             _table = New DataTable
             _da.Fill(_table)
+            _cm.Connection.Dispose()
             ' Throws if no row matches; the Catch below logs and rethrows it.
             value.DBID = CType(_table.Rows(0)("ID"), Double)
 
@@ -603,6 +604,9 @@ Partial Public Class Server
                     ElseIf File.Exists(MappedName(CType(_row("filename"), String))) Then
                         _valid = True
                         _filename = MappedName(CType(_row("filename"), String))
+                    ElseIf (CType(_row("Filename") & "", String).ToUpper.StartsWith("HTTP://")) Then
+                        _valid = True
+                        _filename = CType(_row("Filename"), String)
                     Else
                         LogEvent("File " & _row("Filename") & " was not found on the server. This item is removed from the playlist.", EventLogEntryType.Warning, False, Me)
                     End If
