@@ -229,8 +229,11 @@ Partial Public Class frmViewer
     Public Sub ImageClear()
 
         Try
+            ' The cleared image is let go, as ImageUpdate lets go of the one it replaces.
+            Dim previous As System.Drawing.Image = PictureBox1.Image
             PictureBox1.Image = Nothing
             PictureBox2.Image = Nothing
+            If previous IsNot Nothing Then previous.Dispose()
         Catch ex As Exception
         End Try
 
@@ -242,8 +245,11 @@ Partial Public Class frmViewer
 
             If WithWPF = False Then 'WinForms
 
-                ' Image.FromFile keeps the file locked while the image is displayed.
+                ' Image.FromFile keeps the file locked while the image is displayed; the image it
+                ' replaces is let go.
+                Dim previous As System.Drawing.Image = PictureBox1.Image
                 PictureBox1.Image = System.Drawing.Image.FromFile(localfilename) 'rid of white areas
+                If previous IsNot Nothing Then previous.Dispose()
 
             Else
                 ImageUpdateWPF(id, remotefilename, localfilename, animation, animationspeed)

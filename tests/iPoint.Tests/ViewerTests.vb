@@ -39,8 +39,8 @@ Public Class ViewerTests
 
     ''' <summary>
     ''' Two pictures played in place, in turn, each for the playlist's AdvanceTime, and the first
-    ''' again, until the time slot ends; the player's sound off reaches the sound device, and with
-    ''' nothing left to show the monitor's energy saving starts.
+    ''' again, until the time slot ends; a picture no longer shown is let go; the player's sound off
+    ''' reaches the sound device, and with nothing left to show the monitor's energy saving starts.
     ''' </summary>
     <Fact>
     Public Sub ImagePlaylist_ShowsItsItemsInTurn_UntilItsTimeSlotEnds()
@@ -49,7 +49,9 @@ Public Class ViewerTests
         Connect(Assignment(1, "images", 2, slotEnd.AddMinutes(-5), slotEnd.AddSeconds(-1), Picture("red.png", 60, Color.Red), Picture("blue.png", 40, Color.Blue)))
         StartViewer()
         WaitFor(Function() ShownWidth() = 60, 30)
+        Dim first As Image = myViewer.PictureBox1.Image
         WaitFor(Function() ShownWidth() = 40, 4)
+        Assert.Throws(Of ArgumentException)(Function() first.Width)
         WaitFor(Function() ShownWidth() = 60, 4)
         Assert.True(myViewer.PictureBox1.Visible)
         Assert.True(New AudioSwitcher.AudioApi.CoreAudio.CoreAudioController().DefaultPlaybackDevice.IsMuted)
