@@ -31,6 +31,7 @@ Public Class clsIO
 
 
     Public Sub CopyFile(ByVal AssignmentType As Server.AssignmentType, ByVal OverTCP As Boolean, ByVal RemoteFile As IOFileInfo, ByVal LocalFilename As String, Optional ByVal CurrentFileNumber As Double = -1, Optional ByVal TotalFiles As Double = -1)
+        Dim StreamOut As System.IO.FileStream = Nothing
         Try
             Dim _CreationTimeUTC As Date = RemoteFile.CreationTimeUTC
             Dim _LastAccessTimeUTC As Date = RemoteFile.LastAccessTimeUTC
@@ -59,7 +60,7 @@ Public Class clsIO
                         s = "[Audio] " & s
                 End Select
                 myLogging.LogEvent(s & RemoteFile.FullName & " to " & LocalFilename, EventLogEntryType.Information)
-                Dim StreamOut As New System.IO.FileStream(LocalFilename, IO.FileMode.Create, IO.FileAccess.Write)
+                StreamOut = New System.IO.FileStream(LocalFilename, IO.FileMode.Create, IO.FileAccess.Write)
                 Dim buf() As Byte
                 Do
                     If _server Is Nothing Then Exit Sub
@@ -102,6 +103,9 @@ Public Class clsIO
             myLogging.LogDebug("error in copyfile: " & ex.Message)
             ' Callers see a plain Exception carrying only the message, not the original type.
             Throw New Exception(ex.Message)
+        Finally
+            ' A copy that ends early, or fails, lets go of the local file too.
+            If StreamOut IsNot Nothing Then StreamOut.Close()
         End Try
     End Sub
 

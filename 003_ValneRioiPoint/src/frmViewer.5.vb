@@ -264,10 +264,11 @@ Partial Public Class frmViewer
                 ' new destination file
                 Dim PlaylistItemDetail As New clsLocalDatabase.PlaylistItemDetail
                 Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(CurrentPlaylist.PlaylistID, Path.GetExtension(NextItemObject.RemoteFilename))
-                ' update playlistitemfile
-                NextItemObject.LocalFilename = NewLocalFilename
 
                 File.Copy(cacheinfo.FullName, NewLocalFilename)
+                ' update playlistitemfile once the copy is there, with the copy's timestamp
+                NextItemObject.LocalFilename = NewLocalFilename
+                NextItemObject.LastModified = cacheinfo.LastWriteTimeUTC
                 Return True
             End If
             Return False

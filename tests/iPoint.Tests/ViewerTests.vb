@@ -60,15 +60,34 @@ Public Class ViewerTests
         Assert.True(ViewerMember(Of System.Timers.Timer)("_tmrMonitorEnergy").Enabled)
     End Sub
 
-    ''' <summary>A picture of a playlist copied to the player is fetched from the server and shown.</summary>
+    ''' <summary>
+    ''' Pictures of a playlist copied to the player are shown: one fetched from the server, one
+    ''' taken from the folder cache, which is taken once more, once, when its cache copy is renewed.
+    ''' A copy whose file goes from the server while it is fetched lets go of its local file.
+    ''' </summary>
     <Fact>
     Public Sub CopiedPicture_IsShown()
-        Dim asg As Object() = Assignment(1, "copied", 5, Today, Today, Picture("green.png", 50, Color.Green))
+        Dim asg As Object() = Assignment(1, "copied", 1, Today, Today, Picture("green.png", 50, Color.Green), Picture("yellow.png", 70, Color.Yellow))
         CType(asg(0), Server.Playlist).CopyLocal = True
+        Dim cached As String = Path.Combine(Root, "cache", "yellow.png")
+        Directory.CreateDirectory(Path.GetDirectoryName(cached))
+        File.Copy(Path.Combine(Root, "yellow.png"), cached, True)
         Connect(asg)
+        myPlayer.Player.FolderSynchronization = True : myPlayer.Player.RemoteFolder = Root : myPlayer.Player.LocalFolder = Path.GetDirectoryName(cached)
         StartViewer()
         WaitFor(Function() ShownWidth() = 50, 30)
+        WaitFor(Function() ShownWidth() = 70, 5)
         Assert.DoesNotContain("Failed to update image", String.Join("", Directory.GetFiles(myLogging.LogFolder(), "Logfile*").Select(AddressOf File.ReadAllText)))
+        Dim copies As String = Directory.GetDirectories(Root, CStr(myViewer.VideoLayer.Playlist.PlaylistID), SearchOption.AllDirectories).Single()
+        File.SetLastWriteTimeUtc(cached, Date.UtcNow.AddMinutes(1))
+        Thread.Sleep(8000)
+        Assert.Equal(3, Directory.GetFiles(copies).Length)
+
+        Dim gone As String = Picture("gone.png", 10, Color.Gray), local As String = Path.Combine(Root, "gone-copy.png")
+        Dim info As IOFileInfo = myIO.FileInfo(gone)
+        File.Delete(gone)
+        Assert.ThrowsAny(Of Exception)(Sub() myIO.CopyFile(Server.AssignmentType.VideoPlaylist, True, info, local))
+        File.Open(local, FileMode.Open, FileAccess.ReadWrite).Dispose()
     End Sub
 
     ''' <summary>
