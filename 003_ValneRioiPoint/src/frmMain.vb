@@ -57,8 +57,8 @@ Public Class frmMain
             AddHandler Application.ThreadException,
                 New ThreadExceptionEventHandler(AddressOf (New ThreadExceptionHandler).Application_ThreadException)
 
-            ' fswSettings has no SynchronizingObject, so its Changed handler and the viewer start
-            ' it triggers run on a thread-pool thread and touch controls from there. With this
+            ' fswSettings has no SynchronizingObject, so its Changed handler and the settings
+            ' dialog it opens run on a thread-pool thread and touch controls from there. With this
             ' check on, those accesses would throw InvalidOperationException.
             CheckForIllegalCrossThreadCalls = False
 
@@ -493,13 +493,16 @@ Public Class frmMain
                 myPlayer.ScreenSaverMode = True
 
                 If streamexist = False Then
-                    ' Unlike the Start menu command, this runs StartViewer on the calling thread,
-                    ' which is the watcher's thread when called from fswSettings_Changed.
-                    StartViewer()
+                    ' As the Start menu command does, StartViewer runs on an STA thread of its own,
+                    ' with the viewer's message loop; the calling thread, the watcher's when called
+                    ' from fswSettings_Changed, waits for it to end.
+                    StartToolStripMenuItem_Click(Nothing, Nothing)
+                    _threadfrm.Join()
 
                 ElseIf Not myViewer Is Nothing Then
                     If myViewer.Running = False Then
-                        StartViewer()
+                        StartToolStripMenuItem_Click(Nothing, Nothing)
+                        _threadfrm.Join()
                     End If
                 End If
 
