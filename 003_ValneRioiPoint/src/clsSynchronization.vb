@@ -141,10 +141,11 @@ Public Class clsSynchronization
             ' restarts it.
             _tmrRun.Stop()
             If Now >= Me.NextSynchronization Then
-                SynchronizeFolder()
                 ' Pushes the due time far ahead so the same due time does not start another
-                ' sync. FolderSyncEnd sets the real next time; until then nothing more is due.
+                ' sync. FolderSyncEnd sets the real next time; until then nothing more is due. It
+                ' comes first, so a sync that ends at once is not pushed away after its end.
                 Me.NextSynchronization = #12/31/9999#
+                SynchronizeFolder()
             End If
         Catch ex As Exception
         Finally
