@@ -485,7 +485,7 @@ Partial Public Class frmViewer
     ''' Advances a layer to its next item. The playlist is stopped when the index runs past the item
     ''' count, when the playlist's TimeTo has passed, or when no next item can be found.
     ''' </summary>
-    Public Sub NextItem(_AssignmentType As AssignmentType)
+    Public Sub NextItem(_AssignmentType As AssignmentType, Optional retry As Boolean = True)
         Dim NewPlaylistLayerPlaylistItem As clsLocalDatabase.PlaylistItemDetail
         Try
 
@@ -540,10 +540,10 @@ Partial Public Class frmViewer
 
         Catch ex As Exception
             myLogging.LogDebug("NextItem error: " & ex.Message)
-            ' After an error the advance is tried again by calling this method again, unless
-            ' Stopping is set.
-            If Stopping = False Then
-                NextItem(_AssignmentType)
+            ' After an error the advance is tried once again by calling this method again, unless
+            ' Stopping is set; an error that recurs is not retried without end.
+            If Stopping = False AndAlso retry Then
+                NextItem(_AssignmentType, False)
             End If
         End Try
 
