@@ -74,6 +74,9 @@ Public Class PPTV
 TunerError:
         DisplayChannel()
 
+        ' A tuner error leaves its handler active, and an active handler traps no further error:
+        ' -1 ends it, so the steps below are trapped as they say.
+        On Error GoTo -1
         On Error GoTo 0
 
 #If 1 Then
