@@ -4,6 +4,7 @@ Public Class clsUI
 #Region "***** REG KEYS   *****"
 
     Const HKEY_LOCAL_MACHINE = &H80000002
+    Const HKEY_CURRENT_USER = &H80000001
 
     ''' <summary>
     ''' For WM_SYSCOMMAND with wParam SC_MONITORPOWER, lParam -1 turns the display on and 2 turns it
@@ -182,11 +183,11 @@ Public Class clsUI
 
             If Is64BitOperatingSystem Then
                 If enabled = True Then
-                    Write64BitRegistry("REG_DWORD", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "EnableBalloonTips", "1")
-                    Write64BitRegistry("REG_DWORD", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "EnableAutoTray", "0")
+                    Write64BitRegistry("REG_DWORD", HKEY_CURRENT_USER, "Software\Microsoft\Windows\CurrentVersion\Explorer\Advanced", "EnableBalloonTips", "1")
+                    Write64BitRegistry("REG_DWORD", HKEY_CURRENT_USER, "Software\Microsoft\Windows\CurrentVersion\Explorer", "EnableAutoTray", "0")
                 Else
-                    Write64BitRegistry("REG_DWORD", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "EnableBalloonTips", "0")
-                    Write64BitRegistry("REG_DWORD", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "EnableAutoTray", "1")
+                    Write64BitRegistry("REG_DWORD", HKEY_CURRENT_USER, "Software\Microsoft\Windows\CurrentVersion\Explorer\Advanced", "EnableBalloonTips", "0")
+                    Write64BitRegistry("REG_DWORD", HKEY_CURRENT_USER, "Software\Microsoft\Windows\CurrentVersion\Explorer", "EnableAutoTray", "1")
                 End If
             Else
                 If enabled = True Then

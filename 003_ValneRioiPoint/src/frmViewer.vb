@@ -40,7 +40,7 @@ Partial Public Class frmViewer
 
     Dim WithEvents _tmrStop As System.Timers.Timer
 
-    Private Declare Function GetAsyncKeyState Lib "user32" (ByVal vKey As Long) As Integer
+    Private Declare Function GetAsyncKeyState Lib "user32" (ByVal vKey As Integer) As Short
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As Integer) As Integer
 
     Public Running As Boolean = False
