@@ -39,8 +39,8 @@ Public Class ViewerTests
 
     ''' <summary>
     ''' Two pictures played in place, in turn, each for the playlist's AdvanceTime, and the first
-    ''' again, until the time slot ends; the player's sound off reaches the sound device, and with
-    ''' nothing left to show the monitor's energy saving starts.
+    ''' again, until the time slot ends; a picture no longer shown is let go; the player's sound off
+    ''' reaches the sound device, and with nothing left to show the monitor's energy saving starts.
     ''' </summary>
     <Fact>
     Public Sub ImagePlaylist_ShowsItsItemsInTurn_UntilItsTimeSlotEnds()
@@ -49,7 +49,9 @@ Public Class ViewerTests
         Connect(Assignment(1, "images", 2, slotEnd.AddMinutes(-5), slotEnd.AddSeconds(-1), Picture("red.png", 60, Color.Red), Picture("blue.png", 40, Color.Blue)))
         StartViewer()
         WaitFor(Function() ShownWidth() = 60, 30)
+        Dim first As Image = myViewer.PictureBox1.Image
         WaitFor(Function() ShownWidth() = 40, 4)
+        Assert.Throws(Of ArgumentException)(Function() first.Width)
         WaitFor(Function() ShownWidth() = 60, 4)
         Assert.True(myViewer.PictureBox1.Visible)
         Assert.True(New AudioSwitcher.AudioApi.CoreAudio.CoreAudioController().DefaultPlaybackDevice.IsMuted)
@@ -58,15 +60,34 @@ Public Class ViewerTests
         Assert.True(ViewerMember(Of System.Timers.Timer)("_tmrMonitorEnergy").Enabled)
     End Sub
 
-    ''' <summary>A picture of a playlist copied to the player is fetched from the server and shown.</summary>
+    ''' <summary>
+    ''' Pictures of a playlist copied to the player are shown: one fetched from the server, one
+    ''' taken from the folder cache, which is taken once more, once, when its cache copy is renewed.
+    ''' A copy whose file goes from the server while it is fetched lets go of its local file.
+    ''' </summary>
     <Fact>
     Public Sub CopiedPicture_IsShown()
-        Dim asg As Object() = Assignment(1, "copied", 5, Today, Today, Picture("green.png", 50, Color.Green))
+        Dim asg As Object() = Assignment(1, "copied", 1, Today, Today, Picture("green.png", 50, Color.Green), Picture("yellow.png", 70, Color.Yellow))
         CType(asg(0), Server.Playlist).CopyLocal = True
+        Dim cached As String = Path.Combine(Root, "cache", "yellow.png")
+        Directory.CreateDirectory(Path.GetDirectoryName(cached))
+        File.Copy(Path.Combine(Root, "yellow.png"), cached, True)
         Connect(asg)
+        myPlayer.Player.FolderSynchronization = True : myPlayer.Player.RemoteFolder = Root : myPlayer.Player.LocalFolder = Path.GetDirectoryName(cached)
         StartViewer()
         WaitFor(Function() ShownWidth() = 50, 30)
+        WaitFor(Function() ShownWidth() = 70, 5)
         Assert.DoesNotContain("Failed to update image", String.Join("", Directory.GetFiles(myLogging.LogFolder(), "Logfile*").Select(AddressOf File.ReadAllText)))
+        Dim copies As String = Directory.GetDirectories(Root, CStr(myViewer.VideoLayer.Playlist.PlaylistID), SearchOption.AllDirectories).Single()
+        File.SetLastWriteTimeUtc(cached, Date.UtcNow.AddMinutes(1))
+        Thread.Sleep(8000)
+        Assert.Equal(3, Directory.GetFiles(copies).Length)
+
+        Dim gone As String = Picture("gone.png", 10, Color.Gray), local As String = Path.Combine(Root, "gone-copy.png")
+        Dim info As IOFileInfo = myIO.FileInfo(gone)
+        File.Delete(gone)
+        Assert.ThrowsAny(Of Exception)(Sub() myIO.CopyFile(Server.AssignmentType.VideoPlaylist, True, info, local))
+        File.Open(local, FileMode.Open, FileAccess.ReadWrite).Dispose()
     End Sub
 
     ''' <summary>
