@@ -292,7 +292,8 @@ Public Class clsSynchronization
                         End If
                         ToSubDir = New System.IO.DirectoryInfo(ToFolderName)
 
-                        'ArrayList with all subdirectories
+                        'ArrayList with all subdirectories, afresh for each attempt
+                        arrToDelete.Clear()
                         For Each ToSubDir In ToSubDir.GetDirectories
                             arrToDelete.Add(ToSubDir.FullName)
                         Next
@@ -304,7 +305,7 @@ Public Class clsSynchronization
                             ' down to a path relative to the root, such as "Clips\Intro". The
                             ' local full path can then be rebuilt as _to & name.
                             If SubDirName.ToUpper.StartsWith(FullFolderName.ToUpper) Then
-                                SubDirName = FromSubDir.Name.Replace(FullFolderName, String.Empty)
+                                SubDirName = FromSubDir.Name.Substring(FullFolderName.Length)
                             End If
                             Dim LocalSubDir As String = System.IO.Path.GetFullPath(Path & SubDirName)
                             If SubFolderName = "" Then
@@ -502,6 +503,8 @@ Public Class clsSynchronization
                             System.IO.File.Delete(ClientFileName)
                         End If
 
+                        ' Each attempt fetches the file from its first block.
+                        FilePos = 0
                         fs = New System.IO.FileStream(ClientFileName, System.IO.FileMode.Create, System.IO.FileAccess.Write)
                         Do
                             ' Offsets below 2,000,000,000 bytes are sent as a byte position.
@@ -542,6 +545,7 @@ Public Class clsSynchronization
                         End If
                         Exit For
                     Catch ex As Exception
+                        If fs IsNot Nothing Then fs.Close()
                         If RetryCount = MaxRetries - 1 Then Throw New Exception(ex.Message)
                         System.Threading.Thread.Sleep(RetrySleep)
                     End Try

@@ -86,7 +86,7 @@ Public Class PlayerConnectionTests
     ''' <summary>
     ''' The server's SynchronizeFolder command makes the player copy its RemoteFolder: new files
     ''' come, a changed one is fetched again, an unchanged one is left, and what the server no
-    ''' longer has goes.
+    ''' longer has goes; a file the server lists but cannot read (a broken link) is not held open.
     ''' </summary>
     <Fact>
     Public Sub SynchronizeFolderCommand_CopiesUpdatesAndDeletesFiles()
@@ -99,6 +99,7 @@ Public Class PlayerConnectionTests
         File.WriteAllText(Path.Combine(remote, "keep.txt"), "keep")
         File.WriteAllText(Path.Combine(remote, "sub", "c.txt"), "three")
         File.WriteAllText(Path.Combine(local, "stale.txt"), "stale")
+        ProgramRun.Run("ln", "-s", Path.Combine(remote, "missing"), Path.Combine(remote, "broken.txt"))
         StartPlayer(False, player:=New Server.Player With {.FolderSynchronization = True, .SynchronizeSchedule = Server.PlayerSynchronizeSchedule.EveryDay, .RemoteFolder = remote, .LocalFolder = local})
         WaitFor(Function() modVars.myServer.Connected)
 
@@ -108,6 +109,7 @@ Public Class PlayerConnectionTests
         Assert.Equal("keep", File.ReadAllText(Path.Combine(local, "keep.txt")))
         Assert.Equal("three", File.ReadAllText(Path.Combine(local, "sub", "c.txt")))
         Assert.False(File.Exists(Path.Combine(local, "stale.txt")))
+        File.Open(Path.Combine(local, "broken.txt"), FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
 
         File.WriteAllText(Path.Combine(remote, "a.txt"), "one changed")
         File.SetLastWriteTimeUtc(Path.Combine(remote, "a.txt"), Date.UtcNow.AddMinutes(1))
