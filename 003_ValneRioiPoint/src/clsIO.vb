@@ -83,6 +83,11 @@ Public Class clsIO
                     End If
                 Loop Until buf.Length = 0 Or myViewer.Stopping
                 StreamOut.Close()
+                ' A copy cut short by the viewer's stop is no copy: the part is deleted.
+                If buf.Length <> 0 Then
+                    IO.File.Delete(LocalFilename)
+                    Exit Sub
+                End If
 
                 ' The timestamps are set after Close so that flushing and closing the stream
                 ' cannot overwrite the copied write time.

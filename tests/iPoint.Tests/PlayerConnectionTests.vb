@@ -121,6 +121,23 @@ Public Class PlayerConnectionTests
         Assert.Equal(1, Regex.Matches(PlayerLog(), Regex.Escape("Synchronizing file " & Path.Combine(remote, "keep.txt"))).Count)
     End Sub
 
+    ''' <summary>A copy of a file that the viewer's stop cuts short leaves no part of it behind.</summary>
+    <Fact>
+    Public Sub CopyFileCutShortByTheViewersStop_LeavesNoFile()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim remote As String = Path.Combine(Root, Name & ".bin")
+        File.WriteAllBytes(remote, New Byte(99999) {})
+        Dim local As String = Path.Combine(Root, Name & "-copy.bin")
+        modVars.myViewer.Stopping = True
+        Try
+            modVars.myIO.CopyFile(Server.AssignmentType.VideoPlaylist, True, modVars._server.FileInfo(modVars.myServer._clientid, remote), local)
+        Finally
+            modVars.myViewer.Stopping = False
+        End Try
+        Assert.False(File.Exists(local))
+    End Sub
+
     ''' <summary>When the server drops the player, its next IsAlive fails and it connects again.</summary>
     <Fact>
     Public Sub ServerDropsThePlayer_PlayerConnectsAgain()
