@@ -58,6 +58,8 @@ Public Class clsLocalDatabase
                     myLogging.LogDebug("Deleting file (c5): " & _localfile)
                     File.Delete(_localfile)
                 End If
+                ' The tables a broken read has already made go with it, so the new ones can be added.
+                _localdb = New DataSet
                 CreateLocalDb()
                 _localdb.ReadXml(_localfile)
             End Try
@@ -770,8 +772,8 @@ Public Class clsLocalDatabase
                         sched.Type = Server.AssignmentType.VideoSignal
                         sched.AssignmentID = CType(rows(CInt(index)).Item("AssignmentID"), Double)
                         asg = GetAssignment(sched.AssignmentID)
-                        sched.Name = "Video channel " & CStr(asg.TVChannel)
                         If Not asg Is Nothing Then
+                            sched.Name = "Video channel " & CStr(asg.TVChannel)
                             sched.TVMode = asg.TVMode
                             sched.TVLeft = asg.TVLeft
                             sched.TVTop = asg.TVTop

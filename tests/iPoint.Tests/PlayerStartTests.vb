@@ -36,14 +36,19 @@ Public Class PlayerStartTests
     End Sub
 
     ''' <summary>
-    ''' With a server configured the player starts to the tray; Exit in the tray icon's menu ends
-    ''' the program.
+    ''' With a server configured the player starts to the tray, also from a local database that a
+    ''' broken-off save has cut short; Exit in the tray icon's menu ends the program.
     ''' </summary>
     <Fact>
     Public Sub TrayMenuExit_EndsThePlayer()
         Dim tray As Process = StartTray()
+        Dim saved As New DataSet
+        saved.Tables.Add("Player").Columns.Add("ID", GetType(Double))
+        saved.Tables("Player").Rows.Add(1.0)
+        Dim cut As New StringWriter
+        saved.WriteXml(cut, XmlWriteMode.WriteSchema)
         Try
-            Using p As New PlayerRun("<add key=""ServerComputerName"" value=""localhost"" /><add key=""StartWarningGiven"" value=""1"" />")
+            Using p As New PlayerRun("<add key=""ServerComputerName"" value=""localhost"" /><add key=""StartWarningGiven"" value=""1"" />", cut.ToString.Substring(0, cut.ToString.Length - 30))
                 p.WaitForWindow("^iPoint Player$")
                 For i As Integer = 1 To 10
                     Threading.Thread.Sleep(1000)
@@ -131,10 +136,11 @@ Public Class PlayerStartTests
             End Get
         End Property
 
-        Public Sub New(settings As String)
+        Public Sub New(settings As String, Optional localDatabase As String = "")
             MyBase.New("Player.exe", "server.exe")
-            Directory.CreateDirectory(ConfigFolder)
+            Directory.CreateDirectory(Path.Combine(ConfigFolder, "iPoint Player"))
             If settings <> "" Then File.WriteAllText(Path.Combine(ConfigFolder, "iPoint Player.xml"), "<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>" & settings & "</appSettings></configuration>")
+            If localDatabase <> "" Then File.WriteAllText(Path.Combine(ConfigFolder, "iPoint Player", "iPoint Player local database.xml"), localDatabase)
             Start()
         End Sub
 
