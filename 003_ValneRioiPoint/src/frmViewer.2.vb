@@ -214,12 +214,15 @@ Partial Public Class frmViewer
             Thread.Sleep(3000)
 
             If Not myServer Is Nothing Then
-                ' There is no timeout. If the server never connects, this loop blocks the UI
-                ' thread here and the splash stays up. When myServer is Nothing the wait is
-                ' skipped.
-                Do Until myServer.Connected()
-                    Thread.Sleep(1000)
+                ' There is no timeout: the splash stays up until the server connects, the form
+                ' answering meanwhile, or until the viewer stops. When myServer is Nothing the
+                ' wait is skipped.
+                Do Until myServer.Connected() OrElse Stopping
+                    Application.DoEvents()
+                    Thread.Sleep(100)
                 Loop
+                ' A viewer stopped while it waited gets no new layers.
+                If Stopping Then Exit Sub
             End If
 
             lblCompanyName.Visible = False

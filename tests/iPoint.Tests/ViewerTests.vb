@@ -87,10 +87,19 @@ Public Class ViewerTests
 
     ''' <summary>
     ''' The shown viewer fills its monitor and answers in its own message loop: Stop in its menu
-    ''' stops and hides it; the tray's Start viewer shows it again, running its loop on a new thread.
+    ''' stops and hides it, also while it waits behind its splash for a server it does not have yet;
+    ''' the tray's Start viewer shows it again, running its loop on a new thread.
     ''' </summary>
     <Fact>
     Public Sub ViewerMenuStop_StopsTheViewer_AndTheTrayStartsItAgain()
+        StartViewer()
+        WaitFor(Function() myViewer.Modal AndAlso myViewer.Running, 30)
+        Thread.Sleep(5000)
+        Assert.True(myViewer.ProgressBar1.Visible)
+        myViewer.BeginInvoke(New MethodInvoker(Sub() myViewer.ExitToolStripMenuItem.PerformClick()))
+        WaitFor(Function() Not myViewer.Running AndAlso Not myViewer.Visible AndAlso Not myViewer.IsHandleCreated, 10)
+        Thread.Sleep(1000)
+        Assert.Null(myViewer.VideoLayer)
         Connect()
         StartViewer()
         WaitForStarted()
