@@ -17,8 +17,8 @@ Public Class clsUI
 
 #Region "***** WINDOWS DECLARATIONS *****"
 
-    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1 As Long, ByVal hWnd2 As Long, ByVal lpsz1 As String, ByVal lpsz2 As String) As Long
-    Private Declare Function ShowWindow Lib "user32.dll" (ByVal hWnd As Long, ByVal nCmdShow As Long) As Long
+    Private Declare Function FindWindowEx Lib "user32" Alias "FindWindowExA" (ByVal hWnd1 As IntPtr, ByVal hWnd2 As IntPtr, ByVal lpsz1 As String, ByVal lpsz2 As String) As IntPtr
+    Private Declare Function ShowWindow Lib "user32.dll" (ByVal hWnd As IntPtr, ByVal nCmdShow As Integer) As Integer
 
     Private Declare Function fCreateShellLink Lib "vb6stkit.dll" (ByVal lpstrFolderName As String, ByVal lpstrLinkName As String, ByVal lpstrLinkPath As String, ByVal lpstrLinkArguments As String, ByVal fPrivate As Long, ByVal sParent As String) As Long
     Private Declare Function SendMessage Lib "user32" Alias "SendMessageA" (ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
@@ -152,6 +152,9 @@ Public Class clsUI
                     Write64BitRegistry("REG_SZ", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "DefaultUserName", Username)
                     Write64BitRegistry("REG_SZ", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "DefaultPassword", Password)
                     Write64BitRegistry("REG_SZ", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "AutoAdminLogon", "1")
+                Else
+                    Write64BitRegistry("REG_SZ", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "DefaultPassword", "")
+                    Write64BitRegistry("REG_SZ", HKEY_LOCAL_MACHINE, "SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "AutoAdminLogon", "0")
                 End If
 
             Else
@@ -159,6 +162,9 @@ Public Class clsUI
                     My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "DefaultUserName", Username, Microsoft.Win32.RegistryValueKind.String)
                     My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "DefaultPassword", Password, Microsoft.Win32.RegistryValueKind.String)
                     My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "AutoAdminLogon", "1", Microsoft.Win32.RegistryValueKind.String)
+                Else
+                    My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "DefaultPassword", "", Microsoft.Win32.RegistryValueKind.String)
+                    My.Computer.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows NT\CurrentVersion\Winlogon", "AutoAdminLogon", "0", Microsoft.Win32.RegistryValueKind.String)
                 End If
             End If
 
@@ -331,7 +337,7 @@ Public Class clsUI
 
     Public Sub ErrorReporting(value As Boolean)
         Try
-            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\ Microsoft\Windows\Windows Error Reporting\Dont Show UI", "Dont Show UI", "1", Microsoft.Win32.RegistryValueKind.DWord)
+            My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Software\Microsoft\Windows\Windows Error Reporting", "DontShowUI", "1", Microsoft.Win32.RegistryValueKind.DWord)
         Catch y As System.UnauthorizedAccessException
             myLogging.LogEvent("No permission to write ErrorReporting information into the registry. " & y.Message, EventLogEntryType.Warning)
         Catch ex As Exception
