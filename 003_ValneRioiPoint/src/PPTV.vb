@@ -416,8 +416,10 @@ TunerError:
                 Application.DoEvents()
             Next
 ' This point is reached after a full scan or on a tuner error, so the channels found so far are
-' stored either way.
+' stored either way. A tuner error's handling ends here, so the steps below are trapped again.
 TunerError:
+            On Error GoTo -1
+            On Error Resume Next
             ltmmCapture.TVTuner.StoreAutoTune()
 
             On Error Resume Next

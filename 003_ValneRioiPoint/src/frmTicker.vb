@@ -40,9 +40,8 @@ Public Class frmTicker
 
     End Sub
     Public Sub AnimateTicker()
-        ' This runs on the animation thread. It relies on cross-thread checks being turned off in
-        ' Load.
-        Me.Visible = True
+        ' This runs on the animation thread; the form is shown on its own thread.
+        BeginInvoke(New MethodInvoker(Sub() Me.Visible = True))
         Ticker1.Animate(True, Me)
     End Sub
     Public Sub [Stop]()
@@ -58,8 +57,7 @@ Public Class frmTicker
         End If
     End Sub
     Private Sub frmTicker_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        ' AnimateTicker touches this form from a thread other than the UI thread. With checks on,
-        ' that access would throw.
+        ' Cross-thread checks are off for the whole program, as the viewer's Load sets them.
         Control.CheckForIllegalCrossThreadCalls = False
         Dim ch As New ThreadExceptionHandler()
         AddHandler Application.ThreadException, AddressOf ch.Application_ThreadException
