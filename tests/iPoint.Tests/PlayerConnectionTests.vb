@@ -86,7 +86,7 @@ Public Class PlayerConnectionTests
     ''' <summary>
     ''' The server's SynchronizeFolder command makes the player copy its RemoteFolder: new files
     ''' come, a changed one is fetched again, an unchanged one is left, and what the server no
-    ''' longer has goes.
+    ''' longer has goes; a file the server lists but cannot read (a broken link) is not held open.
     ''' </summary>
     <Fact>
     Public Sub SynchronizeFolderCommand_CopiesUpdatesAndDeletesFiles()
@@ -99,6 +99,7 @@ Public Class PlayerConnectionTests
         File.WriteAllText(Path.Combine(remote, "keep.txt"), "keep")
         File.WriteAllText(Path.Combine(remote, "sub", "c.txt"), "three")
         File.WriteAllText(Path.Combine(local, "stale.txt"), "stale")
+        ProgramRun.Run("ln", "-s", Path.Combine(remote, "missing"), Path.Combine(remote, "broken.txt"))
         StartPlayer(False, player:=New Server.Player With {.FolderSynchronization = True, .SynchronizeSchedule = Server.PlayerSynchronizeSchedule.EveryDay, .RemoteFolder = remote, .LocalFolder = local})
         WaitFor(Function() modVars.myServer.Connected)
 
@@ -108,6 +109,7 @@ Public Class PlayerConnectionTests
         Assert.Equal("keep", File.ReadAllText(Path.Combine(local, "keep.txt")))
         Assert.Equal("three", File.ReadAllText(Path.Combine(local, "sub", "c.txt")))
         Assert.False(File.Exists(Path.Combine(local, "stale.txt")))
+        File.Open(Path.Combine(local, "broken.txt"), FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
 
         File.WriteAllText(Path.Combine(remote, "a.txt"), "one changed")
         File.SetLastWriteTimeUtc(Path.Combine(remote, "a.txt"), Date.UtcNow.AddMinutes(1))
@@ -117,6 +119,23 @@ Public Class PlayerConnectionTests
         Assert.Equal("one changed", File.ReadAllText(Path.Combine(local, "a.txt")))
         Assert.Equal("three", File.ReadAllText(Path.Combine(local, "sub", "c.txt")))
         Assert.Equal(1, Regex.Matches(PlayerLog(), Regex.Escape("Synchronizing file " & Path.Combine(remote, "keep.txt"))).Count)
+    End Sub
+
+    ''' <summary>A copy of a file that the viewer's stop cuts short leaves no part of it behind.</summary>
+    <Fact>
+    Public Sub CopyFileCutShortByTheViewersStop_LeavesNoFile()
+        StartPlayer(False)
+        WaitFor(Function() modVars.myServer.Connected)
+        Dim remote As String = Path.Combine(Root, Name & ".bin")
+        File.WriteAllBytes(remote, New Byte(99999) {})
+        Dim local As String = Path.Combine(Root, Name & "-copy.bin")
+        modVars.myViewer.Stopping = True
+        Try
+            modVars.myIO.CopyFile(Server.AssignmentType.VideoPlaylist, True, modVars._server.FileInfo(modVars.myServer._clientid, remote), local)
+        Finally
+            modVars.myViewer.Stopping = False
+        End Try
+        Assert.False(File.Exists(local))
     End Sub
 
     ''' <summary>When the server drops the player, its next IsAlive fails and it connects again.</summary>
