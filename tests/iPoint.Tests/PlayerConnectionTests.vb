@@ -124,7 +124,8 @@ Public Class PlayerConnectionTests
     ''' <summary>A copy of a file that the viewer's stop cuts short leaves no part of it behind.</summary>
     <Fact>
     Public Sub CopyFileCutShortByTheViewersStop_LeavesNoFile()
-        StartPlayer(False)
+        ' The server hands out files of its players' remote folders.
+        StartPlayer(False, player:=New Server.Player With {.RemoteFolder = Root})
         WaitFor(Function() modVars.myServer.Connected)
         Dim remote As String = Path.Combine(Root, Name & ".bin")
         File.WriteAllBytes(remote, New Byte(99999) {})
