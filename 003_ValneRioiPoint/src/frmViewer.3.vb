@@ -229,11 +229,12 @@ Partial Public Class frmViewer
     Public Sub ImageClear()
 
         Try
-            ' The cleared image is let go, as ImageUpdate lets go of the one it replaces.
+            ' The cleared image is let go, as ImageUpdate lets go of the one it replaces: on the
+            ' viewer's thread, after a paint that may still be drawing it.
             Dim previous As System.Drawing.Image = PictureBox1.Image
             PictureBox1.Image = Nothing
             PictureBox2.Image = Nothing
-            If previous IsNot Nothing Then previous.Dispose()
+            If previous IsNot Nothing Then BeginInvoke(New MethodInvoker(AddressOf previous.Dispose))
         Catch ex As Exception
         End Try
 
