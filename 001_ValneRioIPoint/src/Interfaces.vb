@@ -46,6 +46,7 @@ End Interface
 ''' </summary>
 Public Interface IPlayerApplication
     ReadOnly Property PlayerName As String
+    Sub LogServerMessage(ByVal s As String)
     Sub ServerSetting(ByVal name As String, ByVal value As Object)
     Sub SetSystemTime(ByVal value As Date)
     Sub PutFile(ByVal name As String, ByVal file() As Byte)

@@ -8,8 +8,8 @@ Public Class Notifications
 
 
     ''' <summary>
-    ''' Log entry for scheduler applications. Send swallows every exception, because an unhandled
-    ''' exception on a worker thread would end the whole server process.
+    ''' Log entry for scheduler and player applications. Send swallows every exception, because an
+    ''' unhandled exception on a worker thread would end the whole server process.
     ''' </summary>
     <System.SerializableAttribute()> _
    Public Class tLogServerMessage
@@ -20,13 +20,16 @@ Public Class Notifications
         Public Message As String
 
         ''' <summary>
-        ''' Runs either on its own thread or later from a connection's queue. A Nothing SchedulerApp
-        ''' makes it a no-op.
+        ''' Runs either on its own thread or later from a connection's queue. With neither
+        ''' SchedulerApp nor PlayerApp it is a no-op.
         ''' </summary>
         Public Sub Send()
             Try
                 If Not SchedulerApp Is Nothing Then
                     SchedulerApp.LogServerMessage(EventType, Message)
+                End If
+                If Not PlayerApp Is Nothing Then
+                    PlayerApp.LogServerMessage(Message)
                 End If
             Catch ex As Exception
             End Try

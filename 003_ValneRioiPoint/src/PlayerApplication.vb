@@ -23,7 +23,7 @@ Public Class PlayerApplication
         End Get
     End Property
 
-    Public Overridable Sub LogServerMessage(ByVal s As String)
+    Public Overridable Sub LogServerMessage(ByVal s As String) Implements IPlayerApplication.LogServerMessage
     End Sub
 
     Public Overridable Sub ServerSetting(ByVal name As String, ByVal value As Object) Implements IPlayerApplication.ServerSetting

@@ -215,9 +215,13 @@ Public Class ServerMoreJobTests
     <Fact>
     Public Sub LogEvent_ReachesLogFileAndSchedulers_AndPlayerMessagesReachSchedulers()
         Dim sched As Guid = fx.ConnectScheduler(Unique("sched-log"))
+        Dim app As New FakePlayer
+        Dim listener As Guid = ConnectPlayer(Unique("listener"), app)
         Dim nobody As String = Unique("nobody")
         Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Sub() Srv().StartViewer(sched, nobody))
         Assert.Equal("Player " & nobody & " is not connected.", ex.Message)
+        ' An active player is told too.
+        WaitFor(Function() app.Calls.Any(Function(c) c.StartsWith("LogServerMessage") AndAlso c.Contains(nobody)), 10)
         Dim playerName As String = Unique("logger")
         Dim player As Guid = ConnectPlayer(playerName)
         Srv().LogPlayerMessage(player, EventLogEntryType.Warning, playerName, "disk full")
@@ -232,6 +236,7 @@ Public Class ServerMoreJobTests
             Assert.Contains("StartViewer: Player " & nobody & " is not connected.", r.ReadToEnd)
         End Using
         Srv().Disconnect(player)
+        Srv().Disconnect(listener)
         Srv().Disconnect(sched)
     End Sub
 
@@ -265,6 +270,10 @@ Public Class ServerMoreJobTests
         Inherits PlayerApplication
 
         Public ReadOnly Calls As New Concurrent.ConcurrentBag(Of String)
+
+        Public Overrides Sub LogServerMessage(s As String)
+            Calls.Add("LogServerMessage " & s)
+        End Sub
 
         Public Overrides Sub SetSystemTime(value As Date)
             Calls.Add("SetSystemTime")
