@@ -278,6 +278,9 @@ Public Class clsLogging
         End Try
     End Sub
 
+    ' One entry at a time: LogEvent writes each entry from a thread of its own, and entries that
+    ' opened the file at once took the same file number, so all but one were lost.
+    <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Public Sub LogDebug(ByRef LogMsg As String)
 
         Static SupressLogging As Boolean = False

@@ -161,6 +161,11 @@ Public Class PlayerConnectionTests
                     received.AddRange(fx.Drain(sched))
                     Return received.OfType(Of Notifications.tLogPlayerMessage).Any(Function(m) m.Player = Name AndAlso m.Message = "Hello from " & Name)
                 End Function)
+        ' Entries logged at once, each on its own thread, all reach the log file.
+        For i As Integer = 1 To 20
+            modVars.myLogging.LogEvent("Burst " & i & " from " & Name, EventLogEntryType.Information)
+        Next
+        WaitFor(Function() Regex.Matches(PlayerLog(), "Burst \d+ from " & Name).Count = 20)
     End Sub
 
     ''' <summary>With the player's LogUsage on, a finished play is recorded on the server.</summary>
