@@ -246,9 +246,9 @@ Partial Public Class Server
         End Using
         For Each name As String In folders
             Try
-                Dim base As String = Path.GetFullPath(name)
-                If Not base.EndsWith(Path.DirectorySeparatorChar) Then base = base + Path.DirectorySeparatorChar
-                If full.StartsWith(base, StringComparison.OrdinalIgnoreCase) Then Return True
+                ' The home folder's own guard: it throws for a path outside the folder.
+                CheckInsideHomeFolder(name, FileName)
+                Return True
             Catch
             End Try
         Next
