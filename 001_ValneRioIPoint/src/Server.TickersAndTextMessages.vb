@@ -1,8 +1,5 @@
-Imports ValneRio.IPoint
 Imports System.Data.OleDb
 
-Namespace Global.ValneRio
-Namespace IPoint
 Partial Public Class Server
     Inherits MarshalByRefObject
     Implements IServer
@@ -686,6 +683,3 @@ Partial Public Class Server
 #End Region
 
 End Class
-
-End Namespace
-End Namespace
