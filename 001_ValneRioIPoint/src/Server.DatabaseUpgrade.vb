@@ -1,5 +1,4 @@
 Imports Microsoft.Win32
-Imports Interfaces
 Imports System.ComponentModel
 Imports System.Drawing
 Imports System.Drawing.Imaging

@@ -1,7 +1,5 @@
-Imports ValneRio.IPoint.Interfaces
 Imports System.Data.OleDb
 Imports System.Threading
-Imports ValneRio.IPoint.Common
 Imports System.Net.Mail
 
 Partial Public Class Server

@@ -1,4 +1,3 @@
-Imports ValneRio.Library.Scheduling
 Imports System.IO
 Imports System.Xml
 Imports System.Data.OleDb
