@@ -3,13 +3,6 @@
 
 Namespace Global.System.Data.OleDb
 
-    ''' <summary>The parameter types the callers name. The stand-in binds by value, not by type.</summary>
-    Public Enum OleDbType
-        VarChar
-        [Double]
-        [Date]
-    End Enum
-
     Public Class OleDbParameter
         Inherits Common.DbParameter
 
