@@ -26,7 +26,7 @@ Partial Public Class Server
     Dim adapter As New OleDb.OleDbDataAdapter
     Dim builder As New OleDb.OleDbCommandBuilder
     Dim table As New DataTable
-    Dim updatingFailed As Boolean = False
+    Dim upToDate As Boolean = False
 
     Try
 
@@ -45,7 +45,7 @@ Partial Public Class Server
         ' Set to True before the branches, so a version with no matching branch, or a missing
         ' version row, ends the loop. Every branch sets it back to False to ask for another
         ' pass.
-        updatingFailed = True
+        upToDate = True
         ' Exactly one version row is required. With none or several, nothing is upgraded and the
         ' loop ends at once.
         If table.Rows.Count = 1 Then
@@ -58,7 +58,7 @@ Partial Public Class Server
           ' text stored, so a value such as "04" matches no branch.
           If value = "1" OrElse value = "2" OrElse value = "3" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE tbllicenses ADD SchedulerKey string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE tbllicenses ADD PlayerKey string(255) NULL"
@@ -72,7 +72,7 @@ Partial Public Class Server
 
           ElseIf value = "4" Then
 
-            updatingFailed = False
+            upToDate = False
             ' The new columns are added as NULL, so existing rows get explicit values from the
             ' UPDATE statements that follow. Every existing player gets TVInput 2.
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE tblplayers ADD TVInput long NULL", conn)
@@ -121,7 +121,7 @@ Partial Public Class Server
 
           ElseIf value = "5" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD FTPUpload yesno NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -141,7 +141,7 @@ Partial Public Class Server
 
           ElseIf value = "6" Then
 
-            updatingFailed = False
+            upToDate = False
             ' In Jet DDL, int identity makes an AutoNumber column and string(255) a
             ' 255-character text column. Long is a Long Integer, memo is long text and yesno is
             ' a Yes/No field.
@@ -180,7 +180,7 @@ Partial Public Class Server
 
           ElseIf value = "7" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE tblassignments ADD TickerID long NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -192,7 +192,7 @@ Partial Public Class Server
 
           ElseIf value = "8" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlaylists ADD Animation long NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -219,7 +219,7 @@ Partial Public Class Server
 
           ElseIf value = "9" Then
 
-            updatingFailed = False
+            upToDate = False
 
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers DROP COLUMN HideTaskbar", conn)
             cmdupgrade.ExecuteNonQuery()
@@ -229,7 +229,7 @@ Partial Public Class Server
 
           ElseIf value = "10" Then
 
-            updatingFailed = False
+            upToDate = False
 
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD MonitorScreenCapture long NULL", conn)
             cmdupgrade.ExecuteNonQuery()
@@ -244,7 +244,7 @@ Partial Public Class Server
 
           ElseIf value = "11" Then
 
-            updatingFailed = False
+            upToDate = False
 
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD DisplayMonitor long NULL", conn)
             cmdupgrade.ExecuteNonQuery()
@@ -258,7 +258,7 @@ Partial Public Class Server
 
           ElseIf value = "12" Then
 
-            updatingFailed = False
+            upToDate = False
 
             ' Tickers stored their colours as Win32 colour integers, and this step rewrites them
             ' as HTML strings. Example: 255 becomes "#FF0000" and 16711680 becomes "#0000FF",
@@ -315,7 +315,7 @@ Partial Public Class Server
 
           ElseIf value = "13" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblTickers ADD Direction long", conn)
             cmdupgrade.ExecuteNonQuery()
             ' The Direction column has just been added and is empty on existing tickers, so each
@@ -328,7 +328,7 @@ Partial Public Class Server
 
           ElseIf value = "14" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE tblassignments ADD MMSChannel string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE tblassignments ADD MMSMode long NULL"
@@ -368,7 +368,7 @@ Partial Public Class Server
 
           ElseIf value = "15" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD LogUsage YesNo", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "INSERT INTO tblsettings (Name, [Value]) Values ('Usage Permanent Delete', 60)"
@@ -379,7 +379,7 @@ Partial Public Class Server
 
           ElseIf value = "16" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlaylistItems ADD Expiration DateTime", conn)
             cmdupgrade.ExecuteNonQuery()
             ' Jet date literals are read as month/day/year whatever the locale, so every
@@ -392,7 +392,7 @@ Partial Public Class Server
 
           ElseIf value = "17" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD HomeFolder string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE TblPlayers ADD TempFolder string(255) NULL"
@@ -403,7 +403,7 @@ Partial Public Class Server
 
           ElseIf value = "18" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD Version string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -417,7 +417,7 @@ Partial Public Class Server
 
           ElseIf value = "19" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD BackColor string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -426,7 +426,7 @@ Partial Public Class Server
 
           ElseIf value = "20" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD LogFileFolder string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE TblPlayers ADD OperatingSystem string(255) NULL"
@@ -437,7 +437,7 @@ Partial Public Class Server
 
           ElseIf value = "21" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD RebootOption long NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE TblPlayers ADD RebootTime DateTime NULL"
@@ -462,7 +462,7 @@ Partial Public Class Server
 
           ElseIf value = "22" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD StorageFolder string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -471,7 +471,7 @@ Partial Public Class Server
 
           ElseIf value = "23" Then
 
-            updatingFailed = False
+            upToDate = False
 
             Dim table1 As New DataTable
             Dim selcmd1 As New OleDb.OleDbCommand
@@ -504,7 +504,7 @@ Partial Public Class Server
 
           ElseIf value = "24" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD ExcludeFromMaintenance YesNo", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -513,7 +513,7 @@ Partial Public Class Server
 
           ElseIf value = "25" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD FriendlyName string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE TblPlayers ADD PlaylistSignalBegin memo NULL"
@@ -526,7 +526,7 @@ Partial Public Class Server
 
           ElseIf value = "26" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD PlaylistSendSignals YesNo", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -535,7 +535,7 @@ Partial Public Class Server
 
           ElseIf value = "27" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD PlaylistSignalCOMPort string(255) NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -544,7 +544,7 @@ Partial Public Class Server
 
           ElseIf value = "28" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD PlaylistSignalSource memo NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -553,7 +553,7 @@ Partial Public Class Server
 
           ElseIf value = "29" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayers ADD PlaylistSignalWait long NULL", conn)
             cmdupgrade.ExecuteNonQuery()
 
@@ -562,7 +562,7 @@ Partial Public Class Server
 
           ElseIf value = "30" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayLists ADD PlaylistSignalBegin memo NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE TblPlayLists ADD PlaylistSignalEnd memo NULL"
@@ -577,7 +577,7 @@ Partial Public Class Server
 
           ElseIf value = "31" Then
 
-            updatingFailed = False
+            upToDate = False
             Dim cmdupgrade As New OleDb.OleDbCommand("ALTER TABLE TblPlayLists ADD PlaylistSignalSource memo NULL", conn)
             cmdupgrade.ExecuteNonQuery()
             cmdupgrade.CommandText = "ALTER TABLE TblPlayLists ADD PlaylistSignalWait long NULL"
@@ -587,7 +587,7 @@ Partial Public Class Server
             cmdupgrade.ExecuteNonQuery()
 
           ElseIf value = "999" AndAlso My.Computer.Name.ToLower = "devstation" Then
-            updatingFailed = False
+            upToDate = False
 
             Dim cmdupgrade As New OleDb.OleDbCommand("CREATE TABLE TblTextMessages(ID int identity, Title string(50), [Text] memo, SendAt datetime, AutoClose long, RequestAcknowledgement YesNo, UserClose YesNo, CONSTRAINT PrimaryKey PRIMARY KEY (ID) )", conn)
             cmdupgrade.ExecuteNonQuery()
@@ -603,7 +603,7 @@ Partial Public Class Server
           conn.Close()
         End If
 
-      Loop Until updatingFailed
+      Loop Until upToDate
 
     Catch ex As Exception
       ' Every failure reaches the caller as a plain Exception carrying the original message,
