@@ -15,7 +15,7 @@ Partial Public Class Server
 
 #Region "Usage logging"
 
-    Private Sub DeleteUsageDate(ByVal value As Double)
+    Private Sub DeleteUsageData(ByVal value As Double)
         Dim cmd As OleDb.OleDbCommand
         Dim usageDate As Date
         Dim dbusagedate As String = ""

@@ -31,7 +31,7 @@ Partial Public Class Server
             Dim PlayerExist As Boolean = False
             Dim iCount As Integer
             Dim I As Integer
-            Dim Value2 As String
+            Dim ftpUploadMode As String
 
             objPlayers = Players(ConnectionID)
             iCount = objPlayers.Count
@@ -130,10 +130,10 @@ Partial Public Class Server
             _ReloadTblPlayers = True
             CalculateThumbnailNeeded(ConnectionID)
 
-            Value2 = GetSetting(ModServer._SystemGuid, "FTP upload mode")
-            If Value2 = "2" Then
+            ftpUploadMode = GetSetting(ModServer._SystemGuid, "FTP upload mode")
+            If ftpUploadMode = "2" Then
                 DeleteThumbnailFile(ConnectionID, value)
-            ElseIf Value2 = "3" Then
+            ElseIf ftpUploadMode = "3" Then
                 If value.FTPUpload = True Then
                     DeleteThumbnailFile(ConnectionID, value)
                 End If
@@ -289,10 +289,10 @@ Partial Public Class Server
             _ReloadTblPlayers = True
             CalculateThumbnailNeeded(ConnectionID)
 
-            Dim value2 As String = GetSetting(ModServer._SystemGuid, "FTP upload mode")
-            If value2 = "2" Then
+            Dim ftpUploadMode As String = GetSetting(ModServer._SystemGuid, "FTP upload mode")
+            If ftpUploadMode = "2" Then
                 DeleteThumbnailFile(ConnectionID, value)
-            ElseIf value2 = "3" Then
+            ElseIf ftpUploadMode = "3" Then
                 If value.FTPUpload = True Then
                     DeleteThumbnailFile(ConnectionID, value)
                 End If

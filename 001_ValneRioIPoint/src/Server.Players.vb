@@ -222,7 +222,7 @@ Partial Public Class Server
         Dim _row As DataRow = Nothing
         Dim _command As OleDbCommand = Nothing
         Dim _dataadapter As OleDbDataAdapter = Nothing
-        Dim _dataCommand As OleDbCommandBuilder = Nothing
+        Dim _commandBuilder As OleDbCommandBuilder = Nothing
         Try
             If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
             LogDebug("AddPlayer " & value.Name)
@@ -272,9 +272,9 @@ Partial Public Class Server
                 _command.Connection = New OleDbConnection(_DatabaseConnstr)
 
                 _dataadapter = New OleDbDataAdapter(_command)
-                _dataCommand = New OleDbCommandBuilder(_dataadapter)
-                _dataCommand.QuotePrefix = "["
-                _dataCommand.QuoteSuffix = "]"
+                _commandBuilder = New OleDbCommandBuilder(_dataadapter)
+                _commandBuilder.QuotePrefix = "["
+                _commandBuilder.QuoteSuffix = "]"
                 _table = New DataTable
 
                 _dataadapter.Fill(_table)
@@ -374,7 +374,7 @@ Partial Public Class Server
 
             End Try
             Try
-                If _dataCommand Is Nothing = False Then _dataCommand.Dispose()
+                If _commandBuilder Is Nothing = False Then _commandBuilder.Dispose()
             Catch exx As Exception
 
             End Try

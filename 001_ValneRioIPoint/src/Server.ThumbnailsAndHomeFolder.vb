@@ -299,7 +299,7 @@ Partial Public Class Server
         Try
             Dim _delete As New tDeleteFTPThumbnail
             Dim _mode As FTPUploadPlayersMode = CInt(GetSetting(_SystemGuid, "FTP upload mode"))
-            Dim bUpload As Boolean = False
+            Dim bDelete As Boolean = False
             Select Case _mode
                 Case FTPUploadPlayersMode.All
                     _delete.Server = GetSetting(ConnectionID, "FTP server")
@@ -307,7 +307,7 @@ Partial Public Class Server
                     _delete.Username = GetSetting(ConnectionID, "FTP username")
                     _delete.Password = GetSetting(ConnectionID, "FTP password")
                     _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(pl.Name.Replace("/", "_")) & ccThumbnailExtension
-                    bUpload = True
+                    bDelete = True
 
                 Case FTPUploadPlayersMode.UsePlayerSettings
                     If pl.FTPUpload Then
@@ -322,11 +322,11 @@ Partial Public Class Server
                             _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(pl.Name.Replace("/", "_")) & ccThumbnailExtension
                         End If
 
-                        bUpload = True
+                        bDelete = True
                     End If
             End Select
 
-            If bUpload Then
+            If bDelete Then
                 Dim t As New Threading.Thread(AddressOf _delete.Delete)
                 t.Start()
             End If
@@ -362,7 +362,7 @@ Partial Public Class Server
                                     Dim _delete As New tDeleteFTPThumbnail
                                     Dim _mode As FTPUploadPlayersMode = CInt(GetSetting(_SystemGuid, "FTP upload mode"))
 
-                                    Dim bUpload As Boolean
+                                    Dim bDelete As Boolean
                                     Select Case _mode
                                         Case FTPUploadPlayersMode.All
                                             _delete.Server = GetSetting(ConnectionID, "FTP server")
@@ -370,7 +370,7 @@ Partial Public Class Server
                                             _delete.Username = GetSetting(ConnectionID, "FTP username")
                                             _delete.Password = GetSetting(ConnectionID, "FTP password")
                                             _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(_fi.FullName) & ccThumbnailExtension
-                                            bUpload = True
+                                            bDelete = True
 
                                         Case FTPUploadPlayersMode.UsePlayerSettings
                                             If pl.FTPUpload Then
@@ -385,11 +385,11 @@ Partial Public Class Server
                                                     _delete.Filename = System.IO.Path.GetFileNameWithoutExtension(_fi.FullName) & ccThumbnailExtension
                                                 End If
 
-                                                bUpload = True
+                                                bDelete = True
                                             End If
                                     End Select
 
-                                    If bUpload Then
+                                    If bDelete Then
                                         Dim t As New Threading.Thread(AddressOf _delete.Delete)
                                         t.Start()
                                     End If

@@ -155,8 +155,8 @@ Partial Public Class Server
                 Try
                     Dim ArchiveAction As String = GetSetting(_SystemGuid, "Archive Action")
                     Dim ArchiveValue As String = GetSetting(_SystemGuid, "Archive Value")
-                    Dim ArchiveDeleteDate As String = GetSetting(_SystemGuid, "Archive Permanent Delete")
-                    Dim UsageDeleteDate As String = GetSetting(_SystemGuid, "Usage Permanent Delete")
+                    Dim archivePurgeDays As String = GetSetting(_SystemGuid, "Archive Permanent Delete")
+                    Dim usagePurgeDays As String = GetSetting(_SystemGuid, "Usage Permanent Delete")
                     ' Action "1" deletes old assignments and "2" moves them to the archive table.
                     ' Any other value, or a non-numeric day count, skips this step, but the purges
                     ' below still run.
@@ -173,12 +173,12 @@ Partial Public Class Server
                     ' Archived rows are purged in batches of up to 100. The loop repeats until a
                     ' call deletes nothing. As with usage data below, only a positive day count
                     ' purges: an unset or zero one keeps the archive.
-                    If CDbl(ArchiveDeleteDate) > 0 Then
+                    If CDbl(archivePurgeDays) > 0 Then
                         Do
-                        Loop Until DeleteArchivedDate(CDbl(ArchiveDeleteDate)) = 0
+                        Loop Until DeleteArchivedData(CDbl(archivePurgeDays)) = 0
                     End If
                     ' Usage data is purged only for a positive day count.
-                    If CDbl(UsageDeleteDate) > 0 Then DeleteUsageDate(CDbl(UsageDeleteDate))
+                    If CDbl(usagePurgeDays) > 0 Then DeleteUsageData(CDbl(usagePurgeDays))
                 Catch ex As Exception
                     Throw New Exception(ex.Message)
                 End Try
@@ -464,7 +464,7 @@ Partial Public Class Server
         End Try
     End Sub
 
-    Private Function DeleteArchivedDate(value As Double) As Double
+    Private Function DeleteArchivedData(value As Double) As Double
         Dim dt As DataTable
         Dim dr As DataRow
         Dim cmd As OleDbCommand

@@ -152,7 +152,7 @@ Module modLogging
     ''' <remarks></remarks>
     Public Function WriteToEventLog(ByVal Entry As String, ByVal AppName As String, _
                         ByVal EventType As System.Diagnostics.EventLogEntryType, ByVal LogName As String) As Boolean
-        Dim myEventLogSickness As New EventLog
+        Dim eventLogWriter As New EventLog
 
         ' Static, so the source check runs only on the first call per process. It is set before
         ' the check, so a failed check is not retried.
@@ -167,22 +167,22 @@ Module modLogging
                     ' Registering a source needs administrative rights. Any failure makes the
                     ' function return False instead of throwing.
                     EventLog.CreateEventSource(AppName, LogName)
-                    myEventLogSickness.Source = AppName
+                    eventLogWriter.Source = AppName
                     ' A newly created log overwrites old entries as needed, keeping each entry for
                     ' at least 7 days.
-                    myEventLogSickness.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 7)
+                    eventLogWriter.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 7)
                 End If
             End If
 
             '//My Logfile schreiben:
-            myEventLogSickness.Source = AppName
-            myEventLogSickness.WriteEntry(Entry, EventType)
+            eventLogWriter.Source = AppName
+            eventLogWriter.WriteEntry(Entry, EventType)
 
             Return True
         Catch ex As Exception
             Return False
         Finally
-            myEventLogSickness.Dispose()
+            eventLogWriter.Dispose()
         End Try
     End Function
 
