@@ -208,14 +208,12 @@ Public Class Notifications
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tServerSettingEvent
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tServerSettingEvent
                 tmp.Parent = srv
                 ' The notification keeps the ConnectionInfo rather than an interface. A queued
@@ -236,12 +234,10 @@ Public Class Notifications
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tServerSettingEvent
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tServerSettingEvent
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -487,14 +483,12 @@ Public Class Notifications
 
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tPlayer
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tPlayer
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -512,14 +506,12 @@ Public Class Notifications
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tPlayer
             ' Cloned separately from the scheduler table. A connection present in both tables gets
             ' one notification from each loop.
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tPlayer
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -597,14 +589,12 @@ Public Class tGroup
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tGroup
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tGroup
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -622,12 +612,10 @@ Public Class tGroup
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tGroup
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tGroup
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -702,14 +690,12 @@ Public Class tGroupPlayer
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tGroupPlayer
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tGroupPlayer
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -727,12 +713,10 @@ Public Class tGroupPlayer
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tGroupPlayer
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tGroupPlayer
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -809,7 +793,6 @@ Public Class tGroupPlayer
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tPlaylist
             Dim t As Threading.Thread
 
@@ -818,7 +801,6 @@ Public Class tGroupPlayer
             enumerator = ht.GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tPlaylist
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -836,7 +818,6 @@ Public Class tGroupPlayer
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tPlaylist
             ' ht is reassigned to a fresh clone of the player table. The scheduler clone is no
             ' longer referenced from here on.
@@ -844,7 +825,6 @@ Public Class tGroupPlayer
             enumerator = ht.GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tPlaylist
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -919,14 +899,12 @@ Public Class tPlaylistItem
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tPlaylistItem
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tPlaylistItem
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -944,12 +922,10 @@ Public Class tPlaylistItem
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tPlaylistItem
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tPlaylistItem
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -1095,14 +1071,12 @@ Public Class tTicker
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tTicker
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tTicker
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -1119,12 +1093,10 @@ Public Class tTicker
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tTicker
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tTicker
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -1210,14 +1182,12 @@ Public Class tTickerTextChanged
             LogDebug(msg)
 
             Dim ci As Server.ConnectionInfo
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tTickerTextChanged
             Dim t As Threading.Thread
             ' Iterates player connections only; scheduler connections are not part of this
             ' broadcast.
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tTickerTextChanged
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -1302,14 +1272,12 @@ Public Class tTextMessage
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tTextMessage
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tTextMessage
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -1326,12 +1294,10 @@ Public Class tTextMessage
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tTextMessage
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tTextMessage
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -1407,14 +1373,12 @@ Public Class tTextMessageAssignment
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tTextMessageAssignment
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tTextMessageAssignment
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -1433,12 +1397,10 @@ Public Class tTextMessageAssignment
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tTextMessageAssignment
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tTextMessageAssignment
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -1578,14 +1540,12 @@ Public Class tAssignment
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
             Dim tmp As tAssignment
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
                 tmp = New tAssignment
                 tmp.Parent = srv
                 tmp.conninfo = ci
@@ -1603,12 +1563,10 @@ Public Class tAssignment
             End While
 
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tAssignment
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin2 = ci.PlayerApplication
                 tmp2 = New tAssignment
                 tmp2.Parent = srv
                 tmp2.conninfo = ci
@@ -1666,7 +1624,6 @@ Public Class tSetSystemTime
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tSetSystemTime
             Dim t As Threading.Thread
 
@@ -1676,7 +1633,6 @@ Public Class tSetSystemTime
                 ' ToLower uses the current culture. A Nothing name, or a connection with a Nothing
                 ' Name, throws here, and the outer Catch ends the loop without further sends.
                 If ci.Name.ToLower = name.ToLower Then
-                    plugin2 = ci.PlayerApplication
                     tmp2 = New tSetSystemTime
                     tmp2.Parent = srv
                     tmp2.conninfo = ci
@@ -1734,7 +1690,6 @@ Public Class tPutFile
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
 
-            Dim plugin2 As IPlayerApplication
             Dim tmp2 As tPutFile
             Dim t As Threading.Thread
 
@@ -1742,7 +1697,6 @@ Public Class tPutFile
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
                 If ci.Name.ToLower = name.ToLower Then
-                    plugin2 = ci.PlayerApplication
                     tmp2 = New tPutFile
                     tmp2.Parent = srv
                     tmp2.conninfo = ci
