@@ -29,26 +29,23 @@ Partial Public Class Server
                 Try
                     Dim co As ConnectionInfo = _conninfo.value
 
-                    Select Case co.PlayerApplication
-                        Case Else
-                            ' Names match case-insensitively and there is no Exit For, so every
-                            ' connection with this name gets its own synchronisation.
-                            If co.Name.ToLower() = name.ToLower() Then
-                                bFound = True
-                                Dim ss As New tSynchronizeFolder
-                                ss.Parent = Me
-                                ss.conninfo = co
+                    ' Names match case-insensitively and there is no Exit For, so every
+                    ' connection with this name gets its own synchronisation.
+                    If co.Name.ToLower() = name.ToLower() Then
+                        bFound = True
+                        Dim ss As New tSynchronizeFolder
+                        ss.Parent = Me
+                        ss.conninfo = co
 
-                                ' Only an active connection is sent to at once, on its own thread.
-                                ' Otherwise the request waits in the connection's Notifications.
-                                If co.ActiveConnection Then
-                                    Dim t As New Threading.Thread(AddressOf ss.Send)
-                                    t.Start()
-                                Else
-                                    co.Notifications.Add(ss)
-                                End If
-                            End If
-                    End Select
+                        ' Only an active connection is sent to at once, on its own thread.
+                        ' Otherwise the request waits in the connection's Notifications.
+                        If co.ActiveConnection Then
+                            Dim t As New Threading.Thread(AddressOf ss.Send)
+                            t.Start()
+                        Else
+                            co.Notifications.Add(ss)
+                        End If
+                    End If
                 Catch
                 End Try
             Next
