@@ -143,7 +143,6 @@ Partial Public Class Server
             For Each tblRow As DataRow In tbl.Rows
                 Dim add As Boolean = False
 
-                add = False
                 ' IsDBNull is tested first, and AndAlso skips the comparison, so a null GroupID is
                 ' never compared with GroupId.
                 If IsDBNull(tblRow("Groupid")) = False AndAlso tblRow("Groupid") = GroupId Then add = True

@@ -277,7 +277,6 @@ Partial Public Class Server
             ' column name that way.
             builder1.QuotePrefix = "["
             builder1.QuoteSuffix = "]"
-            colortable = New DataTable
             adaptercolor.Fill(colortable)
 
             For Each row As DataRow In colortable.Rows
@@ -483,7 +482,6 @@ Partial Public Class Server
             Dim builder2 As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(adapter1)
             builder2.QuotePrefix = "["
             builder2.QuoteSuffix = "]"
-            table1 = New DataTable
             adapter1.Fill(table1)
 
             ' Each setting is inserted only if no row of that name exists yet, so this step adds

@@ -331,7 +331,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tRebootPlayer
@@ -365,7 +364,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tShutdownPlayer
@@ -399,7 +397,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tLogoffPlayer
@@ -433,7 +430,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tRestartPlayer
@@ -467,7 +463,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tStartViewer
@@ -501,7 +496,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tStopViewer
@@ -535,7 +529,6 @@ Partial Public Class Server
             For Each element In CType(_playerapplications.Clone, Hashtable)
                 Try
                     Dim ci As ConnectionInfo = CType(element.value, ConnectionInfo)
-                    Dim player As ValneRio.IPoint.IPlayerApplication = CType(ci.PlayerApplication, ValneRio.IPoint.IPlayerApplication)
                     If ci.Name.ToLower = name.ToLower Then
                         found = True
                         Dim notify As New tExitPlayer

@@ -29,15 +29,12 @@ Partial Public Class Server
 
             If _schedulerapplications.Contains(ConnectionID) Then
                 Dim l As ConnectionInfo = CType(_schedulerapplications.Item(ConnectionID), ConnectionInfo)
-                Dim schedulerapplication = l.SchedulerApplication
                 name = l.Name
             ElseIf _playerapplications.Contains(ConnectionID) Then
                 Dim l As ConnectionInfo = CType(_playerapplications.Item(ConnectionID), ConnectionInfo)
-                Dim playerapplication = l.PlayerApplication
                 name = l.Name
             ElseIf _sdkapplications.Contains(ConnectionID) Then
                 Dim l As ConnectionInfo = CType(_sdkapplications.Item(ConnectionID), ConnectionInfo)
-                Dim sdkapplication = l.SDKApplication
                 name = l.Name
             End If
 
@@ -146,7 +143,6 @@ Partial Public Class Server
 
                     If _playerapplications.Contains(ConnectionID) Then
                         Dim c As ConnectionInfo = CType(_playerapplications(ConnectionID), ConnectionInfo)
-                        Dim playerapplication As IPlayerApplication = c.PlayerApplication
                         Dim PlayerName As String = c.Name
 
                         'find database ID of player 

@@ -635,7 +635,6 @@ Partial Public Class Server
             Adapter.Fill(Table)
             Dim Row As DataRow = Table.Rows(0)
             Row("ID") = value.DBID
-            Row("ID") = value.DBID
             Row("TextMessageID") = value.TextMessageID
             Row("PlayerID") = PlayerID
             Row("Arrived") = value.Arrived

@@ -48,7 +48,6 @@ Partial Public Class Server
                                     SyncLock _schedulerapplications
                                         If _schedulerapplications.Contains(se.Current.key) Then
                                             Dim pi As ConnectionInfo = CType(_schedulerapplications(se.Current.key), ConnectionInfo)
-                                            Dim a As ISchedulerApplication = pi.SchedulerApplication
                                             _schedulerapplications.Remove(se.Current.key)
                                             LogEvent("Scheduler " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                         End If
@@ -56,7 +55,6 @@ Partial Public Class Server
                                     SyncLock _playerapplications
                                         If _playerapplications.Contains(se.Current.key) Then
                                             Dim pi As ConnectionInfo = CType(_playerapplications(se.Current.key), ConnectionInfo)
-                                            Dim a As IPlayerApplication = pi.PlayerApplication
                                             _playerapplications.Remove(se.Current.key)
                                             LogEvent("Player " + pi.Name + " removed from list due to inactivity. " +
                                                     "Last alive signal: " + tmp.ToLocalTime.ToString + ". ", EventLogEntryType.Information, True, Me)
@@ -65,7 +63,6 @@ Partial Public Class Server
                                     SyncLock _sdkapplications
                                         If _sdkapplications.Contains(se.Current.key) Then
                                             Dim pi As ConnectionInfo = CType(_sdkapplications(se.Current.key), ConnectionInfo)
-                                            Dim a As ISDKApplication = pi.SDKApplication
                                             _sdkapplications.Remove(se.Current.key)
                                             LogEvent("SDK " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                         End If
@@ -112,7 +109,6 @@ Partial Public Class Server
                     While se.MoveNext
 
                         pi = CType(se.Current.value, ConnectionInfo)
-                        Dim a As IPlayerApplication = pi.PlayerApplication
 
                         Try
                             ' A player whose name equals this computer's name, ignoring case, gets
@@ -262,8 +258,6 @@ Partial Public Class Server
         Dim cb As OleDbCommandBuilder
         Dim DataChanged As Boolean
         Try
-            cmd = New OleDbCommand
-            cmd.CommandType = CommandType.Text
 
             If Name Is Nothing OrElse Name.Length = 0 Then Exit Sub
 
@@ -428,7 +422,6 @@ Partial Public Class Server
                     dr("MMSTop") = ass.MMSTop
                     dr("MMSWidth") = ass.MMSWidth
                     dr("MMSHeight") = ass.MMSHeight
-                    dr("MMSChannel") = ass.MMSChannel
                     dr("MMSChannel") = ass.MMSChannel
                     dt.Rows.Add(dr)
                     ' The archive row is written before the assignment is deleted. If this Update

@@ -160,7 +160,6 @@ Partial Public Class Server
             _tmrCurrentTime = New Timers.Timer
             With _tmrCurrentTime
                 .AutoReset = False
-                Dim msecToWait As Long = Now.Second * 1000
                 .Interval = 60000
                 .Start()
             End With

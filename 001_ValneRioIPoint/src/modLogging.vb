@@ -233,7 +233,6 @@ Module modLogging
             Static FilePrefix As String = ""
 
             Dim LogF As Integer
-            LogFile()
 
             ' Starts at the time of the first call, so the first cleanup runs as soon as the clock
             ' has moved on, and later runs follow at most once a day.
@@ -244,11 +243,6 @@ Module modLogging
                 If Directory.Exists(FilePrefix) = False Then
                     Directory.CreateDirectory(FilePrefix)
                 End If
-            End If
-
-            Static firstRun As Boolean = True
-            If firstRun Then
-                firstRun = False
             End If
 
             ' The file is opened, appended and closed for every line, so it is never held open and
