@@ -92,8 +92,8 @@ Partial Public Class Server
             ' The ticker is looked up whatever the Type. A non-empty ticker name that does not
             ' exist makes the whole add fail, even for playlist types.
             TickerID = GetTickerID(value.Ticker)
-            If value.Type = 1 Then PlaylistID = GetPlaylistID(value.Playlist)
-            If value.Type = 2 Then PlaylistID = GetPlaylistID(value.Playlist)
+            If value.Type = AssignmentType.VideoPlaylist Then PlaylistID = GetPlaylistID(value.Playlist)
+            If value.Type = AssignmentType.AudioPlaylist Then PlaylistID = GetPlaylistID(value.Playlist)
 
             cmd = New OleDbCommand
             ' TableDirect fills the whole table, which gives the command builder a single-table
@@ -124,9 +124,9 @@ Partial Public Class Server
             row("Type") = value.Type
             ' Only types 1 and 2 carry a playlist and only type 4 carries a ticker. Other columns
             ' are left unset on the new row.
-            If value.Type = 1 Then row("PlaylistID") = PlaylistID
-            If value.Type = 2 Then row("PlaylistID") = PlaylistID
-            If value.Type = 4 Then row("TickerID") = TickerID
+            If value.Type = AssignmentType.VideoPlaylist Then row("PlaylistID") = PlaylistID
+            If value.Type = AssignmentType.AudioPlaylist Then row("PlaylistID") = PlaylistID
+            If value.Type = AssignmentType.Ticker Then row("TickerID") = TickerID
             row("Priority") = value.Priority
             row("DateFrom") = value.DateFrom
             row("DateTo") = value.DateTo
@@ -182,7 +182,7 @@ Partial Public Class Server
                 condition &= " AND PlayerID=" & PlayerID
             End If
             ' The row keeps its ticker only for Type 4, so any other type is matched as NULL.
-            If TickerID = -1 Or value.Type <> 4 Then
+            If TickerID = -1 Or value.Type <> AssignmentType.Ticker Then
                 condition &= " AND TickerID IS NULL"
             Else
                 condition &= " AND TickerID=" & TickerID
@@ -308,8 +308,8 @@ Partial Public Class Server
             GroupID = GetGroupID(value.Group)
             PlayerID = GetPlayerID(value.Player)
             TickerID = GetTickerID(value.Ticker)
-            If value.Type = 1 Then PlaylistID = GetPlaylistID(value.Playlist)
-            If value.Type = 2 Then PlaylistID = GetPlaylistID(value.Playlist)
+            If value.Type = AssignmentType.VideoPlaylist Then PlaylistID = GetPlaylistID(value.Playlist)
+            If value.Type = AssignmentType.AudioPlaylist Then PlaylistID = GetPlaylistID(value.Playlist)
 
             Dim found As Boolean = False
             ' The DBID must be in the assignments this connection can see. An ID from another
@@ -345,8 +345,8 @@ Partial Public Class Server
             End If
             ' As AddAssignment stores them: only types 1 and 2 carry a playlist and only type 4
             ' a ticker (-1, an empty name, is none); the others are NULL.
-            If value.Type = 1 Or value.Type = 2 Then row("PlaylistID") = PlaylistID Else row("PlaylistID") = DBNull.Value
-            If value.Type = 4 And TickerID <> -1 Then row("TickerID") = TickerID Else row("TickerID") = DBNull.Value
+            If value.Type = AssignmentType.VideoPlaylist Or value.Type = AssignmentType.AudioPlaylist Then row("PlaylistID") = PlaylistID Else row("PlaylistID") = DBNull.Value
+            If value.Type = AssignmentType.Ticker And TickerID <> -1 Then row("TickerID") = TickerID Else row("TickerID") = DBNull.Value
             row("Type") = value.Type
             row("Priority") = value.Priority
             row("DateFrom") = value.DateFrom

@@ -220,14 +220,14 @@ Partial Public Class Server
 
             ' Verwijderd de Playlist uit eventuele Assignments
             _values = Assignments(ConnectionID)
-            ' Assignments refer to the playlist by name, not DBID. Only the all and group types
-            ' are removed; other types are kept.
+            ' Assignments refer to the playlist by name, not DBID. Only the video and audio
+            ' playlist types are removed; other types are kept.
             For Each _ass In _values
-                If _ass.Type = IServer.AssignType.all Then
+                If _ass.Type = AssignmentType.VideoPlaylist Then
                     If value.Name = _ass.Playlist Then
                         DeleteAssignment(ConnectionID, _ass)
                     End If
-                ElseIf _ass.Type = IServer.AssignType.group Then
+                ElseIf _ass.Type = AssignmentType.AudioPlaylist Then
                     If value.Name = _ass.Playlist Then
                         DeleteAssignment(ConnectionID, _ass)
                     End If

@@ -161,7 +161,7 @@ Partial Public Class Server
                 If _pl.FTPUpload Then _thumbnailNeeded = True
             Next
 
-            If CInt(GetSetting(_SystemGuid, "FTP upload mode")) = 2 Then _thumbnailNeeded = True
+            If CInt(GetSetting(_SystemGuid, "FTP upload mode")) = FTPUploadPlayersMode.All Then _thumbnailNeeded = True
         Catch ex As Exception
 
         Finally

@@ -42,7 +42,7 @@ Partial Public Class Server
             'Got to delete all assignments (must be of the type ticker) also
             Dim tags As Collection = Assignments(ConnectionID)
             For Each ass1 As Assignment In tags
-                If ass1.Type = 4 AndAlso value.Name = ass1.Ticker Then
+                If ass1.Type = AssignmentType.Ticker AndAlso value.Name = ass1.Ticker Then
                     'I have to delete this assignment
                     DeleteAssignment(ConnectionID, ass1)
                 End If

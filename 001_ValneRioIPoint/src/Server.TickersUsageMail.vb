@@ -19,9 +19,9 @@ Partial Public Class Server
                     runtime.DBID = tickerItem.DBID
                     runtime.Ticker = tickerItem
                     Select Case tickerItem.Mode
-                        Case 1
+                        Case TickerDisplayMode.FixedText
                             runtime.RuntimeText = If(tickerItem.Text, "")
-                        Case 2
+                        Case TickerDisplayMode.DatabaseText
                             runtime.RuntimeText = CStr(modTicker.GetDatabaseTickerText(tickerItem.Name, tickerItem.Database, tickerItem.DataObject, tickerItem.DataField, tickerItem.RecordSeparator) & "")
                     End Select
                     runtime.RuntimeText = If(modTicker.OneLineText(runtime.RuntimeText), "")
@@ -54,9 +54,9 @@ Partial Public Class Server
                     If runtime.NextRefresh <= Now Then
                         Dim oldText As String = If(runtime.RuntimeText, "")
                         Select Case runtime.Ticker.Mode
-                            Case 1
+                            Case TickerDisplayMode.FixedText
                                 runtime.RuntimeText = If(runtime.Ticker.Text, "")
-                            Case 2
+                            Case TickerDisplayMode.DatabaseText
                                 runtime.RuntimeText = CStr(modTicker.GetDatabaseTickerText(runtime.Ticker.Name, runtime.Ticker.Database, runtime.Ticker.DataObject, runtime.Ticker.DataField, runtime.Ticker.RecordSeparator))
                         End Select
                         runtime.RuntimeText = If(modTicker.OneLineText(runtime.RuntimeText), "")
