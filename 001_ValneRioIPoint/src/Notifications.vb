@@ -1138,8 +1138,7 @@ Public Class tTickerTextChanged
 
                     ' Logged before the call, so the attempt shows in the debug log even when the
                     ' call throws.
-                    Dim msg As String = "TickerTextChangedEvent send " + ID.ToString + " " + text
-                    LogDebug(msg)
+                    LogDebug("TickerTextChangedEvent send " + ID.ToString + " " + text)
 
                     conninfo.PlayerApplication.TickerTextChanged(ID, text)
                 End If
@@ -1161,14 +1160,12 @@ Public Class tTickerTextChanged
             Dim enumerator As IDictionaryEnumerator
 
             ' The numbered debug markers 1 to 4 show how far the method got.
-            Dim msg As String = "TickerTextChangedEvent 1"
-            LogDebug(msg)
+            LogDebug("TickerTextChangedEvent 1")
 
             Try
                 ht = CType(ModServer._playerapplications.Clone, Hashtable)
             Catch ex As Exception
-                msg = "TickerTextChangedEvent clone error. Rebuilding required. "
-                LogDebug(msg)
+                LogDebug("TickerTextChangedEvent clone error. Rebuilding required. ")
 
                 ' If Clone throws, the shared player table is replaced with an empty one. Every
                 ' registration in it is dropped, and the clone below is then empty, so this event
@@ -1178,8 +1175,7 @@ Public Class tTickerTextChanged
             End Try
             enumerator = ht.GetEnumerator
 
-            msg = "TickerTextChangedEvent 2"
-            LogDebug(msg)
+            LogDebug("TickerTextChangedEvent 2")
 
             Dim ci As Server.ConnectionInfo
             Dim tmp2 As tTickerTextChanged
@@ -1195,15 +1191,13 @@ Public Class tTickerTextChanged
                 tmp2.text = text
 
                 If ci.ActiveConnection = True Then
-                    msg = "TickerTextChangedEvent 3"
-                    LogDebug(msg)
+                    LogDebug("TickerTextChangedEvent 3")
 
                     t = New Threading.Thread(AddressOf tmp2.Send)
                     t.Start()
                 Else
                     SyncLock ci.Notifications
-                        msg = "TickerTextChangedEvent 4"
-                        LogDebug(msg)
+                        LogDebug("TickerTextChangedEvent 4")
 
                         ci.Notifications.Add(tmp2)
                     End SyncLock

@@ -206,8 +206,8 @@ Partial Public Class Server
             For Each dr As DataRow In dt.Rows
                 Dim ngp As New GroupPlayer
                 ngp.DBID = dr("ID")
-                ngp.Group = CStr(dr("Group") & "")
-                ngp.Player = CStr(dr("Player") & "")
+                ngp.Group = dr("Group") & ""
+                ngp.Player = dr("Player") & ""
                 ocol.Add(ngp)
             Next
             Return ocol
@@ -233,8 +233,8 @@ Partial Public Class Server
             For Each dr As DataRow In dt.Rows
                 Dim ngp As New GroupPlayer
                 ngp.DBID = dr("ID")
-                ngp.Group = CStr(dr("Group") & "")
-                ngp.Player = CStr(dr("Player") & "")
+                ngp.Group = dr("Group") & ""
+                ngp.Player = dr("Player") & ""
                 ocol.Add(ngp)
             Next
             Return ocol
@@ -335,8 +335,7 @@ Partial Public Class Server
         Dim cb As OleDbCommandBuilder
 
         Try
-            Dim mess As String = "DeleteGroupPlayer"
-            LogDebug(mess)
+            LogDebug("DeleteGroupPlayer")
 
             If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
 
@@ -372,8 +371,7 @@ Partial Public Class Server
             LogEvent("DeleteGroupPlayer: " & ex.Message, EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
         Finally
-            Dim mess As String = "DeleteGroupPlayer ended"
-            LogDebug(mess)
+            LogDebug("DeleteGroupPlayer ended")
             Try
                 If Not dt Is Nothing Then dt.Dispose()
             Catch ex As Exception

@@ -43,8 +43,8 @@ Partial Public Class Server
             For Each _row As DataRow In _table.Rows
                 Dim _newPlayer As New Player
                 _newPlayer.DBID = CType(_row.Item("ID"), Double)
-                _newPlayer.Name = CType(_row.Item("Name") & "", String)
-                _newPlayer.Description = CType(_row.Item("Description") & "", String)
+                _newPlayer.Name = _row.Item("Name") & ""
+                _newPlayer.Description = _row.Item("Description") & ""
 
                 _newPlayer.SoundEnabled = CBool(_row.Item("SoundEnabled"))
                 _newPlayer.SoundVolume = CType(_row.Item("SoundVolume"), Double)
@@ -52,8 +52,8 @@ Partial Public Class Server
                 _newPlayer.ProgramType = CType(_row.Item("ProgramType"), Double)
                 _newPlayer.HideRecycleBin = CType(_row.Item("HideRecycleBin"), Boolean)
                 _newPlayer.AutoLogon = CBool(_row.Item("AutoLogon"))
-                _newPlayer.AutoLogonUsername = CType(_row.Item("AutoLogonUsername") & "", String)
-                _newPlayer.AutoLogonPassword = CType(_row.Item("AutoLogonPassword") & "", String)
+                _newPlayer.AutoLogonUsername = _row.Item("AutoLogonUsername") & ""
+                _newPlayer.AutoLogonPassword = _row.Item("AutoLogonPassword") & ""
 
                 _newPlayer.MonitorEnergySaveMode = CBool(_row.Item("MonitorEnergySaveMode"))
                 _newPlayer.MonitorScreenCapture = CType(_row.Item("MonitorScreenCapture"), Double)
@@ -64,46 +64,46 @@ Partial Public Class Server
                 _newPlayer.SynchronizeAt = CType(_row.Item("SynchronizeAt"), Double)
                 _newPlayer.TVInput = CType(_row.Item("TVInput"), Double)
                 _newPlayer.FTPUpload = CBool(_row.Item("FTPUpload"))
-                _newPlayer.FTPServer = CType(_row.Item("FTPServer") & "", String)
-                _newPlayer.FTPFolder = CType(_row.Item("FTPFolder") & "", String)
-                _newPlayer.FTPUsername = CType(_row.Item("FTPUsername") & "", String)
-                _newPlayer.FTPPassword = CType(_row.Item("FTPPassword") & "", String)
-                _newPlayer.FTPFilename = CType(_row.Item("FTPFilename") & "", String)
+                _newPlayer.FTPServer = _row.Item("FTPServer") & ""
+                _newPlayer.FTPFolder = _row.Item("FTPFolder") & ""
+                _newPlayer.FTPUsername = _row.Item("FTPUsername") & ""
+                _newPlayer.FTPPassword = _row.Item("FTPPassword") & ""
+                _newPlayer.FTPFilename = _row.Item("FTPFilename") & ""
                 _newPlayer.LogUsage = CBool(_row.Item("LogUsage"))
-                _newPlayer.HomeFolder = CType(_row.Item("HomeFolder") & "", String)
-                _newPlayer.TempFolder = CType(_row.Item("TempFolder") & "", String)
+                _newPlayer.HomeFolder = _row.Item("HomeFolder") & ""
+                _newPlayer.TempFolder = _row.Item("TempFolder") & ""
                 If IsDBNull(_row.Item("backcolor")) = False Then
                     _newPlayer.BackColor = System.Drawing.ColorTranslator.FromHtml(CType(_row.Item("backColor"), String))
                 Else
                     _newPlayer.BackColor = Drawing.Color.Black
                 End If
-                _newPlayer.Version = CType(_row.Item("Version") & "", String)
+                _newPlayer.Version = _row.Item("Version") & ""
                 If IsDBNull(_row.Item("ScreenWidth")) = False Then
                     _newPlayer.ScreenWidth = CType(_row.Item("ScreenWidth"), Integer)
                 End If
                 If IsDBNull(_row.Item("ScreenHeight")) = False Then
                     _newPlayer.ScreenHeight = CType(_row.Item("ScreenHeight"), Integer)
                 End If
-                _newPlayer.LogFileFolder = CType(_row.Item("Logfilefolder") & "", String)
-                _newPlayer.StorageFolder = CType(_row.Item("Storagefolder") & "", String)
-                _newPlayer.OperatingSystem = CType(_row.Item("OperatingSystem") & "", String)
+                _newPlayer.LogFileFolder = _row.Item("Logfilefolder") & ""
+                _newPlayer.StorageFolder = _row.Item("Storagefolder") & ""
+                _newPlayer.OperatingSystem = _row.Item("OperatingSystem") & ""
                 _newPlayer.ExcludeFromMaintenance = CType(_row.Item("ExcludeFromMaintenance"), Boolean)
                 _newPlayer.PlaylistSendSignals = CType(_row.Item("PlaylistSendSignals"), Boolean)
-                _newPlayer.PlaylistSignalCOMPort = CType(_row.Item("PlaylistSignalCOMPort") & "", String)
-                _newPlayer.PlaylistSignalBegin = CType(_row.Item("PlaylistSignalBegin") & "", String)
-                _newPlayer.PlaylistSignalEnd = CType(_row.Item("PlaylistSignalEnd") & "", String)
-                _newPlayer.PlaylistSignalSource = CType(_row.Item("PlaylistSignalsource") & "", String)
+                _newPlayer.PlaylistSignalCOMPort = _row.Item("PlaylistSignalCOMPort") & ""
+                _newPlayer.PlaylistSignalBegin = _row.Item("PlaylistSignalBegin") & ""
+                _newPlayer.PlaylistSignalEnd = _row.Item("PlaylistSignalEnd") & ""
+                _newPlayer.PlaylistSignalSource = _row.Item("PlaylistSignalsource") & ""
                 If IsDBNull(_row.Item("PlaylistSignalWait")) = False Then
                     _newPlayer.PlaylistSignalWait = CType(_row.Item("PlaylistSignalWait"), Double)
                 End If
-                If System.IO.Directory.Exists(CType(_row.Item("remotefolder") & "", String)) Then
-                    _newPlayer.RemoteFolder = CType(_row.Item("remotefolder") & "", String)
+                If System.IO.Directory.Exists(_row.Item("remotefolder") & "") Then
+                    _newPlayer.RemoteFolder = _row.Item("remotefolder") & ""
                 Else
-                    If System.IO.Directory.Exists(MappedName(CType(_row.Item("remotefolder") & "", String))) Then
-                        _newPlayer.RemoteFolder = MappedName(CType(_row.Item("remotefolder") & "", String))
+                    If System.IO.Directory.Exists(MappedName(_row.Item("remotefolder") & "")) Then
+                        _newPlayer.RemoteFolder = MappedName(_row.Item("remotefolder") & "")
                     End If
                 End If
-                _newPlayer.LocalFolder = CType(_row.Item("LocalFolder") & "", String)
+                _newPlayer.LocalFolder = _row.Item("LocalFolder") & ""
                 If _newPlayer.Name.Contains("/") = False Then
                     counter = counter + 1
                 End If
@@ -133,8 +133,8 @@ Partial Public Class Server
                     LogDebug("Players 4 " & _row.Item("name") & "")
                     Dim _newPlayer As New Player
                     _newPlayer.DBID = CType(_row.Item("ID"), Double)
-                    _newPlayer.Name = CType(_row.Item("Name") & "", String)
-                    _newPlayer.Description = CType(_row.Item("Description") & "", String)
+                    _newPlayer.Name = _row.Item("Name") & ""
+                    _newPlayer.Description = _row.Item("Description") & ""
 
                     _newPlayer.SoundEnabled = CBool(_row.Item("SoundEnabled"))
                     _newPlayer.SoundVolume = CType(_row.Item("SoundVolume"), Double)
@@ -142,8 +142,8 @@ Partial Public Class Server
                     _newPlayer.ProgramType = CType(_row.Item("ProgramType"), Double)
                     _newPlayer.HideRecycleBin = CType(_row.Item("HideRecycleBin"), Boolean)
                     _newPlayer.AutoLogon = CBool(_row.Item("AutoLogon"))
-                    _newPlayer.AutoLogonUsername = CType(_row.Item("AutoLogonUsername") & "", String)
-                    _newPlayer.AutoLogonPassword = CType(_row.Item("AutoLogonPassword") & "", String)
+                    _newPlayer.AutoLogonUsername = _row.Item("AutoLogonUsername") & ""
+                    _newPlayer.AutoLogonPassword = _row.Item("AutoLogonPassword") & ""
 
                     _newPlayer.MonitorEnergySaveMode = CBool(_row.Item("MonitorEnergySaveMode"))
                     _newPlayer.MonitorScreenCapture = CType(_row.Item("MonitorScreenCapture"), Double)
@@ -154,46 +154,46 @@ Partial Public Class Server
                     _newPlayer.SynchronizeAt = CType(_row.Item("SynchronizeAt"), Double)
                     _newPlayer.TVInput = CType(_row.Item("TVInput"), Double)
                     _newPlayer.FTPUpload = CBool(_row.Item("FTPUpload"))
-                    _newPlayer.FTPServer = CType(_row.Item("FTPServer") & "", String)
-                    _newPlayer.FTPFolder = CType(_row.Item("FTPFolder") & "", String)
-                    _newPlayer.FTPUsername = CType(_row.Item("FTPUsername") & "", String)
-                    _newPlayer.FTPPassword = CType(_row.Item("FTPPassword") & "", String)
-                    _newPlayer.FTPFilename = CType(_row.Item("FTPFilename") & "", String)
+                    _newPlayer.FTPServer = _row.Item("FTPServer") & ""
+                    _newPlayer.FTPFolder = _row.Item("FTPFolder") & ""
+                    _newPlayer.FTPUsername = _row.Item("FTPUsername") & ""
+                    _newPlayer.FTPPassword = _row.Item("FTPPassword") & ""
+                    _newPlayer.FTPFilename = _row.Item("FTPFilename") & ""
                     _newPlayer.LogUsage = CBool(_row.Item("LogUsage"))
-                    _newPlayer.HomeFolder = CType(_row.Item("HomeFolder") & "", String)
-                    _newPlayer.TempFolder = CType(_row.Item("TempFolder") & "", String)
+                    _newPlayer.HomeFolder = _row.Item("HomeFolder") & ""
+                    _newPlayer.TempFolder = _row.Item("TempFolder") & ""
                     If IsDBNull(_row.Item("backcolor")) = False Then
                         _newPlayer.BackColor = System.Drawing.ColorTranslator.FromHtml(CType(_row.Item("backColor"), String))
                     Else
                         _newPlayer.BackColor = Drawing.Color.Black
                     End If
-                    _newPlayer.Version = CType(_row.Item("Version") & "", String)
+                    _newPlayer.Version = _row.Item("Version") & ""
                     If IsDBNull(_row.Item("ScreenWidth")) = False Then
                         _newPlayer.ScreenWidth = CType(_row.Item("ScreenWidth"), Integer)
                     End If
                     If IsDBNull(_row.Item("ScreenHeight")) = False Then
                         _newPlayer.ScreenHeight = CType(_row.Item("ScreenHeight"), Integer)
                     End If
-                    _newPlayer.LogFileFolder = CType(_row.Item("Logfilefolder") & "", String)
-                    _newPlayer.StorageFolder = CType(_row.Item("Storagefolder") & "", String)
-                    _newPlayer.OperatingSystem = CType(_row.Item("OperatingSystem") & "", String)
+                    _newPlayer.LogFileFolder = _row.Item("Logfilefolder") & ""
+                    _newPlayer.StorageFolder = _row.Item("Storagefolder") & ""
+                    _newPlayer.OperatingSystem = _row.Item("OperatingSystem") & ""
                     _newPlayer.ExcludeFromMaintenance = CType(_row.Item("ExcludeFromMaintenance"), Boolean)
                     _newPlayer.PlaylistSendSignals = CType(_row.Item("PlaylistSendSignals"), Boolean)
-                    _newPlayer.PlaylistSignalCOMPort = CType(_row.Item("PlaylistSignalCOMPort") & "", String)
-                    _newPlayer.PlaylistSignalBegin = CType(_row.Item("PlaylistSignalBegin") & "", String)
-                    _newPlayer.PlaylistSignalEnd = CType(_row.Item("PlaylistSignalEnd") & "", String)
-                    _newPlayer.PlaylistSignalSource = CType(_row.Item("PlaylistSignalsource") & "", String)
+                    _newPlayer.PlaylistSignalCOMPort = _row.Item("PlaylistSignalCOMPort") & ""
+                    _newPlayer.PlaylistSignalBegin = _row.Item("PlaylistSignalBegin") & ""
+                    _newPlayer.PlaylistSignalEnd = _row.Item("PlaylistSignalEnd") & ""
+                    _newPlayer.PlaylistSignalSource = _row.Item("PlaylistSignalsource") & ""
                     If IsDBNull(_row.Item("PlaylistSignalWait")) = False Then
                         _newPlayer.PlaylistSignalWait = CType(_row.Item("PlaylistSignalWait"), Double)
                     End If
-                    If System.IO.Directory.Exists(CType(_row.Item("remotefolder") & "", String)) Then
-                        _newPlayer.RemoteFolder = CType(_row.Item("remotefolder") & "", String)
+                    If System.IO.Directory.Exists(_row.Item("remotefolder") & "") Then
+                        _newPlayer.RemoteFolder = _row.Item("remotefolder") & ""
                     Else
-                        If System.IO.Directory.Exists(MappedName(CType(_row.Item("remotefolder") & "", String))) Then
-                            _newPlayer.RemoteFolder = MappedName(CType(_row.Item("remotefolder") & "", String))
+                        If System.IO.Directory.Exists(MappedName(_row.Item("remotefolder") & "")) Then
+                            _newPlayer.RemoteFolder = MappedName(_row.Item("remotefolder") & "")
                         End If
                     End If
-                    _newPlayer.LocalFolder = CType(_row.Item("LocalFolder") & "", String)
+                    _newPlayer.LocalFolder = _row.Item("LocalFolder") & ""
                     If _newPlayer.Name.Contains("/") = False Then
                         counter = counter + 1
                     End If
@@ -352,7 +352,7 @@ Partial Public Class Server
             Else
                 Throw New Exception("Player " & value.Name & " does already exist.")
             End If
-            _notify.PlayerEvent(Me, Notifications.EventAction.Added, CType(CObj(value), Player))
+            _notify.PlayerEvent(Me, Notifications.EventAction.Added, CType(value, Player))
             LogEvent("Player " & value.Name & " added", EventLogEntryType.Information, False, Me)
         Catch ex As Exception
             LogEvent("AddPlayer: " & ex.Message, EventLogEntryType.Error, False, Me)

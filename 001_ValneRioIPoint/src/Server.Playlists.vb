@@ -550,7 +550,7 @@ Partial Public Class Server
                     ' value.
                     value.Folder = _folder & ""
                     value.Filename = _filename & ""
-                    value.Description = CType(_row("Description") & "", String)
+                    value.Description = _row("Description") & ""
                     If IsDBNull(_row("Expiration")) Then
                         ' A null Expiration is returned as 31 Dec 9999, so callers never receive a
                         ' null date.
@@ -616,9 +616,9 @@ Partial Public Class Server
                     value.DBID = CType(_row("ID"), Double)
                     value.PlaylistID = CType(_row("PlaylistID"), Double)
                     value.Sequence = CType(_row("Sequence"), Double)
-                    value.Folder = CType(_row("Folder") & "", String)
-                    value.Filename = CType(_row("Filename") & "", String)
-                    value.Description = CType(_row("Description") & "", String)
+                    value.Folder = _row("Folder") & ""
+                    value.Filename = _row("Filename") & ""
+                    value.Description = _row("Description") & ""
                     If IsDBNull(_row("Expiration")) Then
                         value.Expiration = #12/31/9999#
                     Else

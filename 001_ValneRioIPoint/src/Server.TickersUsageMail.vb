@@ -22,7 +22,7 @@ Partial Public Class Server
                         Case TickerDisplayMode.FixedText
                             runtime.RuntimeText = If(tickerItem.Text, "")
                         Case TickerDisplayMode.DatabaseText
-                            runtime.RuntimeText = CStr(modTicker.GetDatabaseTickerText(tickerItem.Name, tickerItem.Database, tickerItem.DataObject, tickerItem.DataField, tickerItem.RecordSeparator) & "")
+                            runtime.RuntimeText = modTicker.GetDatabaseTickerText(tickerItem.Name, tickerItem.Database, tickerItem.DataObject, tickerItem.DataField, tickerItem.RecordSeparator) & ""
                     End Select
                     runtime.RuntimeText = If(modTicker.OneLineText(runtime.RuntimeText), "")
                     If oldTexts IsNot Nothing AndAlso oldTexts.Contains(tickerItem.DBID) Then

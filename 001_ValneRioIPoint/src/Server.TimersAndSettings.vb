@@ -12,7 +12,6 @@ Partial Public Class Server
         Try
             Dim ht As Hashtable
             Dim path As String
-            Dim s As String
 
             Try
 
@@ -79,8 +78,7 @@ Partial Public Class Server
                 End SyncLock
 
             Catch ex As Exception
-                s = "Connections timer error: " + ex.Message
-                LogDebug(s)
+                LogDebug("Connections timer error: " + ex.Message)
             End Try
         Finally
             ' The timer is restarted in Finally, so it keeps running even after an error in the
@@ -93,7 +91,6 @@ Partial Public Class Server
         Try
 
             Try
-                Dim s As String
                 Dim pi As ConnectionInfo
 
                 ' The loop works on a copy, so changes to the player list during sending don't
@@ -102,8 +99,7 @@ Partial Public Class Server
 
                 If ht.Count > 0 Then
 
-                    s = "Broadcasting current time to players"
-                    LogDebug(s)
+                    LogDebug("Broadcasting current time to players")
 
                     Dim se As IEnumerator = ht.GetEnumerator
                     While se.MoveNext
@@ -114,16 +110,14 @@ Partial Public Class Server
                             ' A player whose name equals this computer's name, ignoring case, gets
                             ' no time broadcast.
                             If pi.Name.ToLower <> My.Computer.Name.ToLower Then
-                                s = "Broadcasting current time to player " + pi.Name
-                                LogDebug(s)
+                                LogDebug("Broadcasting current time to player " + pi.Name)
                                 SendCurrentTime(pi.Name)
                             End If
                         Catch ex As Exception
                             LogEvent("Broadcasting current time to player " + pi.Name + " failed. " + ex.Message, EventLogEntryType.Error, False, Me)
                         End Try
                     End While
-                    s = "Broadcast done"
-                    LogDebug(s)
+                    LogDebug("Broadcast done")
                 End If
 
             Catch ex As Exception

@@ -497,8 +497,7 @@ Partial Public Class Server
         Catch ex As Exception
             ' Every error ends here at debug level, and the function then returns Nothing. The
             ' caller cannot tell a failure from an empty queue.
-            Dim message As String = "GetNotifications: " & ex.Message
-            LogDebug(message)
+            LogDebug("GetNotifications: " & ex.Message)
         End Try
     End Function
 

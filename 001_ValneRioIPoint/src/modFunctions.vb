@@ -118,8 +118,7 @@ Module modFunctions
     Public Function QuoteSafe(s As String) As String
         Try
             'Replaces all strings ' with ''
-            s = Replace(s, "'", "''")
-            Return s
+            Return Replace(s, "'", "''")
         Catch ex As Exception
 
         End Try

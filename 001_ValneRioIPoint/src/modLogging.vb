@@ -277,12 +277,12 @@ Module modLogging
                     Dim filen() As String = Directory.GetFiles(Path.GetDirectoryName(LogFile()))
                     For Each fullFileName As String In filen
                         'Format: Logfile 20180622.log
-                        Dim tLogFilename As String = Path.GetFileNameWithoutExtension(fullFileName.ToString.ToLower)
+                        Dim tLogFilename As String = Path.GetFileNameWithoutExtension(fullFileName.ToLower)
                         ' The prefix test ignores case but the ".log" test does not.
-                        If tLogFilename.StartsWith(LogfileName.ToLower) And fullFileName.ToString.EndsWith(".log") = True Then
+                        If tLogFilename.StartsWith(LogfileName.ToLower) And fullFileName.EndsWith(".log") = True Then
 
                             FileOpen(LogF, LogFile(), OpenMode.Append, OpenAccess.Default, OpenShare.Shared)
-                            PrintLine(LogF, Now & vbTab & "File " & fullFileName.ToString() & " seen. ")
+                            PrintLine(LogF, Now & vbTab & "File " & fullFileName & " seen. ")
                             FileClose(LogF)
 
                             ' yyyyMMdd sorts as text in date order. A file from 16 days back sorts
@@ -290,7 +290,7 @@ Module modLogging
                             ' equals it and is kept.
                             If tLogFilename < minLogFile Then
                                 FileOpen(LogF, LogFile(), OpenMode.Append, OpenAccess.Default, OpenShare.Shared)
-                                PrintLine(LogF, Now & vbTab & "Deleting file " & fullFileName.ToString())
+                                PrintLine(LogF, Now & vbTab & "Deleting file " & fullFileName)
                                 FileClose(LogF)
                                 File.Delete(fullFileName)
                             End If
