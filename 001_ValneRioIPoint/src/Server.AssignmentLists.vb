@@ -16,8 +16,8 @@ Partial Public Class Server
             If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
 
             Dim found As Boolean = False
-            For Each ism0 As Server.TextMessageAssignment In TextMessageAssignments(ConnectionID)
-                If ism0.DBID = value.DBID Then
+            For Each existing As Server.TextMessageAssignment In TextMessageAssignments(ConnectionID)
+                If existing.DBID = value.DBID Then
                     'found one in maindb, no need to load textmessage assignments from database again
                     found = True
                     Exit For

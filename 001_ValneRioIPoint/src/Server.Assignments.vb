@@ -196,13 +196,13 @@ Partial Public Class Server
             End If
             condition &= " AND Type=" & value.Type
             condition &= " AND Priority=" & value.Priority
-            Dim sdt As String
+            Dim dateText As String
             ' Access date literals between # signs are read as month/day/year. For example, 5
             ' March 2024 becomes #03/05/2024#.
-            sdt = Format(value.DateFrom, "MM") & "/" & Format(value.DateFrom, "dd") & "/" & Format(value.DateFrom, "yyyy")
-            condition &= " AND DateFrom=#" & sdt & "#"
-            sdt = Format(value.DateTo, "MM") & "/" & Format(value.DateTo, "dd") & "/" & Format(value.DateTo, "yyyy")
-            condition &= " AND DateTo=#" & sdt & "#"
+            dateText = Format(value.DateFrom, "MM") & "/" & Format(value.DateFrom, "dd") & "/" & Format(value.DateFrom, "yyyy")
+            condition &= " AND DateFrom=#" & dateText & "#"
+            dateText = Format(value.DateTo, "MM") & "/" & Format(value.DateTo, "dd") & "/" & Format(value.DateTo, "yyyy")
+            condition &= " AND DateTo=#" & dateText & "#"
             condition &= " AND TimeFrom=#" & value.TimeFrom.ToString & "#"
             condition &= " AND TimeTo=#" & value.TimeTo.ToString & "#"
             ' Access stores a true Yes/No value as -1 and false as 0.
@@ -469,81 +469,81 @@ Partial Public Class Server
     ''' </summary>
     Public Sub SaveAssignments(ByVal ConnectionID As Guid, ByVal groupid As Double, ByVal playerid As Double, ByVal value As Collection) Implements IServer.SaveAssignments
         Try
-            Dim ac As Collection
+            Dim storedList As Collection
             ' A nonzero groupid selects the group's assignments. Zero means the list belongs to
             ' the single player given by playerid.
             If groupid Then
-                ac = Assignments(ConnectionID, groupid)
+                storedList = Assignments(ConnectionID, groupid)
             Else
-                ac = Assignments(ConnectionID, playerid, False)
+                storedList = Assignments(ConnectionID, playerid, False)
             End If
             ' Loop backwards through the existing assignments for deleted ones
-            Dim a1, a2 As Assignment
+            Dim stored, incoming As Assignment
             ' Walk backwards because Remove(i) shifts every later item down by one. Going forwards
             ' would skip the item after each removal.
-            For i As Integer = ac.Count To 1 Step -1
-                a1 = ac(i)
+            For i As Integer = storedList.Count To 1 Step -1
+                stored = storedList(i)
                 Dim found As Boolean = False
                 For x As Integer = 1 To value.Count
-                    a2 = value(x)
-                    If a1.DBID = a2.DBID Then found = True : Exit For
+                    incoming = value(x)
+                    If stored.DBID = incoming.DBID Then found = True : Exit For
                 Next
                 If Not found Then
-                    DeleteAssignment(ConnectionID, a1)
-                    ac.Remove(i)
+                    DeleteAssignment(ConnectionID, stored)
+                    storedList.Remove(i)
                 End If
             Next
             '' Loop through value
             For i As Double = 1 To value.Count
                 Dim changed As Boolean = False
-                If i <= ac.Count Then
-                    a1 = ac(i)
-                    a2 = value(i)
+                If i <= storedList.Count Then
+                    stored = storedList(i)
+                    incoming = value(i)
                 Else
-                    a1 = New Assignment
-                    a2 = value(i)
+                    stored = New Assignment
+                    incoming = value(i)
                 End If
-                If a1.Group <> a2.Group Then a1.Group = a2.Group : changed = True
-                If a1.Player <> a2.Player Then a1.Player = a2.Player : changed = True
-                If a1.Playlist <> a2.Playlist Then a1.Playlist = a2.Playlist : changed = True
-                If a1.Ticker <> a2.Ticker Then a1.Ticker = a2.Ticker : changed = True
-                If a1.Type <> a2.Type Then a1.Type = a2.Type : changed = True
-                If a1.Priority <> a2.Priority Then a1.Priority = a2.Priority : changed = True
-                If a1.DateFrom <> a2.DateFrom Then a1.DateFrom = a2.DateFrom : changed = True
-                If a1.DateTo <> a2.DateTo Then a1.DateTo = a2.DateTo : changed = True
-                If a1.TimeFrom <> a2.TimeFrom Then a1.TimeFrom = a2.TimeFrom : changed = True
-                If a1.TimeTo <> a2.TimeTo Then a1.TimeTo = a2.TimeTo : changed = True
-                If a1.Mondays <> a2.Mondays Then a1.Mondays = a2.Mondays : changed = True
-                If a1.Tuesdays <> a2.Tuesdays Then a1.Tuesdays = a2.Tuesdays : changed = True
-                If a1.Wednesdays <> a2.Wednesdays Then a1.Wednesdays = a2.Wednesdays : changed = True
-                If a1.Thursdays <> a2.Thursdays Then a1.Thursdays = a2.Thursdays : changed = True
-                If a1.Fridays <> a2.Fridays Then a1.Fridays = a2.Fridays : changed = True
-                If a1.Saturdays <> a2.Saturdays Then a1.Saturdays = a2.Saturdays : changed = True
-                If a1.Sundays <> a2.Sundays Then a1.Sundays = a2.Sundays : changed = True
-                If a1.TVMode <> a2.TVMode Then a1.TVMode = a2.TVMode : changed = True
-                If a1.TVLeft <> a2.TVLeft Then a1.TVLeft = a2.TVLeft : changed = True
-                If a1.TVTop <> a2.TVTop Then a1.TVTop = a2.TVTop : changed = True
-                If a1.TVWidth <> a2.TVWidth Then a1.TVWidth = a2.TVWidth : changed = True
-                If a1.TVHeight <> a2.TVHeight Then a1.TVHeight = a2.TVHeight : changed = True
-                If a1.TVChannel <> a2.TVChannel Then a1.TVChannel = a2.TVChannel : changed = True
-                If a1.MMSMode <> a2.MMSMode Then a1.MMSMode = a2.MMSMode : changed = True
-                If a1.MMSLeft <> a2.MMSLeft Then a1.MMSLeft = a2.MMSLeft : changed = True
-                If a1.MMSTop <> a2.MMSTop Then a1.MMSTop = a2.MMSTop : changed = True
-                If a1.MMSWidth <> a2.MMSWidth Then a1.MMSWidth = a2.MMSWidth : changed = True
-                If a1.MMSHeight <> a2.MMSHeight Then a1.MMSHeight = a2.MMSHeight : changed = True
-                If a1.MMSChannel <> a2.MMSChannel Then a1.MMSChannel = a2.MMSChannel : changed = True
-                ' Only changed rows are written. Positions past the end of ac get a fresh
+                If stored.Group <> incoming.Group Then stored.Group = incoming.Group : changed = True
+                If stored.Player <> incoming.Player Then stored.Player = incoming.Player : changed = True
+                If stored.Playlist <> incoming.Playlist Then stored.Playlist = incoming.Playlist : changed = True
+                If stored.Ticker <> incoming.Ticker Then stored.Ticker = incoming.Ticker : changed = True
+                If stored.Type <> incoming.Type Then stored.Type = incoming.Type : changed = True
+                If stored.Priority <> incoming.Priority Then stored.Priority = incoming.Priority : changed = True
+                If stored.DateFrom <> incoming.DateFrom Then stored.DateFrom = incoming.DateFrom : changed = True
+                If stored.DateTo <> incoming.DateTo Then stored.DateTo = incoming.DateTo : changed = True
+                If stored.TimeFrom <> incoming.TimeFrom Then stored.TimeFrom = incoming.TimeFrom : changed = True
+                If stored.TimeTo <> incoming.TimeTo Then stored.TimeTo = incoming.TimeTo : changed = True
+                If stored.Mondays <> incoming.Mondays Then stored.Mondays = incoming.Mondays : changed = True
+                If stored.Tuesdays <> incoming.Tuesdays Then stored.Tuesdays = incoming.Tuesdays : changed = True
+                If stored.Wednesdays <> incoming.Wednesdays Then stored.Wednesdays = incoming.Wednesdays : changed = True
+                If stored.Thursdays <> incoming.Thursdays Then stored.Thursdays = incoming.Thursdays : changed = True
+                If stored.Fridays <> incoming.Fridays Then stored.Fridays = incoming.Fridays : changed = True
+                If stored.Saturdays <> incoming.Saturdays Then stored.Saturdays = incoming.Saturdays : changed = True
+                If stored.Sundays <> incoming.Sundays Then stored.Sundays = incoming.Sundays : changed = True
+                If stored.TVMode <> incoming.TVMode Then stored.TVMode = incoming.TVMode : changed = True
+                If stored.TVLeft <> incoming.TVLeft Then stored.TVLeft = incoming.TVLeft : changed = True
+                If stored.TVTop <> incoming.TVTop Then stored.TVTop = incoming.TVTop : changed = True
+                If stored.TVWidth <> incoming.TVWidth Then stored.TVWidth = incoming.TVWidth : changed = True
+                If stored.TVHeight <> incoming.TVHeight Then stored.TVHeight = incoming.TVHeight : changed = True
+                If stored.TVChannel <> incoming.TVChannel Then stored.TVChannel = incoming.TVChannel : changed = True
+                If stored.MMSMode <> incoming.MMSMode Then stored.MMSMode = incoming.MMSMode : changed = True
+                If stored.MMSLeft <> incoming.MMSLeft Then stored.MMSLeft = incoming.MMSLeft : changed = True
+                If stored.MMSTop <> incoming.MMSTop Then stored.MMSTop = incoming.MMSTop : changed = True
+                If stored.MMSWidth <> incoming.MMSWidth Then stored.MMSWidth = incoming.MMSWidth : changed = True
+                If stored.MMSHeight <> incoming.MMSHeight Then stored.MMSHeight = incoming.MMSHeight : changed = True
+                If stored.MMSChannel <> incoming.MMSChannel Then stored.MMSChannel = incoming.MMSChannel : changed = True
+                ' Only changed rows are written. Positions past the end of storedList get a fresh
                 ' Assignment and go through AddAssignment.
-                If i <= ac.Count Then
-                    If changed Then EditAssignment(ConnectionID, a1)
+                If i <= storedList.Count Then
+                    If changed Then EditAssignment(ConnectionID, stored)
                 Else
-                    AddAssignment(ConnectionID, a1)
+                    AddAssignment(ConnectionID, stored)
                 End If
             Next
             ' Removes stored entries left past the end of the client's list. Collections here are
             ' 1-based, so the range starts at value.Count + 1.
-            For i As Double = value.Count + 1 To ac.Count
-                DeleteAssignment(ConnectionID, ac.Item(i))
+            For i As Double = value.Count + 1 To storedList.Count
+                DeleteAssignment(ConnectionID, storedList.Item(i))
             Next
         Catch ex As Exception
             LogEvent("SaveAssignments: " & ex.Message, EventLogEntryType.Error, False, Me)

@@ -95,10 +95,10 @@ Partial Public Class Server
             Next
             If Not exists Then Throw New Exception("Group " & value.Name & " does not exist.")
 
-            Dim ass As Collection = Assignments(ConnectionID)
-            For Each _ass As Assignment In ass
-                If value.Name = _ass.Group Then
-                    DeleteAssignment(ConnectionID, _ass)
+            Dim allAssignments As Collection = Assignments(ConnectionID)
+            For Each assignment As Assignment In allAssignments
+                If value.Name = assignment.Group Then
+                    DeleteAssignment(ConnectionID, assignment)
                 End If
             Next
 
@@ -154,7 +154,7 @@ Partial Public Class Server
 
     Public Sub SaveGroupPlayers(ByVal ConnectionID As Guid, ByVal group As IServer.Group, ByVal value As Collection) Implements IServer.SaveGroupPlayers
         Try
-            Dim iew As System.Collections.IEnumerator = value.GetEnumerator
+            Dim nameEnumerator As System.Collections.IEnumerator = value.GetEnumerator
 
             'remove no longer available records
             Dim col As Collection = GroupPlayers(ConnectionID, group.DBID)
@@ -173,17 +173,17 @@ Partial Public Class Server
                     DeleteGroupPlayer(ConnectionID, gp)
                 End If
             Next
-            While iew.MoveNext
+            While nameEnumerator.MoveNext
                 exists = False
                 For i As Integer = 1 To col.Count
-                    If col(i).player = iew.Current Then
+                    If col(i).player = nameEnumerator.Current Then
                         exists = True
                     End If
                 Next
                 If Not exists Then
                     ngp = New GroupPlayer
                     ngp.Group = group.Name
-                    ngp.Player = iew.Current
+                    ngp.Player = nameEnumerator.Current
                     AddGroupPlayer(ConnectionID, ngp)
                 End If
             End While
@@ -264,8 +264,8 @@ Partial Public Class Server
             Dim p_id As Double = GetPlayerID(value.Player)
 
             For i As Integer = 1 To GroupPlayers(ConnectionID, g_id).Count
-                Dim l_gp As GroupPlayer = CType(GroupPlayers(ConnectionID, g_id)(i), GroupPlayer)
-                If l_gp.Group.ToLower = value.Group.ToLower And l_gp.Player.ToLower = value.Player.ToLower Then
+                Dim member As GroupPlayer = CType(GroupPlayers(ConnectionID, g_id)(i), GroupPlayer)
+                If member.Group.ToLower = value.Group.ToLower And member.Player.ToLower = value.Player.ToLower Then
                     'throw exception if player already belongs to group
                     Throw New Exception("Player " & value.Player & " already belongs to group.")
                 End If
@@ -339,10 +339,10 @@ Partial Public Class Server
 
             If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
 
-            Dim gra As Double = GetGroupID(value.Group)
+            Dim groupId As Double = GetGroupID(value.Group)
 
             Dim exists As Boolean = False
-            Dim col As Collection = GroupPlayers(ConnectionID, gra)
+            Dim col As Collection = GroupPlayers(ConnectionID, groupId)
             For i As Integer = 1 To col.Count
                 If CType(col(i), GroupPlayer).DBID = value.DBID Then
                     exists = True

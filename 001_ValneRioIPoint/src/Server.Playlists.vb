@@ -205,7 +205,7 @@ Partial Public Class Server
         Dim _cm As OleDbCommand
         Dim _da As OleDbDataAdapter
         Dim _cb As OleDbCommandBuilder
-        Dim _ass As IServer.Assignment
+        Dim assignment As IServer.Assignment
         Try
             If Not LoggedOn(ConnectionID) Then Throw New Exception("You are not logged on.")
             Dim _exist As Boolean = False
@@ -222,14 +222,14 @@ Partial Public Class Server
             _values = Assignments(ConnectionID)
             ' Assignments refer to the playlist by name, not DBID. Only the video and audio
             ' playlist types are removed; other types are kept.
-            For Each _ass In _values
-                If _ass.Type = AssignmentType.VideoPlaylist Then
-                    If value.Name = _ass.Playlist Then
-                        DeleteAssignment(ConnectionID, _ass)
+            For Each assignment In _values
+                If assignment.Type = AssignmentType.VideoPlaylist Then
+                    If value.Name = assignment.Playlist Then
+                        DeleteAssignment(ConnectionID, assignment)
                     End If
-                ElseIf _ass.Type = AssignmentType.AudioPlaylist Then
-                    If value.Name = _ass.Playlist Then
-                        DeleteAssignment(ConnectionID, _ass)
+                ElseIf assignment.Type = AssignmentType.AudioPlaylist Then
+                    If value.Name = assignment.Playlist Then
+                        DeleteAssignment(ConnectionID, assignment)
                     End If
                 End If
             Next
@@ -295,19 +295,19 @@ Partial Public Class Server
             ' Check all IServer.PlaylistItem and update record
             Dim _existing As Collection = PlaylistItems(ConnectionID, playlist.DBID, False)
             Dim _existingItem, _item As IServer.PlaylistItem
-            Dim o As Double
+            Dim position As Double
             Dim save As Boolean
 
-            For o = 1 To value.Count
+            For position = 1 To value.Count
                 save = False
-                If o <= _existing.Count Then
-                    _existingItem = CType(_existing(o), IServer.PlaylistItem)
-                    _item = CType(value(o), IServer.PlaylistItem)
+                If position <= _existing.Count Then
+                    _existingItem = CType(_existing(position), IServer.PlaylistItem)
+                    _item = CType(value(position), IServer.PlaylistItem)
                 Else
                     ' A blank item differs from the incoming one, so all fields are copied; it is
                     ' then always added, whatever save says.
                     _existingItem = New PlaylistItem
-                    _item = CType(value(o), IServer.PlaylistItem)
+                    _item = CType(value(position), IServer.PlaylistItem)
                 End If
                 If _existingItem.PlaylistID <> playlist.DBID Then
                     _existingItem.PlaylistID = playlist.DBID
@@ -334,7 +334,7 @@ Partial Public Class Server
                     save = True
                 End If
                 ' Existing rows are written only when at least one field changed.
-                If o <= _existing.Count Then
+                If position <= _existing.Count Then
                     ' Update the record
                     If save Then EditPlaylistItem(ConnectionID, _existingItem)
                 Else
@@ -343,8 +343,8 @@ Partial Public Class Server
                 End If
             Next
             ' Delete all IServer.PlaylistItem that are not needed anymore
-            For o = value.Count + 1 To _existing.Count
-                DeletePlaylistItem(ConnectionID, CType(_existing(o), IServer.PlayListItem))
+            For position = value.Count + 1 To _existing.Count
+                DeletePlaylistItem(ConnectionID, CType(_existing(position), IServer.PlayListItem))
             Next
         Catch obe As Exception
             LogEvent("SavePlaylistItems: " & obe.Message, EventLogEntryType.Error, False, Me)

@@ -26,10 +26,10 @@ Partial Public Class Server
             End If
 
             Dim bExists As Boolean = False
-            Dim tag As Collection = Tickers(ConnectionID)
+            Dim existing As Collection = Tickers(ConnectionID)
             'Check if ticker exist
-            For i As Integer = 1 To tag.Count
-                If CType(tag(i), Ticker).DBID = value.DBID Then
+            For i As Integer = 1 To existing.Count
+                If CType(existing(i), Ticker).DBID = value.DBID Then
                     bExists = True
                     Exit For
                 End If
@@ -40,11 +40,11 @@ Partial Public Class Server
             End If
 
             'Got to delete all assignments (must be of the type ticker) also
-            Dim tags As Collection = Assignments(ConnectionID)
-            For Each ass1 As Assignment In tags
-                If ass1.Type = AssignmentType.Ticker AndAlso value.Name = ass1.Ticker Then
+            Dim allAssignments As Collection = Assignments(ConnectionID)
+            For Each assignment As Assignment In allAssignments
+                If assignment.Type = AssignmentType.Ticker AndAlso value.Name = assignment.Ticker Then
                     'I have to delete this assignment
-                    DeleteAssignment(ConnectionID, ass1)
+                    DeleteAssignment(ConnectionID, assignment)
                 End If
             Next
 
@@ -115,7 +115,7 @@ Partial Public Class Server
             If Not LoggedOn(ConnectionID) Then
                 Throw New Exception("You are not logged on.")
             End If
-            Dim tags As New Collection
+            Dim result As New Collection
 
             Table = Database.GetDataText(_DatabaseConnstr, "tbltickers", "select * from tbltickers order by name")
             For Each row As DataRow In Table.Rows
@@ -137,10 +137,10 @@ Partial Public Class Server
                 t.DataField = row("DataField") & ""
                 t.RecordSeparator = row("RecordSeparator") & ""
                 t.RefreshRate = row("RefreshRate")
-                tags.Add(t)
+                result.Add(t)
             Next
 
-            Return tags
+            Return result
         Catch ex As Exception
             LogEvent("Tickers: " & ex.Message, System.Diagnostics.EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
@@ -163,7 +163,7 @@ Partial Public Class Server
 
         Try
             If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
-            Dim tags As New Collection
+            Dim result As New Collection
 
             Table = Database.GetDataText(_DatabaseConnstr, "tblTextMessage", "select * from tblTextMessages order by title")
             For Each row As DataRow In Table.Rows
@@ -176,10 +176,10 @@ Partial Public Class Server
                 tm.RequestAcknowledgement = row("RequestAcknowledgement")
                 tm.UserClose = row("UserClose")
                 'Add the row to the collection
-                tags.Add(tm)
+                result.Add(tm)
             Next
 
-            Return tags
+            Return result
         Catch ex As Exception
             LogEvent("TextMessages: " & ex.Message, System.Diagnostics.EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
@@ -299,10 +299,10 @@ Partial Public Class Server
             End If
 
             Dim bExists As Boolean = False
-            Dim tags As Collection = TextMessages(ConnectionID)
+            Dim existing As Collection = TextMessages(ConnectionID)
             'Check if text message exists
-            For i As Integer = 1 To tags.Count
-                If CType(tags(i), TextMessage).DBID = value.DBID Then
+            For i As Integer = 1 To existing.Count
+                If CType(existing(i), TextMessage).DBID = value.DBID Then
                     bExists = True
                     Exit For
                 End If
@@ -386,10 +386,10 @@ Partial Public Class Server
             End If
 
             Dim bExists As Boolean = False
-            Dim tags As Collection = TextMessages(ConnectionID)
+            Dim existing As Collection = TextMessages(ConnectionID)
             'Check if text message exists
-            For i As Integer = 1 To tags.Count
-                If CType(tags(i), TextMessage).DBID = value.DBID Then
+            For i As Integer = 1 To existing.Count
+                If CType(existing(i), TextMessage).DBID = value.DBID Then
                     bExists = True
                     Exit For
                 End If
@@ -465,7 +465,7 @@ Partial Public Class Server
 
         Try
             If LoggedOn(ConnectionID) = False Then Throw New Exception("You are not logged on.")
-            Dim tags As New Collection
+            Dim result As New Collection
 
             ' The player's name comes from TblPlayers by PlayerID. The assignments table has no Name
             ' column of its own, so the joined one keeps the plain name "Name".
@@ -480,10 +480,10 @@ Partial Public Class Server
                 tm.Acknowledged = row("Acknowledged")
                 tm.Closed = row("Closed")
                 'Add the row to the collection
-                tags.Add(tm)
+                result.Add(tm)
             Next
 
-            Return tags
+            Return result
         Catch ex As Exception
             LogEvent("TextMessageAssignments: " & ex.Message, System.Diagnostics.EventLogEntryType.Error, False, Me)
             Throw New Exception(ex.Message)
@@ -605,10 +605,10 @@ Partial Public Class Server
 
             Dim PlayerID As Double = GetPlayerID(value.Player)
             Dim bExists As Boolean = False
-            Dim tas As Collection = TextMessageAssignments(ConnectionID)
+            Dim existing As Collection = TextMessageAssignments(ConnectionID)
             'Check if text message assignment exists
-            For i As Integer = 1 To tas.Count
-                If CType(tas(i), TextMessageAssignment).DBID = value.DBID Then
+            For i As Integer = 1 To existing.Count
+                If CType(existing(i), TextMessageAssignment).DBID = value.DBID Then
                     bExists = True
                     Exit For
                 End If
