@@ -102,16 +102,16 @@ Public Class Notifications
                 End If
             End While
 
-            Dim plugin As IPoint.IPlayerApplication
+            Dim playerApp As IPoint.IPlayerApplication
             Dim tmp2 As tLogServerMessage
 
             enumerator = CType(ModServer._playerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.PlayerApplication
+                playerApp = ci.PlayerApplication
                 tmp2 = New tLogServerMessage
                 tmp2.Parent = srv
-                tmp2.PlayerApp = plugin
+                tmp2.PlayerApp = playerApp
                 tmp2.EventType = EventType
                 tmp2.Message = s
 
@@ -291,16 +291,16 @@ Public Class Notifications
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
+            Dim schedulerApp As ISchedulerApplication
             Dim tmp As tIsAlive
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
+                schedulerApp = ci.SchedulerApplication
                 tmp = New tIsAlive
-                tmp.SchedulerApp = plugin
+                tmp.SchedulerApp = schedulerApp
                 tmp.ID = id
 
                 If ci.ActiveConnection = True Then
@@ -347,16 +347,16 @@ Public Class Notifications
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
+            Dim schedulerApp As ISchedulerApplication
             Dim tmp As tPlayerConnected
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
+                schedulerApp = ci.SchedulerApplication
                 tmp = New tPlayerConnected
-                tmp.SchedulerApp = plugin
+                tmp.SchedulerApp = schedulerApp
                 tmp.ID = id
 
                 If ci.ActiveConnection = True Then
@@ -395,16 +395,16 @@ Public Class Notifications
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
+            Dim schedulerApp As ISchedulerApplication
             Dim tmp As tPlayerDisconnected
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
+                schedulerApp = ci.SchedulerApplication
                 tmp = New tPlayerDisconnected
-                tmp.SchedulerApp = plugin
+                tmp.SchedulerApp = schedulerApp
                 tmp.ID = id
 
                 If ci.ActiveConnection = True Then
@@ -985,16 +985,16 @@ Public Class tPlaylistItem
         Try
             Dim enumerator As IDictionaryEnumerator
             Dim ci As Server.ConnectionInfo
-            Dim plugin As ISchedulerApplication
+            Dim schedulerApp As ISchedulerApplication
             Dim tmp As tPlayerPlaylistInfo
             Dim t As Threading.Thread
 
             enumerator = CType(ModServer._schedulerapplications.Clone, Hashtable).GetEnumerator
             While enumerator.MoveNext
                 ci = CType(enumerator.Value, Server.ConnectionInfo)
-                plugin = ci.SchedulerApplication
+                schedulerApp = ci.SchedulerApplication
                 tmp = New tPlayerPlaylistInfo
-                tmp.SchedulerApp = plugin
+                tmp.SchedulerApp = schedulerApp
                 tmp.Player = value
                 tmp.CurrentPlaylistName = CurrentPlaylistName
                 tmp.CurrentPlaylistFilename = CurrentPlaylistFilename

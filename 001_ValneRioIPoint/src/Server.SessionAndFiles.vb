@@ -28,14 +28,14 @@ Partial Public Class Server
             Dim name As String = ""
 
             If _schedulerapplications.Contains(ConnectionID) Then
-                Dim l As ConnectionInfo = CType(_schedulerapplications.Item(ConnectionID), ConnectionInfo)
-                name = l.Name
+                Dim ci As ConnectionInfo = CType(_schedulerapplications.Item(ConnectionID), ConnectionInfo)
+                name = ci.Name
             ElseIf _playerapplications.Contains(ConnectionID) Then
-                Dim l As ConnectionInfo = CType(_playerapplications.Item(ConnectionID), ConnectionInfo)
-                name = l.Name
+                Dim ci As ConnectionInfo = CType(_playerapplications.Item(ConnectionID), ConnectionInfo)
+                name = ci.Name
             ElseIf _sdkapplications.Contains(ConnectionID) Then
-                Dim l As ConnectionInfo = CType(_sdkapplications.Item(ConnectionID), ConnectionInfo)
-                name = l.Name
+                Dim ci As ConnectionInfo = CType(_sdkapplications.Item(ConnectionID), ConnectionInfo)
+                name = ci.Name
             End If
 
             If _schedulerapplications.Contains(ConnectionID) Then
@@ -347,42 +347,42 @@ Partial Public Class Server
             ret.Name = di.Name
             ret.Exists = di.Exists
 
-            Dim fidx(0 To c.Count - 1) As IOFileInfo
+            Dim files(0 To c.Count - 1) As IOFileInfo
 
-            Dim didx(0 To di.GetDirectories.Length - 1) As IODirectoryInfo
+            Dim subDirs(0 To di.GetDirectories.Length - 1) As IODirectoryInfo
 
             Dim cnt As Double = 0
             For Each d In c
-                fidx(cnt) = d
+                files(cnt) = d
                 cnt += 1
             Next
 
-            ret.Files = fidx
+            ret.Files = files
 
             cnt = 0
-            For Each dt In di.GetDirectories
+            For Each dirInfo In di.GetDirectories
                 Dim hidden As Boolean
                 Dim issystem As Boolean
 
-                hidden = (dt.Attributes And FileAttributes.Hidden) = FileAttributes.Hidden
-                issystem = (dt.Attributes And FileAttributes.System) = FileAttributes.System
+                hidden = (dirInfo.Attributes And FileAttributes.Hidden) = FileAttributes.Hidden
+                issystem = (dirInfo.Attributes And FileAttributes.System) = FileAttributes.System
 
                 If Not (hidden Or issystem) Then
-                    Dim d1 As New IODirectoryInfo
+                    Dim subDir As New IODirectoryInfo
 
-                    d1.Name = dt.FullName
-                    d1.Exists = dt.Exists
-                    d1.CreationTimeUtc = dt.CreationTimeUtc
+                    subDir.Name = dirInfo.FullName
+                    subDir.Exists = dirInfo.Exists
+                    subDir.CreationTimeUtc = dirInfo.CreationTimeUtc
 
-                    didx(cnt) = d1
+                    subDirs(cnt) = subDir
                     cnt += 1
                 End If
             Next
 
 
-            ReDim Preserve didx(0 To cnt - 1)
+            ReDim Preserve subDirs(0 To cnt - 1)
 
-            ret.Directories = didx
+            ret.Directories = subDirs
 
             Return ret
         Catch ex As Exception

@@ -33,17 +33,17 @@ Partial Public Class Server
                     ' connection with this name gets its own synchronisation.
                     If co.Name.ToLower() = name.ToLower() Then
                         bFound = True
-                        Dim ss As New tSynchronizeFolder
-                        ss.Parent = Me
-                        ss.conninfo = co
+                        Dim notify As New tSynchronizeFolder
+                        notify.Parent = Me
+                        notify.conninfo = co
 
                         ' Only an active connection is sent to at once, on its own thread.
                         ' Otherwise the request waits in the connection's Notifications.
                         If co.ActiveConnection Then
-                            Dim t As New Threading.Thread(AddressOf ss.Send)
+                            Dim t As New Threading.Thread(AddressOf notify.Send)
                             t.Start()
                         Else
-                            co.Notifications.Add(ss)
+                            co.Notifications.Add(notify)
                         End If
                     End If
                 Catch

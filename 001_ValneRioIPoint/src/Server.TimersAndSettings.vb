@@ -26,44 +26,44 @@ Partial Public Class Server
                         ' time only for the log.
                         Dim time As Date = Date.UtcNow
 
-                        Dim se As IEnumerator = ht.GetEnumerator
-                        While se.MoveNext
+                        Dim enumerator As IEnumerator = ht.GetEnumerator
+                        While enumerator.MoveNext
                             ' An error on one entry is swallowed, and the remaining entries are
                             ' still checked.
                             Try
-                                Dim tmp As Date = CType(se.Current.value, Date)
+                                Dim lastAlive As Date = CType(enumerator.Current.value, Date)
                                 Dim deadtime As Double = CDbl(GetSetting("*", "Player Dead"))
 
                                 ' A client counts as dead once its last alive signal is older than
                                 ' the "Player Dead" seconds plus one timer period plus 5 seconds.
                                 ' For example, with Player Dead 60 and an Interval of 30000 ms,
                                 ' the limit is 60 + 30 + 5 = 95 seconds.
-                                If tmp.AddSeconds(deadtime + _tmrConnections.Interval / 1000 + 5) < time Then
+                                If lastAlive.AddSeconds(deadtime + _tmrConnections.Interval / 1000 + 5) < time Then
 
                                     ' The same key is looked up in all three lists, and the client
                                     ' is dropped from each list that holds it.
-                                    _alivetimestamps.Remove(se.Current.key)
+                                    _alivetimestamps.Remove(enumerator.Current.key)
 
                                     SyncLock _schedulerapplications
-                                        If _schedulerapplications.Contains(se.Current.key) Then
-                                            Dim pi As ConnectionInfo = CType(_schedulerapplications(se.Current.key), ConnectionInfo)
-                                            _schedulerapplications.Remove(se.Current.key)
-                                            LogEvent("Scheduler " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
+                                        If _schedulerapplications.Contains(enumerator.Current.key) Then
+                                            Dim ci As ConnectionInfo = CType(_schedulerapplications(enumerator.Current.key), ConnectionInfo)
+                                            _schedulerapplications.Remove(enumerator.Current.key)
+                                            LogEvent("Scheduler " + ci.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                         End If
                                     End SyncLock
                                     SyncLock _playerapplications
-                                        If _playerapplications.Contains(se.Current.key) Then
-                                            Dim pi As ConnectionInfo = CType(_playerapplications(se.Current.key), ConnectionInfo)
-                                            _playerapplications.Remove(se.Current.key)
-                                            LogEvent("Player " + pi.Name + " removed from list due to inactivity. " +
-                                                    "Last alive signal: " + tmp.ToLocalTime.ToString + ". ", EventLogEntryType.Information, True, Me)
+                                        If _playerapplications.Contains(enumerator.Current.key) Then
+                                            Dim ci As ConnectionInfo = CType(_playerapplications(enumerator.Current.key), ConnectionInfo)
+                                            _playerapplications.Remove(enumerator.Current.key)
+                                            LogEvent("Player " + ci.Name + " removed from list due to inactivity. " +
+                                                    "Last alive signal: " + lastAlive.ToLocalTime.ToString + ". ", EventLogEntryType.Information, True, Me)
                                         End If
                                     End SyncLock
                                     SyncLock _sdkapplications
-                                        If _sdkapplications.Contains(se.Current.key) Then
-                                            Dim pi As ConnectionInfo = CType(_sdkapplications(se.Current.key), ConnectionInfo)
-                                            _sdkapplications.Remove(se.Current.key)
-                                            LogEvent("SDK " + pi.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
+                                        If _sdkapplications.Contains(enumerator.Current.key) Then
+                                            Dim ci As ConnectionInfo = CType(_sdkapplications(enumerator.Current.key), ConnectionInfo)
+                                            _sdkapplications.Remove(enumerator.Current.key)
+                                            LogEvent("SDK " + ci.Name + " removed from list due to inactivity.", EventLogEntryType.Information, False, Nothing)
                                         End If
                                     End SyncLock
                                 End If
@@ -91,7 +91,7 @@ Partial Public Class Server
         Try
 
             Try
-                Dim pi As ConnectionInfo
+                Dim ci As ConnectionInfo
 
                 ' The loop works on a copy, so changes to the player list during sending don't
                 ' break the enumeration.
@@ -101,20 +101,20 @@ Partial Public Class Server
 
                     LogDebug("Broadcasting current time to players")
 
-                    Dim se As IEnumerator = ht.GetEnumerator
-                    While se.MoveNext
+                    Dim enumerator As IEnumerator = ht.GetEnumerator
+                    While enumerator.MoveNext
 
-                        pi = CType(se.Current.value, ConnectionInfo)
+                        ci = CType(enumerator.Current.value, ConnectionInfo)
 
                         Try
                             ' A player whose name equals this computer's name, ignoring case, gets
                             ' no time broadcast.
-                            If pi.Name.ToLower <> My.Computer.Name.ToLower Then
-                                LogDebug("Broadcasting current time to player " + pi.Name)
-                                SendCurrentTime(pi.Name)
+                            If ci.Name.ToLower <> My.Computer.Name.ToLower Then
+                                LogDebug("Broadcasting current time to player " + ci.Name)
+                                SendCurrentTime(ci.Name)
                             End If
                         Catch ex As Exception
-                            LogEvent("Broadcasting current time to player " + pi.Name + " failed. " + ex.Message, EventLogEntryType.Error, False, Me)
+                            LogEvent("Broadcasting current time to player " + ci.Name + " failed. " + ex.Message, EventLogEntryType.Error, False, Me)
                         End Try
                     End While
                     LogDebug("Broadcast done")
@@ -336,14 +336,14 @@ Partial Public Class Server
     End Sub
 
     Private Sub ArchiveDeleteData(value As Double)
-        Dim aa As Collection
+        Dim allAssignments As Collection
         Try
-            aa = Assignments(_SystemGuid)
-            For Each ass As Assignment In aa
+            allAssignments = Assignments(_SystemGuid)
+            For Each assignment As Assignment In allAssignments
                 ' The cutoff is counted back from today's date. For example, with value 30, only
                 ' assignments whose DateTo is more than 30 days before today are deleted.
-                If ass.DateTo < Today.AddDays(-value) Then
-                    DeleteAssignment(_SystemGuid, ass)
+                If assignment.DateTo < Today.AddDays(-value) Then
+                    DeleteAssignment(_SystemGuid, assignment)
                 End If
             Next
         Catch ex As Exception
@@ -353,7 +353,7 @@ Partial Public Class Server
     End Sub
 
     Private Sub ArchiveMoveData(value As Double)
-        Dim aa As Collection = Assignments(_SystemGuid)
+        Dim allAssignments As Collection = Assignments(_SystemGuid)
         Dim dt As DataTable
         Dim dr As DataRow
         Dim cmd As OleDbCommand
@@ -362,14 +362,14 @@ Partial Public Class Server
         Dim tmpdate As Date
 
         Try
-            For Each ass As Assignment In aa
-                If ass.DateTo < Today.AddDays(-value) Then
+            For Each assignment As Assignment In allAssignments
+                If assignment.DateTo < Today.AddDays(-value) Then
                     Dim tmpGroupID, tmpPlayerID, tmpPlaylistID As Double
-                    tmpGroupID = GetGroupID(ass.Group)
-                    tmpPlayerID = GetPlayerID(ass.Player)
+                    tmpGroupID = GetGroupID(assignment.Group)
+                    tmpPlayerID = GetPlayerID(assignment.Player)
                     ' -1 means no ID. Such columns are written as DBNull.
                     tmpPlaylistID = -1
-                    If If(ass.Playlist, "") <> "" Then tmpPlaylistID = GetPlaylistID(ass.Playlist)
+                    If If(assignment.Playlist, "") <> "" Then tmpPlaylistID = GetPlaylistID(assignment.Playlist)
                     cmd = New OleDbCommand
                     cmd.CommandType = CommandType.TableDirect
                     cmd.CommandText = "tblArchivedAssignments"
@@ -384,47 +384,47 @@ Partial Public Class Server
                     da.Fill(dt)
                     dr = dt.NewRow
                     ' The archive row keeps the assignment's own database ID.
-                    dr("ID") = ass.DBID
+                    dr("ID") = assignment.DBID
                     If tmpGroupID = -1 Then dr("GroupID") = DBNull.Value Else dr("GroupID") = tmpGroupID
                     If tmpPlayerID = -1 Then dr("PlayerID") = DBNull.Value Else dr("PlayerID") = tmpPlayerID
                     If tmpPlaylistID = -1 Then dr("PlaylistID") = DBNull.Value Else dr("PlaylistID") = tmpPlaylistID
-                    dr("Type") = ass.Type
-                    dr("Priority") = ass.Priority
-                    dr("DateFrom") = ass.DateFrom
-                    dr("DateTo") = ass.DateTo
+                    dr("Type") = assignment.Type
+                    dr("Priority") = assignment.Priority
+                    dr("DateFrom") = assignment.DateFrom
+                    dr("DateTo") = assignment.DateTo
                     ' Only the time of day is kept, on Date.MinValue, and milliseconds are
                     ' dropped. For example, 08:30:15 becomes 0001-01-01 08:30:15.
-                    tmpdate = Date.MinValue : tmpdate = tmpdate.AddHours(ass.TimeFrom.Hours) : tmpdate = tmpdate.AddMinutes(ass.TimeFrom.Minutes) : tmpdate = tmpdate.AddSeconds(ass.TimeFrom.Seconds)
+                    tmpdate = Date.MinValue : tmpdate = tmpdate.AddHours(assignment.TimeFrom.Hours) : tmpdate = tmpdate.AddMinutes(assignment.TimeFrom.Minutes) : tmpdate = tmpdate.AddSeconds(assignment.TimeFrom.Seconds)
                     dr("TimeFrom") = tmpdate
-                    tmpdate = Date.MinValue : tmpdate = tmpdate.AddHours(ass.TimeTo.Hours) : tmpdate = tmpdate.AddMinutes(ass.TimeTo.Minutes) : tmpdate = tmpdate.AddSeconds(ass.TimeTo.Seconds)
+                    tmpdate = Date.MinValue : tmpdate = tmpdate.AddHours(assignment.TimeTo.Hours) : tmpdate = tmpdate.AddMinutes(assignment.TimeTo.Minutes) : tmpdate = tmpdate.AddSeconds(assignment.TimeTo.Seconds)
                     dr("TimeTo") = tmpdate
-                    dr("Mondays") = ass.Mondays
-                    dr("Tuesdays") = ass.Tuesdays
-                    dr("Wednesdays") = ass.Wednesdays
-                    dr("Thursdays") = ass.Thursdays
-                    dr("Fridays") = ass.Fridays
-                    dr("Saturdays") = ass.Saturdays
-                    dr("Sundays") = ass.Sundays
-                    dr("TVMode") = ass.TVMode
-                    dr("TVLeft") = ass.TVLeft
-                    dr("TVTop") = ass.TVTop
-                    dr("TVWidth") = ass.TVWidth
-                    dr("TVHeight") = ass.TVHeight
-                    dr("TVChannel") = ass.TVChannel
-                    dr("MMSMode") = ass.MMSMode
-                    dr("MMSLeft") = ass.MMSLeft
-                    dr("MMSTop") = ass.MMSTop
-                    dr("MMSWidth") = ass.MMSWidth
-                    dr("MMSHeight") = ass.MMSHeight
-                    dr("MMSChannel") = ass.MMSChannel
+                    dr("Mondays") = assignment.Mondays
+                    dr("Tuesdays") = assignment.Tuesdays
+                    dr("Wednesdays") = assignment.Wednesdays
+                    dr("Thursdays") = assignment.Thursdays
+                    dr("Fridays") = assignment.Fridays
+                    dr("Saturdays") = assignment.Saturdays
+                    dr("Sundays") = assignment.Sundays
+                    dr("TVMode") = assignment.TVMode
+                    dr("TVLeft") = assignment.TVLeft
+                    dr("TVTop") = assignment.TVTop
+                    dr("TVWidth") = assignment.TVWidth
+                    dr("TVHeight") = assignment.TVHeight
+                    dr("TVChannel") = assignment.TVChannel
+                    dr("MMSMode") = assignment.MMSMode
+                    dr("MMSLeft") = assignment.MMSLeft
+                    dr("MMSTop") = assignment.MMSTop
+                    dr("MMSWidth") = assignment.MMSWidth
+                    dr("MMSHeight") = assignment.MMSHeight
+                    dr("MMSChannel") = assignment.MMSChannel
                     dt.Rows.Add(dr)
                     ' The archive row is written before the assignment is deleted. If this Update
                     ' throws, DeleteAssignment is not reached and the assignment stays in place.
                     da.Update(dt)
-                    LogEvent("Assignment " & ass.DBID & " archived", EventLogEntryType.Information, False, Me)
+                    LogEvent("Assignment " & assignment.DBID & " archived", EventLogEntryType.Information, False, Me)
 
                     'Delete assignment from the database
-                    DeleteAssignment(_SystemGuid, ass)
+                    DeleteAssignment(_SystemGuid, assignment)
                 End If
             Next
 
