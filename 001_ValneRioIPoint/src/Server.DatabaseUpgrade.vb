@@ -272,11 +272,11 @@ Partial Public Class Server
             selcmdcolor.Connection = New OleDb.OleDbConnection(_DatabaseConnstr)
 
             Dim adaptercolor As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(selcmdcolor)
-            Dim builder1 As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(adaptercolor)
+            Dim colorBuilder As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(adaptercolor)
             ' Access quotes identifiers with brackets, so the generated UPDATE quotes each
             ' column name that way.
-            builder1.QuotePrefix = "["
-            builder1.QuoteSuffix = "]"
+            colorBuilder.QuotePrefix = "["
+            colorBuilder.QuoteSuffix = "]"
             adaptercolor.Fill(colortable)
 
             For Each row As DataRow In colortable.Rows
@@ -287,16 +287,16 @@ Partial Public Class Server
                 ' A value CInt cannot read, such as one already in HTML form, throws here and is
                 ' left as it is.
                 Try
-                  Dim col As Color = System.Drawing.ColorTranslator.FromWin32(CInt(row.Item("BackColor")))
-                  row.Item("BackColor") = System.Drawing.ColorTranslator.ToHtml(col)
+                  Dim backColor As Color = System.Drawing.ColorTranslator.FromWin32(CInt(row.Item("BackColor")))
+                  row.Item("BackColor") = System.Drawing.ColorTranslator.ToHtml(backColor)
                 Catch
                 End Try
               End If
 
               If row.Item("FontColor") & "" <> "" Then
                 Try
-                  Dim col1 As Color = System.Drawing.ColorTranslator.FromWin32(CInt(row.Item("FontColor")))
-                  row.Item("FontColor") = System.Drawing.ColorTranslator.ToHtml(col1)
+                  Dim fontColor As Color = System.Drawing.ColorTranslator.FromWin32(CInt(row.Item("FontColor")))
+                  row.Item("FontColor") = System.Drawing.ColorTranslator.ToHtml(fontColor)
                 Catch
                 End Try
               End If
@@ -472,33 +472,33 @@ Partial Public Class Server
 
             upToDate = False
 
-            Dim table1 As New DataTable
-            Dim selcmd1 As New OleDb.OleDbCommand
-            selcmd1.CommandType = CommandType.Text
-            selcmd1.CommandText = "select * from tblsettings"
-            selcmd1.Connection = New OleDb.OleDbConnection(_DatabaseConnstr)
+            Dim settingsTable As New DataTable
+            Dim settingsCommand As New OleDb.OleDbCommand
+            settingsCommand.CommandType = CommandType.Text
+            settingsCommand.CommandText = "select * from tblsettings"
+            settingsCommand.Connection = New OleDb.OleDbConnection(_DatabaseConnstr)
 
-            Dim adapter1 As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(selcmd1)
-            Dim builder2 As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(adapter1)
-            builder2.QuotePrefix = "["
-            builder2.QuoteSuffix = "]"
-            adapter1.Fill(table1)
+            Dim settingsAdapter As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(settingsCommand)
+            Dim settingsBuilder As OleDb.OleDbCommandBuilder = New OleDb.OleDbCommandBuilder(settingsAdapter)
+            settingsBuilder.QuotePrefix = "["
+            settingsBuilder.QuoteSuffix = "]"
+            settingsAdapter.Fill(settingsTable)
 
             ' Each setting is inserted only if no row of that name exists yet, so this step adds
             ' no duplicates when a setting is already there.
-            If table1.Select("Name='Upload player logfiles'").Length = 0 Then
+            If settingsTable.Select("Name='Upload player logfiles'").Length = 0 Then
               ' CInt(True) is -1 in Visual Basic, so the stored text is "-1".
               Dim cmdupgrade As New OleDb.OleDbCommand("INSERT INTO tblsettings (Name, [Value]) Values ('Upload player logfiles', " & CInt(True) & ")", conn)
               cmdupgrade.ExecuteNonQuery()
             End If
 
-            If table1.Select("Name='Smart thumbnails'").Length = 0 Then
+            If settingsTable.Select("Name='Smart thumbnails'").Length = 0 Then
               Dim cmdupgrade As New OleDb.OleDbCommand("INSERT INTO tblsettings (Name, [Value]) Values ('Smart thumbnails', " & CInt(True) & ")", conn)
               cmdupgrade.ExecuteNonQuery()
             End If
 
-            Dim cmdupgrade1 As New OleDb.OleDbCommand("UPDATE tblsettings SET [value] = '24' WHERE [Name]='Database version'", conn)
-            cmdupgrade1.ExecuteNonQuery()
+            Dim versionUpdate As New OleDb.OleDbCommand("UPDATE tblsettings SET [value] = '24' WHERE [Name]='Database version'", conn)
+            versionUpdate.ExecuteNonQuery()
 
           ElseIf value = "24" Then
 

@@ -65,9 +65,9 @@ Partial Public Class Server
 
     Private Function CompactDB(ByVal DbName As String) As Boolean
         Try
-            Dim oAccess As Object = CreateObject("JRO.JetEngine")
+            Dim jetEngine As Object = CreateObject("JRO.JetEngine")
             Dim cnDB As New OleDbConnection
-            Dim custConnStr As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DbName & ";"
+            Dim sourceConnStr As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DbName & ";"
             Dim DestConnStr As String
             Dim compDbName As String = Path.GetDirectoryName(DbName) & "\" & "compacted_" & Path.GetFileName(DbName)
             Dim backupDbName As String = Path.GetDirectoryName(DbName) & "\" & "backup_" & Path.GetFileName(DbName)
@@ -76,7 +76,7 @@ Partial Public Class Server
             Try
                 ' Opening the file first means a database that can't be read is reported before
                 ' any file is deleted.
-                Database.GetDataText(custConnStr, "mSysObjects", "Select * from mSysObjects")
+                Database.GetDataText(sourceConnStr, "mSysObjects", "Select * from mSysObjects")
             Catch ex As Exception
                 Throw New Exception("Failed to open database " & DbName & ": " & ex.Message)
             End Try
@@ -86,7 +86,7 @@ Partial Public Class Server
                 File.Delete(compDbName)
             End If
             'Compact the file
-            oAccess.CompactDatabase(custConnStr, DestConnStr)
+            jetEngine.CompactDatabase(sourceConnStr, DestConnStr)
             ' A failed backup is ignored so compaction still completes.
             Try
                 If File.Exists(backupDbName) Then
@@ -99,7 +99,7 @@ Partial Public Class Server
             File.Delete(DbName)
             File.Copy(compDbName, DbName)
             File.Delete(compDbName)
-            oAccess = Nothing
+            jetEngine = Nothing
             ' Any failure before this point leaves the result False.
             CompactDB = True
             LogEvent("Database " & DbName & " compacted automatically.", EventLogEntryType.Information, False, Me)
@@ -110,17 +110,17 @@ Partial Public Class Server
 
     Private Sub LoadMappedDrives()
         Dim drive As String
-        Dim temp As New Collection
+        Dim drives As New Collection
         Try
-            For ascii As Integer = Asc("C") To Asc("Z")
-                drive = GetSetting(_SystemGuid, "Mapped Network Drive " & Chr(ascii).ToString)
+            For letter As Integer = Asc("C") To Asc("Z")
+                drive = GetSetting(_SystemGuid, "Mapped Network Drive " & Chr(letter).ToString)
                 If Not IsDBNull(drive) AndAlso drive <> "" Then
-                    temp.Add(drive, Chr(ascii), Nothing, Nothing)
+                    drives.Add(drive, Chr(letter), Nothing, Nothing)
                 End If
             Next
             ' MappedDrives is only replaced after every letter from C to Z has been read; an error
             ' keeps the old value.
-            MappedDrives = temp
+            MappedDrives = drives
         Catch ex As Exception
         End Try
     End Sub

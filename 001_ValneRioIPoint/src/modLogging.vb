@@ -263,10 +263,10 @@ Module modLogging
                     dateLastDelete = Now().AddDays(1)
 
                     '//Alteste erlaubte Datei ermitteln:
-                    Dim dte As Date = Now().AddDays(-15)
+                    Dim cutoffDate As Date = Now().AddDays(-15)
                     ' Cleanup cutoff name, 15 days back, lowercased to match the lowercased names
                     ' below.
-                    Dim minLogFile As String = LogfileName & dte.Year & Format(dte.Month, "00") & Format(dte.Day, "00")
+                    Dim minLogFile As String = LogfileName & cutoffDate.Year & Format(cutoffDate.Month, "00") & Format(cutoffDate.Day, "00")
                     minLogFile = minLogFile.ToLower
 
 
@@ -274,12 +274,12 @@ Module modLogging
                     PrintLine(LogF, Now & vbTab & "Removing older than " & minLogFile)
                     FileClose(LogF)
 
-                    Dim filen() As String = Directory.GetFiles(Path.GetDirectoryName(LogFile()))
-                    For Each fullFileName As String In filen
+                    Dim logFiles() As String = Directory.GetFiles(Path.GetDirectoryName(LogFile()))
+                    For Each fullFileName As String In logFiles
                         'Format: Logfile 20180622.log
-                        Dim tLogFilename As String = Path.GetFileNameWithoutExtension(fullFileName.ToLower)
+                        Dim fileName As String = Path.GetFileNameWithoutExtension(fullFileName.ToLower)
                         ' The prefix test ignores case but the ".log" test does not.
-                        If tLogFilename.StartsWith(LogfileName.ToLower) And fullFileName.EndsWith(".log") = True Then
+                        If fileName.StartsWith(LogfileName.ToLower) And fullFileName.EndsWith(".log") = True Then
 
                             FileOpen(LogF, LogFile(), OpenMode.Append, OpenAccess.Default, OpenShare.Shared)
                             PrintLine(LogF, Now & vbTab & "File " & fullFileName & " seen. ")
@@ -288,7 +288,7 @@ Module modLogging
                             ' yyyyMMdd sorts as text in date order. A file from 16 days back sorts
                             ' below the cutoff and is deleted; one from exactly 15 days back
                             ' equals it and is kept.
-                            If tLogFilename < minLogFile Then
+                            If fileName < minLogFile Then
                                 FileOpen(LogF, LogFile(), OpenMode.Append, OpenAccess.Default, OpenShare.Shared)
                                 PrintLine(LogF, Now & vbTab & "Deleting file " & fullFileName)
                                 FileClose(LogF)
