@@ -1,4 +1,4 @@
-''' <summary>Issue 4, job 4: the home folder that schedulers manage under the "HomeFolder" setting.</summary>
+''' <summary>The home folder that schedulers manage under the "HomeFolder" setting.</summary>
 <Collection("server")>
 Public Class HomeFolderTests
     Private ReadOnly fx As ServerFixture

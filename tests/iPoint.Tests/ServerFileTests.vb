@@ -1,4 +1,4 @@
-''' <summary>Issue 4, job 5: the server's files as players fetch them.</summary>
+''' <summary>The server's files as players fetch them.</summary>
 <Collection("server")>
 Public Class ServerFileTests
     Private ReadOnly fx As ServerFixture

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Server jobs 6-11: thumbnails, usage, mail alerts, player commands, logging, licence information,
+''' Thumbnails, usage, mail alerts, player commands, logging, licence information,
 ''' each through the published Server as a scheduler or player calls it.
 ''' </summary>
 <Collection("server")>
@@ -53,7 +53,6 @@ Public Class ServerMoreJobTests
         End Using
     End Function
 
-    ' Job 6
     <Fact>
     Public Sub UpdateThumbnail_SavesJpeg_AndPassesItToSchedulers()
         Dim sched As Guid = fx.ConnectScheduler(Unique("sched-thumb"))
@@ -73,7 +72,7 @@ Public Class ServerMoreJobTests
         Srv().Disconnect(sched)
     End Sub
 
-    ' Job 6: the FTP upload and the purge of a stale thumbnail on the 10 s connections timer
+    ' The FTP upload and the purge of a stale thumbnail on the 10 s connections timer
     <Fact>
     Public Sub ThumbnailFtpUpload_AndPurgeDeleteLocalAndRemoteCopies()
         Using ftp As New FtpServer
@@ -107,7 +106,6 @@ Public Class ServerMoreJobTests
         End Using
     End Sub
 
-    ' Job 7
     <Fact>
     Public Sub UsageLog_IsFoundByGetUsage_AndPurgedByUsagePermanentDelete()
         Dim name As String = Unique("usage")
@@ -139,7 +137,6 @@ Public Class ServerMoreJobTests
         End Try
     End Sub
 
-    ' Job 8
     <Fact>
     Public Sub AddMail_IsSentByTheMailTimer_ThroughSmtp()
         Using sink As New SmtpSink
@@ -163,7 +160,6 @@ Public Class ServerMoreJobTests
         End Using
     End Sub
 
-    ' Job 9
     <Fact>
     Public Sub PlayerCommands_CallActivePlayer_AndQueueForPassivePlayer()
         Dim sched As Guid = fx.ConnectScheduler(Unique("sched-cmd"))
@@ -211,7 +207,6 @@ Public Class ServerMoreJobTests
         s.Disconnect(sched)
     End Sub
 
-    ' Job 10
     <Fact>
     Public Sub LogEvent_ReachesLogFileAndSchedulers_AndPlayerMessagesReachSchedulers()
         Dim sched As Guid = fx.ConnectScheduler(Unique("sched-log"))
@@ -240,7 +235,6 @@ Public Class ServerMoreJobTests
         Srv().Disconnect(sched)
     End Sub
 
-    ' Job 11
     <Fact>
     Public Sub LicenceInformation_ReportsTheLicenceState()
         Dim sched As Guid = fx.ConnectScheduler(Unique("sched-lic"))

@@ -1,4 +1,4 @@
-''' <summary>Issue 4, job 1: settings, their cache and notice to clients; mapped drives.</summary>
+''' <summary>Settings, their cache and notice to clients; mapped drives.</summary>
 <Collection("server")>
 Public Class SettingsTests
     Private ReadOnly fx As ServerFixture

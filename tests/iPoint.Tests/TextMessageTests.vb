@@ -1,4 +1,4 @@
-''' <summary>Issue 4, job 3: text messages and their assignments to players.</summary>
+''' <summary>Text messages and their assignments to players.</summary>
 <Collection("server")>
 Public Class TextMessageTests
     Private ReadOnly fx As ServerFixture

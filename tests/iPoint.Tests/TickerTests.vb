@@ -1,4 +1,4 @@
-''' <summary>Issue 4, job 2: tickers and the running text the server builds for them.</summary>
+''' <summary>Tickers and the running text the server builds for them.</summary>
 <Collection("server")>
 Public Class TickerTests
     Private ReadOnly fx As ServerFixture
