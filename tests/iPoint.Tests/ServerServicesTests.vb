@@ -3,7 +3,7 @@
 ''' each through the published Server as a scheduler or player calls it.
 ''' </summary>
 <Collection("server")>
-Public Class ServerMoreJobTests
+Public Class ServerServicesTests
     Private ReadOnly fx As ServerFixture
     Private Const Flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
 

@@ -1,9 +1,9 @@
 ''' <summary>
-''' The jobs a scheduler drives through IServer: each change is made by one connected scheduler, on
+''' What a scheduler changes through IServer: each change is made by one connected scheduler, on
 ''' the server's database, and a second, passive scheduler finds the notifications in its queue.
 ''' </summary>
 <Collection("server")>
-Public Class ServerJobsTests
+Public Class ServerDataTests
     Implements IDisposable
     Private ReadOnly fx As ServerFixture
     Private ReadOnly srv As IServer
