@@ -48,10 +48,9 @@ Partial Public Class Server
     End Enum
 
     ''' <summary>
-    ''' Only this enum and PlaylistType give 0 a name. An enum field that is never assigned reads as
-    ''' 0. Player sets no defaults, so a new Player reports 0 for ProgramType, MonitorScreenCapture,
-    ''' SynchronizeSchedule and TVInput, which matches no member of those enums. For DisplayMonitor,
-    ''' 0 means AllMonitors.
+    ''' Only this enum and PlaylistType give 0 a name. A new Player starts with DisplayMonitor
+    ''' AllMonitors (0): the Player fields (Server.TickersUsageMail.vb) set that default, as they set
+    ''' named defaults for ProgramType, MonitorScreenCapture, SynchronizeSchedule and TVInput.
     ''' </summary>
     Public Enum PlayerDisplayMonitor
         AllMonitors = 0
