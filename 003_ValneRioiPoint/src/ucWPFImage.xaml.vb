@@ -18,7 +18,7 @@ Public Class ucWPFImage
     Public LoadedCount As Integer = 0
     Public myPlayer As clsPlayer
 
-    Private Sub Window1_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub ucWPFImage_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' Both images start fully transparent, so nothing shows until an image is brought in.
         Image1.Opacity = 0
         Image2.Opacity = 0

@@ -39,7 +39,7 @@ Public Class ucfTicker
     ''' The hosting form, which AnimateTicker sizes and positions. Animate only replaces it when it
     ''' is given a form that is not Nothing.
     ''' </summary>
-    Private _me As frmTicker
+    Private _form As frmTicker
 
     Private Declare Function SetForegroundWindow Lib "user32" (ByVal hwnd As Integer) As Integer
 
@@ -162,7 +162,7 @@ Public Class ucfTicker
     Public Sub Animate(ByVal Run As Boolean, ByVal f As frmTicker)
         Try
             If f IsNot Nothing Then
-                _me = f
+                _form = f
             End If
             If Run = False Then
                 Dim a As New AnimateDelegate(AddressOf AnimateTicker)
@@ -189,7 +189,7 @@ Public Class ucfTicker
                 ' A Windows Forms form does not accept Transparent as its back colour. Any other
                 ' failure is ignored by the inner Try.
                 If _background <> Drawing.Color.Transparent Then
-                    _me.BackColor = _background
+                    _form.BackColor = _background
                 End If
             Catch
             End Try
@@ -212,15 +212,15 @@ Public Class ucfTicker
             ElementHost1.Width = Me.Width
             ElementHost1.Height = UserControl11.Ticker.ActualHeight
             ' The height must be set before the Select below, because the bottom position uses
-            ' _me.Height.
+            ' _form.Height.
             Me.Height = UserControl11.Ticker.ActualHeight + 0
-            _me.Height = Me.Height
+            _form.Height = Me.Height
 
             Select Case TickerLocation
                 Case Server.TickerLocation.Top
-                    _me.Top = 0
+                    _form.Top = 0
                 Case Server.TickerLocation.Bottom
-                    _me.Top = ScreenYmax - _me.Height
+                    _form.Top = ScreenYmax - _form.Height
             End Select
 
             'to set it again?
@@ -271,7 +271,7 @@ Public Class ucfTicker
 
             UserControl11.Ticker.Background = ConvertToBrush(_background)
             Me.BackColor = _background
-            _me.BackColor = _background
+            _form.BackColor = _background
             UserControl11.Ticker.Text = OneLineText(_text)
             UserControl11.Ticker.FontFamily = _fontfamily
             UserControl11.Ticker.FontSize = _fontsize
@@ -282,13 +282,13 @@ Public Class ucfTicker
             ElementHost1.Width = Me.Width
             ElementHost1.Height = UserControl11.Ticker.ActualHeight
             Me.Height = UserControl11.Ticker.ActualHeight + 0
-            _me.Height = Me.Height
+            _form.Height = Me.Height
 
             Select Case TickerLocation
                 Case Server.TickerLocation.Top
-                    _me.Top = 0
+                    _form.Top = 0
                 Case Server.TickerLocation.Bottom
-                    _me.Top = ScreenYmax - _me.Height
+                    _form.Top = ScreenYmax - _form.Height
             End Select
 
             'to set it again?
@@ -316,7 +316,7 @@ Public Class ucfTicker
                 UserControl11.Ticker.Foreground = Me.ConvertToBrush(_foreground)
                 UserControl11.Ticker.Background = Me.ConvertToBrush(_background)
                 Me.BackColor = _background
-                _me.BackColor = _background
+                _form.BackColor = _background
                 UserControl11.Ticker.BeginAnimation(System.Windows.Controls.TextBlock.MarginProperty, da)
             End If
 
@@ -327,9 +327,9 @@ Public Class ucfTicker
     End Sub
 
     Private Sub da_Completed(ByVal sender As Object, ByVal e As System.EventArgs) Handles da.Completed
-        ' Passing Nothing to Animate keeps the current form in _me and restarts the timer for the
+        ' Passing Nothing to Animate keeps the current form in _form and restarts the timer for the
         ' next scroll.
-        Dim t As New System.Threading.Thread(AddressOf _me.AnimateTicker)
+        Dim t As New System.Threading.Thread(AddressOf _form.AnimateTicker)
         t.SetApartmentState(Threading.ApartmentState.STA)
         t.IsBackground = False
         t.Priority = System.Threading.ThreadPriority.Highest
@@ -364,7 +364,7 @@ Public Class ucfTicker
     Private Sub timerAnimation_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles timerAnimation.Elapsed
         timerAnimation.Stop()
         timerAnimation.Enabled = False
-        Dim t As New NextItemThread
+        Dim t As New AnimateThread
         t.value = True
         t._me = Me
         Dim thr As New System.Threading.Thread(AddressOf t.StartThread)
@@ -374,7 +374,7 @@ Public Class ucfTicker
     ''' <summary>
     ''' This class carries the target, because a ThreadStart delegate takes no arguments.
     ''' </summary>
-    Public Class NextItemThread
+    Public Class AnimateThread
         Public value As Boolean
         Public _me As ucfTicker
 
@@ -390,7 +390,7 @@ Public Class ucfTicker
         End Sub
     End Class
 
-    Private Sub frmTicker_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
+    Private Sub ucfTicker_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
         ' Alt+F4 (key value 115) is marked as handled.
         If e.Alt And e.KeyValue = 115 Then
             e.Handled = True
@@ -398,7 +398,7 @@ Public Class ucfTicker
     End Sub
 
     Private Sub ucfTicker_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        AddHandler Me.KeyDown, AddressOf frmTicker_KeyDown
+        AddHandler Me.KeyDown, AddressOf ucfTicker_KeyDown
     End Sub
 
     ''' <summary>
@@ -406,7 +406,7 @@ Public Class ucfTicker
     ''' current settings.
     ''' </summary>
     Private Sub daX_Completed(ByVal sender As Object, ByVal e As System.EventArgs) Handles daX.Completed
-        Dim t As New System.Threading.Thread(AddressOf _me.AnimateTicker)
+        Dim t As New System.Threading.Thread(AddressOf _form.AnimateTicker)
         t.SetApartmentState(Threading.ApartmentState.STA)
         t.IsBackground = False
         t.Priority = System.Threading.ThreadPriority.Highest
