@@ -27,14 +27,14 @@ Partial Public Class frmViewer
     End Sub
 
 
-    Private Sub frmPlayer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmViewer_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         myLogging.LogDebug("frmplayer_load initiated")
 
         Try
-            Dim mypictureboxfolder As String = Assembly.GetExecutingAssembly().Location
-            mypictureboxfolder = Path.GetDirectoryName(mypictureboxfolder) & "\icon.png"
-            If File.Exists(mypictureboxfolder) Then
-                PictureBoxLogo.Image = Image.FromFile(mypictureboxfolder)
+            Dim logoFile As String = Assembly.GetExecutingAssembly().Location
+            logoFile = Path.GetDirectoryName(logoFile) & "\icon.png"
+            If File.Exists(logoFile) Then
+                PictureBoxLogo.Image = Image.FromFile(logoFile)
             End If
             PictureBoxLogo.BackColor = Color.Transparent
             ' WinForms transparency shows the parent control, so the logo is parented to
@@ -300,11 +300,11 @@ Partial Public Class frmViewer
         ' polls every 100 ms until the flag drops. The flag must be set before BeginInvoke, or the
         ' worker could clear it first and the wait would never end.
         Dim ds As New StopDel(AddressOf StopDelPowerPoint)
-        stopclosedoitrunnning = True
+        StopDelPowerPointRunning = True
 
 
         ds.BeginInvoke(Nothing, Nothing)
-        Do While stopclosedoitrunnning = True
+        Do While StopDelPowerPointRunning = True
             Thread.Sleep(100)
         Loop
 
@@ -446,13 +446,13 @@ Partial Public Class frmViewer
         End If
         ResetCursor()
         ' Releases a StopFromRemote wait if one is pending.
-        stopclosedoitrunnning = False
+        StopDelPowerPointRunning = False
 
     End Sub
 
     Public Sub StopDelPowerPoint()
         ' With On Error Resume Next, a failing step does not stop the rest, so the last line that
-        ' clears stopclosedoitrunnning is always reached and StopFromRemote returns.
+        ' clears StopDelPowerPointRunning is always reached and StopFromRemote returns.
         On Error Resume Next
 
         Stopping = True
@@ -542,7 +542,7 @@ Partial Public Class frmViewer
         ClosePowerPointPresentations()
         StopPowerPoint()
 
-        stopclosedoitrunnning = False
+        StopDelPowerPointRunning = False
 
         myLogging.LogDebug("Stopping viewer b done")
     End Sub

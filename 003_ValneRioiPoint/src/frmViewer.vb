@@ -113,8 +113,8 @@ Partial Public Class frmViewer
     Public WithEvents PowerPointSpecific As clsPowerPointSpecific = New clsPowerPointSpecific()
 
     Private bshown As Boolean
-    Public stopclosedoitrunnning As Boolean
-    Public startpowerpointdoitrunnning As Boolean
+    Public StopDelPowerPointRunning As Boolean
+    Public StartPowerPointRunning As Boolean
 
     Public Sub New()
         InitializeComponent()
