@@ -32,19 +32,19 @@ Partial Public Class frmViewer
                         ' only when a slide show window exists.
                         If myPowerPointSingleSlideShowMode And (PlaylistItemPresentCount(Server.AssignmentType.VideoPlaylist) > 1 Or Me.VideoLayer.UpdatedPlaylist Or Me.VideoLayer.UpdatedPlaylistItems) AndAlso myPowerPoint.SlideShowWindows(1).View.PresentationElapsedTime > 0.1 Then
 
-                            Dim LastSlide As Double = 0
+                            Dim firstVisibleSlide As Double = 0
                             Dim SlideShowPresentation As PowerPoint.Presentation = myPowerPoint.SlideShowWindows(1).Presentation
 
                             With SlideShowPresentation
 
                                 For i = 1 To .Slides.Count
                                     If .Slides(i).SlideShowTransition.Hidden = MsoTriState.msoFalse Then
-                                        LastSlide = i
+                                        firstVisibleSlide = i
                                         Exit For
                                     End If
                                 Next
 
-                                If pos = LastSlide Then
+                                If pos = firstVisibleSlide Then
 
                                     ' Looping is switched off before the window is exited. Saved
                                     ' is set so the presentation counts as unchanged after this
@@ -80,22 +80,22 @@ Partial Public Class frmViewer
                         ' before acting on the end of a pass.
                         If myPowerPointSingleSlideShowMode And PlaylistItemPresentCount(Server.AssignmentType.VideoPlaylist) = 1 And myPowerPoint.SlideShowWindows.Count > 0 AndAlso myPowerPoint.SlideShowWindows(1).View.PresentationElapsedTime > 1 Then
 
-                            Dim LastSlide As Double = 0
+                            Dim firstVisibleSlide As Double = 0
                             Dim SlideShowPresentation As PowerPoint.Presentation = myPowerPoint.SlideShowWindows(1).Presentation
 
                             With SlideShowPresentation
 
-                                ' LastSlide ends up as the index of the first slide that is not
+                                ' firstVisibleSlide ends up as the index of the first slide that is not
                                 ' hidden, and stays 0 when every slide is hidden. When pos equals
                                 ' it, that counts as the end of a pass.
                                 For i = 1 To .Slides.Count
                                     If .Slides(i).SlideShowTransition.Hidden = MsoTriState.msoFalse Then
-                                        LastSlide = i
+                                        firstVisibleSlide = i
                                         Exit For
                                     End If
                                 Next
 
-                                If pos = LastSlide Then
+                                If pos = firstVisibleSlide Then
                                     'Check folder and restart playlist and reload this single file
                                     If FileModified(Server.AssignmentType.VideoPlaylist, Me.CurrentPlaylist(Server.AssignmentType.VideoPlaylist), Me.CurrentPlaylistItem(Server.AssignmentType.VideoPlaylist)) Then
                                         If .SlideShowSettings.LoopUntilStopped <> MsoTriState.msoFalse Then
@@ -109,35 +109,35 @@ Partial Public Class frmViewer
                                                 If Not Me.VideoLayer.Scheduler.Downloading Then
 
                                                     Dim Restart As Boolean = False
-                                                    Dim sPlaylistItems As Collection = VideoLayer.Scheduler.BuildPlaylistItems(Server.AssignmentType.VideoPlaylist, Me.CurrentPlaylist(Server.AssignmentType.VideoPlaylist))
+                                                    Dim rebuiltItems As Collection = VideoLayer.Scheduler.BuildPlaylistItems(Server.AssignmentType.VideoPlaylist, Me.CurrentPlaylist(Server.AssignmentType.VideoPlaylist))
 
                                                     ' A different item count forces a restart. With
                                                     ' equal counts, every current item must match an
                                                     ' entry of the rebuilt list by RemoteFilename and
                                                     ' LastModified.
-                                                    If Me.VideoLayer.PlaylistItems.Count <> sPlaylistItems.Count Then
+                                                    If Me.VideoLayer.PlaylistItems.Count <> rebuiltItems.Count Then
                                                         Restart = True
                                                     Else
 
-                                                        Dim sPlaylistItem As clsLocalDatabase.PlaylistItemDetail
-                                                        Dim sPlaylistItem2 As clsLocalDatabase.PlaylistItemDetail
+                                                        Dim currentItem As clsLocalDatabase.PlaylistItemDetail
+                                                        Dim rebuiltItem As clsLocalDatabase.PlaylistItemDetail
 
                                                         ' Both lists have the same count here, so the
                                                         ' rebuilt count also bounds the index into the
                                                         ' current items. Collection indexes start at 1.
-                                                        For X1 As Double = 1 To sPlaylistItems.Count
-                                                            sPlaylistItem = Me.VideoLayer.PlaylistItems.Item(X1)
+                                                        For X1 As Double = 1 To rebuiltItems.Count
+                                                            currentItem = Me.VideoLayer.PlaylistItems.Item(X1)
                                                             Dim FileExists As Boolean = False
-                                                            For X2 As Double = 1 To sPlaylistItems.Count
-                                                                sPlaylistItem2 = sPlaylistItems.Item(X2)
+                                                            For X2 As Double = 1 To rebuiltItems.Count
+                                                                rebuiltItem = rebuiltItems.Item(X2)
 
-                                                                If sPlaylistItem.RemoteFilename = sPlaylistItem2.RemoteFilename Then
+                                                                If currentItem.RemoteFilename = rebuiltItem.RemoteFilename Then
                                                                     FileExists = True
 
-                                                                    If sPlaylistItem.LastModified = sPlaylistItem2.LastModified Then
+                                                                    If currentItem.LastModified = rebuiltItem.LastModified Then
                                                                         Exit For
                                                                     Else
-                                                                        myLogging.LogDebug("Folder content changed. RestartNeeded 2 " & sPlaylistItem.RemoteFilename & " " & sPlaylistItem.LastModified & " " & sPlaylistItem2.LastModified)
+                                                                        myLogging.LogDebug("Folder content changed. RestartNeeded 2 " & currentItem.RemoteFilename & " " & currentItem.LastModified & " " & rebuiltItem.LastModified)
                                                                         Restart = True
                                                                         Exit For
                                                                     End If
@@ -146,7 +146,7 @@ Partial Public Class frmViewer
                                                             ' A current file that no longer appears in the
                                                             ' rebuilt list means files were removed or renamed.
                                                             If FileExists = False Then
-                                                                myLogging.LogDebug("Folder content changed. RestartNeeded 3 " & sPlaylistItem.RemoteFilename)
+                                                                myLogging.LogDebug("Folder content changed. RestartNeeded 3 " & currentItem.RemoteFilename)
                                                                 Restart = True
                                                             End If
 
@@ -283,7 +283,7 @@ Partial Public Class frmViewer
     ''' </summary>
     Private Sub ResizePowerPointAspectRatio(ByRef p As PowerPoint.Presentation)
 
-        Dim val As PowerPoint.Shape
+        Dim shape As PowerPoint.Shape
 
         Try
 
@@ -296,11 +296,11 @@ Partial Public Class frmViewer
                 If p.HasTitleMaster Then
 
                     For i = 1 To p.TitleMaster.Shapes.Count
-                        val = p.TitleMaster.Shapes(i)
+                        shape = p.TitleMaster.Shapes(i)
 
-                        If (val.Type = MsoShapeType.msoChart) Or (val.Type = MsoShapeType.msoPicture) Or (val.Type = MsoShapeType.msoLinkedPicture) Or (val.Type = MsoShapeType.msoLinkedOLEObject) Or (val.Type = MsoShapeType.msoMedia) Or (val.Type = MsoShapeType.msoLinkedPicture) Or (val.Type = MsoShapeType.msoOLEControlObject) Then
+                        If (shape.Type = MsoShapeType.msoChart) Or (shape.Type = MsoShapeType.msoPicture) Or (shape.Type = MsoShapeType.msoLinkedPicture) Or (shape.Type = MsoShapeType.msoLinkedOLEObject) Or (shape.Type = MsoShapeType.msoMedia) Or (shape.Type = MsoShapeType.msoLinkedPicture) Or (shape.Type = MsoShapeType.msoOLEControlObject) Then
 
-                            SetAspectRatio(p, val)
+                            SetAspectRatio(p, shape)
                         End If
                     Next
 
@@ -308,20 +308,20 @@ Partial Public Class frmViewer
 
                 For s As Integer = 1 To p.Slides.Count
                     For i As Integer = 1 To p.Slides(s).Shapes.Count
-                        val = p.Slides(s).Shapes(i)
+                        shape = p.Slides(s).Shapes(i)
 
-                        If (val.Type = MsoShapeType.msoChart) Or (val.Type = MsoShapeType.msoPicture) Or (val.Type = MsoShapeType.msoLinkedPicture) Or (val.Type = MsoShapeType.msoLinkedOLEObject) Or (val.Type = MsoShapeType.msoMedia) Or (val.Type = MsoShapeType.msoLinkedPicture) Or (val.Type = MsoShapeType.msoOLEControlObject) Then
+                        If (shape.Type = MsoShapeType.msoChart) Or (shape.Type = MsoShapeType.msoPicture) Or (shape.Type = MsoShapeType.msoLinkedPicture) Or (shape.Type = MsoShapeType.msoLinkedOLEObject) Or (shape.Type = MsoShapeType.msoMedia) Or (shape.Type = MsoShapeType.msoLinkedPicture) Or (shape.Type = MsoShapeType.msoOLEControlObject) Then
 
-                            SetAspectRatio(p, val)
+                            SetAspectRatio(p, shape)
 
                         End If
                     Next
                 Next
 
                 Try
-                    If val IsNot Nothing Then
-                        Marshal.ReleaseComObject(val)
-                        val = Nothing
+                    If shape IsNot Nothing Then
+                        Marshal.ReleaseComObject(shape)
+                        shape = Nothing
 
                         GC.Collect()
                         GC.WaitForPendingFinalizers()
@@ -656,8 +656,8 @@ Partial Public Class frmViewer
                     Me.StopPowerPoint()
                 Catch
                 End Try
-                Dim Hooker As New Hoster
-                Hooker.Restart()
+                Dim host As New Hoster
+                host.Restart()
                 Exit Sub
             Catch exx As Exception
                 myLogging.LogDebug("Error Restart PowerPoint StartPowerPointSlideShow " & exx.Message)
