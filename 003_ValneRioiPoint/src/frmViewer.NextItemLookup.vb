@@ -9,7 +9,7 @@ Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form
 
     Private Function NextItemObject(_AssignmentType As AssignmentType, startat As Double) As clsLocalDatabase.PlaylistItemDetail
-        Dim localVideoLayer As clsPlayerLayer
+        Dim layer As clsPlayerLayer
 
         ' An index of zero means no item is current, so nothing is looked up and Nothing is
         ' returned.
@@ -17,9 +17,9 @@ Partial Public Class frmViewer
 
         Select Case _AssignmentType
             Case AssignmentType.VideoPlaylist
-                localVideoLayer = VideoLayer
+                layer = VideoLayer
             Case AssignmentType.AudioPlaylist
-                localVideoLayer = AudioLayer
+                layer = AudioLayer
         End Select
 
         Dim returnFirstElement As Boolean = False
@@ -89,8 +89,8 @@ Partial Public Class frmViewer
             ' A pending playlist update ends the cycle with Nothing. Both flags are cleared so the
             ' next call does not stop here again.
             If SwapPlayListNeeded(_AssignmentType) Then
-                localVideoLayer.UpdatedPlaylist = False
-                localVideoLayer.UpdatedPlaylistItems = False
+                layer.UpdatedPlaylist = False
+                layer.UpdatedPlaylistItems = False
                 Return Nothing
             End If
 
@@ -100,13 +100,13 @@ Partial Public Class frmViewer
                     If CurrentPlaylist(_AssignmentType).Selection = PlaylistSelection.Folder Then
                         ' No rescan while the scheduler is downloading, because the rebuilt list
                         ' could be partial.
-                        If Not localVideoLayer.Scheduler.Downloading Then
+                        If Not layer.Scheduler.Downloading Then
                             Dim RestartNeeded As Boolean = False
 
-                            Dim _playlistItemsLocal As Collection = CType(localVideoLayer.Scheduler.BuildPlaylistItems(CType(_AssignmentType, AssignmentType), CurrentPlaylist(_AssignmentType)), Collection)
-                            If localVideoLayer.PlaylistItems.Count <> _playlistItemsLocal.Count Then
+                            Dim rebuiltItems As Collection = CType(layer.Scheduler.BuildPlaylistItems(CType(_AssignmentType, AssignmentType), CurrentPlaylist(_AssignmentType)), Collection)
+                            If layer.PlaylistItems.Count <> rebuiltItems.Count Then
                                 If _AssignmentType = AssignmentType.VideoPlaylist Then
-                                    myLogging.LogDebug("Folder content changed. RestartNeeded 1 " & CStr(localVideoLayer.PlaylistItems.Count) & " " & CStr(_playlistItemsLocal.Count))
+                                    myLogging.LogDebug("Folder content changed. RestartNeeded 1 " & CStr(layer.PlaylistItems.Count) & " " & CStr(rebuiltItems.Count))
                                 End If
 
                                 RestartNeeded = True
@@ -118,19 +118,19 @@ Partial Public Class frmViewer
                                 ' Each current item is looked up by RemoteFilename in the rebuilt
                                 ' list. A different LastModified or a missing name forces a
                                 ' restart.
-                                For e = 1 To _playlistItemsLocal.Count
-                                    Dim _playlistItemLocal As clsLocalDatabase.PlaylistItemDetail = CType(localVideoLayer.PlaylistItems.Item(e), clsLocalDatabase.PlaylistItemDetail)
-                                    Dim _playlistItemServer As clsLocalDatabase.PlaylistItemDetail
+                                For e = 1 To rebuiltItems.Count
+                                    Dim currentItem As clsLocalDatabase.PlaylistItemDetail = CType(layer.PlaylistItems.Item(e), clsLocalDatabase.PlaylistItemDetail)
+                                    Dim rebuiltItem As clsLocalDatabase.PlaylistItemDetail
 
                                     Dim fileFound As Boolean = False
-                                    For i = 1 To _playlistItemsLocal.Count
-                                        _playlistItemServer = CType(_playlistItemsLocal.Item(i), clsLocalDatabase.PlaylistItemDetail)
-                                        If _playlistItemLocal.RemoteFilename = _playlistItemServer.RemoteFilename Then
+                                    For i = 1 To rebuiltItems.Count
+                                        rebuiltItem = CType(rebuiltItems.Item(i), clsLocalDatabase.PlaylistItemDetail)
+                                        If currentItem.RemoteFilename = rebuiltItem.RemoteFilename Then
                                             fileFound = True
-                                            If _playlistItemLocal.LastModified = _playlistItemServer.LastModified Then
+                                            If currentItem.LastModified = rebuiltItem.LastModified Then
                                                 Exit For
                                             Else
-                                                myLogging.LogDebug("Folder content changed. RestartNeeded 2 " & _playlistItemLocal.RemoteFilename & " " & CStr(_playlistItemLocal.LastModified) & " " & CStr(_playlistItemServer.LastModified))
+                                                myLogging.LogDebug("Folder content changed. RestartNeeded 2 " & currentItem.RemoteFilename & " " & CStr(currentItem.LastModified) & " " & CStr(rebuiltItem.LastModified))
                                                 RestartNeeded = True
                                                 Exit For
                                             End If
@@ -138,7 +138,7 @@ Partial Public Class frmViewer
                                     Next
 
                                     If fileFound = False Then
-                                        myLogging.LogDebug("Folder content changed. RestartNeeded 3 " & _playlistItemLocal.RemoteFilename)
+                                        myLogging.LogDebug("Folder content changed. RestartNeeded 3 " & currentItem.RemoteFilename)
                                         RestartNeeded = True
                                     End If
                                 Next
@@ -153,7 +153,7 @@ Partial Public Class frmViewer
                                 ' A short timer interval makes the scheduler rebuild soon. Exit
                                 ' Function skips the reshuffle but still returns the item already
                                 ' chosen.
-                                localVideoLayer.Scheduler.TimerInterval = 10
+                                layer.Scheduler.TimerInterval = 10
                                 Exit Function
                             End If
 
@@ -190,52 +190,52 @@ Partial Public Class frmViewer
     ''' Returns True only when the item was switched to a new local copy. Items not in the cache are
     ''' checked against the server; cached items are checked against the cache copy.
     ''' </summary>
-    Private Function FileModified(_AssignmentType As AssignmentType, CurrentPlaylist As clsLocalDatabase.Schedule, NextItemObject As clsLocalDatabase.PlaylistItemDetail) As Boolean
+    Private Function FileModified(_AssignmentType As AssignmentType, schedule As clsLocalDatabase.Schedule, item As clsLocalDatabase.PlaylistItemDetail) As Boolean
         Try
             If Not myServer.Connected Then Return False
-            If NextItemObject Is Nothing Then Return False
+            If item Is Nothing Then Return False
             ' An item played in place (playlist CopyLocal off) has no copy to renew.
-            If NextItemObject.LocalFilename = NextItemObject.RemoteFilename Then Return False
+            If item.LocalFilename = item.RemoteFilename Then Return False
 
             ' get fileinfo for file
             Dim fileinfo As IOFileInfo = New IOFileInfo
             ' Seeding with the item's own timestamp means a SocketException from the server leaves
             ' no apparent change, so no copy is made.
-            fileinfo.LastWriteTimeUTC = NextItemObject.LastModified
-            If myIO.FileInCache(NextItemObject.RemoteFilename) = False Then
+            fileinfo.LastWriteTimeUTC = item.LastModified
+            If myIO.FileInCache(item.RemoteFilename) = False Then
                 ' HTTP items are never refreshed; Exit Function returns False here.
-                If NextItemObject.RemoteFilename.ToUpper.StartsWith("HTTP://") = True Then
+                If item.RemoteFilename.ToUpper.StartsWith("HTTP://") = True Then
                     Exit Function
                 End If
                 If Not myServer.Connected Then Return False
                 Try     ' file on remote server
-                    fileinfo = _server.FileInfo(myServer._clientid, NextItemObject.RemoteFilename)
-                    myLogging.LogDebug("FileModified " & NextItemObject.RemoteFilename & " " & fileinfo.LastWriteTimeUTC.ToString)
+                    fileinfo = _server.FileInfo(myServer._clientid, item.RemoteFilename)
+                    myLogging.LogDebug("FileModified " & item.RemoteFilename & " " & fileinfo.LastWriteTimeUTC.ToString)
                 Catch ex As System.Net.Sockets.SocketException
                 End Try
 
-                Dim localfileinfo As New FileInfo(NextItemObject.LocalFilename)
+                Dim localfileinfo As New FileInfo(item.LocalFilename)
 
                 ' update file if needed.
-                If Not fileinfo Is Nothing AndAlso fileinfo.LastWriteTimeUTC <> NextItemObject.LastModified Then
+                If Not fileinfo Is Nothing AndAlso fileinfo.LastWriteTimeUTC <> item.LastModified Then
 
                     ' new destination file
                     Dim PlaylistItemDetail As New clsLocalDatabase.PlaylistItemDetail
-                    Dim LocalFilename As String = NextItemObject.LocalFilename
+                    Dim LocalFilename As String = item.LocalFilename
                     ' The update is copied to a new name, and the old file is deleted only after
                     ' the new one exists.
-                    Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(CurrentPlaylist.PlaylistID, Path.GetExtension(NextItemObject.RemoteFilename))
+                    Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(schedule.PlaylistID, Path.GetExtension(item.RemoteFilename))
 
-                    myIO.CopyFile(_AssignmentType, CurrentPlaylist.CopyLocal, fileinfo, NewLocalFilename, -1, -1)
+                    myIO.CopyFile(_AssignmentType, schedule.CopyLocal, fileinfo, NewLocalFilename, -1, -1)
 
                     ' If the copy did not produce the file, the item keeps its old name and
                     ' timestamp, so the check repeats next time.
-                    NextItemObject.Present = File.Exists(NewLocalFilename)
+                    item.Present = File.Exists(NewLocalFilename)
 
                     ' destination file found --> update definition to only play new file
-                    If NextItemObject.Present = True Then
-                        NextItemObject.LocalFilename = NewLocalFilename
-                        NextItemObject.LastModified = fileinfo.LastWriteTimeUTC
+                    If item.Present = True Then
+                        item.LocalFilename = NewLocalFilename
+                        item.LastModified = fileinfo.LastWriteTimeUTC
 
                         ' delete original file
                         Try
@@ -258,23 +258,23 @@ Partial Public Class frmViewer
                 End If
                 Return False
             End If
-            Dim cacheinfo As IOFileInfo = myIO.FileInfo(myIO.CachedFile(NextItemObject.RemoteFilename))
+            Dim cacheinfo As IOFileInfo = myIO.FileInfo(myIO.CachedFile(item.RemoteFilename))
 
-            If Not cacheinfo Is Nothing AndAlso cacheinfo.LastWriteTimeUTC <> NextItemObject.LastModified Then
+            If Not cacheinfo Is Nothing AndAlso cacheinfo.LastWriteTimeUTC <> item.LastModified Then
                 ' new destination file
                 Dim PlaylistItemDetail As New clsLocalDatabase.PlaylistItemDetail
-                Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(CurrentPlaylist.PlaylistID, Path.GetExtension(NextItemObject.RemoteFilename))
+                Dim NewLocalFilename As String = PlaylistItemDetail.NewFilename(schedule.PlaylistID, Path.GetExtension(item.RemoteFilename))
 
                 File.Copy(cacheinfo.FullName, NewLocalFilename)
                 ' update playlistitemfile once the copy is there, with the copy's timestamp
-                NextItemObject.LocalFilename = NewLocalFilename
-                NextItemObject.LastModified = cacheinfo.LastWriteTimeUTC
+                item.LocalFilename = NewLocalFilename
+                item.LastModified = cacheinfo.LastWriteTimeUTC
                 Return True
             End If
             Return False
         Catch ex As Exception
             ' Any other failure is logged and treated as unmodified.
-            myLogging.LogEvent("Failed to check if file " & NextItemObject.RemoteFilename & " is modified. " + ex.Message, EventLogEntryType.Error)
+            myLogging.LogEvent("Failed to check if file " & item.RemoteFilename & " is modified. " + ex.Message, EventLogEntryType.Error)
             Return False
         End Try
     End Function
