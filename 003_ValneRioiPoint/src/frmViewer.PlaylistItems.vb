@@ -163,16 +163,16 @@ Partial Public Class frmViewer
                                         myLogging.LogDebug("KXD: StartPlaylistItem 6 ")
 
                                         ' loop all to find
-                                        For oPresentaionIndex As Single = 1 To myPowerPoint.Presentations.Count
+                                        For presentationIndex As Single = 1 To myPowerPoint.Presentations.Count
 
                                             myLogging.LogDebug("KXD: StartPlaylistItem 7 ")
 
                                             ' A preloaded presentation is reused only when its
                                             ' FullName equals LocalFilename as a string. Otherwise
                                             ' it is opened here as a new copy.
-                                            If myPowerPoint.Presentations.Item(oPresentaionIndex).FullName = item.LocalFilename Then
+                                            If myPowerPoint.Presentations.Item(presentationIndex).FullName = item.LocalFilename Then
                                                 myLogging.LogDebug("KXD: StartPlaylistItem 8 ")
-                                                myPresentation = myPowerPoint.Presentations.Item(oPresentaionIndex)
+                                                myPresentation = myPowerPoint.Presentations.Item(presentationIndex)
                                                 PresentationAlreadyLoaded = True
                                                 myLogging.LogDebug("KXD: StartPlaylistItem 9 ")
                                                 Exit For
@@ -285,10 +285,10 @@ Partial Public Class frmViewer
                                         ' The position is found by matching Sequence, and the
                                         ' first match wins. The stored index is 1-based, because
                                         ' Collection items start at 1.
-                                        For intRetryCounter2 As Integer = 1 To CurrentPlaylistItems(_AssignmentType).Count
-                                            If CType(CurrentPlaylistItems(_AssignmentType).Item(intRetryCounter2), clsLocalDatabase.PlaylistItemDetail).Sequence = item.Sequence Then
+                                        For position As Integer = 1 To CurrentPlaylistItems(_AssignmentType).Count
+                                            If CType(CurrentPlaylistItems(_AssignmentType).Item(position), clsLocalDatabase.PlaylistItemDetail).Sequence = item.Sequence Then
                                                 myLogging.LogDebug("Set PresentationLayerPlaylistItemIndex " & item.Sequence)
-                                                PlaylistItemIndex(_AssignmentType) = intRetryCounter2
+                                                PlaylistItemIndex(_AssignmentType) = position
                                                 CurrentPlaylistItem(_AssignmentType) = item
                                                 Exit For
                                             End If

@@ -19,10 +19,10 @@ Partial Public Class frmViewer
                 ' Slide changes are ignored while the viewer is stopping or while slides are being
                 ' moved manually.
                 If Not myViewer.Stopping And Not PowerPointManualOperation Then
-                    Dim nsteg As New NextSlideThread
-                    nsteg.Parent = Me
-                    nsteg.pos = Wn.View.CurrentShowPosition
-                    Dim tPowerPointNextSlide As New System.Threading.Thread(AddressOf nsteg.StartThread)
+                    Dim nextSlideJob As New NextSlideThread
+                    nextSlideJob.Parent = Me
+                    nextSlideJob.pos = Wn.View.CurrentShowPosition
+                    Dim tPowerPointNextSlide As New System.Threading.Thread(AddressOf nextSlideJob.StartThread)
                     tPowerPointNextSlide.Start()
                 End If
             End If
@@ -203,38 +203,38 @@ Partial Public Class frmViewer
                     myPlayer.Player.PlaylistSignalCOMPort = "COM1"
                 End If
             End If
-            For Each Me_Playlist As Server.Playlist In myLocalDatabase.Playlists
+            For Each playlist As Server.Playlist In myLocalDatabase.Playlists
                 Dim ThisPlaylist As Boolean = False
                 If playlistid.Contains("+") Then
-                    If playlistid.Contains("+" & Me_Playlist.DBID & "+") Then
+                    If playlistid.Contains("+" & playlist.DBID & "+") Then
                         ThisPlaylist = True
                     End If
                 Else
-                    If CDbl(playlistid) = Me_Playlist.DBID Then
+                    If CDbl(playlistid) = playlist.DBID Then
                         ThisPlaylist = True
                     End If
                 End If
                 If ThisPlaylist Then
                     ' A playlist's own signal settings take precedence. The player-wide settings
                     ' are used only when the playlist itself does not send signals.
-                    If Me_Playlist.PlaylistSendSignals Then
-                        If (Me_Playlist.PlaylistSignalCOMPort & "") = "" Then
-                            Me_Playlist.PlaylistSignalCOMPort = "COM1"
+                    If playlist.PlaylistSendSignals Then
+                        If (playlist.PlaylistSignalCOMPort & "") = "" Then
+                            playlist.PlaylistSignalCOMPort = "COM1"
                         End If
                         ' The begin signal always goes before the source signal. Each is followed
                         ' by its own wait, and a failure in one does not prevent the other.
-                        If (Me_Playlist.PlaylistSignalBegin & "") <> "" Then
+                        If (playlist.PlaylistSignalBegin & "") <> "" Then
                             Try
-                                myLogging.LogDebug("Send begin signal (playlist) to serial port: " & Me_Playlist.PlaylistSignalBegin)
-                                sendCOMSignal(Me_Playlist.PlaylistSignalCOMPort, Me_Playlist.PlaylistSignalBegin & "", Me_Playlist.PlaylistSignalWait)
+                                myLogging.LogDebug("Send begin signal (playlist) to serial port: " & playlist.PlaylistSignalBegin)
+                                sendCOMSignal(playlist.PlaylistSignalCOMPort, playlist.PlaylistSignalBegin & "", playlist.PlaylistSignalWait)
                             Catch ex As Exception
                                 myLogging.LogDebug("Error on sending: " & ex.Message)
                             End Try
                         End If
-                        If Me_Playlist.PlaylistSignalSource & "" <> "" Then
+                        If playlist.PlaylistSignalSource & "" <> "" Then
                             Try
-                                myLogging.LogDebug("Send source (playlist) to serial port: " & Me_Playlist.PlaylistSignalSource)
-                                sendCOMSignal(Me_Playlist.PlaylistSignalCOMPort, Me_Playlist.PlaylistSignalSource & "", Me_Playlist.PlaylistSignalWait)
+                                myLogging.LogDebug("Send source (playlist) to serial port: " & playlist.PlaylistSignalSource)
+                                sendCOMSignal(playlist.PlaylistSignalCOMPort, playlist.PlaylistSignalSource & "", playlist.PlaylistSignalWait)
                             Catch ex As Exception
                                 myLogging.LogDebug("Error on sending: " & ex.Message)
                             End Try
@@ -275,26 +275,26 @@ Partial Public Class frmViewer
                     myPlayer.Player.PlaylistSignalCOMPort = "COM1"
                 End If
             End If
-            For Each Me_Playlist As Server.Playlist In myLocalDatabase.Playlists
+            For Each playlist As Server.Playlist In myLocalDatabase.Playlists
                 Dim ThisPlaylist As Boolean = False
                 If playlistid.Contains("+") Then
-                    If playlistid.Contains("+" & Me_Playlist.DBID & "+") Then
+                    If playlistid.Contains("+" & playlist.DBID & "+") Then
                         ThisPlaylist = True
                     End If
                 Else
-                    If CDbl(playlistid) = Me_Playlist.DBID Then
+                    If CDbl(playlistid) = playlist.DBID Then
                         ThisPlaylist = True
                     End If
                 End If
                 If ThisPlaylist Then
-                    If Me_Playlist.PlaylistSendSignals Then
-                        If (Me_Playlist.PlaylistSignalCOMPort & "") = "" Then
-                            Me_Playlist.PlaylistSignalCOMPort = "COM1"
+                    If playlist.PlaylistSendSignals Then
+                        If (playlist.PlaylistSignalCOMPort & "") = "" Then
+                            playlist.PlaylistSignalCOMPort = "COM1"
                         End If
-                        If (Me_Playlist.PlaylistSignalEnd & "") <> "" Then
+                        If (playlist.PlaylistSignalEnd & "") <> "" Then
                             Try
-                                myLogging.LogDebug("Send end signal (playlist) to serial port: " & Me_Playlist.PlaylistSignalEnd)
-                                sendCOMSignal(Me_Playlist.PlaylistSignalCOMPort, Me_Playlist.PlaylistSignalEnd & "", Me_Playlist.PlaylistSignalWait)
+                                myLogging.LogDebug("Send end signal (playlist) to serial port: " & playlist.PlaylistSignalEnd)
+                                sendCOMSignal(playlist.PlaylistSignalCOMPort, playlist.PlaylistSignalEnd & "", playlist.PlaylistSignalWait)
                             Catch ex As Exception
                                 myLogging.LogDebug("Error on sending: " & ex.Message)
                             End Try

@@ -390,8 +390,8 @@ Partial Public Class frmViewer
                                             ' and the stored fields keep their old values, so the
                                             ' next tick tries again.
                                             If myViewer._pptv.Ready Then
-                                                Dim tmp As New frmTV.PlaylistDel(AddressOf myViewer._pptv.Playlist)
-                                                tmp.BeginInvoke(CurrentPlaylist, Nothing, Nothing)
+                                                Dim sendPlaylist As New frmTV.PlaylistDel(AddressOf myViewer._pptv.Playlist)
+                                                sendPlaylist.BeginInvoke(CurrentPlaylist, Nothing, Nothing)
 
                                                 myViewer.TelevisionLayer.Playlist.AssignmentID = CurrentPlaylist.AssignmentID
                                                 myViewer.TelevisionLayer.Playlist.PlaylistID = CurrentPlaylist.PlaylistID

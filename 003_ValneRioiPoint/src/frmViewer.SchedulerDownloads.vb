@@ -70,7 +70,7 @@ Partial Public Class frmViewer
         ''' and Selection 2 uses the files of server folders. With no server connection the
         ''' collection stays empty but is still passed through RandomizePlaylistItems.
         ''' </summary>
-        Public Function BuildPlaylistItems(ByVal AssignmentType As ValneRio.IPoint.Server.AssignmentType, ByVal value As clsLocalDatabase.Schedule) As Collection
+        Public Function BuildPlaylistItems(ByVal AssignmentType As ValneRio.IPoint.Server.AssignmentType, ByVal schedule As clsLocalDatabase.Schedule) As Collection
             Dim maxsequence As Double
             Dim item As clsLocalDatabase.PlaylistItemDetail
 
@@ -79,7 +79,7 @@ Partial Public Class frmViewer
 
                 For Each playlist As ValneRio.IPoint.Server.Playlist In myLocalDatabase.Playlists
                     Dim found As Boolean = False
-                    If value.PlaylistID = playlist.DBID Then
+                    If schedule.PlaylistID = playlist.DBID Then
                         found = True
                     End If
 
@@ -242,7 +242,7 @@ Partial Public Class frmViewer
                         End If
 
                         ' Randomization runs for every matching playlist, including an empty one.
-                        items = myLocalDatabase.RandomizePlaylistItems(value, items)
+                        items = myLocalDatabase.RandomizePlaylistItems(schedule, items)
                     End If
                 Next
 
@@ -279,9 +279,9 @@ Partial Public Class frmViewer
                     End If
                     ' Collection is 1-based and Remove shifts later entries down, so the loop
                     ' walks backwards to avoid skipping an entry after a removal.
-                    For xxx As Integer = _PlaylistItems.Count To 1 Step -1
-                        If CType(PlaylistItems(xxx), iPoint.clsLocalDatabase.PlaylistItemDetail).Expired Then
-                            _PlaylistItems.Remove(xxx)
+                    For position As Integer = _PlaylistItems.Count To 1 Step -1
+                        If CType(PlaylistItems(position), iPoint.clsLocalDatabase.PlaylistItemDetail).Expired Then
+                            _PlaylistItems.Remove(position)
                         End If
                     Next
                     ' The logged count is taken after expired items were removed, because value

@@ -60,17 +60,17 @@ Partial Public Class frmViewer
                     myLogging.LogDebug("Screen settings A ")
 
                     'Screen 1
-                    Dim myc = 0.0
+                    Dim screenNumber = 0.0
 
                     ' Screens are counted in Screen.AllScreens order. If that monitor does not
                     ' exist, the previous values stay.
                     For Each scrn As Screen In Screen.AllScreens
 
-                        myc += 1.0
+                        screenNumber += 1.0
 
-                        myLogging.LogDebug("Screen settings A1 " & myc)
+                        myLogging.LogDebug("Screen settings A1 " & screenNumber)
 
-                        If myc = 1 Then
+                        If screenNumber = 1 Then
 
                             ScreenXmin = scrn.Bounds.Left
                             ScreenYmin = scrn.Bounds.Top
@@ -91,14 +91,14 @@ Partial Public Class frmViewer
                     myLogging.LogDebug("Screen settings B ")
 
                     'Screen 2
-                    Dim myc = 0.0
+                    Dim screenNumber = 0.0
 
                     For Each scrn As Screen In Screen.AllScreens
 
-                        myc += 1.0
-                        myLogging.LogDebug("Screen settings B1 " & myc)
+                        screenNumber += 1.0
+                        myLogging.LogDebug("Screen settings B1 " & screenNumber)
 
-                        If myc = 2 Then
+                        If screenNumber = 2 Then
 
                             ScreenXmin = scrn.Bounds.Left
                             ScreenYmin = scrn.Bounds.Top
