@@ -20,16 +20,16 @@ Public Class clsPowerPointSpecific
     ''' Appends an Appear effect, triggered on page click, to the end of the slide's main sequence.
     ''' The shape's media plays once from the start when the slide is entered.
     ''' </summary>
-    Public Sub AddEffect(ByRef slide As Microsoft.Office.Interop.PowerPoint.Slide, ByRef shnew As Microsoft.Office.Interop.PowerPoint.Shape)
+    Public Sub AddEffect(ByRef slide As Microsoft.Office.Interop.PowerPoint.Slide, ByRef shape As Microsoft.Office.Interop.PowerPoint.Shape)
 
         Dim effect As Microsoft.Office.Interop.PowerPoint.Effect
-        effect = slide.TimeLine.MainSequence.AddEffect(shnew, Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectAppear, Microsoft.Office.Interop.PowerPoint.MsoAnimateByLevel.msoAnimateLevelNone, Microsoft.Office.Interop.PowerPoint.MsoAnimTriggerType.msoAnimTriggerOnPageClick, -1)
+        effect = slide.TimeLine.MainSequence.AddEffect(shape, Microsoft.Office.Interop.PowerPoint.MsoAnimEffect.msoAnimEffectAppear, Microsoft.Office.Interop.PowerPoint.MsoAnimateByLevel.msoAnimateLevelNone, Microsoft.Office.Interop.PowerPoint.MsoAnimTriggerType.msoAnimTriggerOnPageClick, -1)
 
-        Dim aps As PlaySettings
-        aps = effect.EffectInformation.PlaySettings
-        aps.LoopUntilStopped = Microsoft.Office.Core.MsoTriState.msoFalse
-        aps.RewindMovie = Microsoft.Office.Core.MsoTriState.msoTrue
-        aps.PlayOnEntry = Microsoft.Office.Core.MsoTriState.msoTrue
+        Dim settings As PlaySettings
+        settings = effect.EffectInformation.PlaySettings
+        settings.LoopUntilStopped = Microsoft.Office.Core.MsoTriState.msoFalse
+        settings.RewindMovie = Microsoft.Office.Core.MsoTriState.msoTrue
+        settings.PlayOnEntry = Microsoft.Office.Core.MsoTriState.msoTrue
 
 
         ' Releasing the wrapper and running two collect and finalize passes lets PowerPoint drop
@@ -70,7 +70,7 @@ Public Class clsPowerPointSpecific
 
 #Region " PowerPoint Events "
 
-    Public Sub PowerPointSlideShowStart(ByVal f As String)
+    Public Sub PowerPointSlideShowStart(ByVal filename As String)
         'not used anymore
     End Sub
     ''' <summary>
