@@ -121,8 +121,8 @@ Public Class frmTV
 
         ' Callers on other threads drive this form, so cross-thread checks are turned off.
         Control.CheckForIllegalCrossThreadCalls = False
-        Dim ch As New ThreadExceptionHandler()
-        AddHandler Application.ThreadException, AddressOf ch.Application_ThreadException
+        Dim handler As New ThreadExceptionHandler()
+        AddHandler Application.ThreadException, AddressOf handler.Application_ThreadException
 
         AddHandler KeyDown, New KeyEventHandler(AddressOf frmTV_KeyDown)
     End Sub

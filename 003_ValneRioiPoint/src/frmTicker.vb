@@ -59,8 +59,8 @@ Public Class frmTicker
     Private Sub frmTicker_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Cross-thread checks are off for the whole program, as the viewer's Load sets them.
         Control.CheckForIllegalCrossThreadCalls = False
-        Dim ch As New ThreadExceptionHandler()
-        AddHandler Application.ThreadException, AddressOf ch.Application_ThreadException
+        Dim handler As New ThreadExceptionHandler()
+        AddHandler Application.ThreadException, AddressOf handler.Application_ThreadException
         Dim ArialFont As String = Nothing
         Dim installedFontCollection As System.Drawing.Text.InstalledFontCollection = New System.Drawing.Text.InstalledFontCollection()
 
