@@ -71,7 +71,7 @@ Partial Public Class frmViewer
             If PlaylistItemIndex(_AssignmentType) = 0 Then Return Nothing
             ' Last resort: the current item is returned again even if its file is missing or it
             ' has expired, so playback keeps the present item rather than stopping.
-            NextItemObject = CType(CurrentPlaylistItems(_AssignmentType).Item(CType(PlaylistItemIndex(_AssignmentType), [Object])), clsLocalDatabase.PlaylistItemDetail)
+            NextItemObject = CType(CurrentPlaylistItems(_AssignmentType).Item(PlaylistItemIndex(_AssignmentType)), clsLocalDatabase.PlaylistItemDetail)
             returnFirstElement = True
         End If
 
@@ -103,7 +103,7 @@ Partial Public Class frmViewer
                         If Not layer.Scheduler.Downloading Then
                             Dim RestartNeeded As Boolean = False
 
-                            Dim rebuiltItems As Collection = CType(layer.Scheduler.BuildPlaylistItems(CType(_AssignmentType, AssignmentType), CurrentPlaylist(_AssignmentType)), Collection)
+                            Dim rebuiltItems As Collection = layer.Scheduler.BuildPlaylistItems(_AssignmentType, CurrentPlaylist(_AssignmentType))
                             If layer.PlaylistItems.Count <> rebuiltItems.Count Then
                                 If _AssignmentType = AssignmentType.VideoPlaylist Then
                                     myLogging.LogDebug("Folder content changed. RestartNeeded 1 " & CStr(layer.PlaylistItems.Count) & " " & CStr(rebuiltItems.Count))
@@ -162,8 +162,7 @@ Partial Public Class frmViewer
 
                     ' Any failure in the rescan or shuffle is swallowed, and the list keeps its
                     ' current order.
-                    Dim ScrambledPlaylistItems As Collection = myLocalDatabase.RandomizePlaylistItems(CurrentPlaylist(_AssignmentType), CurrentPlaylistItems(_AssignmentType))
-                    CurrentPlaylistItems(_AssignmentType) = ScrambledPlaylistItems
+                    CurrentPlaylistItems(_AssignmentType) = myLocalDatabase.RandomizePlaylistItems(CurrentPlaylist(_AssignmentType), CurrentPlaylistItems(_AssignmentType))
 
                 Catch ex As Exception
                 End Try

@@ -155,7 +155,7 @@ Partial Public Class frmViewer
             Dim lines() As String = message.Split(" "c)
             Dim data(0 To lines.Length - 1) As Byte
             For i As Integer = LBound(lines) To UBound(lines)
-                data(i) = CByte("&H" & CStr(lines(i)))
+                data(i) = CByte("&H" & lines(i))
             Next
             sComPort.Write(data, 0, data.Length)
         End Using
@@ -176,7 +176,7 @@ Partial Public Class frmViewer
         Dim lines() As String = message.Split(" "c)
         Dim data2(0 To lines.Length - 1) As Byte
         For i As Integer = LBound(lines) To UBound(lines)
-            data2(i) = CByte("&H" & CStr(lines(i)))
+            data2(i) = CByte("&H" & lines(i))
         Next
         Dim networkStream As NetworkStream = TcpClientSocket.GetStream()
         networkStream.Write(data2, 0, data2.Length)

@@ -516,13 +516,12 @@ Partial Public Class frmViewer
                        (ex.Message.ToUpper.Contains("OFFICE") And ex.Message.ToUpper.Contains("POWERPOINT") And ex.Message.ToUpper.Contains("VERSION=14.0.0.0,")) Or
                        (ex.Message.ToUpper.Contains("OFFICE") And ex.Message.ToUpper.Contains("POWERPOINT") And ex.Message.ToUpper.Contains("VERSION=15.0.0.0,")) Or
                        (ex.Message.ToUpper.Contains("OFFICE") And ex.Message.ToUpper.Contains("POWERPOINT") And ex.Message.ToUpper.Contains("VERSION=16.0.0.0,")) Then
-                        Dim ll As String = ""
-                        ll = "FileLoadException: Check your installation! Make sure that the .Net Programmability Support option is checked for PowerPoint " & _
+                        Dim message As String = "FileLoadException: Check your installation! Make sure that the .Net Programmability Support option is checked for PowerPoint " & _
                         "in the Microsoft Office installation. Click Start > Control Panel > Add or Remove Programs. Locate the Microsoft Office program " & _
                         "and click the Change button. Choose 'Add or Remove Features' from the menu options. Check the 'Choose advanced customization of applications' " & _
                         "option and click Next. Open the Microsoft Office PowerPoint folder and make sure that the '.Net Programmability Support' is installed. " & _
                         "If not, click the option and choose 'Run from My Computer' and hit the Update button. " & ex.Message
-                        myLogging.LogEvent(ll, EventLogEntryType.Error)
+                        myLogging.LogEvent(message, EventLogEntryType.Error)
                     Else
                         myLogging.LogEvent("Failed to check for playlists: " & ex.Message, EventLogEntryType.Error)
                     End If

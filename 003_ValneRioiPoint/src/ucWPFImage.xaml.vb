@@ -82,9 +82,9 @@ Public Class ucWPFImage
         Dim err$ = ""
         ' Each call flips ImageIndex between 1 and 2.
         If ImageIndex = 1 Then
-            ImageIndex = CInt(2)
+            ImageIndex = 2
         Else
-            ImageIndex = CInt(1)
+            ImageIndex = 1
         End If
         ImageUpdate(CType(ImageIndex, Byte), RemoteFilename, LocalFilename, Animation, AnimationSpeed)
         LastImageFilename = LocalFilename
