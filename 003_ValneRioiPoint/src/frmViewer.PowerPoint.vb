@@ -232,7 +232,7 @@ Partial Public Class frmViewer
                 Next
                 p.Tags.Add("IPOINT FILENAME", filename)
                 myLogging.LogDebug("Presentation Saved 6 ")
-                p.Saved = True
+                p.Saved = MsoTriState.msoTrue
             End If
         Catch ex As Exception
             myLogging.LogDebug("SetiPointPPTFilename Error: " & ex.Message)

@@ -93,7 +93,7 @@ Partial Public Class frmViewer
 
                         If myServer.Connected Then
                             Select Case playlist.Selection
-                                Case 1
+                                Case Server.PlaylistSelection.Files
                                     For Each playlistitem As ValneRio.IPoint.Server.PlaylistItem In myLocalDatabase.PlaylistItems
                                         If playlistitem.PlaylistID = playlist.DBID Then
                                             Try
@@ -142,7 +142,7 @@ Partial Public Class frmViewer
                                         End If
                                     Next
 
-                                Case 2
+                                Case Server.PlaylistSelection.Folder
                                     Dim newest As Date = #1/1/1900#
                                     ' The file counter runs across every folder of the playlist,
                                     ' so two folders with 3 and 2 files get sequences 1 to 5.
@@ -154,7 +154,7 @@ Partial Public Class frmViewer
                                             Dim folderinfo As ValneRio.IPoint.IODirectoryInfo
                                             ' FolderFiles 2 differs from 1 only in the flag passed
                                             ' to FolderInfo; both modes list every returned file.
-                                            If playlist.FolderFiles = 2 Then
+                                            If playlist.FolderFiles = Server.PlaylistFolderFiles.AllIncludingSubFolders Then
                                                 folderinfo = _server.FolderInfo(myServer._clientid, playlistitem.Folder, True)
                                             Else
                                                 folderinfo = _server.FolderInfo(myServer._clientid, playlistitem.Folder, False)
@@ -163,7 +163,7 @@ Partial Public Class frmViewer
                                             If folderinfo.Exists Then
                                                 For Each fileinfo As ValneRio.IPoint.IOFileInfo In folderinfo.GetFiles
                                                     filecount += 1
-                                                    If playlist.FolderFiles = 1 Or playlist.FolderFiles = 2 Then
+                                                    If playlist.FolderFiles = Server.PlaylistFolderFiles.AllOfThisFolder Or playlist.FolderFiles = Server.PlaylistFolderFiles.AllIncludingSubFolders Then
                                                         Try
                                                             item = New clsLocalDatabase.PlaylistItemDetail
                                                             item.AssignmentType = AssignmentType
@@ -184,7 +184,7 @@ Partial Public Class frmViewer
                                                         Catch ex As Exception
                                                             myLogging.LogEvent("Failed to copy file " & item.RemoteFilename & ": " & ex.Message, EventLogEntryType.Error)
                                                         End Try
-                                                    ElseIf playlist.FolderFiles = 3 Then
+                                                    ElseIf playlist.FolderFiles = Server.PlaylistFolderFiles.LastModified Then
                                                         Try
                                                             ' FolderFiles 3 keeps only the newest file: each
                                                             ' file with a later write time replaces the whole
@@ -220,7 +220,7 @@ Partial Public Class frmViewer
                                                 ' This runs after each folder, and the newest file
                                                 ' gets its local name here rather than in the copy
                                                 ' thread.
-                                                If playlist.FolderFiles = 3 AndAlso items.Count > 0 Then
+                                                If playlist.FolderFiles = Server.PlaylistFolderFiles.LastModified AndAlso items.Count > 0 Then
                                                     item = CType(items(1), clsLocalDatabase.PlaylistItemDetail)
                                                     If playlist.CopyLocal = False Then
                                                         item.LocalFilename = item.RemoteFilename

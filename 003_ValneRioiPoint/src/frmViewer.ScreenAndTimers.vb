@@ -453,7 +453,7 @@ Partial Public Class frmViewer
 
                     End If
 
-                    Dim pl As clsLocalDatabase.PlaylistItemDetail = myViewer.CurrentPlaylistItem(1)
+                    Dim pl As clsLocalDatabase.PlaylistItemDetail = myViewer.CurrentPlaylistItem(Server.AssignmentType.VideoPlaylist)
 
                     If pl IsNot Nothing AndAlso pl.PlayerType = clsLocalDatabase.PlaylistItemDetail.ePlayerType.PowerPoint Then
                         Dim bringToFrontDel As New BringPowerPointToFrontDel(AddressOf Me.BringPowerPointToFront)
@@ -673,7 +673,7 @@ NoKeyStroke:
                 Dim nextThread As New NextItemThread
 
                 nextThread.Parent = Me
-                nextThread.AssignmentType = 1
+                nextThread.AssignmentType = Server.AssignmentType.VideoPlaylist
 
                 ' The next item starts on its own thread, so this COM event handler returns before
                 ' the next item loads.
