@@ -1,5 +1,5 @@
 ''' <summary>
-''' Issue 9: the viewer's TV, streaming video and ticker layers. The player is joined, its viewer
+''' The viewer's TV, streaming video and ticker layers. The player is joined, its viewer
 ''' started by the tray menu and ended by its Exit as in ViewerTests; each assignment reaches the
 ''' running player as the server sends it (Hoster).
 ''' </summary>
