@@ -2,7 +2,6 @@ Imports System.Drawing.Imaging
 Imports System.IO
 Imports System.Runtime.InteropServices
 Imports Hook
-Imports Interfaces
 Imports ValneRio.IPoint.Server
 
 Partial Public Class frmViewer

@@ -6,9 +6,7 @@ Imports System.IO
 Imports System.Threading
 Imports ValneRio.IPoint.Server
 Imports System.Windows.Interop
-Imports Interfaces.Base
 Imports AudioSwitcher.AudioApi.CoreAudio
-Imports ValneRio.IPoint.Enumerations
 
 Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form

@@ -1,6 +1,5 @@
 #Region "Imports"
 
-Imports ValneRio.IPoint.Client
 Imports ValneRio.IPoint.Server
 Imports Wid = System.Windows.Interop.WindowInteropHelper
 
@@ -8,8 +7,6 @@ Imports System.IO
 Imports System.Threading
 
 Imports AxLTMMLib
-Imports _Interfaces
-Imports LMDSKernelLib
 Imports Hook
 
 Imports AudioSwitcher.AudioApi

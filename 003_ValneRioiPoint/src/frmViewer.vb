@@ -7,14 +7,12 @@ Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports System.Data.OleDb
-Imports MediaController
 Imports System.Threading
 Imports System.ComponentModel
 Imports WMPLib
 Imports System.Windows
 Imports System.Windows.Media
 Imports AxWMPLib
-Imports [Interface] = Interfaces
 
 Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form
