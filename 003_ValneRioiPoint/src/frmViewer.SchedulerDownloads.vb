@@ -17,7 +17,6 @@ Partial Public Class frmViewer
 
     Partial Public Class clsScheduler
         Private _AssignmentType As ValneRio.IPoint.Server.AssignmentType
-        Private be As String
 
         ''' <summary>
         ''' Replaces whatever is playing for this assignment type with a one-item playlist, so
@@ -314,123 +313,106 @@ Partial Public Class frmViewer
                             End If
                             If myServer.Connected = False Then Exit Sub
 
-                            With PlaylistItems(index)
-                                Dim remotefileinfo As ValneRio.IPoint.IOFileInfo
+                            Dim remotefileinfo As ValneRio.IPoint.IOFileInfo
 
-                                Try
-                                    ' Items without a local name get one built from the playlist
-                                    ' ID and the remote file's extension.
-                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
-                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
-                                    End If
+                            Try
+                                ' Items without a local name get one built from the playlist
+                                ' ID and the remote file's extension.
+                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
+                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
+                                End If
 
-                                    ' A file already on disk goes straight to the viewer and is
-                                    ' not counted in the batch totals.
-                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+                                ' A file already on disk goes straight to the viewer and is
+                                ' not counted in the batch totals.
+                                CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
 
-                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = False Then
+                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = False Then
 
-                                        ' The batch start is logged once, and only when at least
-                                        ' one file is missing.
-                                        If started = False Then
-                                            Select Case AssignmentType
-                                                Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                                    myLogging.LogEvent("[Video] Starting file download batch.", EventLogEntryType.Information)
-                                                Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                                    myLogging.LogEvent("[Audio] Starting file download batch.", EventLogEntryType.Information)
-                                            End Select
-                                            started = True
-                                        End If
-
-                                        ' A file not in the cache is fetched from the server
-                                        ' straight to LocalFilename and then jumps to the shared
-                                        ' tail. A SocketException jumps there too, so the item
-                                        ' just stays not present; any other exception reaches the
-                                        ' outer handler and counts as a batch error.
-                                        If myIO.FileInCache(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename) = False Then
-                                            Try
-                                                remotefileinfo = _server.FileInfo(myServer._clientid, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename)
-                                                myIO.CopyFile(AssignmentType, CopyLocal, remotefileinfo, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, index, PlaylistItems.Count)
-
-                                                Try
-                                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).PlayerType = clsLocalDatabase.PlaylistItemDetail.ePlayerType.Image Then
-                                                        Dim item = New clsLocalDatabase.PlaylistItemDetail
-                                                        item.RemoteFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename
-                                                    End If
-
-                                                Catch
-                                                End Try
-                                                GoTo [continue]
-                                            Catch ex As System.Net.Sockets.SocketException
-                                                GoTo [continue]
-                                            End Try
-                                        End If
-                                        ' A cached file is copied to local storage and given the
-                                        ' cached file's timestamps. File.Copy would throw if the
-                                        ' target existed, but this branch runs only after Present
-                                        ' was found False.
-                                        remotefileinfo = myIO.FileInfo(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
-                                        System.IO.File.Copy(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename), CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
-                                        System.IO.File.SetCreationTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.CreationTimeUTC)
-                                        System.IO.File.SetLastAccessTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastAccessTimeUTC)
-                                        System.IO.File.SetLastWriteTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastWriteTimeUTC)
-                                        downloaded -= 1
-
-[continue]:
-                                        ' Present is read again from disk whichever way the file
-                                        ' was obtained.
-                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
-
-                                        If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
-                                            CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = remotefileinfo.LastWriteTimeUTC
-                                        End If
-                                        ' Http items count as present even though no local file
-                                        ' exists for them.
-                                        If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename.ToUpper.StartsWith("HTTP://") Then
-                                            CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True
-                                        End If
-
-                                        ' The viewer layer's item at the same index gets the new
-                                        ' Present and LastModified values. This relies on the
-                                        ' layer's collection having the same order and at least
-                                        ' this many items; otherwise the outer handler logs it as
-                                        ' an error for this file.
+                                    ' The batch start is logged once, and only when at least
+                                    ' one file is missing.
+                                    If started = False Then
                                         Select Case AssignmentType
                                             Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                                If myViewer IsNot Nothing Then
-                                                    If myViewer.VideoLayer IsNot Nothing Then
-                                                        If myViewer.VideoLayer.PlaylistItems IsNot Nothing Then
-                                                            CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
-                                                            CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
-                                                        End If
-                                                    End If
-                                                End If
-
+                                                myLogging.LogEvent("[Video] Starting file download batch.", EventLogEntryType.Information)
                                             Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                                If myViewer IsNot Nothing Then
-                                                    If myViewer.AudioLayer IsNot Nothing Then
-                                                        If myViewer.AudioLayer.PlaylistItems IsNot Nothing Then
-                                                            CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
-                                                            CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
-                                                        End If
+                                                myLogging.LogEvent("[Audio] Starting file download batch.", EventLogEntryType.Information)
+                                        End Select
+                                        started = True
+                                    End If
+
+                                    ' A file not in the cache is fetched from the server
+                                    ' straight to LocalFilename and then jumps to the shared
+                                    ' tail. A SocketException jumps there too, so the item
+                                    ' just stays not present; any other exception reaches the
+                                    ' outer handler and counts as a batch error.
+                                    If myIO.FileInCache(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename) = False Then
+                                        Try
+                                            remotefileinfo = _server.FileInfo(myServer._clientid, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename)
+                                            myIO.CopyFile(AssignmentType, CopyLocal, remotefileinfo, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, index, PlaylistItems.Count)
+
+                                            GoTo [continue]
+                                        Catch ex As System.Net.Sockets.SocketException
+                                            GoTo [continue]
+                                        End Try
+                                    End If
+                                    ' A cached file is copied to local storage and given the
+                                    ' cached file's timestamps. File.Copy would throw if the
+                                    ' target existed, but this branch runs only after Present
+                                    ' was found False.
+                                    remotefileinfo = myIO.FileInfo(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
+                                    System.IO.File.Copy(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename), CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+                                    System.IO.File.SetCreationTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.CreationTimeUTC)
+                                    System.IO.File.SetLastAccessTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastAccessTimeUTC)
+                                    System.IO.File.SetLastWriteTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastWriteTimeUTC)
+                                    downloaded -= 1
+
+[continue]:
+                                    ' Present is read again from disk whichever way the file
+                                    ' was obtained.
+                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+
+                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
+                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = remotefileinfo.LastWriteTimeUTC
+                                    End If
+                                    ' Http items count as present even though no local file
+                                    ' exists for them.
+                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename.ToUpper.StartsWith("HTTP://") Then
+                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True
+                                    End If
+
+                                    ' The viewer layer's item at the same index gets the new
+                                    ' Present and LastModified values. This relies on the
+                                    ' layer's collection having the same order and at least
+                                    ' this many items; otherwise the outer handler logs it as
+                                    ' an error for this file.
+                                    Select Case AssignmentType
+                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
+                                            If myViewer IsNot Nothing Then
+                                                If myViewer.VideoLayer IsNot Nothing Then
+                                                    If myViewer.VideoLayer.PlaylistItems IsNot Nothing Then
+                                                        CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
+                                                        CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
                                                     End If
                                                 End If
-                                        End Select
-
-                                        downloaded += 1
-
-                                        ' Only the first ready item restarts the playlist; later
-                                        ' ready items are appended. Playback can therefore begin
-                                        ' with a later item when earlier ones failed.
-                                        If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
-                                            If playlistcomplete = False Then
-                                                Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
-                                                playlistcomplete = True
-                                            Else
-                                                Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                             End If
-                                        End If
-                                    Else
+
+                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
+                                            If myViewer IsNot Nothing Then
+                                                If myViewer.AudioLayer IsNot Nothing Then
+                                                    If myViewer.AudioLayer.PlaylistItems IsNot Nothing Then
+                                                        CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
+                                                        CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
+                                                    End If
+                                                End If
+                                            End If
+                                    End Select
+
+                                    downloaded += 1
+
+                                    ' Only the first ready item restarts the playlist; later
+                                    ' ready items are appended. Playback can therefore begin
+                                    ' with a later item when earlier ones failed.
+                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
                                         If playlistcomplete = False Then
                                             Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                             playlistcomplete = True
@@ -438,21 +420,28 @@ Partial Public Class frmViewer
                                             Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                         End If
                                     End If
-                                Catch ex As System.Threading.ThreadAbortException
-                                    ' The runtime raises a ThreadAbortException again at the end
-                                    ' of this handler, so the loop and the summary log end here,
-                                    ' but the Finally block still runs.
-                                    downloaderror += 1
-                                Catch ex As Exception
-                                    Select Case AssignmentType
-                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                            myLogging.LogEvent("[Video] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
-                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                            myLogging.LogEvent("[Audio] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
-                                    End Select
-                                    downloaderror += 1
-                                End Try
-                            End With
+                                Else
+                                    If playlistcomplete = False Then
+                                        Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
+                                        playlistcomplete = True
+                                    Else
+                                        Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
+                                    End If
+                                End If
+                            Catch ex As System.Threading.ThreadAbortException
+                                ' The runtime raises a ThreadAbortException again at the end
+                                ' of this handler, so the loop and the summary log end here,
+                                ' but the Finally block still runs.
+                                downloaderror += 1
+                            Catch ex As Exception
+                                Select Case AssignmentType
+                                    Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
+                                        myLogging.LogEvent("[Video] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
+                                    Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
+                                        myLogging.LogEvent("[Audio] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
+                                End Select
+                                downloaderror += 1
+                            End Try
                         Next
 
                         ' The summary is logged only when at least one file was handled or failed.
@@ -487,32 +476,30 @@ Partial Public Class frmViewer
                         ' In this mode, downloaded counts files that already exist, and
                         ' downloaderror counts the ones that do not.
                         For index As Integer = 1 To PlaylistItems.Count
-                            With PlaylistItems(index)
-                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
-                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
-                                End If
+                            If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
+                                CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
+                            End If
 
-                                CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+                            CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
 
-                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
-                                    downloaded += 1
+                            If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
+                                downloaded += 1
 
-                                    If playlistcomplete = False Then
-                                        Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
-                                        playlistcomplete = True
-                                    Else
-                                        Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
-                                    End If
+                                If playlistcomplete = False Then
+                                    Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
+                                    playlistcomplete = True
                                 Else
-                                    Select Case AssignmentType
-                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                            myLogging.LogEvent("[Video] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
-                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                            myLogging.LogEvent("[Audio] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
-                                    End Select
-                                    downloaderror += 1
+                                    Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                 End If
-                            End With
+                            Else
+                                Select Case AssignmentType
+                                    Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
+                                        myLogging.LogEvent("[Video] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
+                                    Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
+                                        myLogging.LogEvent("[Audio] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
+                                End Select
+                                downloaderror += 1
+                            End If
                         Next
 
                         If downloaded > 0 Or downloaderror > 0 Then
