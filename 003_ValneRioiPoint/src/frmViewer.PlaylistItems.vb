@@ -11,15 +11,6 @@ Imports AudioSwitcher.AudioApi.CoreAudio
 Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form
 
-#Region "Declarations"
-
-#Region "Playlist fields"
-#End Region
-
-#Region "Slide show layers"
-#End Region
-#End Region
-
 #Region "Assignment starting playlist item on layer"
 
 

@@ -172,14 +172,13 @@ Partial Public Class frmViewer
     ''' </summary>
     Private Sub sendTCPSignal(ByVal tcphost As String, ByVal tcpport As Integer, ByVal message As String, ByVal wait As Double)
         Dim TcpClientSocket As New TcpClient(tcphost, tcpport)
-        Dim data As Byte() = Encoding.ASCII.GetBytes(message)
         Dim lines() As String = message.Split(" "c)
-        Dim data2(0 To lines.Length - 1) As Byte
+        Dim data(0 To lines.Length - 1) As Byte
         For i As Integer = LBound(lines) To UBound(lines)
-            data2(i) = CByte("&H" & lines(i))
+            data(i) = CByte("&H" & lines(i))
         Next
         Dim networkStream As NetworkStream = TcpClientSocket.GetStream()
-        networkStream.Write(data2, 0, data2.Length)
+        networkStream.Write(data, 0, data.Length)
         networkStream.Close()
         TcpClientSocket.Close()
         If wait > 0 Then
@@ -324,11 +323,10 @@ Partial Public Class frmViewer
         Try
             _StoppingPlaylist = True
             myLogging.LogDebug("StopPlaylist " & _AssignmentType.ToString())
-            Dim Ex As Exception
             Try
                 PictureBox1.Visible = False
                 PictureBox2.Visible = False
-            Catch Ex
+            Catch
             End Try
             Select Case _AssignmentType
                 Case Server.AssignmentType.VideoPlaylist

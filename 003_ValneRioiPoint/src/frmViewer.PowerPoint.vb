@@ -367,7 +367,6 @@ Partial Public Class frmViewer
 
         Dim monHor As Double = MonitorsHorizontal()
         Dim monVer As Double = MonitorsVertical()
-        Dim ppSlideshow As PowerPoint.Slide = Nothing
 
         Try
             For x = 1 To 50
@@ -389,9 +388,6 @@ Partial Public Class frmViewer
                         If p.SlideShowSettings.LoopUntilStopped <> MsoTriState.msoTrue Then
                             p.SlideShowSettings.LoopUntilStopped = MsoTriState.msoTrue
 
-                        End If
-                        If ppSlideshow IsNot Nothing Then
-                            Marshal.ReleaseComObject(ppSlideshow)
                         End If
                     Else
                         If AdvancedLogging() Then

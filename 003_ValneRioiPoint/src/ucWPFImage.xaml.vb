@@ -77,8 +77,6 @@ Public Class ucWPFImage
         thr.Start()
     End Sub
     Public Sub ShowNextImage(ByVal RemoteFilename As String, ByVal LocalFilename As String, ByVal Animation As Server.PlaylistImageAnimation, ByVal AnimationSpeed As ValneRio.IPoint.Server.PlaylistImageAnimationSpeed)
-        Dim close As Byte = CType(ImageIndex, Byte)
-
         Dim err$ = ""
         ' Each call flips ImageIndex between 1 and 2.
         If ImageIndex = 1 Then
