@@ -109,7 +109,7 @@ Public Class frmTV
     End Property
     Private Sub frmTV_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         ' KeyValue 115 is Keys.F4, so Alt+F4 is marked handled.
-        If e.Alt And (e.KeyValue = 115) Then
+        If e.Alt And (e.KeyValue = Keys.F4) Then
             e.Handled = True
         End If
     End Sub
@@ -121,8 +121,8 @@ Public Class frmTV
 
         ' Callers on other threads drive this form, so cross-thread checks are turned off.
         Control.CheckForIllegalCrossThreadCalls = False
-        Dim ch As New ThreadExceptionHandler()
-        AddHandler Application.ThreadException, AddressOf ch.Application_ThreadException
+        Dim handler As New ThreadExceptionHandler()
+        AddHandler Application.ThreadException, AddressOf handler.Application_ThreadException
 
         AddHandler KeyDown, New KeyEventHandler(AddressOf frmTV_KeyDown)
     End Sub

@@ -52,15 +52,15 @@ Public Class frmTicker
     End Sub
     Private Sub frmTicker_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         ' KeyValue 115 is Keys.F4, so Alt+F4 is marked handled.
-        If e.Alt And (e.KeyValue = 115) Then
+        If e.Alt And (e.KeyValue = Keys.F4) Then
             e.Handled = True
         End If
     End Sub
     Private Sub frmTicker_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Cross-thread checks are off for the whole program, as the viewer's Load sets them.
         Control.CheckForIllegalCrossThreadCalls = False
-        Dim ch As New ThreadExceptionHandler()
-        AddHandler Application.ThreadException, AddressOf ch.Application_ThreadException
+        Dim handler As New ThreadExceptionHandler()
+        AddHandler Application.ThreadException, AddressOf handler.Application_ThreadException
         Dim ArialFont As String = Nothing
         Dim installedFontCollection As System.Drawing.Text.InstalledFontCollection = New System.Drawing.Text.InstalledFontCollection()
 

@@ -7,14 +7,12 @@ Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 Imports System.Windows.Forms
 Imports System.Data.OleDb
-Imports MediaController
 Imports System.Threading
 Imports System.ComponentModel
 Imports WMPLib
 Imports System.Windows
 Imports System.Windows.Media
 Imports AxWMPLib
-Imports [Interface] = Interfaces
 
 Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form
@@ -113,8 +111,8 @@ Partial Public Class frmViewer
     Public WithEvents PowerPointSpecific As clsPowerPointSpecific = New clsPowerPointSpecific()
 
     Private bshown As Boolean
-    Public stopclosedoitrunnning As Boolean
-    Public startpowerpointdoitrunnning As Boolean
+    Public StopDelPowerPointRunning As Boolean
+    Public StartPowerPointRunning As Boolean
 
     Public Sub New()
         InitializeComponent()

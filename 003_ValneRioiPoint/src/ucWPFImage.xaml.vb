@@ -18,7 +18,7 @@ Public Class ucWPFImage
     Public LoadedCount As Integer = 0
     Public myPlayer As clsPlayer
 
-    Private Sub Window1_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+    Private Sub ucWPFImage_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' Both images start fully transparent, so nothing shows until an image is brought in.
         Image1.Opacity = 0
         Image2.Opacity = 0
@@ -77,14 +77,12 @@ Public Class ucWPFImage
         thr.Start()
     End Sub
     Public Sub ShowNextImage(ByVal RemoteFilename As String, ByVal LocalFilename As String, ByVal Animation As Server.PlaylistImageAnimation, ByVal AnimationSpeed As ValneRio.IPoint.Server.PlaylistImageAnimationSpeed)
-        Dim close As Byte = CType(ImageIndex, Byte)
-
         Dim err$ = ""
         ' Each call flips ImageIndex between 1 and 2.
         If ImageIndex = 1 Then
-            ImageIndex = CInt(2)
+            ImageIndex = 2
         Else
-            ImageIndex = CInt(1)
+            ImageIndex = 1
         End If
         ImageUpdate(CType(ImageIndex, Byte), RemoteFilename, LocalFilename, Animation, AnimationSpeed)
         LastImageFilename = LocalFilename

@@ -60,17 +60,17 @@ Partial Public Class frmViewer
                     myLogging.LogDebug("Screen settings A ")
 
                     'Screen 1
-                    Dim myc = 0.0
+                    Dim screenNumber = 0.0
 
                     ' Screens are counted in Screen.AllScreens order. If that monitor does not
                     ' exist, the previous values stay.
                     For Each scrn As Screen In Screen.AllScreens
 
-                        myc += 1.0
+                        screenNumber += 1.0
 
-                        myLogging.LogDebug("Screen settings A1 " & myc)
+                        myLogging.LogDebug("Screen settings A1 " & screenNumber)
 
-                        If myc = 1 Then
+                        If screenNumber = 1 Then
 
                             ScreenXmin = scrn.Bounds.Left
                             ScreenYmin = scrn.Bounds.Top
@@ -91,14 +91,14 @@ Partial Public Class frmViewer
                     myLogging.LogDebug("Screen settings B ")
 
                     'Screen 2
-                    Dim myc = 0.0
+                    Dim screenNumber = 0.0
 
                     For Each scrn As Screen In Screen.AllScreens
 
-                        myc += 1.0
-                        myLogging.LogDebug("Screen settings B1 " & myc)
+                        screenNumber += 1.0
+                        myLogging.LogDebug("Screen settings B1 " & screenNumber)
 
-                        If myc = 2 Then
+                        If screenNumber = 2 Then
 
                             ScreenXmin = scrn.Bounds.Left
                             ScreenYmin = scrn.Bounds.Top
@@ -453,7 +453,7 @@ Partial Public Class frmViewer
 
                     End If
 
-                    Dim pl As clsLocalDatabase.PlaylistItemDetail = myViewer.CurrentPlaylistItem(1)
+                    Dim pl As clsLocalDatabase.PlaylistItemDetail = myViewer.CurrentPlaylistItem(Server.AssignmentType.VideoPlaylist)
 
                     If pl IsNot Nothing AndAlso pl.PlayerType = clsLocalDatabase.PlaylistItemDetail.ePlayerType.PowerPoint Then
                         Dim bringToFrontDel As New BringPowerPointToFrontDel(AddressOf Me.BringPowerPointToFront)
@@ -673,7 +673,7 @@ NoKeyStroke:
                 Dim nextThread As New NextItemThread
 
                 nextThread.Parent = Me
-                nextThread.AssignmentType = 1
+                nextThread.AssignmentType = Server.AssignmentType.VideoPlaylist
 
                 ' The next item starts on its own thread, so this COM event handler returns before
                 ' the next item loads.

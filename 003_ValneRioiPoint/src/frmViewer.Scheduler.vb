@@ -1,6 +1,5 @@
 #Region "Imports"
 
-Imports ValneRio.IPoint.Client
 Imports ValneRio.IPoint.Server
 Imports Wid = System.Windows.Interop.WindowInteropHelper
 
@@ -8,8 +7,6 @@ Imports System.IO
 Imports System.Threading
 
 Imports AxLTMMLib
-Imports _Interfaces
-Imports LMDSKernelLib
 Imports Hook
 
 Imports AudioSwitcher.AudioApi
@@ -390,8 +387,8 @@ Partial Public Class frmViewer
                                             ' and the stored fields keep their old values, so the
                                             ' next tick tries again.
                                             If myViewer._pptv.Ready Then
-                                                Dim tmp As New frmTV.PlaylistDel(AddressOf myViewer._pptv.Playlist)
-                                                tmp.BeginInvoke(CurrentPlaylist, Nothing, Nothing)
+                                                Dim sendPlaylist As New frmTV.PlaylistDel(AddressOf myViewer._pptv.Playlist)
+                                                sendPlaylist.BeginInvoke(CurrentPlaylist, Nothing, Nothing)
 
                                                 myViewer.TelevisionLayer.Playlist.AssignmentID = CurrentPlaylist.AssignmentID
                                                 myViewer.TelevisionLayer.Playlist.PlaylistID = CurrentPlaylist.PlaylistID
@@ -516,13 +513,12 @@ Partial Public Class frmViewer
                        (ex.Message.ToUpper.Contains("OFFICE") And ex.Message.ToUpper.Contains("POWERPOINT") And ex.Message.ToUpper.Contains("VERSION=14.0.0.0,")) Or
                        (ex.Message.ToUpper.Contains("OFFICE") And ex.Message.ToUpper.Contains("POWERPOINT") And ex.Message.ToUpper.Contains("VERSION=15.0.0.0,")) Or
                        (ex.Message.ToUpper.Contains("OFFICE") And ex.Message.ToUpper.Contains("POWERPOINT") And ex.Message.ToUpper.Contains("VERSION=16.0.0.0,")) Then
-                        Dim ll As String = ""
-                        ll = "FileLoadException: Check your installation! Make sure that the .Net Programmability Support option is checked for PowerPoint " & _
+                        Dim message As String = "FileLoadException: Check your installation! Make sure that the .Net Programmability Support option is checked for PowerPoint " & _
                         "in the Microsoft Office installation. Click Start > Control Panel > Add or Remove Programs. Locate the Microsoft Office program " & _
                         "and click the Change button. Choose 'Add or Remove Features' from the menu options. Check the 'Choose advanced customization of applications' " & _
                         "option and click Next. Open the Microsoft Office PowerPoint folder and make sure that the '.Net Programmability Support' is installed. " & _
                         "If not, click the option and choose 'Run from My Computer' and hit the Update button. " & ex.Message
-                        myLogging.LogEvent(ll, EventLogEntryType.Error)
+                        myLogging.LogEvent(message, EventLogEntryType.Error)
                     Else
                         myLogging.LogEvent("Failed to check for playlists: " & ex.Message, EventLogEntryType.Error)
                     End If

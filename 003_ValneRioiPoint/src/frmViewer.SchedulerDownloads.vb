@@ -17,7 +17,6 @@ Partial Public Class frmViewer
 
     Partial Public Class clsScheduler
         Private _AssignmentType As ValneRio.IPoint.Server.AssignmentType
-        Private be As String
 
         ''' <summary>
         ''' Replaces whatever is playing for this assignment type with a one-item playlist, so
@@ -70,7 +69,7 @@ Partial Public Class frmViewer
         ''' and Selection 2 uses the files of server folders. With no server connection the
         ''' collection stays empty but is still passed through RandomizePlaylistItems.
         ''' </summary>
-        Public Function BuildPlaylistItems(ByVal AssignmentType As ValneRio.IPoint.Server.AssignmentType, ByVal value As clsLocalDatabase.Schedule) As Collection
+        Public Function BuildPlaylistItems(ByVal AssignmentType As ValneRio.IPoint.Server.AssignmentType, ByVal schedule As clsLocalDatabase.Schedule) As Collection
             Dim maxsequence As Double
             Dim item As clsLocalDatabase.PlaylistItemDetail
 
@@ -79,7 +78,7 @@ Partial Public Class frmViewer
 
                 For Each playlist As ValneRio.IPoint.Server.Playlist In myLocalDatabase.Playlists
                     Dim found As Boolean = False
-                    If value.PlaylistID = playlist.DBID Then
+                    If schedule.PlaylistID = playlist.DBID Then
                         found = True
                     End If
 
@@ -93,7 +92,7 @@ Partial Public Class frmViewer
 
                         If myServer.Connected Then
                             Select Case playlist.Selection
-                                Case 1
+                                Case Server.PlaylistSelection.Files
                                     For Each playlistitem As ValneRio.IPoint.Server.PlaylistItem In myLocalDatabase.PlaylistItems
                                         If playlistitem.PlaylistID = playlist.DBID Then
                                             Try
@@ -142,7 +141,7 @@ Partial Public Class frmViewer
                                         End If
                                     Next
 
-                                Case 2
+                                Case Server.PlaylistSelection.Folder
                                     Dim newest As Date = #1/1/1900#
                                     ' The file counter runs across every folder of the playlist,
                                     ' so two folders with 3 and 2 files get sequences 1 to 5.
@@ -154,7 +153,7 @@ Partial Public Class frmViewer
                                             Dim folderinfo As ValneRio.IPoint.IODirectoryInfo
                                             ' FolderFiles 2 differs from 1 only in the flag passed
                                             ' to FolderInfo; both modes list every returned file.
-                                            If playlist.FolderFiles = 2 Then
+                                            If playlist.FolderFiles = Server.PlaylistFolderFiles.AllIncludingSubFolders Then
                                                 folderinfo = _server.FolderInfo(myServer._clientid, playlistitem.Folder, True)
                                             Else
                                                 folderinfo = _server.FolderInfo(myServer._clientid, playlistitem.Folder, False)
@@ -163,7 +162,7 @@ Partial Public Class frmViewer
                                             If folderinfo.Exists Then
                                                 For Each fileinfo As ValneRio.IPoint.IOFileInfo In folderinfo.GetFiles
                                                     filecount += 1
-                                                    If playlist.FolderFiles = 1 Or playlist.FolderFiles = 2 Then
+                                                    If playlist.FolderFiles = Server.PlaylistFolderFiles.AllOfThisFolder Or playlist.FolderFiles = Server.PlaylistFolderFiles.AllIncludingSubFolders Then
                                                         Try
                                                             item = New clsLocalDatabase.PlaylistItemDetail
                                                             item.AssignmentType = AssignmentType
@@ -184,7 +183,7 @@ Partial Public Class frmViewer
                                                         Catch ex As Exception
                                                             myLogging.LogEvent("Failed to copy file " & item.RemoteFilename & ": " & ex.Message, EventLogEntryType.Error)
                                                         End Try
-                                                    ElseIf playlist.FolderFiles = 3 Then
+                                                    ElseIf playlist.FolderFiles = Server.PlaylistFolderFiles.LastModified Then
                                                         Try
                                                             ' FolderFiles 3 keeps only the newest file: each
                                                             ' file with a later write time replaces the whole
@@ -220,7 +219,7 @@ Partial Public Class frmViewer
                                                 ' This runs after each folder, and the newest file
                                                 ' gets its local name here rather than in the copy
                                                 ' thread.
-                                                If playlist.FolderFiles = 3 AndAlso items.Count > 0 Then
+                                                If playlist.FolderFiles = Server.PlaylistFolderFiles.LastModified AndAlso items.Count > 0 Then
                                                     item = CType(items(1), clsLocalDatabase.PlaylistItemDetail)
                                                     If playlist.CopyLocal = False Then
                                                         item.LocalFilename = item.RemoteFilename
@@ -242,7 +241,7 @@ Partial Public Class frmViewer
                         End If
 
                         ' Randomization runs for every matching playlist, including an empty one.
-                        items = myLocalDatabase.RandomizePlaylistItems(value, items)
+                        items = myLocalDatabase.RandomizePlaylistItems(schedule, items)
                     End If
                 Next
 
@@ -279,9 +278,9 @@ Partial Public Class frmViewer
                     End If
                     ' Collection is 1-based and Remove shifts later entries down, so the loop
                     ' walks backwards to avoid skipping an entry after a removal.
-                    For xxx As Integer = _PlaylistItems.Count To 1 Step -1
-                        If CType(PlaylistItems(xxx), iPoint.clsLocalDatabase.PlaylistItemDetail).Expired Then
-                            _PlaylistItems.Remove(xxx)
+                    For position As Integer = _PlaylistItems.Count To 1 Step -1
+                        If CType(PlaylistItems(position), iPoint.clsLocalDatabase.PlaylistItemDetail).Expired Then
+                            _PlaylistItems.Remove(position)
                         End If
                     Next
                     ' The logged count is taken after expired items were removed, because value
@@ -314,123 +313,106 @@ Partial Public Class frmViewer
                             End If
                             If myServer.Connected = False Then Exit Sub
 
-                            With PlaylistItems(index)
-                                Dim remotefileinfo As ValneRio.IPoint.IOFileInfo
+                            Dim remotefileinfo As ValneRio.IPoint.IOFileInfo
 
-                                Try
-                                    ' Items without a local name get one built from the playlist
-                                    ' ID and the remote file's extension.
-                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
-                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
-                                    End If
+                            Try
+                                ' Items without a local name get one built from the playlist
+                                ' ID and the remote file's extension.
+                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
+                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
+                                End If
 
-                                    ' A file already on disk goes straight to the viewer and is
-                                    ' not counted in the batch totals.
-                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+                                ' A file already on disk goes straight to the viewer and is
+                                ' not counted in the batch totals.
+                                CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
 
-                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = False Then
+                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = False Then
 
-                                        ' The batch start is logged once, and only when at least
-                                        ' one file is missing.
-                                        If started = False Then
-                                            Select Case AssignmentType
-                                                Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                                    myLogging.LogEvent("[Video] Starting file download batch.", EventLogEntryType.Information)
-                                                Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                                    myLogging.LogEvent("[Audio] Starting file download batch.", EventLogEntryType.Information)
-                                            End Select
-                                            started = True
-                                        End If
-
-                                        ' A file not in the cache is fetched from the server
-                                        ' straight to LocalFilename and then jumps to the shared
-                                        ' tail. A SocketException jumps there too, so the item
-                                        ' just stays not present; any other exception reaches the
-                                        ' outer handler and counts as a batch error.
-                                        If myIO.FileInCache(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename) = False Then
-                                            Try
-                                                remotefileinfo = _server.FileInfo(myServer._clientid, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename)
-                                                myIO.CopyFile(AssignmentType, CopyLocal, remotefileinfo, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, index, PlaylistItems.Count)
-
-                                                Try
-                                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).PlayerType = clsLocalDatabase.PlaylistItemDetail.ePlayerType.Image Then
-                                                        Dim item = New clsLocalDatabase.PlaylistItemDetail
-                                                        item.RemoteFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename
-                                                    End If
-
-                                                Catch
-                                                End Try
-                                                GoTo [continue]
-                                            Catch ex As System.Net.Sockets.SocketException
-                                                GoTo [continue]
-                                            End Try
-                                        End If
-                                        ' A cached file is copied to local storage and given the
-                                        ' cached file's timestamps. File.Copy would throw if the
-                                        ' target existed, but this branch runs only after Present
-                                        ' was found False.
-                                        remotefileinfo = myIO.FileInfo(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
-                                        System.IO.File.Copy(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename), CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
-                                        System.IO.File.SetCreationTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.CreationTimeUTC)
-                                        System.IO.File.SetLastAccessTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastAccessTimeUTC)
-                                        System.IO.File.SetLastWriteTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastWriteTimeUTC)
-                                        downloaded -= 1
-
-[continue]:
-                                        ' Present is read again from disk whichever way the file
-                                        ' was obtained.
-                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
-
-                                        If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
-                                            CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = remotefileinfo.LastWriteTimeUTC
-                                        End If
-                                        ' Http items count as present even though no local file
-                                        ' exists for them.
-                                        If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename.ToUpper.StartsWith("HTTP://") Then
-                                            CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True
-                                        End If
-
-                                        ' The viewer layer's item at the same index gets the new
-                                        ' Present and LastModified values. This relies on the
-                                        ' layer's collection having the same order and at least
-                                        ' this many items; otherwise the outer handler logs it as
-                                        ' an error for this file.
+                                    ' The batch start is logged once, and only when at least
+                                    ' one file is missing.
+                                    If started = False Then
                                         Select Case AssignmentType
                                             Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                                If myViewer IsNot Nothing Then
-                                                    If myViewer.VideoLayer IsNot Nothing Then
-                                                        If myViewer.VideoLayer.PlaylistItems IsNot Nothing Then
-                                                            CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
-                                                            CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
-                                                        End If
-                                                    End If
-                                                End If
-
+                                                myLogging.LogEvent("[Video] Starting file download batch.", EventLogEntryType.Information)
                                             Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                                If myViewer IsNot Nothing Then
-                                                    If myViewer.AudioLayer IsNot Nothing Then
-                                                        If myViewer.AudioLayer.PlaylistItems IsNot Nothing Then
-                                                            CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
-                                                            CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
-                                                        End If
+                                                myLogging.LogEvent("[Audio] Starting file download batch.", EventLogEntryType.Information)
+                                        End Select
+                                        started = True
+                                    End If
+
+                                    ' A file not in the cache is fetched from the server
+                                    ' straight to LocalFilename and then jumps to the shared
+                                    ' tail. A SocketException jumps there too, so the item
+                                    ' just stays not present; any other exception reaches the
+                                    ' outer handler and counts as a batch error.
+                                    If myIO.FileInCache(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename) = False Then
+                                        Try
+                                            remotefileinfo = _server.FileInfo(myServer._clientid, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename)
+                                            myIO.CopyFile(AssignmentType, CopyLocal, remotefileinfo, CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, index, PlaylistItems.Count)
+
+                                            GoTo [continue]
+                                        Catch ex As System.Net.Sockets.SocketException
+                                            GoTo [continue]
+                                        End Try
+                                    End If
+                                    ' A cached file is copied to local storage and given the
+                                    ' cached file's timestamps. File.Copy would throw if the
+                                    ' target existed, but this branch runs only after Present
+                                    ' was found False.
+                                    remotefileinfo = myIO.FileInfo(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
+                                    System.IO.File.Copy(myIO.CachedFile(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename), CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+                                    System.IO.File.SetCreationTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.CreationTimeUTC)
+                                    System.IO.File.SetLastAccessTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastAccessTimeUTC)
+                                    System.IO.File.SetLastWriteTimeUtc(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename, remotefileinfo.LastWriteTimeUTC)
+                                    downloaded -= 1
+
+[continue]:
+                                    ' Present is read again from disk whichever way the file
+                                    ' was obtained.
+                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+
+                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
+                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = remotefileinfo.LastWriteTimeUTC
+                                    End If
+                                    ' Http items count as present even though no local file
+                                    ' exists for them.
+                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename.ToUpper.StartsWith("HTTP://") Then
+                                        CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True
+                                    End If
+
+                                    ' The viewer layer's item at the same index gets the new
+                                    ' Present and LastModified values. This relies on the
+                                    ' layer's collection having the same order and at least
+                                    ' this many items; otherwise the outer handler logs it as
+                                    ' an error for this file.
+                                    Select Case AssignmentType
+                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
+                                            If myViewer IsNot Nothing Then
+                                                If myViewer.VideoLayer IsNot Nothing Then
+                                                    If myViewer.VideoLayer.PlaylistItems IsNot Nothing Then
+                                                        CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
+                                                        CType(myViewer.VideoLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
                                                     End If
                                                 End If
-                                        End Select
-
-                                        downloaded += 1
-
-                                        ' Only the first ready item restarts the playlist; later
-                                        ' ready items are appended. Playback can therefore begin
-                                        ' with a later item when earlier ones failed.
-                                        If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
-                                            If playlistcomplete = False Then
-                                                Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
-                                                playlistcomplete = True
-                                            Else
-                                                Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                             End If
-                                        End If
-                                    Else
+
+                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
+                                            If myViewer IsNot Nothing Then
+                                                If myViewer.AudioLayer IsNot Nothing Then
+                                                    If myViewer.AudioLayer.PlaylistItems IsNot Nothing Then
+                                                        CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).Present = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present
+                                                        CType(myViewer.AudioLayer.PlaylistItems(index), ValneRio.iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LastModified
+                                                    End If
+                                                End If
+                                            End If
+                                    End Select
+
+                                    downloaded += 1
+
+                                    ' Only the first ready item restarts the playlist; later
+                                    ' ready items are appended. Playback can therefore begin
+                                    ' with a later item when earlier ones failed.
+                                    If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
                                         If playlistcomplete = False Then
                                             Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                             playlistcomplete = True
@@ -438,21 +420,28 @@ Partial Public Class frmViewer
                                             Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                         End If
                                     End If
-                                Catch ex As System.Threading.ThreadAbortException
-                                    ' The runtime raises a ThreadAbortException again at the end
-                                    ' of this handler, so the loop and the summary log end here,
-                                    ' but the Finally block still runs.
-                                    downloaderror += 1
-                                Catch ex As Exception
-                                    Select Case AssignmentType
-                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                            myLogging.LogEvent("[Video] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
-                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                            myLogging.LogEvent("[Audio] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
-                                    End Select
-                                    downloaderror += 1
-                                End Try
-                            End With
+                                Else
+                                    If playlistcomplete = False Then
+                                        Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
+                                        playlistcomplete = True
+                                    Else
+                                        Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
+                                    End If
+                                End If
+                            Catch ex As System.Threading.ThreadAbortException
+                                ' The runtime raises a ThreadAbortException again at the end
+                                ' of this handler, so the loop and the summary log end here,
+                                ' but the Finally block still runs.
+                                downloaderror += 1
+                            Catch ex As Exception
+                                Select Case AssignmentType
+                                    Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
+                                        myLogging.LogEvent("[Video] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
+                                    Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
+                                        myLogging.LogEvent("[Audio] File download batch error: " & VB.Replace(ex.Message, vbCrLf, "") & " on file " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & ".", EventLogEntryType.Error)
+                                End Select
+                                downloaderror += 1
+                            End Try
                         Next
 
                         ' The summary is logged only when at least one file was handled or failed.
@@ -487,32 +476,30 @@ Partial Public Class frmViewer
                         ' In this mode, downloaded counts files that already exist, and
                         ' downloaderror counts the ones that do not.
                         For index As Integer = 1 To PlaylistItems.Count
-                            With PlaylistItems(index)
-                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
-                                    CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
-                                End If
+                            If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename Is Nothing Then
+                                CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename = CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).NewFilename(Schedule.PlaylistID, System.IO.Path.GetExtension(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename))
+                            End If
 
-                                CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
+                            CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = System.IO.File.Exists(CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).LocalFilename)
 
-                                If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
-                                    downloaded += 1
+                            If CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).Present = True Then
+                                downloaded += 1
 
-                                    If playlistcomplete = False Then
-                                        Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
-                                        playlistcomplete = True
-                                    Else
-                                        Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
-                                    End If
+                                If playlistcomplete = False Then
+                                    Parent.StartPlaylistFirstFileReady(AssignmentType, Schedule, PlaylistItems(index))
+                                    playlistcomplete = True
                                 Else
-                                    Select Case AssignmentType
-                                        Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
-                                            myLogging.LogEvent("[Video] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
-                                        Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
-                                            myLogging.LogEvent("[Audio] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
-                                    End Select
-                                    downloaderror += 1
+                                    Parent.StartPlaylistFileReady(AssignmentType, Schedule, PlaylistItems(index))
                                 End If
-                            End With
+                            Else
+                                Select Case AssignmentType
+                                    Case ValneRio.IPoint.Server.AssignmentType.VideoPlaylist
+                                        myLogging.LogEvent("[Video] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
+                                    Case ValneRio.IPoint.Server.AssignmentType.AudioPlaylist
+                                        myLogging.LogEvent("[Audio] File " & CType(PlaylistItems(index), iPoint.clsLocalDatabase.PlaylistItemDetail).RemoteFilename & " does not exist.", EventLogEntryType.Error)
+                                End Select
+                                downloaderror += 1
+                            End If
                         Next
 
                         If downloaded > 0 Or downloaderror > 0 Then

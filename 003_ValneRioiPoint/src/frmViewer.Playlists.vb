@@ -19,10 +19,10 @@ Partial Public Class frmViewer
                 ' Slide changes are ignored while the viewer is stopping or while slides are being
                 ' moved manually.
                 If Not myViewer.Stopping And Not PowerPointManualOperation Then
-                    Dim nsteg As New NextSlideThread
-                    nsteg.Parent = Me
-                    nsteg.pos = Wn.View.CurrentShowPosition
-                    Dim tPowerPointNextSlide As New System.Threading.Thread(AddressOf nsteg.StartThread)
+                    Dim nextSlideJob As New NextSlideThread
+                    nextSlideJob.Parent = Me
+                    nextSlideJob.pos = Wn.View.CurrentShowPosition
+                    Dim tPowerPointNextSlide As New System.Threading.Thread(AddressOf nextSlideJob.StartThread)
                     tPowerPointNextSlide.Start()
                 End If
             End If
@@ -155,7 +155,7 @@ Partial Public Class frmViewer
             Dim lines() As String = message.Split(" "c)
             Dim data(0 To lines.Length - 1) As Byte
             For i As Integer = LBound(lines) To UBound(lines)
-                data(i) = CByte("&H" & CStr(lines(i)))
+                data(i) = CByte("&H" & lines(i))
             Next
             sComPort.Write(data, 0, data.Length)
         End Using
@@ -172,14 +172,13 @@ Partial Public Class frmViewer
     ''' </summary>
     Private Sub sendTCPSignal(ByVal tcphost As String, ByVal tcpport As Integer, ByVal message As String, ByVal wait As Double)
         Dim TcpClientSocket As New TcpClient(tcphost, tcpport)
-        Dim data As Byte() = Encoding.ASCII.GetBytes(message)
         Dim lines() As String = message.Split(" "c)
-        Dim data2(0 To lines.Length - 1) As Byte
+        Dim data(0 To lines.Length - 1) As Byte
         For i As Integer = LBound(lines) To UBound(lines)
-            data2(i) = CByte("&H" & CStr(lines(i)))
+            data(i) = CByte("&H" & lines(i))
         Next
         Dim networkStream As NetworkStream = TcpClientSocket.GetStream()
-        networkStream.Write(data2, 0, data2.Length)
+        networkStream.Write(data, 0, data.Length)
         networkStream.Close()
         TcpClientSocket.Close()
         If wait > 0 Then
@@ -203,38 +202,38 @@ Partial Public Class frmViewer
                     myPlayer.Player.PlaylistSignalCOMPort = "COM1"
                 End If
             End If
-            For Each Me_Playlist As Server.Playlist In myLocalDatabase.Playlists
+            For Each playlist As Server.Playlist In myLocalDatabase.Playlists
                 Dim ThisPlaylist As Boolean = False
                 If playlistid.Contains("+") Then
-                    If playlistid.Contains("+" & Me_Playlist.DBID & "+") Then
+                    If playlistid.Contains("+" & playlist.DBID & "+") Then
                         ThisPlaylist = True
                     End If
                 Else
-                    If CDbl(playlistid) = Me_Playlist.DBID Then
+                    If CDbl(playlistid) = playlist.DBID Then
                         ThisPlaylist = True
                     End If
                 End If
                 If ThisPlaylist Then
                     ' A playlist's own signal settings take precedence. The player-wide settings
                     ' are used only when the playlist itself does not send signals.
-                    If Me_Playlist.PlaylistSendSignals Then
-                        If (Me_Playlist.PlaylistSignalCOMPort & "") = "" Then
-                            Me_Playlist.PlaylistSignalCOMPort = "COM1"
+                    If playlist.PlaylistSendSignals Then
+                        If (playlist.PlaylistSignalCOMPort & "") = "" Then
+                            playlist.PlaylistSignalCOMPort = "COM1"
                         End If
                         ' The begin signal always goes before the source signal. Each is followed
                         ' by its own wait, and a failure in one does not prevent the other.
-                        If (Me_Playlist.PlaylistSignalBegin & "") <> "" Then
+                        If (playlist.PlaylistSignalBegin & "") <> "" Then
                             Try
-                                myLogging.LogDebug("Send begin signal (playlist) to serial port: " & Me_Playlist.PlaylistSignalBegin)
-                                sendCOMSignal(Me_Playlist.PlaylistSignalCOMPort, Me_Playlist.PlaylistSignalBegin & "", Me_Playlist.PlaylistSignalWait)
+                                myLogging.LogDebug("Send begin signal (playlist) to serial port: " & playlist.PlaylistSignalBegin)
+                                sendCOMSignal(playlist.PlaylistSignalCOMPort, playlist.PlaylistSignalBegin & "", playlist.PlaylistSignalWait)
                             Catch ex As Exception
                                 myLogging.LogDebug("Error on sending: " & ex.Message)
                             End Try
                         End If
-                        If Me_Playlist.PlaylistSignalSource & "" <> "" Then
+                        If playlist.PlaylistSignalSource & "" <> "" Then
                             Try
-                                myLogging.LogDebug("Send source (playlist) to serial port: " & Me_Playlist.PlaylistSignalSource)
-                                sendCOMSignal(Me_Playlist.PlaylistSignalCOMPort, Me_Playlist.PlaylistSignalSource & "", Me_Playlist.PlaylistSignalWait)
+                                myLogging.LogDebug("Send source (playlist) to serial port: " & playlist.PlaylistSignalSource)
+                                sendCOMSignal(playlist.PlaylistSignalCOMPort, playlist.PlaylistSignalSource & "", playlist.PlaylistSignalWait)
                             Catch ex As Exception
                                 myLogging.LogDebug("Error on sending: " & ex.Message)
                             End Try
@@ -275,26 +274,26 @@ Partial Public Class frmViewer
                     myPlayer.Player.PlaylistSignalCOMPort = "COM1"
                 End If
             End If
-            For Each Me_Playlist As Server.Playlist In myLocalDatabase.Playlists
+            For Each playlist As Server.Playlist In myLocalDatabase.Playlists
                 Dim ThisPlaylist As Boolean = False
                 If playlistid.Contains("+") Then
-                    If playlistid.Contains("+" & Me_Playlist.DBID & "+") Then
+                    If playlistid.Contains("+" & playlist.DBID & "+") Then
                         ThisPlaylist = True
                     End If
                 Else
-                    If CDbl(playlistid) = Me_Playlist.DBID Then
+                    If CDbl(playlistid) = playlist.DBID Then
                         ThisPlaylist = True
                     End If
                 End If
                 If ThisPlaylist Then
-                    If Me_Playlist.PlaylistSendSignals Then
-                        If (Me_Playlist.PlaylistSignalCOMPort & "") = "" Then
-                            Me_Playlist.PlaylistSignalCOMPort = "COM1"
+                    If playlist.PlaylistSendSignals Then
+                        If (playlist.PlaylistSignalCOMPort & "") = "" Then
+                            playlist.PlaylistSignalCOMPort = "COM1"
                         End If
-                        If (Me_Playlist.PlaylistSignalEnd & "") <> "" Then
+                        If (playlist.PlaylistSignalEnd & "") <> "" Then
                             Try
-                                myLogging.LogDebug("Send end signal (playlist) to serial port: " & Me_Playlist.PlaylistSignalEnd)
-                                sendCOMSignal(Me_Playlist.PlaylistSignalCOMPort, Me_Playlist.PlaylistSignalEnd & "", Me_Playlist.PlaylistSignalWait)
+                                myLogging.LogDebug("Send end signal (playlist) to serial port: " & playlist.PlaylistSignalEnd)
+                                sendCOMSignal(playlist.PlaylistSignalCOMPort, playlist.PlaylistSignalEnd & "", playlist.PlaylistSignalWait)
                             Catch ex As Exception
                                 myLogging.LogDebug("Error on sending: " & ex.Message)
                             End Try
@@ -324,11 +323,10 @@ Partial Public Class frmViewer
         Try
             _StoppingPlaylist = True
             myLogging.LogDebug("StopPlaylist " & _AssignmentType.ToString())
-            Dim Ex As Exception
             Try
                 PictureBox1.Visible = False
                 PictureBox2.Visible = False
-            Catch Ex
+            Catch
             End Try
             Select Case _AssignmentType
                 Case Server.AssignmentType.VideoPlaylist
