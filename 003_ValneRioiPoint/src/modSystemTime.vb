@@ -1,4 +1,4 @@
-Public Module m1
+Public Module modSystemTime
     Private Declare Function SetSystemTime Lib "kernel32" (ByRef lpSystemTime As SYSTEMTIME) As Integer
 
     ''' <summary>
