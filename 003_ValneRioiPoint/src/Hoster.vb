@@ -132,17 +132,6 @@
               End With
 
             Case TypeOf a Is Notifications.tPlayerThumbnail
-            Case TypeOf a Is Notifications.tAssignment
-              With CType(a, ValneRio.IPoint.Notifications.tAssignment)
-                Select Case .Action
-                  Case ValneRio.IPoint.Notifications.EventAction.Added
-                    AssignmentAdded(.Assignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Changed
-                    AssignmentChanged(.Assignment)
-                  Case ValneRio.IPoint.Notifications.EventAction.Deleted
-                    AssignmentDeleted(.Assignment)
-                End Select
-              End With
             Case TypeOf a Is ValneRio.IPoint.Server.tLogoffPlayer
               With CType(a, ValneRio.IPoint.Server.tLogoffPlayer)
                 Logoff()

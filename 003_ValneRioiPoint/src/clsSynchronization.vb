@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 
 Imports ValneRio.IPoint.Server
-Imports Interfaces
 Imports System.Timers
 
 ''' <summary>
@@ -538,8 +537,6 @@ Public Class clsSynchronization
                         End If
 
                         If System.IO.File.Exists(ClientFileName) Then
-                            Dim PlaylistItem As New clsLocalDatabase.PlaylistItemDetail
-                            PlaylistItem.RemoteFilename = ClientFileName
                             System.IO.File.SetCreationTimeUtc(ClientFileName, ServerCreationTime)
                             System.IO.File.SetLastAccessTimeUtc(ClientFileName, ServerLastAccessTime)
                             System.IO.File.SetLastWriteTimeUtc(ClientFileName, ServerLastWriteTime)

@@ -125,9 +125,6 @@ Public Class clsUI
                 ReturnValue = objItem.SetExpandedStringValue(strRootKey, strKey, strValueName, strValue)
         End Select
 
-        If Not ReturnValue = 0 Then
-
-        End If
     End Sub
     Private Function Is64BitOperatingSystem() As Boolean
 

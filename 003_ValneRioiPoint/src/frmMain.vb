@@ -274,7 +274,6 @@ Public Class frmMain
                     myLogging.SaveConfigFileSetting(_configfile, "ServerComputerName", myServer.ServerComputerName)
                     myLogging.SaveConfigFileSetting(_configfile, "ServerPortNumber", CStr(myServer.ServerPortNumber))
                     myLogging.SaveConfigFileSetting(_configfile, "ServerAuthenticationString", myServer.ServerAuthenticationString)
-                    ' Select Case
                     Select Case myServer.ServerActiveConnection
                         Case ActiveConnectionYes
                             myLogging.SaveConfigFileSetting(_configfile, "ServerActiveConnection", "1")
@@ -300,7 +299,6 @@ Public Class frmMain
                 myLogging.SaveConfigFileSetting(_configfile, "ServerComputerName", myServer.ServerComputerName)
                 myLogging.SaveConfigFileSetting(_configfile, "ServerPortNumber", CStr(myServer.ServerPortNumber))
                 myLogging.SaveConfigFileSetting(_configfile, "ServerAuthenticationString", myServer.ServerAuthenticationString)
-                ' Select Case
                 Select Case myServer.ServerActiveConnection
                     Case ActiveConnectionYes
                         myLogging.SaveConfigFileSetting(_configfile, "ServerActiveConnection", "1")
@@ -334,7 +332,6 @@ Public Class frmMain
             myLogging.SaveConfigFileSetting(_configfile, "ServerComputerName", myServer.ServerComputerName)
             myLogging.SaveConfigFileSetting(_configfile, "ServerPortNumber", CStr(myServer.ServerPortNumber))
             myLogging.SaveConfigFileSetting(_configfile, "ServerAuthenticationString", myServer.ServerAuthenticationString)
-            ' Select Case
             Select Case myServer.ServerActiveConnection
                 Case ActiveConnectionYes
                     myLogging.SaveConfigFileSetting(_configfile, "ServerActiveConnection", "1")

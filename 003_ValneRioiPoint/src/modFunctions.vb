@@ -167,7 +167,6 @@ Module modFunctions
         eComm.Dispose()
         eAdapter.Dispose()
         eTable.Dispose()
-        result = result
         Return result
     End Function
 
