@@ -133,37 +133,21 @@
 
             Case TypeOf a Is Notifications.tPlayerThumbnail
             Case TypeOf a Is ValneRio.IPoint.Server.tLogoffPlayer
-              With CType(a, ValneRio.IPoint.Server.tLogoffPlayer)
-                Logoff()
-              End With
+              Logoff()
             Case TypeOf a Is ValneRio.IPoint.Server.tRebootPlayer
-              With CType(a, ValneRio.IPoint.Server.tRebootPlayer)
-                Reboot()
-              End With
+              Reboot()
             Case TypeOf a Is ValneRio.IPoint.Server.tRestartPlayer
-              With CType(a, ValneRio.IPoint.Server.tRestartPlayer)
-                Restart()
-              End With
+              Restart()
             Case TypeOf a Is ValneRio.IPoint.Server.tShutdownPlayer
-              With CType(a, ValneRio.IPoint.Server.tShutdownPlayer)
-                Shutdown()
-              End With
+              Shutdown()
             Case TypeOf a Is ValneRio.IPoint.Server.tExitPlayer
-              With CType(a, ValneRio.IPoint.Server.tExitPlayer)
-                [Exit]()
-              End With
+              [Exit]()
             Case TypeOf a Is ValneRio.IPoint.Server.tStartViewer
-              With CType(a, ValneRio.IPoint.Server.tStartViewer)
-                StartViewer()
-              End With
+              StartViewer()
             Case TypeOf a Is ValneRio.IPoint.Server.tStopViewer
-              With CType(a, ValneRio.IPoint.Server.tStopViewer)
-                StopViewer()
-              End With
+              StopViewer()
             Case TypeOf a Is ValneRio.IPoint.Server.tSynchronizeFolder
-              With CType(a, ValneRio.IPoint.Server.tSynchronizeFolder)
-                SynchronizeNow()
-              End With
+              SynchronizeNow()
             Case TypeOf a Is ValneRio.IPoint.Notifications.tSetSystemTime
               With CType(a, ValneRio.IPoint.Notifications.tSetSystemTime)
                 SetsystemTime(.Time)
