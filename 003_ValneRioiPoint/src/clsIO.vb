@@ -7,7 +7,7 @@ Public Class clsIO
                 ' Precedence is the player's folder, then the config setting, then My Documents.
                 ' An empty string counts as unset, and any error also falls back to My Documents.
                 If myPlayer IsNot Nothing AndAlso myPlayer.Player IsNot Nothing AndAlso myPlayer.Player.TempFolder IsNot Nothing Then
-                    Dim ret As String = myPlayer.Player.TempFolder.ToString()
+                    Dim ret As String = myPlayer.Player.TempFolder
                     If ret <> "" Then
                         Return ret
                     End If
@@ -162,7 +162,7 @@ Public Class clsIO
         Try
             Dim fi As New System.IO.FileInfo(filename)
 
-            Dim ret As New IOFileInfo() With {
+            Return New IOFileInfo() With {
                 .Name = fi.Name,
                 .FullName = fi.FullName,
                 .CreationTimeUTC = fi.CreationTimeUtc,
@@ -170,8 +170,6 @@ Public Class clsIO
                 .LastWriteTimeUTC = fi.LastWriteTimeUtc,
                 .Attributes = CInt(fi.Attributes)
             }
-
-            Return ret
         Catch ex As Exception
             myLogging.LogEvent("FileInfo: " & ex.Message, EventLogEntryType.Error)
             Throw New Exception(ex.Message)

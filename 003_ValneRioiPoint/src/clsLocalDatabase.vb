@@ -1082,12 +1082,10 @@ Public Class clsLocalDatabase
         Return 0
     End Function
     Private Function GetAssignment(ByVal id As Double) As Assignment
-        Dim assignmentList As Collection
         SyncLock _assignments
-            assignmentList = _assignments
-            For Each ass As Assignment In assignmentList
-                If ass.DBID = id Then
-                    Return ass
+            For Each asg As Assignment In _assignments
+                If asg.DBID = id Then
+                    Return asg
                 End If
             Next
         End SyncLock

@@ -574,13 +574,12 @@ Public Class clsLogging
     Public Sub New()
         ' New setup usage logging
         _tmrUsage = New System.Timers.Timer
-        Dim _tmr As System.Timers.Timer = _tmrUsage
-        _tmr.AutoReset = True
+        _tmrUsage.AutoReset = True
         ' Ticks every minute, so a chunk can run up to about one minute past the 15-minute mark.
         ' Elapsed runs on a thread-pool thread, alongside UsageStart and UsageStop calls.
-        _tmr.Interval = 60000
-        _tmr.Enabled = True
-        _tmr.Start()
+        _tmrUsage.Interval = 60000
+        _tmrUsage.Enabled = True
+        _tmrUsage.Start()
     End Sub
 
 End Class

@@ -98,8 +98,8 @@ Public Class clsSynchronization
                     If myPlayer.Player.FolderSynchronization = True AndAlso myPlayer.Player.RemoteFolder.Length > 0 And myPlayer.Player.LocalFolder.Length > 0 Then
                         _syncfolders = New clsSyncFolders
                         _syncfolders.ShareServer = _server
-                        _syncfolders.ServerSyncFolder = myPlayer.Player.RemoteFolder.ToString.Trim
-                        _syncfolders.LocalSyncFolder = myPlayer.Player.LocalFolder.ToString.Trim
+                        _syncfolders.ServerSyncFolder = myPlayer.Player.RemoteFolder.Trim
+                        _syncfolders.LocalSyncFolder = myPlayer.Player.LocalFolder.Trim
                         myLogging.LogEvent("ServerSyncFolder: " & _syncfolders.ServerSyncFolder, EventLogEntryType.Information)
                         myLogging.LogEvent("LocalSyncFolder: " & _syncfolders.LocalSyncFolder, EventLogEntryType.Information)
                         _syncfolders.Start()

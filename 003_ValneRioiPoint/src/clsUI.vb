@@ -38,9 +38,8 @@ Public Class clsUI
     Public Sub ShowTaskBar()
         On Error Resume Next
 
-        Dim ReturnValue As Integer
         'this line causes the windows taskbar to be shown
-        ReturnValue = SetWindowPos(FindWindow("Shell_traywnd", vbNullString), 0, 0, 0, 0, 0, SWP_SHOWWINDOW)
+        SetWindowPos(FindWindow("Shell_traywnd", vbNullString), 0, 0, 0, 0, 0, SWP_SHOWWINDOW)
 
         'Windows 10 - additional step
         If System.Environment.OSVersion.Version.Major >= 6 Then
@@ -59,9 +58,8 @@ Public Class clsUI
     Public Sub HideTaskbar()
         On Error Resume Next
 
-        Dim ReturnValue As Integer
         'this line causes the windows taskbar to be hidden
-        ReturnValue = SetWindowPos(FindWindow("Shell_traywnd", vbNullString), 0, 0, 0, 0, 0, SWP_HIDEWINDOW)
+        SetWindowPos(FindWindow("Shell_traywnd", vbNullString), 0, 0, 0, 0, 0, SWP_HIDEWINDOW)
 
         'Windows 10 - additional step
         If System.Environment.OSVersion.Version.Major >= 6 Then

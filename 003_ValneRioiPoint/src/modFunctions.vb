@@ -31,8 +31,7 @@ Module modFunctions
 
     End Sub
     Public Function AdvancedLogging() As Boolean
-        Dim result As Boolean = False
-        Return result
+        Return False
     End Function
     ''' <summary>
     ''' Any error here is skipped, so the icon may keep only the program name set below.
@@ -100,8 +99,7 @@ Module modFunctions
                                 If varparms(1) = "NOW" Then
                                     ' Drops the trailing "}" before the format is used.
                                     varparms(2) = varparms(2).Substring(0, varparms(2).Length - 1)
-                                    Dim s_to_replace_with As String = Now.ToString(varparms(2))
-                                    parms(CInt(i)) = parms(CInt(i)).Replace(parm, s_to_replace_with)
+                                    parms(CInt(i)) = parms(CInt(i)).Replace(parm, Now.ToString(varparms(2)))
                                 End If
                             End If
                         End If
@@ -158,9 +156,9 @@ Module modFunctions
         For Each row As System.Data.DataRow In eTable.Rows
             If result = "" Then
                 ' Appending "" turns a DBNull field into an empty string.
-                result = row(CStr(datafield)) & ""
+                result = row(datafield) & ""
             Else
-                result = result & recordseparator & row(CStr(datafield)) & ""
+                result = result & recordseparator & row(datafield) & ""
             End If
         Next
 
