@@ -226,11 +226,11 @@
         ' A Nothing username or password is passed on as an empty string.
         myUI.AutoLogon(value.AutoLogon, If(value.AutoLogonUsername, ""), If(value.AutoLogonPassword, ""))
 
-        If value.ProgramType = 1 Then
+        If value.ProgramType = Server.PlayerProgramType.DedicatedPlayer Then
           If myPlayer IsNot Nothing AndAlso myPlayer.Player IsNot Nothing Then
             ' The viewer is restarted only on the transition into ProgramType 1, not on every
             ' change while the type stays 1.
-            If oldplayer.ProgramType <> 1 Then
+            If oldplayer.ProgramType <> Server.PlayerProgramType.DedicatedPlayer Then
               If myViewer IsNot Nothing Then
                 myLogging.LogDebug("Stopping viewer Playerchanged event")
                 myViewer.Stop(False)
@@ -896,15 +896,15 @@
         ' Types 1 to 5 produce log text only. Any other type is still stored and refreshed, just
         ' without a log entry.
         Select Case value.Type
-          Case 1
+          Case Server.AssignmentType.VideoPlaylist
             myLogging.LogEvent("Playlist assignment (presentation) " & value.Playlist & " added", EventLogEntryType.Information)
-          Case 2
+          Case Server.AssignmentType.AudioPlaylist
             myLogging.LogEvent("Playlist assignment (audio) " & value.Playlist & " added", EventLogEntryType.Information)
-          Case 3
+          Case Server.AssignmentType.VideoSignal
             myLogging.LogEvent("Playlist assignment (video signal) " & value.TVChannel & " added", EventLogEntryType.Information)
-          Case 4
+          Case Server.AssignmentType.Ticker
             myLogging.LogEvent("Playlist assignment (ticker) " & value.Ticker & " added", EventLogEntryType.Information)
-          Case 5
+          Case Server.AssignmentType.StreamingVideo
             myLogging.LogEvent("Playlist assignment (streaming video) " & value.MMSChannel & " added", EventLogEntryType.Information)
         End Select
         SpeedUpScheduleProcessing()
@@ -925,15 +925,15 @@
           myLocalDatabase.Assignments.Add(value, value.DBID)
           myLocalDatabase.RefreshPlaylists(value.Type)
           Select Case value.Type
-            Case 1
+            Case Server.AssignmentType.VideoPlaylist
               myLogging.LogEvent("Playlist assignment (presentation) " & value.Playlist & " updated", EventLogEntryType.Information)
-            Case 2
+            Case Server.AssignmentType.AudioPlaylist
               myLogging.LogEvent("Playlist assignment (audio) " & value.Playlist & " updated", EventLogEntryType.Information)
-            Case 3
+            Case Server.AssignmentType.VideoSignal
               myLogging.LogEvent("Playlist assignment (video signal) " & value.TVChannel & " updated", EventLogEntryType.Information)
-            Case 4
+            Case Server.AssignmentType.Ticker
               myLogging.LogEvent("Playlist assignment (ticker) " & value.Ticker & " updated", EventLogEntryType.Information)
-            Case 5
+            Case Server.AssignmentType.StreamingVideo
               myLogging.LogEvent("Playlist assignment (streaming video) " & value.MMSChannel & " updated", EventLogEntryType.Information)
           End Select
           SpeedUpScheduleProcessing()
@@ -955,15 +955,15 @@
           ' are rebuilt anyway.
           myLocalDatabase.RefreshPlaylists(value.Type)
           Select Case value.Type
-            Case 1
+            Case Server.AssignmentType.VideoPlaylist
               myLogging.LogEvent("Playlist assignment (presentation) " & value.Playlist & " deleted", EventLogEntryType.Information)
-            Case 2
+            Case Server.AssignmentType.AudioPlaylist
               myLogging.LogEvent("Playlist assignment (audio) " & value.Playlist & " deleted", EventLogEntryType.Information)
-            Case 3
+            Case Server.AssignmentType.VideoSignal
               myLogging.LogEvent("Playlist assignment (video signal) " & value.TVChannel & " deleted", EventLogEntryType.Information)
-            Case 4
+            Case Server.AssignmentType.Ticker
               myLogging.LogEvent("Playlist assignment (ticker) " & value.Ticker & " deleted", EventLogEntryType.Information)
-            Case 5
+            Case Server.AssignmentType.StreamingVideo
               myLogging.LogEvent("Playlist assignment (streaming video) " & value.MMSChannel & " deleted", EventLogEntryType.Information)
           End Select
           SpeedUpScheduleProcessing()

@@ -1008,27 +1008,27 @@ Public Class clsLocalDatabase
 
         Select Case type
             Case Server.AssignmentType.VideoPlaylist
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 100, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 101, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 102, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 103, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 104, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Highest, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Higher, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Medium, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Lower, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Lowest, tl)
             Case Server.AssignmentType.AudioPlaylist
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 100, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 101, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 102, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 103, tl)
-                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, 104, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Highest, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Higher, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Medium, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Lower, tl)
+                GenerateScheduleRecordsByPriorityPlaylist(dtRecords, Server.PlaylistPriority.Lowest, tl)
             Case Server.AssignmentType.VideoSignal
-                GenerateScheduleRecordsByPriorityTelevision(dtRecords, 200, tl)
+                GenerateScheduleRecordsByPriorityTelevision(dtRecords, Server.PlaylistPriority.VideoSignal, tl)
             Case Server.AssignmentType.Ticker
-                GenerateScheduleRecordsByPriorityTicker(dtRecords, 300, tl)
+                GenerateScheduleRecordsByPriorityTicker(dtRecords, Server.PlaylistPriority.Ticker, tl)
             Case Server.AssignmentType.StreamingVideo
-                GenerateScheduleRecordsByPriorityMMS(dtRecords, 100, tl)
-                GenerateScheduleRecordsByPriorityMMS(dtRecords, 101, tl)
-                GenerateScheduleRecordsByPriorityMMS(dtRecords, 102, tl)
-                GenerateScheduleRecordsByPriorityMMS(dtRecords, 103, tl)
-                GenerateScheduleRecordsByPriorityMMS(dtRecords, 104, tl)
+                GenerateScheduleRecordsByPriorityMMS(dtRecords, Server.PlaylistPriority.Highest, tl)
+                GenerateScheduleRecordsByPriorityMMS(dtRecords, Server.PlaylistPriority.Higher, tl)
+                GenerateScheduleRecordsByPriorityMMS(dtRecords, Server.PlaylistPriority.Medium, tl)
+                GenerateScheduleRecordsByPriorityMMS(dtRecords, Server.PlaylistPriority.Lower, tl)
+                GenerateScheduleRecordsByPriorityMMS(dtRecords, Server.PlaylistPriority.Lowest, tl)
         End Select
     End Sub
 

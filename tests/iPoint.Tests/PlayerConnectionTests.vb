@@ -78,7 +78,7 @@ Public Class PlayerConnectionTests
         StartPlayer(False)
         WaitFor(Function() modVars.myServer.Connected)
         srv.AddPlaylist(sched, New Server.Playlist With {.Name = Name & "-now"})
-        srv.AddAssignment(sched, New Server.Assignment With {.Player = Name, .Type = Server.AssignmentType.VideoPlaylist, .Playlist = Name & "-now", .Priority = 100,
+        srv.AddAssignment(sched, New Server.Assignment With {.Player = Name, .Type = Server.AssignmentType.VideoPlaylist, .Playlist = Name & "-now", .Priority = Server.PlaylistPriority.Highest,
             .DateFrom = Today, .DateTo = Today, .Mondays = True, .Tuesdays = True, .Wednesdays = True, .Thursdays = True, .Fridays = True, .Saturdays = True, .Sundays = True})
         WaitFor(Function() modVars.myLocalDatabase.CurrentPlaylist(Server.AssignmentType.VideoPlaylist)?.Name = Name & "-now")
     End Sub
