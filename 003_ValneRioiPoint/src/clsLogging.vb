@@ -20,7 +20,7 @@ Public Class clsLogging
     ''' <summary>
     ''' Minutes, applied with AddMinutes in the timer handler.
     ''' </summary>
-    Private Const _tmrFlushInterval As Double = 15
+    Private Const UsageChunkMinutes As Double = 15
 
 
     Private Sub CreateConfigFile(ConfigurationFile As String)
@@ -107,15 +107,15 @@ Public Class clsLogging
             kvp.SetAttribute("value", value)
             ' If appSettings is missing, it is created under the root configuration element before
             ' the new entry is appended.
-            Dim n As Xml.XmlNode = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
-            If Not n Is Nothing Then
-                n.AppendChild(kvp)
+            Dim appSettings As Xml.XmlNode = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
+            If Not appSettings Is Nothing Then
+                appSettings.AppendChild(kvp)
             Else
                 Try
-                    n = doc.DocumentElement.SelectSingleNode("/configuration")
-                    n.AppendChild(doc.CreateElement("appSettings"))
-                    n = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
-                    n.AppendChild(kvp)
+                    appSettings = doc.DocumentElement.SelectSingleNode("/configuration")
+                    appSettings.AppendChild(doc.CreateElement("appSettings"))
+                    appSettings = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
+                    appSettings.AppendChild(kvp)
 
                 Catch ex As Exception
                     Throw New Exception("Could not set value", ex)
@@ -160,15 +160,15 @@ Public Class clsLogging
 
         ' Register the App as an Event Source
         ' if it hasn't already been done.
-        Static NoLogEvents As Boolean = False
+        Static SourceChecked As Boolean = False
 
         Try
-            If Not NoLogEvents Then
+            If Not SourceChecked Then
 
                 ' The flag is set before the source check, so registering the source is tried only
                 ' once per instance, even if that attempt throws. Later calls go straight to
                 ' WriteEntry.
-                NoLogEvents = True
+                SourceChecked = True
 
                 ' Creating an event source normally needs administrative rights. Without them the
                 ' exception ends in the Catch and the function returns False.
@@ -217,9 +217,9 @@ Public Class clsLogging
         Dim Folder As String = LogFolder()
         ' Produces "Logfile yyyyMMdd.log". The zero padding keeps names sortable as text, which
         ' the cleanup relies on.
-        Dim Naam As String = LogfileName & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00")
+        Dim BaseName As String = LogfileName & Now.Year & Format(Now.Month, "00") & Format(Now.Day, "00")
         Dim Ext As String = ".log"
-        Return Folder & Naam & Ext
+        Return Folder & BaseName & Ext
 
     End Function
 
@@ -283,13 +283,13 @@ Public Class clsLogging
     <System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Public Sub LogDebug(ByRef LogMsg As String)
 
-        Static SupressLogging As Boolean = False
+        Static RegistryRead As Boolean = False
         Static NoLogFiles As Boolean = False
 
         Try
             ' The registry is read only on the first call for this instance. Any of the three
             ' NoLogFiles values set to "1" turns file logging off until the process restarts.
-            If SupressLogging = False Then
+            If RegistryRead = False Then
 
                 If My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\ValneRio", "NoLogFiles", "0") = "1" Then
                     NoLogFiles = True
@@ -300,7 +300,7 @@ Public Class clsLogging
                 If My.Computer.Registry.GetValue("HKEY_CURRENT_USER\Software\ValneRio\" & My.Application.Info.ProductName, "NoLogFiles", "0") = "1" Then
                     NoLogFiles = True
                 End If
-                SupressLogging = True
+                RegistryRead = True
             End If
 
             If NoLogFiles = False Then
@@ -314,7 +314,7 @@ Public Class clsLogging
                 Dim FreeFileForLogFile As Integer
 
                 Static NeedHeader As Boolean = True
-                Static Log1Date As Date = New Date(2000, 1, 1)
+                Static HeaderDate As Date = New Date(2000, 1, 1)
 
                 FreeFileForLogFile = FreeFile()
                 ' Opened with shared access and closed after every entry, so other writers can
@@ -323,25 +323,25 @@ Public Class clsLogging
 
                 ' The header goes out on the first write of this instance and on the first write
                 ' after midnight, so each new daily file gets one.
-                If Log1Date <> Date.Today Then
+                If HeaderDate <> Date.Today Then
                     NeedHeader = True
-                    Log1Date = Date.Today
+                    HeaderDate = Date.Today
                 End If
 
                 If NeedHeader = True Then
-                    Dim NL As New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name)
-                    Dim TC As System.TimeZone = TimeZone.CurrentTimeZone
+                    Dim culture As New System.Globalization.CultureInfo(Globalization.CultureInfo.CurrentCulture.Name)
+                    Dim zone As System.TimeZone = TimeZone.CurrentTimeZone
                     PrintLine(FreeFileForLogFile, "")
                     PrintLine(FreeFileForLogFile, "+-------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------------")
                     PrintLine(FreeFileForLogFile, "|   ")
-                    PrintLine(FreeFileForLogFile, "|   Current time:              " & Now.ToString & " (" & NL.DateTimeFormat.ShortDatePattern.ToString & " " & TC.StandardName & " " & TC.DaylightName.ToString & ") ")
+                    PrintLine(FreeFileForLogFile, "|   Current time:              " & Now.ToString & " (" & culture.DateTimeFormat.ShortDatePattern.ToString & " " & zone.StandardName & " " & zone.DaylightName.ToString & ") ")
                     PrintLine(FreeFileForLogFile, "|   Current time (UTC):        " & DateTime.UtcNow.ToString)
                     PrintLine(FreeFileForLogFile, "|   Computer name:             " & My.Computer.Name)
                     PrintLine(FreeFileForLogFile, "|   Operating system:          " & My.Computer.Info.OSFullName)
                     ' Converts bytes to MB, for example 8589934592 bytes gives 8192.00 MB.
                     PrintLine(FreeFileForLogFile, "|   Total physical memory:     " & Format(My.Computer.Info.TotalPhysicalMemory / 1024 / 1024, "0.00") & " MB")
                     PrintLine(FreeFileForLogFile, "|   Available physical memory: " & Format(My.Computer.Info.AvailablePhysicalMemory / 1024 / 1024, "0.00") & " MB")
-                    PrintLine(FreeFileForLogFile, "|   Culture:                   " & NL.Name)
+                    PrintLine(FreeFileForLogFile, "|   Culture:                   " & culture.Name)
                     PrintLine(FreeFileForLogFile, "|   Company name:              " & My.Application.Info.CompanyName)
                     PrintLine(FreeFileForLogFile, "|   Product name:              " & My.Application.Info.ProductName)
                     PrintLine(FreeFileForLogFile, "|   Version:                   " & My.Application.Info.Version.ToString)
@@ -461,7 +461,7 @@ Public Class clsLogging
 #Region "Usage Logging"
     Public Sub UsageStart(ByVal Playlist As String, ByVal Type As Server.AssignmentType, ByVal Item As String)
         'End the previous one, if exists
-        Dim n As Date = Date.UtcNow()
+        Dim stamp As Date = Date.UtcNow()
 
         ' The usage timer reads and restarts the same slots on its own thread.
         SyncLock UsageInfo
@@ -472,12 +472,12 @@ Public Class clsLogging
                 ' not yet stopped. A new cUsageInfo has default dates, so its first UsageStart reports
                 ' nothing.
                 If .Start <> #1/1/2000# And .Stop = #1/1/2000# Then
-                    .Stop = n
+                    .Stop = stamp
                     SignalUsage(.Playlist, Type, .Item, .Start, .Stop)
                 End If
                 .Playlist = Playlist
                 .Item = Item
-                .Start = n
+                .Start = stamp
                 ' Reset the stop date
                 .Stop = #1/1/2000#
             End With
@@ -546,21 +546,21 @@ Public Class clsLogging
 
     Private Sub _tmrUsage_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles _tmrUsage.Elapsed
         Try
-            Dim c As Integer
-            For c = 1 To 5
+            Dim slot As Integer
+            For slot = 1 To 5
                 ' A slot counts as in progress only while Stop still holds the #1/1/2000# marker
                 ' and both playlist and item are non-empty. The loop covers indices 1 to 5 only.
                 SyncLock UsageInfo
-                    If UsageInfo(c) IsNot Nothing AndAlso (UsageInfo(c).Playlist <> "" And UsageInfo(c).Item <> "") AndAlso UsageInfo(c).Stop = #1/1/2000# Then
-                        Dim lastFlush As Date = UsageInfo(c).Start
+                    If UsageInfo(slot) IsNot Nothing AndAlso (UsageInfo(slot).Playlist <> "" And UsageInfo(slot).Item <> "") AndAlso UsageInfo(slot).Stop = #1/1/2000# Then
+                        Dim lastFlush As Date = UsageInfo(slot).Start
                         ' Each open play record is split into chunks: once it has run 15 minutes,
                         ' calling UsageStart with the same playlist and item reports the elapsed part
                         ' and restarts the clock. For example, an item started at 10:00 UTC is
                         ' reported as 10:00 to about 10:15 on the first timer tick after 10:15, then
                         ' again roughly every 15 minutes.
-                        lastFlush = lastFlush.AddMinutes(_tmrFlushInterval)
+                        lastFlush = lastFlush.AddMinutes(UsageChunkMinutes)
                         If lastFlush < Date.UtcNow Then
-                            UsageStart(UsageInfo(c).Playlist, CType(c, Server.AssignmentType), UsageInfo(c).Item)
+                            UsageStart(UsageInfo(slot).Playlist, CType(slot, Server.AssignmentType), UsageInfo(slot).Item)
                         End If
                     End If
                 End SyncLock
