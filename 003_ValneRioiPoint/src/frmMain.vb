@@ -13,7 +13,7 @@ Public Class frmMain
     ''' <summary>
     ''' Holds only the most recently started viewer thread. Each Start replaces the reference.
     ''' </summary>
-    Dim _threadfrm As Threading.Thread
+    Dim _viewerThread As Threading.Thread
     Private WithEvents globalHooks As Hook.Hook
 
     '--------------------------------------------------------------------------------
@@ -72,12 +72,12 @@ Public Class frmMain
             Me.Text = ccProgramName
             NotifyIcon1.Text = ccProgramName
 
-            Dim dpath As String = Reflection.Assembly.GetExecutingAssembly.Location
-            dpath = IO.Path.GetDirectoryName(dpath)
-            dpath = dpath & "\icon.ico"
+            Dim iconPath As String = Reflection.Assembly.GetExecutingAssembly.Location
+            iconPath = IO.Path.GetDirectoryName(iconPath)
+            iconPath = iconPath & "\icon.ico"
             ' Without icon.ico beside the executable, the designer's icon stays.
-            If IO.File.Exists(dpath) Then
-                Icon = New Icon(dpath)
+            If IO.File.Exists(iconPath) Then
+                Icon = New Icon(iconPath)
                 NotifyIcon1.Icon = Icon
             End If
 
@@ -115,13 +115,13 @@ Public Class frmMain
                 myLogging.LogDebug("Temp folder = " + targetdir)
                 If IO.Directory.Exists(targetdir) Then
                     Dim tmpFolder As New IO.DirectoryInfo(targetdir)
-                    For Each deleteonestart In tmpFolder.GetDirectories()
+                    For Each playlistFolder In tmpFolder.GetDirectories()
                         ' Only folders with numeric names are removed, for example "42" goes to
                         ' DeletePlaylistFolder(42). Other folders under the company temp folder
                         ' stay.
-                        If IsNumeric(deleteonestart.Name) Then
-                            myLogging.LogDebug("Deleting folder (c1): " + deleteonestart.Name)
-                            myIO.DeletePlaylistFolder(CDbl(deleteonestart.Name))
+                        If IsNumeric(playlistFolder.Name) Then
+                            myLogging.LogDebug("Deleting folder (c1): " + playlistFolder.Name)
+                            myIO.DeletePlaylistFolder(CDbl(playlistFolder.Name))
                         End If
                     Next
                 End If
@@ -131,12 +131,12 @@ Public Class frmMain
             ' Appending "" turns a missing setting into "", so a new settings file counts as "not
             ' yet warned". The flag is saved before the balloon, so the balloon shows once per
             ' settings file.
-            Dim _taskbarwarninggiven As String = myLogging.GetConfigFileSetting(_configfile, "StartWarningGiven") & ""
-            If _taskbarwarninggiven = "" Or _taskbarwarninggiven = "0" Then
+            Dim startWarningGiven As String = myLogging.GetConfigFileSetting(_configfile, "StartWarningGiven") & ""
+            If startWarningGiven = "" Or startWarningGiven = "0" Then
                 myLogging.SaveConfigFileSetting(_configfile, "StartWarningGiven", "1")
-                Dim _balloonTitle As String = ccProgramName & " started."
+                Dim balloonText As String = ccProgramName & " started."
                 Beep()
-                NotifyIcon1.ShowBalloonTip(30000, ccProgramName, _balloonTitle, ToolTipIcon.Info)
+                NotifyIcon1.ShowBalloonTip(30000, ccProgramName, balloonText, ToolTipIcon.Info)
                 ' Blocks the UI thread for 5 seconds. Hooks are installed only after this pause.
                 Thread.Sleep(5000)
             End If
@@ -175,40 +175,40 @@ Public Class frmMain
     Private Sub KillPreviousInstances()
     '--------------------------------------------------------------------------------
         Try
-            Dim localByName As Process = Process.GetCurrentProcess()
-            For Each clsProcess As Process In Process.GetProcesses()
+            Dim thisProcess As Process = Process.GetCurrentProcess()
+            For Each otherProcess As Process In Process.GetProcesses()
                 ' Skips this process.
-                If localByName.Id <> clsProcess.Id Then
+                If thisProcess.Id <> otherProcess.Id Then
                     Try
                         ' Only copies started from the same full program path count, so copies
                         ' in other folders keep running. Processes that cannot be inspected, such
                         ' as other users' processes, throw here, and the Catch below skips them.
-                        If ProgramFileName(localByName) = ProgramFileName(clsProcess) Then
-                            myLogging.LogDebug("Process " & clsProcess.MainModule.FileName & " " & clsProcess.Id & " found")
-                            If Not clsProcess.HasExited Then
-                                myLogging.LogDebug("Killing process " & clsProcess.MainModule.FileName)
+                        If ProgramFileName(thisProcess) = ProgramFileName(otherProcess) Then
+                            myLogging.LogDebug("Process " & otherProcess.MainModule.FileName & " " & otherProcess.Id & " found")
+                            If Not otherProcess.HasExited Then
+                                myLogging.LogDebug("Killing process " & otherProcess.MainModule.FileName)
                                 Try
                                     ' The other copy first gets up to 10 seconds to close
                                     ' normally. It is killed only if it is still running after
                                     ' that.
-                                    clsProcess.CloseMainWindow()
-                                    myLogging.LogDebug("Killing process A " & clsProcess.MainModule.FileName)
-                                    clsProcess.WaitForExit(10000)
-                                    myLogging.LogDebug("Killing process B " & clsProcess.MainModule.FileName)
+                                    otherProcess.CloseMainWindow()
+                                    myLogging.LogDebug("Killing process A " & otherProcess.MainModule.FileName)
+                                    otherProcess.WaitForExit(10000)
+                                    myLogging.LogDebug("Killing process B " & otherProcess.MainModule.FileName)
                                 Catch ex As Exception
                                     ' MainModule is read again inside these handlers. If it throws
                                     ' here, the outer Catch skips the rest of this process.
-                                    myLogging.LogDebug("Killing process C " & clsProcess.MainModule.FileName)
+                                    myLogging.LogDebug("Killing process C " & otherProcess.MainModule.FileName)
                                 End Try
                                 Try
-                                    myLogging.LogDebug("Killing process D " & clsProcess.MainModule.FileName)
-                                    If Not clsProcess.HasExited Then
-                                        myLogging.LogDebug("Killing process E " & clsProcess.MainModule.FileName)
-                                        clsProcess.Kill()
+                                    myLogging.LogDebug("Killing process D " & otherProcess.MainModule.FileName)
+                                    If Not otherProcess.HasExited Then
+                                        myLogging.LogDebug("Killing process E " & otherProcess.MainModule.FileName)
+                                        otherProcess.Kill()
                                     End If
-                                    myLogging.LogDebug("Killing process F " & clsProcess.MainModule.FileName)
+                                    myLogging.LogDebug("Killing process F " & otherProcess.MainModule.FileName)
                                 Catch ex As Exception
-                                    myLogging.LogDebug("Killing process G " & clsProcess.MainModule.FileName)
+                                    myLogging.LogDebug("Killing process G " & otherProcess.MainModule.FileName)
                                 End Try
                             End If
                         End If
@@ -250,12 +250,12 @@ Public Class frmMain
         If myServer.ServerPortNumber = 0 Then
             myServer.ServerPortNumber = 8000
         End If
-        Dim _servcact As String = myLogging.GetConfigFileSetting(_configfile, "ServerActiveConnection") & ""
+        Dim activeSetting As String = myLogging.GetConfigFileSetting(_configfile, "ServerActiveConnection") & ""
         ' A missing value or "1" means active and "0" means inactive. Any other value leaves the
         ' current ServerActiveConnection unchanged.
-        If _servcact = "1" Or _servcact = "" Then
+        If activeSetting = "1" Or activeSetting = "" Then
             myServer.ServerActiveConnection = True
-        ElseIf _servcact = "0" Then
+        ElseIf activeSetting = "0" Then
             myServer.ServerActiveConnection = False
         End If
         ' The dialog appears only when no server name is stored. Cancel leaves the values in
@@ -430,11 +430,11 @@ Public Class frmMain
 
     ' always hidden Form
     Public Sub StartToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles StartToolStripMenuItem.Click
-        _threadfrm = New Threading.Thread(AddressOf StartViewer)
+        _viewerThread = New Threading.Thread(AddressOf StartViewer)
         ' The viewer thread needs STA because Windows Forms UI on a new thread requires a
         ' single-threaded apartment.
-        _threadfrm.ApartmentState = ApartmentState.STA
-        _threadfrm.Start()
+        _viewerThread.ApartmentState = ApartmentState.STA
+        _viewerThread.Start()
         ' Holds the UI thread, and so the tray menu, for one second after starting the viewer
         ' thread.
         Thread.Sleep(1000)
@@ -482,24 +482,24 @@ Public Class frmMain
         ' An empty value or "0" leaves the viewer alone. Otherwise the viewer starts only if none
         ' exists or it is not running.
         If ScreenSaverActive <> "" Then
-            Dim streamexist As Boolean = myViewer IsNot Nothing
+            Dim viewerExists As Boolean = myViewer IsNot Nothing
             If ScreenSaverActive <> "0" Then
 
                 FlagBusy = True
 
                 myPlayer.ScreenSaverMode = True
 
-                If streamexist = False Then
+                If viewerExists = False Then
                     ' As the Start menu command does, StartViewer runs on an STA thread of its own,
                     ' with the viewer's message loop; the calling thread, the watcher's when called
                     ' from fswSettings_Changed, waits for it to end.
                     StartToolStripMenuItem_Click(Nothing, Nothing)
-                    _threadfrm.Join()
+                    _viewerThread.Join()
 
                 ElseIf Not myViewer Is Nothing Then
                     If myViewer.Running = False Then
                         StartToolStripMenuItem_Click(Nothing, Nothing)
-                        _threadfrm.Join()
+                        _viewerThread.Join()
                     End If
                 End If
 
