@@ -6,11 +6,11 @@
   ''' Dispatches each received notification or command in list order. A Nothing or empty list does
   ''' nothing.
   ''' </summary>
-  Public Sub Notifications(ByVal al As ArrayList)
+  Public Sub Notifications(ByVal items As ArrayList)
     Try
-      If al IsNot Nothing AndAlso al.Count > 0 Then
-        For i As Integer = 0 To al.Count - 1
-          Dim a As Object = al(i)
+      If items IsNot Nothing AndAlso items.Count > 0 Then
+        For i As Integer = 0 To items.Count - 1
+          Dim a As Object = items(i)
           ' Select Case True runs the first Case whose TypeOf test matches, so the order of the
           ' Cases decides which branch handles a type.
           Select Case True
@@ -150,7 +150,7 @@
               SynchronizeNow()
             Case TypeOf a Is ValneRio.IPoint.Notifications.tSetSystemTime
               With CType(a, ValneRio.IPoint.Notifications.tSetSystemTime)
-                SetsystemTime(.Time)
+                SetSystemTime(.Time)
               End With
             Case TypeOf a Is ValneRio.IPoint.Notifications.tPutFile
               With CType(a, ValneRio.IPoint.Notifications.tPutFile)
@@ -181,7 +181,7 @@
 
 
   End Sub
-  Public Overrides Sub SetsystemTime(ByVal value As Date)
+  Public Overrides Sub SetSystemTime(ByVal value As Date)
     Try
       ' A failure to set the clock is logged and does not reach the notification loop.
       ServerSystemTime(value)
@@ -405,7 +405,7 @@
       t.Start()
     End If
   End Sub
-  Class startThread
+  Class StartThread
     Sub StartThread()
       Try
         Threading.Thread.Sleep(1000)
@@ -418,7 +418,7 @@
     On Error Resume Next
     If myLogging IsNot Nothing Then
       myLogging.LogEvent("Starting player software", EventLogEntryType.Information)
-      Dim st As New startThread
+      Dim st As New StartThread
       Dim t As New System.Threading.Thread(AddressOf st.StartThread)
       t.Start()
     End If
@@ -534,42 +534,42 @@
   ''' </summary>
   Public Overrides Sub PutFile(ByVal name As String, ByVal file() As Byte)
     Try
-      Dim s As String = ""
+      Dim upgradeFolder As String = ""
       ' The path is AppData\company\[group\]program\Upgrade. The group segment is left out when
       ' ccProgramFullGroupName is empty.
-      s = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & ccProgramCompany
+      upgradeFolder = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData) & "\" & ccProgramCompany
       If ccProgramFullGroupName <> "" Then
-        s = s & "\" & ccProgramFullGroupName
+        upgradeFolder = upgradeFolder & "\" & ccProgramFullGroupName
       End If
-      s = s & "\" & ccProgramName
-      s = s & "\Upgrade"
-      If Not IO.Directory.Exists(s) Then
-        IO.Directory.CreateDirectory(s)
+      upgradeFolder = upgradeFolder & "\" & ccProgramName
+      upgradeFolder = upgradeFolder & "\Upgrade"
+      If Not IO.Directory.Exists(upgradeFolder) Then
+        IO.Directory.CreateDirectory(upgradeFolder)
       End If
       ' The trailing backslash is needed for the prefix test below. Without it, base
       ' "C:\Data\Upgrade" would also match a sibling folder such as "C:\Data\Upgrade2\a.dll".
-      If Not s.EndsWith("\") Then s = s & "\"
+      If Not upgradeFolder.EndsWith("\") Then upgradeFolder = upgradeFolder & "\"
       ' GetFullPath resolves "." and ".." segments, so the prefix test compares real locations.
       ' With base "C:\Data\Upgrade\", the name "sub\a.dll" gives "C:\Data\Upgrade\sub\a.dll" and
       ' is accepted, while "..\a.dll" gives "C:\Data\a.dll" and is rejected.
-      Dim basePath As String = IO.Path.GetFullPath(s)
-      Dim fn As String = IO.Path.GetFullPath(s & name)
+      Dim basePath As String = IO.Path.GetFullPath(upgradeFolder)
+      Dim target As String = IO.Path.GetFullPath(upgradeFolder & name)
       ' The comparison ignores case because Windows paths are case-insensitive. A rejected name
       ' is logged by the Catch below, and nothing is written.
-      If Not fn.StartsWith(basePath, StringComparison.OrdinalIgnoreCase) Then
+      If Not target.StartsWith(basePath, StringComparison.OrdinalIgnoreCase) Then
         Throw New IO.IOException("File name " & name & " does not lie within " & basePath & ".")
       End If
       ' The name may contain subfolders, so the target's own folder is created as well as the
       ' Upgrade root.
-      If Not IO.Directory.Exists(IO.Path.GetDirectoryName(fn)) Then
-        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(fn))
+      If Not IO.Directory.Exists(IO.Path.GetDirectoryName(target)) Then
+        IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(target))
       End If
       ' FileMode.Create overwrites an existing file of the same name. An empty byte array leaves
       ' a zero-length file, and a Nothing array fails at Write and is only logged.
-      Using fs As New IO.FileStream(fn, IO.FileMode.Create)
+      Using fs As New IO.FileStream(target, IO.FileMode.Create)
         fs.Write(file, 0, file.Length)
       End Using
-      If myLogging IsNot Nothing Then myLogging.LogEvent("New file " & name & " written to " & fn, EventLogEntryType.Information)
+      If myLogging IsNot Nothing Then myLogging.LogEvent("New file " & name & " written to " & target, EventLogEntryType.Information)
     Catch ex As Exception
       If myLogging IsNot Nothing Then myLogging.LogEvent("put file: " & ex.Message, EventLogEntryType.Error)
     End Try
