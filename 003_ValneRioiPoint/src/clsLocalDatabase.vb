@@ -448,8 +448,8 @@ Public Class clsLocalDatabase
         End With
 
     End Sub
-    Private Sub CopyAssignmentInfo(ByVal ass As IPoint.Server.Assignment, ByRef dr As DataRow)
-        With ass
+    Private Sub CopyAssignmentInfo(ByVal asg As IPoint.Server.Assignment, ByRef dr As DataRow)
+        With asg
             dr.Item("ID") = .DBID
             dr.Item("Group") = .Group
             dr.Item("Player") = .Player
@@ -524,13 +524,13 @@ Public Class clsLocalDatabase
     ''' ToDataTable collapses it into time ranges.
     ''' </summary>
     Public Class TimeLine
-        Public sl As SortedList
+        Public minutes As SortedList
         Public MinEntry As Date
         Public MaxEntry As Date
 
         Sub New()
             MyBase.New()
-            sl = New SortedList()
+            minutes = New SortedList()
             MinEntry = Today
             MaxEntry = Today
         End Sub
@@ -549,23 +549,23 @@ Public Class clsLocalDatabase
             Do Until tm > TimeTo
                 ' A "0<LF>0" value is the gap marker left at the minute after an earlier window.
                 ' It is removed here so this window can take that minute.
-                If sl.Contains(tm) Then
-                    If sl.Item(tm) = 0 & Chr(10) & 0 Then
-                        sl.Remove(tm)
+                If minutes.Contains(tm) Then
+                    If minutes.Item(tm) = 0 & Chr(10) & 0 Then
+                        minutes.Remove(tm)
                     End If
                 End If
-                If Not sl.Contains(tm) Then
-                    sl.Add(tm, ID & Chr(10) & Priority)
-                ElseIf sl.Item(tm) = "0 & Chr(10) & 0" Then
-                    sl.Remove(tm)
-                    sl.Add(tm, ID & Chr(10) & Priority)
+                If Not minutes.Contains(tm) Then
+                    minutes.Add(tm, ID & Chr(10) & Priority)
+                ElseIf minutes.Item(tm) = "0 & Chr(10) & 0" Then
+                    minutes.Remove(tm)
+                    minutes.Add(tm, ID & Chr(10) & Priority)
                 End If
                 tm = tm.AddMinutes(1)
             Loop
             ' Marks the minute after this window as a gap so ToDataTable closes the run there. In
             ' the example above the marker lands at 10:31. It is only placed when no entry already
             ' holds that minute.
-            If Not sl.Contains(tm) Then sl.Add(tm, 0 & Chr(10) & 0)
+            If Not minutes.Contains(tm) Then minutes.Add(tm, 0 & Chr(10) & 0)
             If TimeFrom < MinEntry Then MinEntry = TimeFrom
             If TimeTo > MaxEntry Then MaxEntry = TimeTo
         End Sub
@@ -602,9 +602,9 @@ Public Class clsLocalDatabase
                 .Columns.Add("TimeTo", GetType(Date))
             End With
 
-            If sl.Count > 0 Then
+            If minutes.Count > 0 Then
                 Dim dic As IDictionaryEnumerator
-                dic = sl.GetEnumerator
+                dic = minutes.GetEnumerator
                 dic.MoveNext()
                 firstdt = dic.Key
                 lastdt = firstdt
@@ -835,7 +835,7 @@ Public Class clsLocalDatabase
         Dim playername As String = myPlayer.Player.Name
         Dim groupNames As ArrayList
         Dim assignmentList As Collection
-        Dim ass As Assignment
+        Dim asg As Assignment
         Dim tline As TimeLine
         Dim tempExport As DataTable
         Dim scheduleTable As DataTable
@@ -861,14 +861,14 @@ Public Class clsLocalDatabase
             tline = New TimeLine
             assignmentList = New Collection
             SyncLock _assignments
-                For Each ass In _assignments
-                    If Not ass.Player Is Nothing Then
-                        If ass.Player.ToUpper = playername.ToUpper Then
+                For Each asg In _assignments
+                    If Not asg.Player Is Nothing Then
+                        If asg.Player.ToUpper = playername.ToUpper Then
                             ' Assignments whose DateTo is before today are dropped. DateFrom is
                             ' not checked here.
-                            If ass.DateTo >= Today() Then
-                                If ass.Type = type Then
-                                    assignmentList.Add(ass)
+                            If asg.DateTo >= Today() Then
+                                If asg.Type = type Then
+                                    assignmentList.Add(asg)
                                 End If
                             End If
                         End If
@@ -877,14 +877,14 @@ Public Class clsLocalDatabase
             End SyncLock
             SyncLock _assignments
                 For i As Integer = 1 To _assignments.Count()
-                    ass = CType(_assignments(i), Server.Assignment)
+                    asg = CType(_assignments(i), Server.Assignment)
                     ' An assignment naming both this player and one of its groups is added twice.
                     ' The second copy only meets minutes the first already holds under the same
                     ' ID, so it does not change the result.
-                    If groupNames.Contains(ass.Group) Then
-                        If ass.DateTo >= Today() Then
-                            If ass.Type = type Then
-                                assignmentList.Add(ass)
+                    If groupNames.Contains(asg.Group) Then
+                        If asg.DateTo >= Today() Then
+                            If asg.Type = type Then
+                                assignmentList.Add(asg)
                             End If
                         End If
                     End If
@@ -910,7 +910,7 @@ Public Class clsLocalDatabase
     ''' Expands each assignment into rows with real start and end times, one per matching weekday,
     ''' for the timeline.
     ''' </summary>
-    Private Function GeneratePlaylistRecords(ByVal c As Collection) As DataTable
+    Private Function GeneratePlaylistRecords(ByVal assignmentList As Collection) As DataTable
         Dim dtb As DataTable
         Dim row As DataRow
 
@@ -926,27 +926,27 @@ Public Class clsLocalDatabase
             .Columns.Add("TimeFrom", GetType(Date))
             .Columns.Add("TimeTo", GetType(Date))
         End With
-        For Each Ass As IPoint.Server.Assignment In c
+        For Each asg As IPoint.Server.Assignment In assignmentList
             ' special case for all day assignment, all days
-            If Ass.TimeFrom.Hours = 0 And Ass.TimeFrom.Minutes = 0 And Ass.TimeFrom.Seconds = 0 And _
-            Ass.TimeTo.Hours = 0 And Ass.TimeTo.Minutes = 0 And Ass.TimeTo.Seconds = 0 And _
-            Ass.Mondays And Ass.Tuesdays And Ass.Wednesdays And Ass.Thursdays And Ass.Fridays And Ass.Saturdays And Ass.Sundays Then
+            If asg.TimeFrom.Hours = 0 And asg.TimeFrom.Minutes = 0 And asg.TimeFrom.Seconds = 0 And _
+            asg.TimeTo.Hours = 0 And asg.TimeTo.Minutes = 0 And asg.TimeTo.Seconds = 0 And _
+            asg.Mondays And asg.Tuesdays And asg.Wednesdays And asg.Thursdays And asg.Fridays And asg.Saturdays And asg.Sundays Then
                 ' An all-day, every-day assignment becomes one row from DateFrom to the end of
                 ' DateTo, so DateTo counts as a whole day.
                 row = dtb.NewRow()
-                row.Item("AssignmentID") = Ass.DBID
-                row.Item("Group") = Ass.Group
-                row.Item("Player") = Ass.Player
-                row.Item("Playlist") = Ass.Playlist
-                row.Item("Ticker") = Ass.Ticker
-                row.Item("Type") = Ass.Type
-                row.Item("Priority") = Ass.Priority
-                row.Item("TimeFrom") = Ass.DateFrom
-                row.Item("TimeTo") = Ass.DateTo.AddDays(1)
+                row.Item("AssignmentID") = asg.DBID
+                row.Item("Group") = asg.Group
+                row.Item("Player") = asg.Player
+                row.Item("Playlist") = asg.Playlist
+                row.Item("Ticker") = asg.Ticker
+                row.Item("Type") = asg.Type
+                row.Item("Priority") = asg.Priority
+                row.Item("TimeFrom") = asg.DateFrom
+                row.Item("TimeTo") = asg.DateTo.AddDays(1)
                 dtb.Rows.Add(row)
             Else
-                Dim dfrom As Date = Ass.DateFrom
-                Dim dto As Date = Ass.DateTo
+                Dim dfrom As Date = asg.DateFrom
+                Dim dto As Date = asg.DateTo
                 ' When a range longer than a day is running now, it is cut to end one day from
                 ' now. That is enough, since the timeline looks only 15 minutes ahead.
                 If dto > dfrom.AddDays(1) Then
@@ -954,7 +954,7 @@ Public Class clsLocalDatabase
                         dto = Now().AddDays(1)
                     End If
                 End If
-                Dim tempdate As Date = Ass.DateFrom
+                Dim tempdate As Date = asg.DateFrom
                 ' Days more than three days before now are skipped. Example: with DateFrom at
                 ' midnight of day 1 and now at 10:00 on day 10, the first day examined is day 8.
                 ' That is the first midnight not before 10:00 on day 7.
@@ -963,29 +963,29 @@ Public Class clsLocalDatabase
                 Loop
                 Do Until tempdate > dto
                     Dim DayMatch As Boolean = False
-                    If Ass.Mondays And tempdate.DayOfWeek = DayOfWeek.Monday Then DayMatch = True
-                    If Ass.Tuesdays And tempdate.DayOfWeek = DayOfWeek.Tuesday Then DayMatch = True
-                    If Ass.Wednesdays And tempdate.DayOfWeek = DayOfWeek.Wednesday Then DayMatch = True
-                    If Ass.Thursdays And tempdate.DayOfWeek = DayOfWeek.Thursday Then DayMatch = True
-                    If Ass.Fridays And tempdate.DayOfWeek = DayOfWeek.Friday Then DayMatch = True
-                    If Ass.Saturdays And tempdate.DayOfWeek = DayOfWeek.Saturday Then DayMatch = True
-                    If Ass.Sundays And tempdate.DayOfWeek = DayOfWeek.Sunday Then DayMatch = True
+                    If asg.Mondays And tempdate.DayOfWeek = DayOfWeek.Monday Then DayMatch = True
+                    If asg.Tuesdays And tempdate.DayOfWeek = DayOfWeek.Tuesday Then DayMatch = True
+                    If asg.Wednesdays And tempdate.DayOfWeek = DayOfWeek.Wednesday Then DayMatch = True
+                    If asg.Thursdays And tempdate.DayOfWeek = DayOfWeek.Thursday Then DayMatch = True
+                    If asg.Fridays And tempdate.DayOfWeek = DayOfWeek.Friday Then DayMatch = True
+                    If asg.Saturdays And tempdate.DayOfWeek = DayOfWeek.Saturday Then DayMatch = True
+                    If asg.Sundays And tempdate.DayOfWeek = DayOfWeek.Sunday Then DayMatch = True
                     If DayMatch Then
                         row = dtb.NewRow()
-                        row.Item("AssignmentID") = Ass.DBID
-                        row.Item("Group") = Ass.Group
-                        row.Item("Player") = Ass.Player
-                        row.Item("Playlist") = Ass.Playlist
-                        row.Item("Ticker") = Ass.Ticker
-                        row.Item("Type") = Ass.Type
-                        row.Item("Priority") = Ass.Priority
+                        row.Item("AssignmentID") = asg.DBID
+                        row.Item("Group") = asg.Group
+                        row.Item("Player") = asg.Player
+                        row.Item("Playlist") = asg.Playlist
+                        row.Item("Ticker") = asg.Ticker
+                        row.Item("Type") = asg.Type
+                        row.Item("Priority") = asg.Priority
                         ' The day and the time of day are joined as text and converted by the Date
                         ' column.
-                        row.Item("TimeFrom") = tempdate & " " & Ass.TimeFrom.ToString
-                        row.Item("TimeTo") = tempdate & " " & Ass.TimeTo.ToString
+                        row.Item("TimeFrom") = tempdate & " " & asg.TimeFrom.ToString
+                        row.Item("TimeTo") = tempdate & " " & asg.TimeTo.ToString
                         ' A midnight-to-midnight slot on a day-limited assignment runs to the
                         ' following midnight instead of being empty.
-                        If Ass.TimeFrom = Ass.TimeTo And Ass.TimeFrom.Hours = 0 And Ass.TimeFrom.Minutes = 0 And Ass.TimeFrom.Seconds = 0 Then
+                        If asg.TimeFrom = asg.TimeTo And asg.TimeFrom.Hours = 0 And asg.TimeFrom.Minutes = 0 And asg.TimeFrom.Seconds = 0 Then
                             row.Item("TimeTo") = tempdate.AddDays(1)
                         End If
                         dtb.Rows.Add(row)
@@ -1273,13 +1273,13 @@ Public Class clsLocalDatabase
         ''' to .ppt. On any exception the result is Nothing.
         ''' </summary>
         Public Function NewFilename(ByVal playlistid As Double, ByVal extension As String) As String
-            Dim Path As String
+            Dim folder As String
             Dim filename As String
 
             Try
-                Path = System.IO.Path.Combine(myIO.TempFolder, ccProgramCompany, CStr(playlistid))
-                If Not System.IO.Directory.Exists(Path) Then
-                    System.IO.Directory.CreateDirectory(Path)
+                folder = System.IO.Path.Combine(myIO.TempFolder, ccProgramCompany, CStr(playlistid))
+                If Not System.IO.Directory.Exists(folder) Then
+                    System.IO.Directory.CreateDirectory(folder)
                 End If
 
                 Do
@@ -1291,7 +1291,7 @@ Public Class clsLocalDatabase
                     Case ".PPS"
                         extension = ".ppt"
                 End Select
-                NewFilename = System.IO.Path.Combine(Path, filename & extension)
+                NewFilename = System.IO.Path.Combine(folder, filename & extension)
             Catch ex As Exception
             End Try
             Return NewFilename
@@ -1305,7 +1305,7 @@ Public Class clsLocalDatabase
     ''' </summary>
     Public Function RandomizePlaylistItems(ByVal Playlist As Schedule, ByVal col As Collection) As Collection
         'Randomly Select and add items until the number of items is met.
-        Dim x As Integer
+        Dim pick As Integer
         Dim intCount As Integer = 0
         Dim Item As PlaylistItemDetail
         Dim colFiles As Collection
@@ -1334,14 +1334,14 @@ Public Class clsLocalDatabase
                 Do
                     intCount = intCount + 1
                     Randomize()
-                    ' Rnd returns a value from 0 up to but not including 1, so x runs from 1 to
+                    ' Rnd returns a value from 0 up to but not including 1, so pick runs from 1 to
                     ' Count, matching the 1-based Collection. Example: with 4 items and Rnd at
                     ' 0.6, Int(2.4) + 1 gives 3.
-                    x = CInt(Int(col.Count * Rnd()) + 1)
-                    Item = CType(col.Item(x), PlaylistItemDetail)
+                    pick = CInt(Int(col.Count * Rnd()) + 1)
+                    Item = CType(col.Item(pick), PlaylistItemDetail)
                     Item.Sequence = intCount
                     colFiles.Add(Item)
-                    col.Remove(x)
+                    col.Remove(pick)
                 Loop Until col.Count = 0
                 Return colFiles
             Else
