@@ -33,9 +33,9 @@ Public Class clsIO
     Public Sub CopyFile(ByVal AssignmentType As Server.AssignmentType, ByVal OverTCP As Boolean, ByVal RemoteFile As IOFileInfo, ByVal LocalFilename As String, Optional ByVal CurrentFileNumber As Double = -1, Optional ByVal TotalFiles As Double = -1)
         Dim StreamOut As System.IO.FileStream = Nothing
         Try
-            Dim _CreationTimeUTC As Date = RemoteFile.CreationTimeUTC
-            Dim _LastAccessTimeUTC As Date = RemoteFile.LastAccessTimeUTC
-            Dim _LastWriteTimeUTC As Date = RemoteFile.LastWriteTimeUTC
+            Dim CreationTimeUTC As Date = RemoteFile.CreationTimeUTC
+            Dim LastAccessTimeUTC As Date = RemoteFile.LastAccessTimeUTC
+            Dim LastWriteTimeUTC As Date = RemoteFile.LastWriteTimeUTC
             Dim Attributes As Integer = RemoteFile.Attributes
             Dim Position As Integer = 0
             Dim Offset As Long = 0
@@ -47,19 +47,19 @@ Public Class clsIO
             End If
             ' Only the TCP path copies anything; with OverTCP False nothing is written.
             If OverTCP Then
-                Dim s As String
+                Dim logText As String
                 If TotalFiles = -1 Then
-                    s = "Copying file (tcpip mode) "
+                    logText = "Copying file (tcpip mode) "
                 Else
-                    s = "Copying file (tcpip mode) " & CurrentFileNumber & " of " & TotalFiles & " "
+                    logText = "Copying file (tcpip mode) " & CurrentFileNumber & " of " & TotalFiles & " "
                 End If
                 Select Case AssignmentType
                     Case Server.AssignmentType.VideoPlaylist
-                        s = "[Video] " & s
+                        logText = "[Video] " & logText
                     Case Server.AssignmentType.AudioPlaylist
-                        s = "[Audio] " & s
+                        logText = "[Audio] " & logText
                 End Select
-                myLogging.LogEvent(s & RemoteFile.FullName & " to " & LocalFilename, EventLogEntryType.Information)
+                myLogging.LogEvent(logText & RemoteFile.FullName & " to " & LocalFilename, EventLogEntryType.Information)
                 StreamOut = New System.IO.FileStream(LocalFilename, IO.FileMode.Create, IO.FileAccess.Write)
                 Dim buf() As Byte
                 Do
@@ -92,14 +92,14 @@ Public Class clsIO
 
                 ' The timestamps are set after Close so that flushing and closing the stream
                 ' cannot overwrite the copied write time.
-                IO.File.SetCreationTimeUtc(LocalFilename, _CreationTimeUTC)
-                IO.File.SetLastAccessTimeUtc(LocalFilename, _LastAccessTimeUTC)
-                IO.File.SetLastWriteTimeUtc(LocalFilename, _LastWriteTimeUTC)
-                Dim fs As New IO.FileInfo(LocalFilename)
+                IO.File.SetCreationTimeUtc(LocalFilename, CreationTimeUTC)
+                IO.File.SetLastAccessTimeUtc(LocalFilename, LastAccessTimeUTC)
+                IO.File.SetLastWriteTimeUtc(LocalFilename, LastWriteTimeUTC)
+                Dim localFile As New IO.FileInfo(LocalFilename)
                 ' Clears the read-only flag on the local copy so a later FileMode.Create or
                 ' File.Delete on it does not fail.
-                fs.IsReadOnly = False
-                myLogging.LogDebug(s & RemoteFile.FullName & " to " & LocalFilename & " done")
+                localFile.IsReadOnly = False
+                myLogging.LogDebug(logText & RemoteFile.FullName & " to " & LocalFilename & " done")
             End If
 
         Catch ex As Threading.ThreadAbortException
@@ -117,10 +117,10 @@ Public Class clsIO
 
     Public Function FileInCache(ByVal Filename As String) As Boolean
         Try
-            Dim s As String = CachedFile(Filename)
+            Dim cachedPath As String = CachedFile(Filename)
             ' A file with no cache mapping, or any error, counts as not cached.
-            If s Is Nothing Then Return False
-            If IO.File.Exists(s) Then
+            If cachedPath Is Nothing Then Return False
+            If IO.File.Exists(cachedPath) Then
                 Return True
             End If
             Return False

@@ -260,7 +260,7 @@ Public Class clsSynchronization
             Dim ToSubDir As System.IO.DirectoryInfo
             Dim FromFolderName As String
             Dim ToFolderName As String
-            Dim Path As String
+            Dim localRoot As String
 
             Dim arrToDelete As New ArrayList
             If ShareServer Is Nothing Then Exit Sub
@@ -278,7 +278,7 @@ Public Class clsSynchronization
                 For RetryCount = 0 To MaxRetries - 1
                     Try
                         'We should synchronize the folder also
-                        Path = _to
+                        localRoot = _to
                         If SubFolderName = "" Then
                             FromFolderName = FolderName
                             ToFolderName = _to
@@ -307,7 +307,7 @@ Public Class clsSynchronization
                             If SubDirName.ToUpper.StartsWith(FullFolderName.ToUpper) Then
                                 SubDirName = FromSubDir.Name.Substring(FullFolderName.Length)
                             End If
-                            Dim LocalSubDir As String = System.IO.Path.GetFullPath(Path & SubDirName)
+                            Dim LocalSubDir As String = System.IO.Path.GetFullPath(localRoot & SubDirName)
                             If SubFolderName = "" Then
                                 ' The match against local paths is exact and case-sensitive. A
                                 ' local folder survives only if the server name rebuilds the
@@ -360,7 +360,7 @@ Public Class clsSynchronization
             Dim f As IOFileInfo
             Dim ff As System.IO.FileInfo
             Dim FileName As String
-            Dim Path As String
+            Dim localFolder As String
 
             Try
                 For RetryCount = 0 To MaxRetries - 1
@@ -370,11 +370,11 @@ Public Class clsSynchronization
                         Dim arrToDelete As New ArrayList
                         'First delete all files from the local folder. 
                         If SubFolderName = "" Then
-                            Path = _to
+                            localFolder = _to
                         Else
-                            Path = _to & SubFolderName
+                            localFolder = _to & SubFolderName
                         End If
-                        Dim localDir = New System.IO.DirectoryInfo(Path)
+                        Dim localDir = New System.IO.DirectoryInfo(localFolder)
 
                         'Add all files in the localdir to arrToDelete and remove those that exists on the server
                         For Each ff In localDir.GetFiles
@@ -474,7 +474,7 @@ Public Class clsSynchronization
         End Sub
         Private Sub SynchronizeFile(f As IOFileInfo, ClientFileName As String)
             Dim RetryCount As Integer = 0
-            Dim TmpCount As Integer = 0
+            Dim Position As Integer = 0
             Dim FilePos As Long = 0
             Dim FileSeqSize As Integer = 32768
             Dim FileBuffer() As Byte
@@ -486,15 +486,15 @@ Public Class clsSynchronization
             Dim ServerLastAccessTime As DateTime = f.LastAccessTimeUTC
             Dim ServerLastWriteTime As DateTime = f.LastWriteTimeUTC
             Dim ServerFileAttribute As IO.FileAttributes = f.Attributes
-            Dim Infored As Boolean = False
+            Dim startLogged As Boolean = False
 
             Try
                 For RetryCount = 0 To MaxRetries - 1
                     Try
                         If _aborted = True Then RaiseEvent FolderSyncEnd()
-                        If Infored = False Then
+                        If startLogged = False Then
                             myLogging.LogEvent("Synchronizing file " & f.FullName, EventLogEntryType.Information)
-                            Infored = True
+                            startLogged = True
                         End If
 
                         'Delete the local file if it already exists
@@ -512,11 +512,11 @@ Public Class clsSynchronization
                             ' the position no longer fits in an Integer. Example: FilePos
                             ' 2,000,027,648 / 32768 = 61036, so -61036 is sent.
                             If FilePos < 2000000000 Then   'FilePos < 2 GB
-                                TmpCount = CInt(FilePos)
+                                Position = CInt(FilePos)
                             Else
-                                TmpCount = CInt(-(FilePos / FileSeqSize))
+                                Position = CInt(-(FilePos / FileSeqSize))
                             End If
-                            FileBuffer = ShareServer.GetFile(myServer._clientid, f.FullName, TmpCount, FileSeqSize)
+                            FileBuffer = ShareServer.GetFile(myServer._clientid, f.FullName, Position, FileSeqSize)
                             If FileBuffer.Length = 0 Then
                                 fs.Write(FileBuffer, 0, 0)
                             Else
