@@ -250,28 +250,28 @@ Public Class clsUI
     Private Sub CreateShortCut(TargetFolder As String, LnkName As String, Filename As String, Description As String)
 
         Try
-            Dim w As New IWshRuntimeLibrary.WshShellClass
-            Dim r As IWshRuntimeLibrary.IWshShortcut
+            Dim wshShell As New IWshRuntimeLibrary.WshShellClass
+            Dim shortcut As IWshRuntimeLibrary.IWshShortcut
 
             ' The trailing backslash keeps the folder and file name apart when they are joined
             ' below.
             If Not TargetFolder.EndsWith("\") Then TargetFolder &= "\"
 
-            r = w.CreateShortcut(TargetFolder & LnkName & ".lnk")
+            shortcut = wshShell.CreateShortcut(TargetFolder & LnkName & ".lnk")
             ' WindowStyle 1 starts the player in a normal window; 3 would be maximized and 7
             ' minimized.
-            r.WindowStyle = 1
-            r.TargetPath = Filename
-            r.WorkingDirectory = TargetFolder
-            r.Description = Description
-            r.Save()
+            shortcut.WindowStyle = 1
+            shortcut.TargetPath = Filename
+            shortcut.WorkingDirectory = TargetFolder
+            shortcut.Description = Description
+            shortcut.Save()
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
 
     End Sub
 
-    Public Sub MediaPlayerHardwareAccelleration()
+    Public Sub MediaPlayerHardwareAcceleration()
 
         Try
 

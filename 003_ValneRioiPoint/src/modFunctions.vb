@@ -38,7 +38,7 @@ Module modFunctions
     ''' </summary>
     Public Sub SetNotifyIconText()
         On Error Resume Next
-        Dim newline As String = ccProgramName
+        Dim iconText As String = ccProgramName
         If myNotify IsNot Nothing Then
             With myNotify
                 .Text = ccProgramName
@@ -46,15 +46,15 @@ Module modFunctions
                 ' evaluates both sides.
                 If (myServer IsNot Nothing) And (myServer?.ServerComputerName IsNot Nothing) Then
                     If myServer.Connected Then
-                        newline &= " - Connected to " & myServer.ServerComputerName
+                        iconText &= " - Connected to " & myServer.ServerComputerName
                     Else
-                        newline &= " - Disconnected from " & myServer.ServerComputerName
+                        iconText &= " - Disconnected from " & myServer.ServerComputerName
                     End If
                 End If
                 ' The tray icon takes at most 63 characters: longer text is cut to its first 60
                 ' characters plus "...".
-                If newline.Length > 63 Then newline = Left(newline, 60) & "..."
-                .Text = newline
+                If iconText.Length > 63 Then iconText = Left(iconText, 60) & "..."
+                .Text = iconText
             End With
         End If
     End Sub
@@ -221,7 +221,7 @@ Module modFunctions
     ''' Shrinks the file in place to fit the primary screen, keeping the aspect ratio. The result is
     ''' saved as JPEG whatever the original format.
     ''' </summary>
-    Public Sub MininizeImageSize(filename As String)
+    Public Sub MinimizeImageSize(filename As String)
         Try
             If (File.Exists(filename)) Then
                 Dim img As Image = Image.FromFile(filename)
