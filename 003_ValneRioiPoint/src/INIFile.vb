@@ -14,12 +14,12 @@ Public Class INIFile
         Try
             Dim lines As New Collections.Generic.List(Of String)
             If IO.File.Exists(_path) Then lines.AddRange(IO.File.ReadAllLines(_path))
-            Dim s As Integer = lines.FindIndex(Function(l) l.Trim.Equals("[" & section & "]", StringComparison.OrdinalIgnoreCase))
-            If s < 0 Then
+            Dim sectionIndex As Integer = lines.FindIndex(Function(l) l.Trim.Equals("[" & section & "]", StringComparison.OrdinalIgnoreCase))
+            If sectionIndex < 0 Then
                 lines.Add("[" & section & "]")
-                s = lines.Count - 1
+                sectionIndex = lines.Count - 1
             End If
-            Dim i As Integer = s + 1
+            Dim i As Integer = sectionIndex + 1
             Do While i < lines.Count AndAlso Not lines(i).Trim.StartsWith("[")
                 If lines(i).Split("="c)(0).Trim.Equals(key, StringComparison.OrdinalIgnoreCase) Then Exit Do
                 i += 1

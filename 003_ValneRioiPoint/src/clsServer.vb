@@ -88,9 +88,9 @@ Public Class clsServer
                 Else
                     Dim srv As Server = _server
                     If ServerActiveConnection = False Then
-                        Dim al As ArrayList = srv.GetNotifications(_clientid)
+                        Dim received As ArrayList = srv.GetNotifications(_clientid)
                         Try
-                            _hoster.Notifications(al)
+                            _hoster.Notifications(received)
                         Catch ex As Exception
                             myLogging.LogEvent("Failed to handle notifications: " & ex.Message, EventLogEntryType.Error)
                         End Try
@@ -119,10 +119,10 @@ Public Class clsServer
         If System.Runtime.Remoting.Channels.ChannelServices.RegisteredChannels.Length = 0 Then
             Dim provider As New System.Runtime.Remoting.Channels.BinaryServerFormatterSinkProvider
             provider.TypeFilterLevel = System.Runtime.Serialization.Formatters.TypeFilterLevel.Full
-            Dim props As New Hashtable
-            props("port") = 0
-            If ServerPublicMachineName <> "" Then props("machineName") = ServerPublicMachineName
-            System.Runtime.Remoting.Channels.ChannelServices.RegisterChannel(New System.Runtime.Remoting.Channels.Tcp.TcpChannel(props, New System.Runtime.Remoting.Channels.BinaryClientFormatterSinkProvider, provider), False)
+            Dim channelProperties As New Hashtable
+            channelProperties("port") = 0
+            If ServerPublicMachineName <> "" Then channelProperties("machineName") = ServerPublicMachineName
+            System.Runtime.Remoting.Channels.ChannelServices.RegisterChannel(New System.Runtime.Remoting.Channels.Tcp.TcpChannel(channelProperties, New System.Runtime.Remoting.Channels.BinaryClientFormatterSinkProvider, provider), False)
         End If
 
         Dim srv As Server = CType(Activator.GetObject(GetType(Server), "tcp://" & ServerComputerName & ":" & ServerPortNumber & "/Connect"), Server)
