@@ -32,9 +32,9 @@ Public Class ProgramRun
     ''' <summary>Runs a command (xdotool, xclip) to its end and gives what it wrote.</summary>
     Public Shared Function Run(file As String, ParamArray args() As String) As String
         Dim psi As New ProcessStartInfo(file, String.Join(" ", args.Select(Function(a) """" & a & """"))) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
-        Using x As Process = Process.Start(psi)
-            Dim output As String = x.StandardOutput.ReadToEnd()
-            x.WaitForExit()
+        Using tool As Process = Process.Start(psi)
+            Dim output As String = tool.StandardOutput.ReadToEnd()
+            tool.WaitForExit()
             Return output.Trim()
         End Using
     End Function
