@@ -20,7 +20,6 @@ Module modLogging
         On Error Resume Next
         Dim Num As Integer
         If Len(PathName) = 0 Then
-            PathName = System.Reflection.Assembly.GetExecutingAssembly.Location
             ' The folder is taken from ConfigFileName and cached in the Static for the rest of the
             ' process.
             PathName = Path.GetDirectoryName(ConfigFileName) & "\"
@@ -38,15 +37,15 @@ Module modLogging
     ''' </summary>
     Private Sub CreateConfigFile(ByVal ConfigurationFile As String)
         If Not File.Exists(ConfigurationFile) Then
-            Dim SWS As New StreamWriter(File.Open(ConfigurationFile, FileMode.Create))
-            SWS.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
-            SWS.WriteLine("<configuration>")
-            SWS.WriteLine("  <appSettings>")
-            SWS.WriteLine("    <!--   User application and configured property settings go here.-->")
-            SWS.WriteLine("    <!--   Example: <add key=""settingName"" value=""settingValue""/> -->")
-            SWS.WriteLine("  </appSettings>")
-            SWS.WriteLine("</configuration>")
-            SWS.Close()
+            Dim writer As New StreamWriter(File.Open(ConfigurationFile, FileMode.Create))
+            writer.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
+            writer.WriteLine("<configuration>")
+            writer.WriteLine("  <appSettings>")
+            writer.WriteLine("    <!--   User application and configured property settings go here.-->")
+            writer.WriteLine("    <!--   Example: <add key=""settingName"" value=""settingValue""/> -->")
+            writer.WriteLine("  </appSettings>")
+            writer.WriteLine("</configuration>")
+            writer.Close()
         End If
     End Sub
 
@@ -111,18 +110,18 @@ Module modLogging
             nod.SetAttribute("key", key)
             nod.SetAttribute("value", value)
 
-            Dim nod2 As XmlNode = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
+            Dim appSettings As XmlNode = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
 
-            If (Not nod2 Is Nothing) Then
-                nod2.AppendChild(nod)
+            If (Not appSettings Is Nothing) Then
+                appSettings.AppendChild(nod)
             Else
                 ' Creates appSettings when missing. A file without a configuration root ends in
                 ' the wrapped exception.
                 Try
-                    nod2 = doc.DocumentElement.SelectSingleNode("/configuration")
-                    nod2.AppendChild(doc.CreateElement("appSettings"))
-                    nod2 = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
-                    nod2.AppendChild(nod)
+                    appSettings = doc.DocumentElement.SelectSingleNode("/configuration")
+                    appSettings.AppendChild(doc.CreateElement("appSettings"))
+                    appSettings = doc.DocumentElement.SelectSingleNode("/configuration/appSettings")
+                    appSettings.AppendChild(nod)
                 Catch ex As Exception
                     Throw New Exception("Could not set value", ex)
                 End Try
@@ -201,10 +200,8 @@ Module modLogging
         Try
             Static LogPath As String = ""
 
-            Dim sLogFile As String = LogFile()
-
             ' The first call runs the cleanup; after that it runs at most once a day.
-            Static CleanOldLogs As Date = Now
+            Static NextCleanup As Date = Now
 
             ' The folder is created only once per process. If it is removed later, writes fail
             ' into the Catch below.
@@ -227,12 +224,12 @@ Module modLogging
             PrintLine(Num, Now.ToString & vbTab & LogMsg)
             FileClose(Num)
 
-            If CleanOldLogs < Now Then
-                CleanOldLogs = Now.AddDays(1)
+            If NextCleanup < Now Then
+                NextCleanup = Now.AddDays(1)
                 ' The cutoff is 15 days back. A file from exactly that day compares equal and is
                 ' kept; one a day older is deleted.
-                Dim e As DateTime = Now.AddDays(-15)
-                Dim sOldestLogfileToKeep As String = LogfileName & e.Year & Format(e.Month, "00") & Format(e.Day, "00")
+                Dim cutoff As DateTime = Now.AddDays(-15)
+                Dim sOldestLogfileToKeep As String = LogfileName & cutoff.Year & Format(cutoff.Month, "00") & Format(cutoff.Day, "00")
 
                 sOldestLogfileToKeep = sOldestLogfileToKeep.ToLower
                 For Each FileName As String In Directory.GetFiles(LogPath)
