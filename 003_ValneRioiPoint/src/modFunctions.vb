@@ -31,15 +31,14 @@ Module modFunctions
 
     End Sub
     Public Function AdvancedLogging() As Boolean
-        Dim result As Boolean = False
-        Return result
+        Return False
     End Function
     ''' <summary>
     ''' Any error here is skipped, so the icon may keep only the program name set below.
     ''' </summary>
     Public Sub SetNotifyIconText()
         On Error Resume Next
-        Dim newline As String = ccProgramName
+        Dim iconText As String = ccProgramName
         If myNotify IsNot Nothing Then
             With myNotify
                 .Text = ccProgramName
@@ -47,15 +46,15 @@ Module modFunctions
                 ' evaluates both sides.
                 If (myServer IsNot Nothing) And (myServer?.ServerComputerName IsNot Nothing) Then
                     If myServer.Connected Then
-                        newline &= " - Connected to " & myServer.ServerComputerName
+                        iconText &= " - Connected to " & myServer.ServerComputerName
                     Else
-                        newline &= " - Disconnected from " & myServer.ServerComputerName
+                        iconText &= " - Disconnected from " & myServer.ServerComputerName
                     End If
                 End If
                 ' The tray icon takes at most 63 characters: longer text is cut to its first 60
                 ' characters plus "...".
-                If newline.Length > 63 Then newline = Left(newline, 60) & "..."
-                .Text = newline
+                If iconText.Length > 63 Then iconText = Left(iconText, 60) & "..."
+                .Text = iconText
             End With
         End If
     End Sub
@@ -100,8 +99,7 @@ Module modFunctions
                                 If varparms(1) = "NOW" Then
                                     ' Drops the trailing "}" before the format is used.
                                     varparms(2) = varparms(2).Substring(0, varparms(2).Length - 1)
-                                    Dim s_to_replace_with As String = Now.ToString(varparms(2))
-                                    parms(CInt(i)) = parms(CInt(i)).Replace(parm, s_to_replace_with)
+                                    parms(CInt(i)) = parms(CInt(i)).Replace(parm, Now.ToString(varparms(2)))
                                 End If
                             End If
                         End If
@@ -158,16 +156,15 @@ Module modFunctions
         For Each row As System.Data.DataRow In eTable.Rows
             If result = "" Then
                 ' Appending "" turns a DBNull field into an empty string.
-                result = row(CStr(datafield)) & ""
+                result = row(datafield) & ""
             Else
-                result = result & recordseparator & row(CStr(datafield)) & ""
+                result = result & recordseparator & row(datafield) & ""
             End If
         Next
 
         eComm.Dispose()
         eAdapter.Dispose()
         eTable.Dispose()
-        result = result
         Return result
     End Function
 
@@ -224,7 +221,7 @@ Module modFunctions
     ''' Shrinks the file in place to fit the primary screen, keeping the aspect ratio. The result is
     ''' saved as JPEG whatever the original format.
     ''' </summary>
-    Public Sub MininizeImageSize(filename As String)
+    Public Sub MinimizeImageSize(filename As String)
         Try
             If (File.Exists(filename)) Then
                 Dim img As Image = Image.FromFile(filename)
