@@ -108,7 +108,7 @@ Public Class frmTV
         End Set
     End Property
     Private Sub frmTV_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
-        ' KeyValue 115 is Keys.F4, so Alt+F4 is marked handled.
+        ' Alt+F4 is marked handled.
         If e.Alt And (e.KeyValue = Keys.F4) Then
             e.Handled = True
         End If

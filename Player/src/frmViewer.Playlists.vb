@@ -3,7 +3,6 @@ Option Explicit On
 Imports System.IO
 Imports System.IO.Ports
 Imports System.Net.Sockets
-Imports System.Text
 Partial Public Class frmViewer
     Inherits System.Windows.Forms.Form
 

@@ -391,7 +391,7 @@ Public Class ucfTicker
     End Class
 
     Private Sub ucfTicker_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles Me.KeyDown
-        ' Alt+F4 (key value 115) is marked as handled.
+        ' Alt+F4 is marked as handled.
         If e.Alt And e.KeyValue = Keys.F4 Then
             e.Handled = True
         End If
