@@ -48,20 +48,19 @@ Public Class frmTV
             BeginInvoke(New PlaylistDel(AddressOf Playlist), value)
             Exit Sub
         End If
+        ' The window is placed in one step, as frmMMS is. Set one value at a time, the window shown
+        ' at size zero would first move at its smallest size (2 x 2), which Mono, less the borders,
+        ' hands X as 65532 wide; X's answer to that step, read late on another thread, left it so.
+        Dim place As Rectangle = Me.Bounds
         Select Case value.TVMode
             Case Server.TVMode.Full
-                If (Me.Left <> ScreenXmin) Then Me.Left = ScreenXmin
-                If (Me.Top <> ScreenYmin) Then Me.Top = ScreenYmin
-                If (Me.Width <> ScreenXmax) Then Me.Width = ScreenXmax
-                If (Me.Height <> ScreenYmax) Then Me.Height = ScreenYmax
+                place = New Rectangle(ScreenXmin, ScreenYmin, ScreenXmax, ScreenYmax)
             Case Server.TVMode.Manual
                 ' In Integrated mode, TVLeft and TVTop are offsets from the viewer window's
                 ' position.
-                If (Me.Left <> myViewer.Left + value.TVLeft) Then Me.Left = myViewer.Left + value.TVLeft
-                If (Me.Top <> myViewer.Top + value.TVTop) Then Me.Top = myViewer.Top + value.TVTop
-                If (Me.Width <> value.TVWidth) Then Me.Width = value.TVWidth
-                If (Me.Height <> value.TVHeight) Then Me.Height = value.TVHeight
+                place = New Rectangle(myViewer.Left + value.TVLeft, myViewer.Top + value.TVTop, value.TVWidth, value.TVHeight)
         End Select
+        If Me.Bounds <> place Then Me.Bounds = place
 
         If (myPlayer.Player.SoundEnabled = True) Then
             If Me.Volume <> myPlayer.Player.SoundVolume Then

@@ -38,6 +38,12 @@ Module modFunctions
     ''' </summary>
     Public Sub SetNotifyIconText()
         On Error Resume Next
+        ' The tray icon belongs to the main form's thread, which draws it: callers on other threads
+        ' (the server connection's) hand the change to it.
+        If _mainform IsNot Nothing AndAlso _mainform.InvokeRequired Then
+            _mainform.BeginInvoke(New MethodInvoker(AddressOf SetNotifyIconText))
+            Exit Sub
+        End If
         Dim iconText As String = ccProgramName
         If myNotify IsNot Nothing Then
             With myNotify

@@ -19,7 +19,8 @@ Public Class ViewerLayersTests
     End Sub
 
     ''' <summary>
-    ''' A TV assignment opens frmTV at its place on the viewer, tuned to its channel, on the
+    ''' A TV assignment opens frmTV at its place on the viewer, in one step (a step at the size
+    ''' zero window's smallest size is handed X as 65532 wide), tuned to its channel, on the
     ''' player's input (cable: input type 0) and, the player's sound being off, at the capture's
     ''' lowest volume (-4000); its removal hides it and lets go of the capture device.
     ''' </summary>
@@ -31,10 +32,12 @@ Public Class ViewerLayersTests
         ViewerTests.WaitForStarted()
         Dim asg As Server.Assignment = Assignment(3, 200)
         asg.TVMode = Server.TVMode.Manual : asg.TVLeft = 10 : asg.TVTop = 20 : asg.TVWidth = 320 : asg.TVHeight = 240 : asg.TVChannel = 12
-        Host.AssignmentAdded(asg)
         Dim tv As frmTV = myViewer._pptv
+        Dim places As New List(Of Rectangle)
+        AddHandler tv.Move, Sub() places.Add(tv.Bounds)
+        Host.AssignmentAdded(asg)
         WaitFor(Function() tv.Visible AndAlso tv.Ready, 10)
-        Assert.Equal(New Rectangle(myViewer.Left + 10, myViewer.Top + 20, 320, 240), tv.Bounds)
+        Assert.Equal({New Rectangle(myViewer.Left + 10, myViewer.Top + 20, 320, 240)}, places.Append(tv.Bounds).Distinct())
         Assert.Equal({12, 0, -4000}, {tv.Channel, tv.Pptv1.ltmmCapture.TVTuner.InputType, tv.Pptv1.ltmmCapture.Volume})
         Host.AssignmentDeleted(asg)
         WaitFor(Function() Not tv.Visible AndAlso tv.Pptv1.ltmmCapture.TVTuner Is Nothing, 5)
